@@ -1,0 +1,147 @@
+''' <summary>
+''' Undoes a long-term renewal made from a service contract. It follows the delivery-note variant,
+''' but no delivery notes are reset.
+''' </summary>
+<Serializable()> Friend Class clsAnnulRenouvellementLD_FE
+    Inherits clsAnnulMiseEnServiceLD_FE
+
+    Public BaseContractID As String
+
+    Public IsDealRenew As Boolean = False
+
+    Public AncienSuiviRen As String
+
+    Public Sub New()
+
+        TypeOperation = enTypeOperation.RenouvellementLD_FE
+
+    End Sub
+
+
+    ''' <summary>
+    ''' BaseContractID and IsDealRenew share one Try, so if either key is missing, IsDealRenew stays
+    ''' False. A missing AncienSuiviRen leaves Nothing.
+    ''' </summary>
+    Public Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
+        MyBase.New(info, context)
+        IsDealRenew = False
+
+        Try
+            BaseContractID = info.GetString("BaseContractID")
+            IsDealRenew = info.GetBoolean("IsDealRenew")
+        Catch e As Exception
+            IsDealRenew = False
+        End Try
+
+        Try
+            AncienSuiviRen = info.GetString("AncienSuiviRen")
+        Catch e As Exception
+            AncienSuiviRen = Nothing
+        End Try
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
+        MyBase.GetObjectData(info, context)
+        Try
+            info.AddValue("BaseContractID", BaseContractID)
+            info.AddValue("IsDealRenew", IsDealRenew)
+            info.AddValue("AncienSuiviRen", AncienSuiviRen)
+        Catch e As Exception
+            Throw New Exception("Impossible de sérialiser l'objet")
+        End Try
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Dim strRes As String
+
+        strRes = "Renouvellement du contrat " & BaseContractID & " : "
+
+        ' ColNewCS is read from index 1 and must hold at least one contract. Example: contracts 7
+        ' and 9 give "création des contrats de location 7, 9", and the trailing ", " is cut.
+        If (ColNewCS.Count > 1) Then
+            strRes &= "création des contrats de location "
+            Dim i As Integer
+
+            For Each i In ColNewCS
+                strRes &= i.ToString & ", "
+            Next
+
+            strRes = strRes.Substring(0, strRes.Length - 2)
+        Else
+            ' The text says "modification" only for a deal renewal whose single contract is
+            ' already a key in InfosCSs.
+            If IsDealRenew AndAlso InfosCSs.ContainsKey(CInt(ColNewCS(1))) Then
+                strRes &= "modification"
+            Else
+                strRes &= "création"
+            End If
+
+            strRes = strRes & " du contrat de location " & ColNewCS(1).ToString()
+        End If
+
+        Return strRes
+    End Function
+
+    Public Overrides Sub DoAnnulation()
+        Dim AnnulString As String = "Annulation Renouvellement LLD depuis FE"
+        Dim stQuery As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+        LorriNo.SBOTools.AddLog(AnnulString & " : Début", LorriNo.logSeverity.Info)
+
+        ' The template quotation is closed before the transaction, so a rollback does not reopen
+        ' it.
+        stQuery.DoQuery("select DocNum from OQUT where docEntry='" & Replace(DevisModele, "'", "''") & "'")
+
+        If Not stQuery.EoF Then
+            frmDevis.CloseDevis(stQuery.Fields.Item(0).Value.ToString)
+        End If
+
+
+        LorriNo.SBOTools.StartTransaction()
+
+        SupprimeCScréés(AnnulString)
+        RestaureFEetCS(AnnulString)
+
+
+        ' A missing or "NULL" saved tracking value is written back as an empty string.
+        If (AncienSuiviRen Is Nothing OrElse AncienSuiviRen.ToUpper = "NULL") Then
+            AncienSuiviRen = ""
+        End If
+
+        stQuery.DoQuery("UPDATE OCTR SET U_MG2S_CTRREN='', U_MG2S_SUIVIREN='" & ObsaTix.Objets.StrClean(AncienSuiviRen) & "' WHERE ContractID='" & Replace(BaseContractID.ToString, "'", "''") & "'")
+        Dim NewSouche As String
+
+        ' For a deal renewal, the closed quotation of the base contract is duplicated and
+        ' U_NumDevis is pointed at the copy. If no quotation is linked, this step is skipped.
+        If Me.IsDealRenew Then
+            stQuery.DoQuery("Select DocEntry from OQUT where DocNum in (SELECT U_NumDevis from [@MG2S_CONTRATSERVICE] where code ='" & Replace(BaseContractID, "'", "''") & "')")
+
+            If Not stQuery.EoF Then
+                NewSouche = LorriNo.SBOTools.DuplicateClosedQuotations(stQuery.Fields.Item(0).Value.ToString, GetSoucheDevisModele("U_Souche"), True)
+
+                ' An empty NewSouche means the duplication failed, so the transaction is rolled
+                ' back before the throw.
+                If (NewSouche <> "") Then
+                    stQuery.DoQuery("Update [@MG2S_CONTRATSERVICE] set U_NumDevis = (Select DocNum from OQUT where docEntry='" & Replace(NewSouche, "'", "''") & "') where Code='" & Replace(BaseContractID, "'", "''") & "'")
+                Else
+                    LorriNo.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, LorriNo.logSeverity.Info, False, "Opération annulée")
+                    Throw New ExceptionAnnulation("L'annulation du renouvellement du contrat a échouée. Impossible de dupliquer le devis modèle : " & LorriNo.SBOTools.LastErrorString, True)
+                End If
+            End If
+        End If
+
+
+        ' The undo is marked inside the transaction, so the flag commits with the data.
+        MarkAsUndone()
+
+
+        LorriNo.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, LorriNo.logSeverity.Info, False, "Opération annulée")
+
+        ' Attachments are removed after the commit, so a failure here does not revert the undo.
+        LorriNo.SBOTools.AddLog(AnnulString & " : Suppression des pièces jointes", LorriNo.logSeverity.SQLOperation)
+        RemovePJ()
+
+
+        LorriNo.SBOTools.AddLog(AnnulString & " : Fin", LorriNo.logSeverity.Info)
+    End Sub
+End Class
