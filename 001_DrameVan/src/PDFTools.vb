@@ -1,4 +1,3 @@
-Imports Interop = Microsoft.Office.Interop
 Imports Word = Microsoft.Office.Interop.Word
 Imports PDFCreator
 

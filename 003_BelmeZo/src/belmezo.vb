@@ -173,16 +173,19 @@ Public Class BelmeZo
                     'next remove length difference, shift Words in foreach block
                     Dim addedSpaces As Integer
 
-                    ' Each placeholder renamed from "$[table." to "$[FOREACH." changes length by
-                    ' this amount, e.g. table "Orders" (6 chars) gives 7 - 6 = 1 extra character
-                    ' per match, so the block end and region end shift by it.
-                    addedSpaces = Len("FOREACH") - Len(foreachTable)
+                    ' The placeholder table is named after the number of tables, so a nested
+                    ' block gets a name of its own ("FOREACH2" inside "FOREACH1").
+                    Dim foreachName As String = "FOREACH" & pDS.Tables.Count
+                    ' Each placeholder renamed from "$[table." to "$[FOREACHn." changes length by
+                    ' this amount, e.g. table "Orders" (6 chars) in "FOREACH2" gives 8 - 6 = 2
+                    ' extra characters per match, so the block end and region end shift by it.
+                    addedSpaces = Len(foreachName) - Len(foreachTable)
                     Dim res As Boolean = True
 
                     Do Until res = False
 
                         res = pRange.Find.Execute(FindText:="$[" & foreachTable & ".", _
-                                                  ReplaceWith:="$[FOREACH.")
+                                                  ReplaceWith:="$[" & foreachName & ".")
 
                         If res Then
                             newStart = newStart + addedSpaces
@@ -210,32 +213,44 @@ Public Class BelmeZo
                     pRange.Text = ""
 
                     For i As Integer = 0 To pDS.Tables(foreachTable).Rows.Count - 1
-
-                        'and recursive call on it
                         pRange.Paste()
-
-                        ' A one-row table named "FOREACH" holds only row i, so "$[FOREACH.col]"
-                        ' (read from Rows(0)) yields this row; it is removed after each pass so
-                        ' the next Add finds the name free.
-                        Dim foreachTable2 As DataTable = pDS.Tables(foreachTable).Clone
-                        foreachTable2.TableName = "FOREACH"
-                        foreachTable2.Namespace = "FOREACH"
-                        pDS.Tables.Add(foreachTable2)
-                        pDS.Tables("FOREACH").ImportRow(pDS.Tables(foreachTable).Rows(i))
-
-                        FusionWordFromTo(pWdoc, pDS, pRange.Start, pRange.End)
-
-                        pDS.Tables.Remove("FOREACH")
-
                         ' Collapse to the end of the pasted copy so the next row is appended after
                         ' it.
                         pRange.SetRange(pRange.End, pRange.End)
                     Next
 
-                    'modify realEnd with results doc increments
-                    realEnd = realEnd + (pRange.End - realDebutForeach - foreachLength)
+                    ' The copies are merged once all are pasted, from the last to the first: a
+                    ' nested block puts its own body on the clipboard, and the copies not merged
+                    ' yet keep their places.
+                    pRange.SetRange(realDebutForeach, pRange.End)
+                    For i As Integer = pDS.Tables(foreachTable).Rows.Count - 1 To 0 Step -1
 
+                        'and recursive call on it
+
+                        ' A one-row table named foreachName holds only row i, so "$[FOREACHn.col]"
+                        ' (read from Rows(0)) yields this row; it is removed after each pass so
+                        ' the next Add finds the name free.
+                        Dim foreachTable2 As DataTable = pDS.Tables(foreachTable).Clone
+                        foreachTable2.TableName = foreachName
+                        foreachTable2.Namespace = "FOREACH"
+                        pDS.Tables.Add(foreachTable2)
+                        pDS.Tables(foreachName).ImportRow(pDS.Tables(foreachTable).Rows(i))
+
+                        FusionWordFromTo(pWdoc, pDS, realDebutForeach + i * (newStart - maxFind), realDebutForeach + (i + 1) * (newStart - maxFind))
+
+                        pDS.Tables.Remove(foreachName)
+                    Next
+
+                    'modify realEnd with results doc increments
+                    realEnd = realEnd + (pRange.End - newEnd)
+
+                Else
+                    ' A block without its <NEXT:table> (or a tag without ">") stays as it is and
+                    ' ends the search for blocks, which would otherwise find it again forever.
+                    Exit Do
                 End If
+            Else
+                Exit Do
             End If
 
             If realEnd > pWdoc.Characters.Last.End Then
@@ -276,10 +291,11 @@ Public Class BelmeZo
                 'get length of original text in the table
                 currentCol = pRange.Text.Length
 
-                ' An unknown table or an empty table leaves the placeholder text as it is.
+                ' An unknown table, an empty table or an unknown column leaves the placeholder
+                ' text as it is.
                 If pDS.Tables(tableName) IsNot Nothing Then
                     If pDS.Tables(tableName).Rows.Count > 0 Then
-                        If pDS.Tables(tableName).Rows(0)(oldText) IsNot Nothing Then
+                        If pDS.Tables(tableName).Columns.Contains(oldText) Then
                             pRange.Text = pDS.Tables(tableName).Rows(0)(oldText).ToString
                         End If
                     End If

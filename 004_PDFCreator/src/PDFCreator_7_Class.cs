@@ -130,7 +130,7 @@ namespace PDFCreator {
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
     [TypeLibTypeAttribute(((short)(2)))]
     [ComSourceInterfacesAttribute("PDFCreator.__clsPDFCreator\0\0")]
-    public class clsPDFCreatorClass : _clsPDFCreator, clsPDFCreator, __clsPDFCreator_Event {
+    public partial class clsPDFCreatorClass : _clsPDFCreator, clsPDFCreator, __clsPDFCreator_Event {
         
         [DispIdAttribute(1610809412)]
         [MethodImplAttribute(MethodImplOptions.InternalCall)]

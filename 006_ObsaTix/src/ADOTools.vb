@@ -377,7 +377,7 @@ Public Class ADOTools
                 Dim RsTst As New Recordset
                 RsTst.Open("SELECT * FROM " & cTable & " WHERE 1=2", pADOcn)
                 RsTst.Close()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(RsTst)
+                If System.Runtime.InteropServices.Marshal.IsComObject(RsTst) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RsTst)
                 RsTst = Nothing
 
                 Return True
@@ -399,6 +399,8 @@ Public Class ADOTools
 
             cTable = cTable.ToUpper
             Cat.ActiveConnection = pADOcn
+            ' An empty catalog has no item 0 to compare.
+            If Cat.Tables.Count = 0 Then Return False
             Dim i As Integer = 0
             ' The loop stops on the last index without testing it; the Return line makes the final
             ' comparison.
@@ -863,7 +865,7 @@ Public Class ADOTools
             GetSelect = RsSelect.Fields(0).Value
         End If
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(RsSelect)
+        If System.Runtime.InteropServices.Marshal.IsComObject(RsSelect) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RsSelect)
         RsSelect = Nothing
 
     End Function
@@ -1104,14 +1106,14 @@ Public Class ADOTools
                                 Else
                                     ' Only the date part is written, in both modes; the time of
                                     ' day is not copied. Access mode wraps the value in # with
-                                    ' month first.
+                                    ' month first; otherwise it is a quoted yyyyMMdd literal.
                                     If nTypeModeCompatible Then
                                         mSB.Append("#")
                                         mSB.Append(Format(Rs.Fields(i).Value, "MM/dd/yyyy"))
                                         mSB.Append("#,")
                                     Else
-                                        mSB.Append(Format(Rs.Fields(i).Value, "dd/MM/yyyy"))
-                                        mSB.Append(",")
+                                        mSB.Append("'" & Format(Rs.Fields(i).Value, "yyyyMMdd"))
+                                        mSB.Append("',")
                                     End If
                                 End If
                             Case 131, 139, 128, 3, 2, 16, 17, 18, 19, 20, 21
@@ -1268,6 +1270,31 @@ Err_Erreur:
     Public Shared Function DiffTables(ByVal ADOcn1 As ADODB.Connection, ByVal ADOcn2 As ADODB.Connection, ByVal ReqSql1 As String, ByVal ReqSql2 As String _
                                     , ByVal ChampCle As String, ByVal ChampCleWhere As String, ByVal ChampTitre As String) As String
         Dim RetourErreur As String = False
+        Dim Rs1 As New ADODB.Recordset
+        Dim Rs2 As New ADODB.Recordset
+        Dim i As Integer
+        Dim vDiff As String = ""
+
+        ' Each row of ReqSql1 is looked up in ReqSql2 by its key: ChampCleWhere = the row's ChampCle
+        ' value is added to ReqSql2's WHERE. One line per missing row or differing field, titled by
+        ' ChampTitre; "False" when nothing differs. Rows found only by ReqSql2 are not reported.
+        Rs1.Open(ReqSql1, ADOcn1)
+        Do While Not Rs1.EOF
+            Rs2.Open(ReqSql2 & If(ReqSql2.ToUpper.Contains(" WHERE "), " AND ", " WHERE ") & ChampCleWhere & "='" & Objets.StrClean(Rs1.Fields(ChampCle).Value) & "'", ADOcn2)
+            If Rs2.EOF Then
+                vDiff = vDiff & FGetStr(Rs1, ChampTitre) & " : absent" & vbCrLf
+            Else
+                For i = 0 To Rs1.Fields.Count - 1
+                    If FieldExists(Rs2, Rs1.Fields(i).Name) AndAlso FGetStr(Rs1, Rs1.Fields(i).Name) <> FGetStr(Rs2, Rs1.Fields(i).Name) Then
+                        vDiff = vDiff & FGetStr(Rs1, ChampTitre) & " : " & Rs1.Fields(i).Name & " '" & FGetStr(Rs1, Rs1.Fields(i).Name) & "' <> '" & FGetStr(Rs2, Rs1.Fields(i).Name) & "'" & vbCrLf
+                    End If
+                Next
+            End If
+            Rs2.Close()
+            Rs1.MoveNext()
+        Loop
+        Rs1.Close()
+        If vDiff <> "" Then RetourErreur = vDiff
 
         Return RetourErreur
 
@@ -1300,7 +1327,7 @@ Err_Erreur:
                     ADOcn.Execute(Req)
                 End If
             End If
-
+            Return True
 
         Catch ex As Exception
             LastErrorNum = Err.Number
@@ -1548,6 +1575,8 @@ Err_Erreur:
                     Throw New Exception(LastErrorString & ControlChars.NewLine & "LastInsert : " & cSqlRequest)
                 End If
 
+                ' Set here, not only in the worker, so the next wait cannot pass before it starts.
+                Background_Execute_Return = enBackground_Execute_Return.Running
                 Background_Execute.BeginInvoke(pADOcn, cSqlRequest, Nothing, Nothing)
 
                 If vProgressBarIsDefined AndAlso pPrgBar.Value < vPrgBarMaxValue Then
@@ -1609,12 +1638,18 @@ Err_Erreur:
 
         Rs.Open(pReqSql, pADOCn)
 
-        Dim da As New System.Data.OleDb.OleDbDataAdapter
         Dim dt As New System.Data.DataTable
 
         If pTableName <> "" Then dt.TableName = pTableName
 
-        da.Fill(dt, Rs)
+        ' Filled field by field: OleDbDataAdapter.Fill from an ADO recordset needs OLE DB, which Mono lacks.
+        For Each f As ADODB.Field In Rs.Fields
+            dt.Columns.Add(f.Name, If(Rs.EOF OrElse IsDBNull(f.Value), GetType(Object), f.Value.GetType))
+        Next
+        Do While Not Rs.EOF
+            dt.Rows.Add((From f As ADODB.Field In Rs.Fields Select f.Value).ToArray)
+            Rs.MoveNext()
+        Loop
 
         Rs.Close()
 

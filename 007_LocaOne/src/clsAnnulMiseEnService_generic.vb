@@ -43,7 +43,7 @@ Imports LorriNo
         ' DevisModele must hold a numeric key, because CInt throws on any other text.
         curDoc.GetByKey(CInt(DevisModele))
 
-        curDoc.UserFields.Fields.Item("U_MG2S_Chantier").Value = Chantier
+        curDoc.UserFields.Fields.Item("U_IXVINOR_Chantier").Value = Chantier
 
         ' A nonzero return means the update failed, so the company error text is read immediately.
         If curDoc.Update <> 0 Then

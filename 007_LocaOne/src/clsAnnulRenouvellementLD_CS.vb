@@ -99,13 +99,13 @@
             AncienSuiviRen = ""
         End If
 
-        stQuery.DoQuery("UPDATE OCTR SET U_MG2S_CTRREN='', U_MG2S_SUIVIREN='" & ObsaTix.Objets.StrClean(AncienSuiviRen) & "' WHERE ContractID='" & Replace(BaseContractID.ToString, "'", "''") & "'")
+        stQuery.DoQuery("UPDATE OCTR SET U_IXVINOR_CTRREN='', U_IXVINOR_SUIVIREN='" & ObsaTix.Objets.StrClean(AncienSuiviRen) & "' WHERE ContractID='" & Replace(BaseContractID.ToString, "'", "''") & "'")
         Dim NewSouche As String
 
         ' For a deal renewal, the closed quotation of the base contract is duplicated and
         ' U_NumDevis is pointed at the copy. If no quotation is linked, this step is skipped.
         If Me.IsDealRenew Then
-            stQuery.DoQuery("Select DocEntry from OQUT where DocNum in (SELECT U_NumDevis from [@MG2S_CONTRATSERVICE] where code ='" & Replace(BaseContractID, "'", "''") & "')")
+            stQuery.DoQuery("Select DocEntry from OQUT where DocNum in (SELECT U_NumDevis from [@IXVINOR_CONTRATSERVICE] where code ='" & Replace(BaseContractID, "'", "''") & "')")
 
             If Not stQuery.EoF Then
                 NewSouche = LorriNo.SBOTools.DuplicateClosedQuotations(stQuery.Fields.Item(0).Value.ToString, GetSoucheDevisModele("U_Souche"), True)
@@ -113,7 +113,7 @@
                 ' An empty NewSouche means the duplication failed, so the transaction is rolled
                 ' back before the throw.
                 If (NewSouche <> "") Then
-                    stQuery.DoQuery("Update [@MG2S_CONTRATSERVICE] set U_NumDevis = (Select DocNum from OQUT where docEntry='" & Replace(NewSouche, "'", "''") & "') where Code='" & Replace(BaseContractID, "'", "''") & "'")
+                    stQuery.DoQuery("Update [@IXVINOR_CONTRATSERVICE] set U_NumDevis = (Select DocNum from OQUT where docEntry='" & Replace(NewSouche, "'", "''") & "') where Code='" & Replace(BaseContractID, "'", "''") & "'")
                 Else
                     LorriNo.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, LorriNo.logSeverity.Info, False, "Opération annulée")
                     Throw New ExceptionAnnulation("L'annulation du renouvellement du contrat a échouée. Impossible de dupliquer le devis modèle : " & LorriNo.SBOTools.LastErrorString, True)

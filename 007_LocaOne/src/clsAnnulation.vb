@@ -8,7 +8,7 @@ Imports ObsaTix.Objets
 
 
 <Serializable()> Public MustInherit Class clsAnnulation
-    Implements Runtime.Serialization.ISerializable
+    Implements System.Runtime.Serialization.ISerializable
 
     Public NumOperation As String
     Public AnnulationComment As String = ""

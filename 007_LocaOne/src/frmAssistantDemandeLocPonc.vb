@@ -83,19 +83,19 @@ Module frmAssistantDemandeLocPonc
         Dim oConds As SAPbouiCOM.Conditions
 
         Try
-            SBOcomp.UserTables.Item("MG2S_LocaOne_Params").GetByKey("1")
+            SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey("1")
             ' A value of 0 means the delink group parameter is unset, and the wizard refuses to
             ' open. Otherwise the value is applied as ItemGroup on every contract line during
             ' validation.
-            If SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
+            If SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
                 SBOapp.MessageBox("Le paramètre obligatoire ""Groupe utilisé pour delink"" n'est pas renseigné. Exécution de l'assistant impossible.")
                 Exit Sub
             End If
-            oItemGroupsDeLink = CInt(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_GrpDelnk").Value)
+            oItemGroupsDeLink = CInt(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_GrpDelnk").Value)
             ' The counter gives every opened wizard its own form type and UID, so several
             ' instances can be open at once. The uid attribute is rewritten before
             ' LoadBatchActions.
-            sFormType = "MG2S_FAsDLo" & MG2S_FAsDLoc_Count.ToString
+            sFormType = "IXVINOR_FAsDLo" & MG2S_FAsDLoc_Count.ToString
             MG2S_FAsDLoc_Count += 1
             XmlDoc.Load(AppPath & "frmAssDLoc.srf")
             ' The .srf holds an absolute image folder path. It is replaced by AppPath so the
@@ -325,7 +325,7 @@ Module frmAssistantDemandeLocPonc
                         Else
 
                             oRSOcrd = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                            oRSOcrd.DoQuery("Select Remarks2, cstmrCode, CntrcTmplt, StartDate, EndDate,cstmrName, U_MG2S_DMDMAT, U_MG2S_DMDREM from OCTR where ContractID='" & StrClean(oCFLEvento.SelectedObjects.GetValue(0, 0).ToString) & "'")
+                            oRSOcrd.DoQuery("Select Remarks2, cstmrCode, CntrcTmplt, StartDate, EndDate,cstmrName, U_IXVINOR_DMDMAT, U_IXVINOR_DMDREM from OCTR where ContractID='" & StrClean(oCFLEvento.SelectedObjects.GetValue(0, 0).ToString) & "'")
                             If Not oRSOcrd.EoF Then
                                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(oEditText.DataBind.Alias).Value = oCFLEvento.SelectedObjects.GetValue(0, 0).ToString
                                 Remarques = oRSOcrd.Fields.Item(0).Value.ToString
@@ -346,8 +346,8 @@ Module frmAssistantDemandeLocPonc
                                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").Value = oRSOcrd.Fields.Item(1).Value
                                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("NomClient").Value = oRSOcrd.Fields.Item(5).Value
                                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Nom").Value = sDMDMat
-                                SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeMat").Value = oRSOcrd.Fields.Item("U_MG2S_DMDMAT").Value
-                                SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Remarques").Value = oRSOcrd.Fields.Item("U_MG2S_DMDREM").Value
+                                SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeMat").Value = oRSOcrd.Fields.Item("U_IXVINOR_DMDMAT").Value
+                                SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Remarques").Value = oRSOcrd.Fields.Item("U_IXVINOR_DMDREM").Value
                                 ' The delete and new buttons are only visible on pane 1, the
                                 ' single pane the wizard shows. Loading an existing request
                                 ' reveals them, and bNew_Click hides them again by moving them to
@@ -466,7 +466,7 @@ Module frmAssistantDemandeLocPonc
 
                 ' When a site code is given, the site is found by code, and the address fields are
                 ' left as they are if no match is found.
-                oRSChant.DoQuery("select * from [@MG2S_Chantiers] where [code]='" & StrClean(codeChantier) & "'")
+                oRSChant.DoQuery("select * from [@IXVINOR_Chantiers] where [code]='" & StrClean(codeChantier) & "'")
                 If Not oRSChant.EoF Then
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = oRSChant.Fields.Item("U_Nom").Value
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Adresse1").ValueEx = oRSChant.Fields.Item("U_Adr1").Value
@@ -482,7 +482,7 @@ Module frmAssistantDemandeLocPonc
             Else
                 ' Without a code, the site is found by the current client plus the name typed in
                 ' tNom. If nothing matches, the name and all address fields are blanked.
-                oRSChant.DoQuery("Select * from [@MG2S_Chantiers] where U_codecli='" & StrClean(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx) & "' and U_Nom = '" & StrClean(DirectCast(SBOforms.Item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString) & "'")
+                oRSChant.DoQuery("Select * from [@IXVINOR_Chantiers] where U_codecli='" & StrClean(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx) & "' and U_Nom = '" & StrClean(DirectCast(SBOforms.Item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString) & "'")
                 If Not oRSChant.EoF Then
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = oRSChant.Fields.Item("U_Nom").Value
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Adresse1").ValueEx = oRSChant.Fields.Item("U_Adr1").Value
@@ -648,8 +648,8 @@ Module frmAssistantDemandeLocPonc
                 oService.Status = SAPbobsCOM.BoSvcContractStatus.bsc_OK
                 oService.StartDate = DStr2Date(GetValEditText(pFormUID, "tDateDeb"))
                 oService.EndDate = DStr2Date(GetValEditText(pFormUID, "tDateFIN"))
-                oService.UserFields.Fields.Item("U_MG2S_FININIT").Value = DStr2Date(GetValEditText(pFormUID, "tDateFIN"))
-                oService.UserFields.Fields.Item("U_MG2S_FINCTR").Value = DStr2Date(GetValEditText(pFormUID, "tDateFIN"))
+                oService.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = DStr2Date(GetValEditText(pFormUID, "tDateFIN"))
+                oService.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = DStr2Date(GetValEditText(pFormUID, "tDateFIN"))
                 ' The real client replaces the placeholder customer only here, after the contract
                 ' exists. Both the create and update paths reach this point.
                 oService.CustomerCode = GetValDataSource(pFormUID, "Client", True)
@@ -661,8 +661,8 @@ Module frmAssistantDemandeLocPonc
                     oService.Lines.EndDate = oService.EndDate
                     oService.Lines.StartDate = oService.StartDate
                 Next
-                oService.UserFields.Fields.Item("U_MG2S_DMDMAT").Value = GetValEditText(pFormUID, "tTypeMat")
-                oService.UserFields.Fields.Item("U_MG2S_DMDREM").Value = GetValEditText(pFormUID, "tRemarques")
+                oService.UserFields.Fields.Item("U_IXVINOR_DMDMAT").Value = GetValEditText(pFormUID, "tTypeMat")
+                oService.UserFields.Fields.Item("U_IXVINOR_DMDREM").Value = GetValEditText(pFormUID, "tRemarques")
                 oService.Remarks = "Chantier : " & GetValDataSource(pFormUID, "Nom", True)
                 ' The cancellation record is saved before the contract update. Its NumOperation is
                 ' passed on to document generation.

@@ -21,12 +21,12 @@ Module frmAssistantEchange
     ''' code. This list shows active cards on a rental contract of type 'L' that are not flagged for
     ''' return. A null flag counts as not flagged.
     ''' </summary>
-    Public frmAssistantEchange_ReqSql1 As String = "select OINS.insID as '#', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS INNER JOIN CTR1 ON CTR1.InsID=OINS.InsID INNER JOIN OCTR ON OCTR.ContractID=CTR1.ContractID AND OCTR.SrvcType='R' INNER JOIN OCRD ON CardCode=customer INNER JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE OINS.Status='A' and OCTR.U_TypeLoc='L' AND ISNULL(OINS.U_MG2S_DmdRestitu,'')<>'Y'"
+    Public frmAssistantEchange_ReqSql1 As String = "select OINS.insID as '#', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS INNER JOIN CTR1 ON CTR1.InsID=OINS.InsID INNER JOIN OCTR ON OCTR.ContractID=CTR1.ContractID AND OCTR.SrvcType='R' INNER JOIN OCRD ON CardCode=customer INNER JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE OINS.Status='A' and OCTR.U_TypeLoc='L' AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y'"
     ''' <summary>
     ''' The replacement list has the same column order. It shows any active card not flagged for
     ''' return, whether or not it is under a contract.
     ''' </summary>
-    Public frmAssistantEchange_ReqSql2 As String = "select OINS.insID as '#', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS INNER JOIN OCRD ON CardCode=customer INNER JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE OINS.Status='A' and ISNULL(OINS.U_MG2S_DmdRestitu,'')<>'Y'"
+    Public frmAssistantEchange_ReqSql2 As String = "select OINS.insID as '#', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS INNER JOIN OCRD ON CardCode=customer INNER JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE OINS.Status='A' and ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y'"
     Public frmAssistantEchange_gSel1_OrderBy As String = ""
     Public frmAssistantEchange_gSel1_SensOrderBy As Boolean = False
     Public frmAssistantEchange_gSel2_OrderBy As String = ""
@@ -350,7 +350,7 @@ Module frmAssistantEchange
             oFetoReplace.CustomerCode = frmAssistantEchange_ClientInt
 
             ' Ajoute une ligne dans la table événement fiche équipement pour la concernant
-            sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementATremplacer & ", "
+            sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementATremplacer & ", "
             sSQL &= "'" & StrClean(ClientLocationRemplacee) & "', "
             sSQL &= "'" & Format(Date.Now, "yyyyMMdd") & "',"
             sSQL &= "'" & Format(Date.Now, "HHmm") & "',"
@@ -362,7 +362,7 @@ Module frmAssistantEchange
             sSQL &= "'" & StrClean(oFeReplace.InternalSerialNum) & "',"
             sSQL &= "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL &= "'" & StrClean(My.Computer.Name) & "'"
-            sSQL &= " FROM [@MG2S_LOCAONE_EVTFE]"
+            sSQL &= " FROM [@IXVINOR_LOCAONE_EVTFE]"
             oRecordSet.DoQuery(sSQL)
 
             oFetoReplace.Update()
@@ -376,7 +376,7 @@ Module frmAssistantEchange
             oFeReplace.CustomerCode = ClientLocationRemplacee
 
             ' Ajoute une ligne dans l'historique de la nouvelle fiche équipement
-            sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementdeRemplacement.ToString & ", "
+            sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementdeRemplacement.ToString & ", "
             sSQL &= "'" & StrClean(ClientLocationRemplacee) & "', "
             sSQL &= "'" & Format(Date.Now, "yyyyMMdd") & "',"
             sSQL &= "'" & Format(Date.Now, "HHmm") & "',"
@@ -388,7 +388,7 @@ Module frmAssistantEchange
             sSQL &= "'" & StrClean(oFeReplace.InternalSerialNum) & "',"
             sSQL &= "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL &= "'" & StrClean(My.Computer.Name) & "'"
-            sSQL &= " FROM [@MG2S_LOCAONE_EVTFE]"
+            sSQL &= " FROM [@IXVINOR_LOCAONE_EVTFE]"
             oRecordSet.DoQuery(sSQL)
 
             oFeReplace.Update()
@@ -666,7 +666,7 @@ Module frmAssistantEchange
 
             ClientLocationRemplacee = oFetoReplace.CustomerCode
             ' Ajout pris en compte Agence FE à remplacer
-            Dim AgenceFEremplacee As String = oFetoReplace.UserFields.Fields.Item("U_MG2S_Agence").Value
+            Dim AgenceFEremplacee As String = oFetoReplace.UserFields.Fields.Item("U_IXVINOR_Agence").Value
             ' The site details of the replaced card are read now, before its fields change, and
             ' later copied onto the replacement card.
             Dim Chantier As String = oFetoReplace.InstallLocation
@@ -686,15 +686,15 @@ Module frmAssistantEchange
             ' card keeps its current value.
             If DirectCast(oForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected Is Nothing Then
             Else
-                oFetoReplace.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(oForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
+                oFetoReplace.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = CType(oForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
             End If
 
 
             ' Ajoute une ligne dans la table événement fiche équipement pour la concernant
-            Call AddLog("Echange_Validation : Création de l'événement dans MG2S_LOCAONE_EVTFE", 5)
+            Call AddLog("Echange_Validation : Création de l'événement dans IXVINOR_LOCAONE_EVTFE", 5)
 
             ' Mise à jour de la table @MG2S_LOCAONE_EVTFE
-            sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementATremplacer.ToString & ", "
+            sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementATremplacer.ToString & ", "
             sSQL &= "'" & StrClean(ClientLocationRemplacee) & "', "
             sSQL &= "'" & Format(Date.Now, "yyyyMMdd") & "',"
             sSQL &= "'" & Format(Date.Now, "HHmm") & "',"
@@ -709,7 +709,7 @@ Module frmAssistantEchange
             sSQL &= "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL &= "'" & StrClean(My.Computer.Name) & "',"
             sSQL &= ContractIDlocation.ToString
-            sSQL &= " FROM [@MG2S_LOCAONE_EVTFE]"
+            sSQL &= " FROM [@IXVINOR_LOCAONE_EVTFE]"
             oRecordSet.DoQuery(sSQL)
 
             ' Sauvegarde du dernier événement
@@ -765,11 +765,11 @@ Module frmAssistantEchange
             End If
 
             ' Ajout prise en compte Agence FE en remplacement
-            oFeReplace.UserFields.Fields.Item("U_MG2S_Agence").Value = AgenceFEremplacee
+            oFeReplace.UserFields.Fields.Item("U_IXVINOR_Agence").Value = AgenceFEremplacee
             ' This must run before InstallLocation is overwritten. The replacement card's old site
             ' is put in front of its history with vbCr, so the newest site comes first: "SiteB" +
             ' vbCr + "SiteA".
-            oFeReplace.UserFields.Fields.Item("U_MG2S_HistoChantier").Value = oFeReplace.InstallLocation + vbCr + oFeReplace.UserFields.Fields.Item("U_MG2S_HistoChantier").Value
+            oFeReplace.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value = oFeReplace.InstallLocation + vbCr + oFeReplace.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value
             oFeReplace.InstallLocation = Chantier
             ' Each site value goes back into the same property it was read from on the replaced
             ' card, whatever the local variable is called.
@@ -782,11 +782,11 @@ Module frmAssistantEchange
             oFeReplace.StateCode = Departement_Postal
 
             ' Ajoute une ligne dans la table événement fiche équipement
-            Call AddLog("Echange_Validation : Ajout de l'événement dans MG2S_LOCAONE_EVTFE ", 5)
+            Call AddLog("Echange_Validation : Ajout de l'événement dans IXVINOR_LOCAONE_EVTFE ", 5)
             ' Both cards' events carry the original customer, the current date and time, the
             ' operator date, the comment, an empty second label, and the old and new serial
             ' numbers.
-            sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementdeRemplacement.ToString & ", "
+            sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & FicheEquipementdeRemplacement.ToString & ", "
             sSQL &= "'" & StrClean(ClientLocationRemplacee) & "', "
             sSQL &= "'" & Format(Date.Now, "yyyyMMdd") & "',"
             sSQL &= "'" & Format(Date.Now, "HHmm") & "',"
@@ -799,7 +799,7 @@ Module frmAssistantEchange
             sSQL &= "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL &= "'" & StrClean(My.Computer.Name) & "',"
             sSQL &= ContractIDlocation.ToString
-            sSQL &= " FROM [@MG2S_LOCAONE_EVTFE]"
+            sSQL &= " FROM [@IXVINOR_LOCAONE_EVTFE]"
             oRecordSet.DoQuery(sSQL)
 
             ' Sauvegarde du dernier événement
@@ -866,7 +866,7 @@ Module frmAssistantEchange
 
             Call AddLog("frmAssistantEchange_Validation : Traitement du contrat " & ContractIDlocation.ToString & " : Ajout de l'enregistrement dans la table évènement", 5)
 
-            sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & ContractIDlocation.ToString & ", "
+            sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & ContractIDlocation.ToString & ", "
             sSQL &= "'" & StrClean(StrClean(ClientLocationRemplacee)) & "', "
             sSQL &= "'" & Format(Date.Now, "yyyyMMdd") & "',"
             sSQL &= "'" & Format(Date.Now, "HHmm") & "',"
@@ -878,7 +878,7 @@ Module frmAssistantEchange
             sSQL &= "'" & StrClean(oFeReplace.InternalSerialNum) & "',"
             sSQL &= "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL &= "'" & StrClean(My.Computer.Name) & "'"
-            sSQL &= " FROM [@MG2S_LOCAONE_EVTCS]"
+            sSQL &= " FROM [@IXVINOR_LOCAONE_EVTCS]"
 
             Call AddLog("Gel_Validation : " & sSQL, 6)
 
@@ -1101,7 +1101,7 @@ Module frmAssistantEchange
             UpdateDevisModeleContractID(ContractIDlocation)
             ' Ouvre le devis associé
             Call AddLog("Echange_Validation : Ouverture du devis du contrat " & ContractIDlocation.ToString & " : récupération du numéro du devis", 5)
-            Dim NumDevis As String = GetSelect("SELECT U_NUMDEVIS FROM [@MG2S_CONTRATSERVICE] WHERE Code='" & ContractIDlocation.ToString.Trim & "'")
+            Dim NumDevis As String = GetSelect("SELECT U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='" & ContractIDlocation.ToString.Trim & "'")
 
             ' With no quote number, no quote is opened and the amendment prompt still follows.
             If NumDevis <> "" Then
@@ -1207,7 +1207,17 @@ Module frmAssistantEchange
             ' open unmerged.
             oRecordSet.DoQuery("select * from oadm, adm1, ocrd, crd1, octr where ocrd.cardcode='" & StrClean(oEdit1.Value.ToString) & "' and crd1.cardcode=ocrd.cardcode and adrestype='B' and ContractID=" & CInt(oEdit2.Value.ToString).ToString)
             If Not oRecordSet.EoF Then
-                BelmeZo.BelmeZo.FusionWord(WordDoc, oRecordSet)
+                ' FusionWord fusionne un DataSet : la ligne lue y est recopiée dans une table nommée
+                ' "Table" comme la remplirait un DataAdapter (pour un nom de champ répété, le premier).
+                Dim oDS As New DataSet
+                oDS.Tables.Add("Table").Rows.Add()
+                For i As Integer = 0 To oRecordSet.Fields.Count - 1
+                    If Not oDS.Tables(0).Columns.Contains(oRecordSet.Fields.Item(i).Name) Then
+                        oDS.Tables(0).Columns.Add(oRecordSet.Fields.Item(i).Name, GetType(Object))
+                        oDS.Tables(0).Rows(0)(oRecordSet.Fields.Item(i).Name) = oRecordSet.Fields.Item(i).Value
+                    End If
+                Next
+                BelmeZo.BelmeZo.FusionWord(WordDoc, oDS)
             End If
         Catch ex As Exception
             StatusBarSetText("Loca-One : ContratDeService_Avenant_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_None)

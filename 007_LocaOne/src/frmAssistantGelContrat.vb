@@ -13,7 +13,7 @@ Module frmAssistantGelContrat
 
     Const frmAssistantGelContrat_NbEcran As Integer = 2
 
-    Public MG2S_FAssGEL_Count As Integer
+    Public IXVINOR_FAssGEL_Count As Integer
     Public frmAssistantGelContrat_NumDoc As String
     Public frmAssistantGelContrat_CardCode As String
     Public frmAssistantGelContrat_TypeDocSource As String
@@ -31,7 +31,7 @@ Module frmAssistantGelContrat
     ''' <remarks></remarks>
     Dim frmAssistantGelContrat_ReqSql As String = "SELECT ContractID AS 'Contrat', CstmrCode as 'Code Client', CstmrName as 'Nom Client', CntctCode as 'Contact', Descriptio as 'Description', " & _
             "StartDate as 'Du', EndDate as 'Au' FROM OCTR WHERE SrvcType='R' AND Status='A' and OCTR.U_TypeLoc='L' and OCTR.CntrcType='S' and OCTR.ContractID NOT IN " & _
-            "(SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_MG2S_DmdRestitu,'')='Y')"
+            "(SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_IXVINOR_DmdRestitu,'')='Y')"
 #End Region
 
 #Region "ItemEvent"
@@ -213,7 +213,7 @@ Module frmAssistantGelContrat
         ' The internal branch is written only when one is chosen. Otherwise the card keeps its
         ' current value.
         If CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then
-            SBOcstmEqp.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
+            SBOcstmEqp.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
         End If
         Ret = SBOcstmEqp.Update()
         If Ret <> 0 Then
@@ -230,7 +230,7 @@ Module frmAssistantGelContrat
         ' The new code is the highest numeric code plus one, or '0' when the table is empty, and
         ' is written to both code and name. For example, with codes 0 to 41 the row gets code and
         ' name 42. Codes must stay integer-castable or the cast fails.
-        cmd = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractId) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & pInsID.ToString & ", "
+        cmd = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractId) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & pInsID.ToString & ", "
         cmd &= "'" & StrClean(SBOcstmEqp.CustomerCode) & "', "
         cmd &= "'" & Format(Date.Now, "yyyyMMdd") & "',"
         cmd &= "'" & Format(Date.Now, "HHmm") & "',"
@@ -245,7 +245,7 @@ Module frmAssistantGelContrat
         cmd &= "'" & StrClean(SBOcomp.UserName) & "',"
         cmd &= "'" & StrClean(My.Computer.Name) & "',"
         cmd &= ContractID_AssGel.ToString
-        cmd &= " FROM [@MG2S_LOCAONE_EVTFE]"
+        cmd &= " FROM [@IXVINOR_LOCAONE_EVTFE]"
         AddLog("Gel_Validation : " & cmd, LogLevel.Data)
         SBORecordSetTmp.DoQuery(cmd)
 
@@ -304,8 +304,8 @@ Module frmAssistantGelContrat
 
             ' The internal client comes from parameter row 1. Without it the freeze stops before
             ' any change is made.
-            SBOcomp.UserTables.Item("MG2S_LocaOne_Params").GetByKey(1)
-            ClientInt = Trim(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
+            SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey(1)
+            ClientInt = Trim(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
             If ClientInt.Trim = "" Then
                 SetStatusBarMessage("LocaOne : frmAssistantGelContrat_Validation : Gel du contrat impossible : " & _
                                      "Vous n'avez pas défini de client interne ! (paramétrage)", _
@@ -392,7 +392,7 @@ Module frmAssistantGelContrat
             SBOcontract.Status = SAPbobsCOM.BoSvcContractStatus.scs_Frozen
             SBOcontract.CustomerCode = ClientInt
             ' U_MG2S_SUIVIREN is set to '-' on the frozen contract.
-            SBOcontract.UserFields.Fields.Item("U_MG2S_SUIVIREN").Value = "-"
+            SBOcontract.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = "-"
             Ret = SBOcontract.Update()
             If Ret <> 0 Then
                 SBOcomp.GetLastError(errCode, ErrMsg)
@@ -458,7 +458,7 @@ Module frmAssistantGelContrat
             AddLog("Gel_Validation : Traitement du contrat " & ContractID_AssGel.ToString & " : Ajout de l'enregistrement dans la table évènement", LogLevel.Notify)
             ' Same numbering rule as the card events: the highest numeric code plus one, or '0'
             ' for an empty table, used for both code and name.
-            cmd = "INSERT INTO [@MG2S_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & ContractID_AssGel & ", "
+            cmd = "INSERT INTO [@IXVINOR_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & ContractID_AssGel & ", "
             cmd &= "'" & StrClean(SBOcontract.CustomerCode) & "', "
             cmd &= "'" & Format(Date.Now, "yyyyMMdd") & "',"
             cmd &= "'" & Format(Date.Now, "HHmm") & "',"
@@ -470,7 +470,7 @@ Module frmAssistantGelContrat
             cmd &= "'',"
             cmd &= "'" & StrClean(SBOcomp.UserName) & "',"
             cmd &= "'" & StrClean(My.Computer.Name) & "'"
-            cmd &= " FROM [@MG2S_LOCAONE_EVTCS]"
+            cmd &= " FROM [@IXVINOR_LOCAONE_EVTCS]"
             AddLog("Gel_Validation : " & cmd, LogLevel.Data)
             SBORecordSet1.DoQuery(cmd)
             cLD.AddLastEvtCS()

@@ -50,13 +50,13 @@ Partial Module frmAssistantMiseEnService
         Select Case oForm.TypeEx
             ' The form type picks the cancellation-history class for this run: MESP one-off, MES
             ' long-term, MESE maintenance.
-            Case "MG2S_FAssMESP"
+            Case "IXVINOR_FAssMESP"
                 SBOTools.AddLog("MiseEnService_ValidationFE : Debut (Ponctuelle)", enLogType.InfoTransaction)
                 oAnnulMiseEnService = New clsAnnulMiseEnServiceCD_FE()
-            Case "MG2S_FAssMES"
+            Case "IXVINOR_FAssMES"
                 SBOTools.AddLog("MiseEnService_ValidationFE : Debut (Longue durée)", enLogType.InfoTransaction)
                 oAnnulMiseEnService = New clsAnnulMiseEnServiceLD_FE()
-            Case "MG2S_FAssMESE"
+            Case "IXVINOR_FAssMESE"
                 SBOTools.AddLog("MiseEnService_ValidationFE : Debut (Entretien)", enLogType.InfoTransaction)
                 oAnnulMiseEnService = New clsAnnulMiseEnServiceCE_FE()
 
@@ -90,8 +90,8 @@ Partial Module frmAssistantMiseEnService
                 ' 20130521 : Modif pour la prise en compte de la longue duree
                 '          : Mise a jour du devis modele avec modification de la saisie ecran
                 ' ================================================================
-                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMES" Or _
-                   SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then
+                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMES" Or _
+                   SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then
                     ' ================================================================
 
                     ' Génération du devis modèle
@@ -123,11 +123,11 @@ Partial Module frmAssistantMiseEnService
                             ' The quote key and the old site name go into the cancellation object
                             ' before the site field is overwritten below, so the values kept are
                             ' those prior to this run.
-                            oAnnulMiseEnService.Chantier = oDM.UserFields.Fields.Item("U_MG2S_Chantier").Value
+                            oAnnulMiseEnService.Chantier = oDM.UserFields.Fields.Item("U_IXVINOR_Chantier").Value
 
 
                             '' Saisie du champs chantier du DevisModele
-                            oDM.UserFields.Fields.Item("U_MG2S_Chantier").Value = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
+                            oDM.UserFields.Fields.Item("U_IXVINOR_Chantier").Value = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
 
                             ' Both document and due dates are reset to the current date and time.
                             oDM.DocDate = Now()
@@ -241,10 +241,10 @@ Partial Module frmAssistantMiseEnService
 
                     ' Si l'utilisateur peut modifier la date de fin sans modif du type d'engt, il faut sauvegarder
                     ' la date de fin initiale en cas de retour force à l'etat ouvert ( echue (E)  --> ouverte (O))
-                    RentContractDoc.UserFields.Fields.Item("U_MG2S_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                    RentContractDoc.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
 
                     ' U_MG2S_FINCTR starts equal to the screen end date, like U_MG2S_FININIT.
-                    RentContractDoc.UserFields.Fields.Item("U_MG2S_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                    RentContractDoc.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
 
                     RentContractDoc.CustomerCode = SBOTools.GetValDataSource(pFormUID, "Client", True)
 
@@ -252,7 +252,7 @@ Partial Module frmAssistantMiseEnService
                     RentContractDoc.Remarks = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
 
 
-                    RentContractDoc.UserFields.Fields.Item("U_MG2S_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
+                    RentContractDoc.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
 
 
                 Else
@@ -264,7 +264,7 @@ Partial Module frmAssistantMiseEnService
                     RentContractDoc.Status = SAPbobsCOM.BoSvcContractStatus.scs_Approved
                     RentContractDoc.ContractType = SAPbobsCOM.BoContractTypes.ct_SerialNumber
                     RentContractDoc.Remarks = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
-                    RentContractDoc.UserFields.Fields.Item("U_MG2S_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)   ' Terme Echu
+                    RentContractDoc.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)   ' Terme Echu
                 End If
 
 
@@ -285,7 +285,7 @@ Partial Module frmAssistantMiseEnService
 
 
                 ' Ajout des équipements au contrat de location (les lignes)
-                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then
+                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then
                     SBOTools.AddLog("MiseEnService_ValidationFE : Ajout des FE au contrat d'entretien", enLogType.InfoTrace)
                 Else
                     SBOTools.AddLog("MiseEnService_ValidationFE : Ajout des FE au contrat de location", enLogType.InfoTrace)
@@ -370,23 +370,23 @@ Partial Module frmAssistantMiseEnService
                 ' This cast must match the class created for the same form type at the start, so a
                 ' new form type needs a case in both places.
                 Select Case SBOforms.Item(pFormUID).TypeEx
-                    Case "MG2S_FAssMES"
+                    Case "IXVINOR_FAssMES"
                         CType(oAnnulMiseEnService, clsAnnulMiseEnServiceLD_FE).ColNewCS.Add(newContractID)
-                    Case "MG2S_FAssMESP"
+                    Case "IXVINOR_FAssMESP"
                         CType(oAnnulMiseEnService, clsAnnulMiseEnServiceCD_FE).ColNewCS.Add(newContractID)
-                    Case "MG2S_FAssMESE"
+                    Case "IXVINOR_FAssMESE"
                         CType(oAnnulMiseEnService, clsAnnulMiseEnServiceCE_FE).ColNewCS.Add(newContractID)
                 End Select
                 ' ET enfin, peupler la liste des équipements affectés (FE créé)
                 For itemCount As Integer = 0 To oGrid.Rows.SelectedRows.Count - 1
                     sqlstr = sqlstr & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(itemCount, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ","
-                    SBOTools.AddLog("MiseEnService_ValidationFE : Création d'un enregistrement dans MG2S_LOCAONE_EVTFE pour " & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(itemCount, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString, enLogType.InfoTrace)
+                    SBOTools.AddLog("MiseEnService_ValidationFE : Création d'un enregistrement dans IXVINOR_LOCAONE_EVTFE pour " & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(itemCount, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString, enLogType.InfoTrace)
 
                     ' The new code is max(code)+1, computed inside the insert itself, and name
                     ' gets the same value. With codes 1 to 41 present the row gets "42", and an
                     ' empty table yields "0". Every existing code must cast to integer or the
                     ' statement fails.
-                    sqlstr = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " & _
+                    sqlstr = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " & _
                              "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), "
                     sqlstr = sqlstr & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(itemCount, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & " ,"
                     sqlstr = sqlstr & "'" & StrClean(frmAssistantMiseEnService_CardCode) & "', "
@@ -404,7 +404,7 @@ Partial Module frmAssistantMiseEnService
                     ' The contract ID is appended unquoted, as a numeric value.
                     sqlstr = sqlstr & newContractID.ToString
 
-                    sqlstr = sqlstr & " FROM [@MG2S_LOCAONE_EVTFE]"
+                    sqlstr = sqlstr & " FROM [@IXVINOR_LOCAONE_EVTFE]"
 
                     SBOTools.AddLog("MiseEnService_ValidationFE : " & sqlstr, enLogType.OtherCodeProbleme)
                     oREC1.DoQuery(sqlstr)
@@ -416,11 +416,11 @@ Partial Module frmAssistantMiseEnService
                 ' ====================================================================================================
                 ' 20130521 : Pour la creation de l'evenement CS dans la table MG2S_LOCAONE_EVTCS pendant la mise en service
                 ' ====================================================================================================
-                SBOTools.AddLog("MiseEnService_ValidationFE : Création d'un événement dans MG2S_LOCAONE_EVTCS", enLogType.InfoTrace)
+                SBOTools.AddLog("MiseEnService_ValidationFE : Création d'un événement dans IXVINOR_LOCAONE_EVTCS", enLogType.InfoTrace)
 
                 ' One contract-level event per run, using the same max+1 code rule as the card
                 ' events.
-                sqlstr = "INSERT INTO [@MG2S_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " & _
+                sqlstr = "INSERT INTO [@IXVINOR_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " & _
                          "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                          newContractID.ToString & ", "
                 sqlstr = sqlstr & "'" & StrClean(frmAssistantMiseEnService_CardCode) & "', "
@@ -435,7 +435,7 @@ Partial Module frmAssistantMiseEnService
                 sqlstr = sqlstr & "'" & StrClean(SBOcomp.UserName) & "',"
                 sqlstr = sqlstr & "'" & StrClean(My.Computer.Name) & "'"
 
-                sqlstr = sqlstr & " FROM [@MG2S_LOCAONE_EVTCS]"
+                sqlstr = sqlstr & " FROM [@IXVINOR_LOCAONE_EVTCS]"
 
                 SBOTools.AddLog("MiseEnService_ValidationFE : " & sqlstr, enLogType.OtherCodeProbleme)
                 oREC1.DoQuery(sqlstr)
@@ -480,9 +480,9 @@ Partial Module frmAssistantMiseEnService
 
                 End If
 
-                SBOTools.AddLog("MiseEnService_ValidationFE : Ajout d'une extention du contrat dans MG2S_ContratService", enLogType.InfoTrace)
+                SBOTools.AddLog("MiseEnService_ValidationFE : Ajout d'une extention du contrat dans IXVINOR_ContratService", enLogType.InfoTrace)
 
-                oUT = SBOcomp.UserTables.Item("MG2S_ContratService")
+                oUT = SBOcomp.UserTables.Item("IXVINOR_ContratService")
 
                 ' The extension row is keyed by contract ID. It is updated only for a
                 ' pre-registered contract whose row already exists. In every other case a row is
@@ -499,7 +499,7 @@ Partial Module frmAssistantMiseEnService
                 ' 26/09/2013 Début 0027
                 '
 
-                If oForm.TypeEx = "MG2S_FAssMESP" Then
+                If oForm.TypeEx = "IXVINOR_FAssMESP" Then
                     ' One-off services carry no alert, frequency, quote number or series; the unit
                     ' is fixed to "A" and the document type to "F".
                     oUT.UserFields.Fields.Item("U_AlerteTxt").Value = ""
@@ -549,7 +549,7 @@ Partial Module frmAssistantMiseEnService
                     oWaiter.Close()
                     Exit Sub
                 Else
-                    SBOTools.AddLog("MiseEnService_ValidationFE : Ajout d'une extention du contrat dans MG2S_ContratService effectuée", enLogType.Information)
+                    SBOTools.AddLog("MiseEnService_ValidationFE : Ajout d'une extention du contrat dans IXVINOR_ContratService effectuée", enLogType.Information)
                 End If
 
                 ' Everything since StartTransaction is committed here as one unit. The quote
@@ -577,7 +577,7 @@ Partial Module frmAssistantMiseEnService
 
 
                 Select Case oForm.TypeEx
-                    Case "MG2S_FAssMESP"  ' CDP
+                    Case "IXVINOR_FAssMESP"  ' CDP
                         If SBOapp.MessageBox("Voulez-vous générer le document ""Contrat de location ponctuelle""?", , "Oui", "Non") = 1 Then
                             SBOTools.AddLog("MiseEnService_ValidationFE : Impression de document (Contrat de location ponctuelle)", enLogType.InfoTrace)
                             ' insID array to find modele
@@ -590,7 +590,7 @@ Partial Module frmAssistantMiseEnService
                             frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)    ' on passe false --> on ne propose pas l'AP à la suite
                         End If
 
-                    Case "MG2S_FAssMES"
+                    Case "IXVINOR_FAssMES"
                         ' Avenant de mise en service
                         If SBOapp.MessageBox("Voulez-vous générer le(s) document(s) ""Avenant de mise en Service""?", , "Oui", "Non") = 1 Then
                             frmSelectionModeleContrat.insID = InsIDArray
@@ -627,7 +627,7 @@ Partial Module frmAssistantMiseEnService
                             End If
                         End If
 
-                    Case "MG2S_FAssMESE"
+                    Case "IXVINOR_FAssMESE"
                         If SBOapp.MessageBox("Voulez-vous générer le(s) document(s) ""Contrat d'entretien""?", , "Oui", "Non") = 1 Then
                             frmSelectionModeleContrat.insID = InsIDArray
                             frmSelectionModeleContrat.CardCode = RentContractDoc.CustomerCode

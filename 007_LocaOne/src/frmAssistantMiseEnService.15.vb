@@ -122,7 +122,7 @@ Partial Module frmAssistantMiseEnService
             ' Reads the customer's own payment method (Ordre 0) only when it is not empty, then
             ' the default from the parameters table (Ordre 1). Only the first row is used, so the
             ' customer value wins and the default is the fallback.
-            oRS.DoQuery("SELECT 0 as Ordre, U_MG2S_CntModPay FROM OCRD WHERE CardCode='" & StrClean(sCardCode) & "' AND ISNULL(U_MG2S_CntModPay,'')<>'' UNION ALL SELECT 1 AS Ordre, U_DfModPay FROM [@MG2S_LocaOne_Params] ORDER BY Ordre ")
+            oRS.DoQuery("SELECT 0 as Ordre, U_IXVINOR_CntModPay FROM OCRD WHERE CardCode='" & StrClean(sCardCode) & "' AND ISNULL(U_IXVINOR_CntModPay,'')<>'' UNION ALL SELECT 1 AS Ordre, U_DfModPay FROM [@IXVINOR_LocaOne_Params] ORDER BY Ordre ")
             If oRS.EoF = False Then
                 Try
 
@@ -144,7 +144,7 @@ Partial Module frmAssistantMiseEnService
 
             ' Same rule as for the payment method: the customer's payment terms come first when
             ' set, otherwise the default terms from the parameters table.
-            oRS.DoQuery("SELECT 0, U_MG2S_CntCdtPay FROM OCRD WHERE CardCode='" & StrClean(sCardCode) & "' and isnull(U_MG2S_CntCdtPay,'')<>'' union all select 1, U_DfCdtPay from [@MG2S_LocaOne_Params] order by 1 ")
+            oRS.DoQuery("SELECT 0, U_IXVINOR_CntCdtPay FROM OCRD WHERE CardCode='" & StrClean(sCardCode) & "' and isnull(U_IXVINOR_CntCdtPay,'')<>'' union all select 1, U_DfCdtPay from [@IXVINOR_LocaOne_Params] order by 1 ")
             If oRS.EoF = False Then
                 Try
 
@@ -156,7 +156,7 @@ Partial Module frmAssistantMiseEnService
 
             ' This form type is for maintenance contracts only, so the rental and buy-back columns
             ' are hidden.
-            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then 'Seulement pour les contrats de maintenance
+            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then 'Seulement pour les contrats de maintenance
                 oMatrix.Columns.Item("ArticleLoc").Visible = False
                 oMatrix.Columns.Item("DesArtLoc").Visible = False
                 oMatrix.Columns.Item("PrixLoc").Visible = False
@@ -172,7 +172,7 @@ Partial Module frmAssistantMiseEnService
 
             oMatrix.Clear()
 
-            sWhere = "SELECT OITM.ItemCode, InternalSN, U_MG2S_ArtLoc, U_MG2S_ArtEnt, U_MG2S_ArtRac, U_MG2S_ArtMaint FROM OINS " & _
+            sWhere = "SELECT OITM.ItemCode, InternalSN, U_IXVINOR_ArtLoc, U_IXVINOR_ArtEnt, U_IXVINOR_ArtRac, U_IXVINOR_ArtMaint FROM OINS " & _
                      "INNER JOIN OITM ON OITM.ItemCode=OINS.ItemCode " & _
                      "INNER JOIN OITB ON OITB.ItmsGrpCod=OITM.ItmsGrpCod " & _
                      "WHERE InsID IN ("
@@ -196,7 +196,7 @@ Partial Module frmAssistantMiseEnService
                 oMatrix.Columns.Item("Machine").Cells.Item(oMatrix.RowCount).Specific.value = oRS.Fields.Item("ItemCode").Value.ToString
                 oMatrix.Columns.Item("NumSerie").Cells.Item(oMatrix.RowCount).Specific.value = oRS.Fields.Item("InternalSN").Value.ToString
 
-                sItemCode = oRS.Fields.Item("U_MG2S_ArtLoc").Value.ToString
+                sItemCode = oRS.Fields.Item("U_IXVINOR_ArtLoc").Value.ToString
                 oMatrix.Columns.Item("ArticleLoc").Cells.Item(oMatrix.RowCount).Specific.value = sItemCode
                 If sItemCode <> "" Then
                     ' dFrais is the price this customer actually pays. dPrix is the list price,
@@ -228,10 +228,10 @@ Partial Module frmAssistantMiseEnService
 
                 ' On the maintenance-only form, the maintenance item fills the Ent columns in
                 ' place of the usual item.
-                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then 'Utilise OCC
-                    sItemCode = oRS.Fields.Item("U_MG2S_ArtMaint").Value.ToString 'Remplace l'article de livraison
+                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then 'Utilise OCC
+                    sItemCode = oRS.Fields.Item("U_IXVINOR_ArtMaint").Value.ToString 'Remplace l'article de livraison
                 Else
-                    sItemCode = oRS.Fields.Item("U_MG2S_ArtEnt").Value.ToString
+                    sItemCode = oRS.Fields.Item("U_IXVINOR_ArtEnt").Value.ToString
                 End If
 
                 oMatrix.Columns.Item("ArticleEnt").Cells.Item(oMatrix.RowCount).Specific.value = sItemCode
@@ -257,7 +257,7 @@ Partial Module frmAssistantMiseEnService
                 End If
 
                 ' Buy-back items get a price and a discount but no description.
-                sItemCode = oRS.Fields.Item("U_MG2S_ArtRac").Value.ToString
+                sItemCode = oRS.Fields.Item("U_IXVINOR_ArtRac").Value.ToString
                 oMatrix.Columns.Item("ArticleRac").Cells.Item(oMatrix.RowCount).Specific.value = sItemCode
                 If sItemCode <> "" Then
                     dFrais = SBOTools.GetItemPrice(sItemCode, sCardCode, 0, Date.MinValue)

@@ -3,9 +3,9 @@ Imports ObsaTix.Objets
 
 Partial Friend Module frmAssistantMiseEnService
     Public Structure TypeMES
-        Public Const LLD As String = "MG2S_FAssMES"
-        Public Const LCD As String = "MG2S_FAssMESP"
-        Public Const Entretien As String = "MG2S_FAssMESE"
+        Public Const LLD As String = "IXVINOR_FAssMES"
+        Public Const LCD As String = "IXVINOR_FAssMESP"
+        Public Const Entretien As String = "IXVINOR_FAssMESE"
         Public EnumNew As String
     End Structure
 

@@ -109,13 +109,13 @@ Partial Module frmAssistantMiseEnService
 
         Try
             Select Case SBOforms.Item(pFormUID).TypeEx
-                Case "MG2S_FAssMES" 'Location
+                Case "IXVINOR_FAssMES" 'Location
                     ' The form's TypeEx decides which contract templates are listed, based on
                     ' OCTT.U_TypeLoc.
                     myReq = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and U_TypeLoc='L'"
-                Case "MG2S_FAssMESP" 'Prestation
+                Case "IXVINOR_FAssMESP" 'Prestation
                     myReq = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and (U_TypeLoc='C' or U_TypeLoc='P')"
-                Case "MG2S_FAssMESE" 'Etude
+                Case "IXVINOR_FAssMESE" 'Etude
                     ' The NULL test is needed because NULL<>'C' is not true in SQL. Without
                     ' it, templates with no type would be dropped from the study list.
                     myReq = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and (U_TypeLoc IS NULL OR (U_TypeLoc<>'C' and U_TypeLoc<>'L' and U_TypeLoc<>'P'))"

@@ -1,7 +1,6 @@
 Partial Module frmAssistantMiseEnService
 
 #Region "Déclarations des variables"
-    Public MG2S_FAssMES_Count As Integer
 
     ''' <summary>
     ''' The wizard has three screens.

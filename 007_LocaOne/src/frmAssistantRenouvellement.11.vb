@@ -46,12 +46,12 @@ Partial Module frmAssistantRenouvellement
         ' Both form types use the long-duration handler. Only the deal renewal sets IsDealRenew.
         Select Case oForm.TypeEx
 
-            Case "MG2S_FAssREN"
+            Case "IXVINOR_FAssREN"
 
                 SBOTools.AddLog("Renouvellement_ValidationFE : Debut (Longue durée)", SBOTools.enumAlertLevel.Information)
                 oAR = New clsAnnulRenouvellementLD_FE
 
-            Case "MG2S_FAssREND"
+            Case "IXVINOR_FAssREND"
                 SBOTools.AddLog("Renouvellement_ValidationFE : Debut (Longue durée)", SBOTools.enumAlertLevel.Information)
                 oAR = New clsAnnulRenouvellementLD_FE
                 oAR.IsDealRenew = True
@@ -100,7 +100,7 @@ Partial Module frmAssistantRenouvellement
                 SCNew = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
 
                 'Ne pas mettre à jour le contrat ou la FE lors du renouvellement d'avenant de Livraison
-                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" Or SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREN" Or SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRENE" Then
+                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" Or SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREN" Or SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRENE" Then
 
                     'Générer le devis modèle sauf si c'est pour un avenant de livraison
                     If frmAssistantRenouvellement_GenereDevisModele(pFormUID) = False Then
@@ -140,10 +140,10 @@ Partial Module frmAssistantRenouvellement
                             oAR.DevisModele = oRecordSet.Fields.Item("DocEntry").Value.ToString
                             ' The previous site value is captured in oAR before it is overwritten
                             ' below.
-                            oAR.Chantier = oDoc.UserFields.Fields.Item("U_MG2S_Chantier").Value
+                            oAR.Chantier = oDoc.UserFields.Fields.Item("U_IXVINOR_Chantier").Value
 
                             'Renseigner le champ chantier
-                            oDoc.UserFields.Fields.Item("U_MG2S_Chantier").Value = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
+                            oDoc.UserFields.Fields.Item("U_IXVINOR_Chantier").Value = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
 
                             'Mettre la date de doc et la date d'écheance à la date du jour.
                             oDoc.DocDate = Now
@@ -198,7 +198,7 @@ Partial Module frmAssistantRenouvellement
                 End If
 
                 'Tester la colonne si le renouvellement est à l'initiale ou en cours
-                If oForm.TypeEx = "MG2S_FAssREND" Then
+                If oForm.TypeEx = "IXVINOR_FAssREND" Then
 
                     'Faire la mise à jour de la nouvelle FE dans le contrat d'engagement ainsi que le nouveau lieu dans la FE correspondante
                     For i As Integer = 0 To oGridFE.Rows.Count - 1
@@ -299,10 +299,10 @@ Partial Module frmAssistantRenouvellement
                 CS.EndDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
                 ' Both the initial end and the contract end start out equal to the entered end
                 ' date.
-                CS.UserFields.Fields.Item("U_MG2S_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
-                CS.UserFields.Fields.Item("U_MG2S_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                CS.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                CS.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
                 CS.CustomerCode = SBOTools.GetValDataSource(pFormUID, "Client", True)
-                CS.UserFields.Fields.Item("U_MG2S_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
+                CS.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
                 SaveRIBData(CS, SBOTools.GetValDataSource(pFormUID, "RIB", True), SBOTools.GetValDataSource(pFormUID, "RUM", True))
                 CS.UserFields.Fields.Item("U_TypeLoc").Value = SBOTools.GetValDataSource(pFormUID, "TypeLoc", True)
 
@@ -313,7 +313,7 @@ Partial Module frmAssistantRenouvellement
 
                 End If
 
-                If oForm.TypeEx = "MG2S_FAssRENE" Then
+                If oForm.TypeEx = "IXVINOR_FAssRENE" Then
 
                     SBOTools.AddLog("Renouvellement_ValidationFE : Ajout des FE au contrat d'entretien", SBOTools.enumAlertLevel.Debug)
 
@@ -402,7 +402,7 @@ Partial Module frmAssistantRenouvellement
                 ' Links the renewed contract to the new one and sets its renewal follow-up to '-'.
                 ' The contract ID comes from the form and goes through StrClean before being
                 ' quoted.
-                sSQL = "UPDATE OCTR SET U_MG2S_CTRREN=" & newCS.ToString & ", U_MG2S_SUIVIREN='-' WHERE ContractID='" & StrClean(SBOTools.GetValDataSource(pFormUID, "NumContrat", True).ToString) & "'"
+                sSQL = "UPDATE OCTR SET U_IXVINOR_CTRREN=" & newCS.ToString & ", U_IXVINOR_SUIVIREN='-' WHERE ContractID='" & StrClean(SBOTools.GetValDataSource(pFormUID, "NumContrat", True).ToString) & "'"
 
                 SBOTools.AddLog("Renouvellement_ValidationFE : " & sSQL, SBOTools.enumAlertLevel.SQL)
 
@@ -414,7 +414,7 @@ Partial Module frmAssistantRenouvellement
 
                 'Clôturer l'ancien contrat d'engagemnt
 
-                If oForm.TypeEx = "MG2S_FAssREND" Then
+                If oForm.TypeEx = "IXVINOR_FAssREND" Then
 
                     ' For deal renewals, a failure to close the old commitment rolls back
                     ' everything done so far, including the new contract.
@@ -450,9 +450,9 @@ Partial Module frmAssistantRenouvellement
                     'Récupérer les FE cochés par l'utilisateur
                     sSQL = sSQL & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(intI, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ","
 
-                    SBOTools.AddLog("Renouvellement_ValidationFE : Création d'un enregistrement dans MG2S_LOCAONE_EVTFE pour " & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(intI, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString, SBOTools.enumAlertLevel.Debug)
+                    SBOTools.AddLog("Renouvellement_ValidationFE : Création d'un enregistrement dans IXVINOR_LOCAONE_EVTFE pour " & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(intI, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString, SBOTools.enumAlertLevel.Debug)
 
-                    sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) "
+                    sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) "
                     ' The key is max(code) + 1, cast back to varchar, and Name gets the same
                     ' value. For example, a highest code of 41 gives '42'. On an empty table
                     ' coalesce yields '0'. This relies on every existing code being numeric.
@@ -473,7 +473,7 @@ Partial Module frmAssistantRenouvellement
                     sSQL = sSQL & "'" & StrClean(SBOcomp.UserName) & "',"
                     sSQL = sSQL & "'" & StrClean(My.Computer.Name) & "',"
                     sSQL = sSQL & newCS.ToString
-                    sSQL = sSQL & " FROM [@MG2S_LOCAONE_EVTFE]"
+                    sSQL = sSQL & " FROM [@IXVINOR_LOCAONE_EVTFE]"
 
                     SBOTools.AddLog("Renouvellement_ValidationFE : " & sSQL, SBOTools.enumAlertLevel.SQL)
 
@@ -485,10 +485,10 @@ Partial Module frmAssistantRenouvellement
 
                 Next
 
-                SBOTools.AddLog("Renouvellement_ValidationFE : Création d'un événement dans MG2S_LOCAONE_EVTCS", SBOTools.enumAlertLevel.Debug)
+                SBOTools.AddLog("Renouvellement_ValidationFE : Création d'un événement dans IXVINOR_LOCAONE_EVTCS", SBOTools.enumAlertLevel.Debug)
 
                 'Création des événements pour le contrat de service dans la table MG2S_LOCAONE_EVTCS
-                sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) "
+                sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) "
                 ' Uses the same max(code) + 1 key rule as the equipment-card events, applied to
                 ' the contract event table.
                 sSQL = sSQL & "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & newCS.ToString & ", "
@@ -503,7 +503,7 @@ Partial Module frmAssistantRenouvellement
                 sSQL = sSQL & "'',"
                 sSQL = sSQL & "'" & StrClean(SBOcomp.UserName) & "',"
                 sSQL = sSQL & "'" & StrClean(My.Computer.Name) & "'"
-                sSQL = sSQL & " FROM [@MG2S_LOCAONE_EVTCS]"
+                sSQL = sSQL & " FROM [@IXVINOR_LOCAONE_EVTCS]"
 
                 SBOTools.AddLog("Renouvellement_ValidationFE : " & sSQL, SBOTools.enumAlertLevel.SQL)
 
@@ -527,12 +527,12 @@ Partial Module frmAssistantRenouvellement
                 Dim nDureeDeVentile As Integer
                 Dim nDureeVentiles As Integer
 
-                If oForm.TypeEx = "MG2S_FAssREND" Then
+                If oForm.TypeEx = "IXVINOR_FAssREND" Then
 
                     'Modifier l'info de la description
                     'Vérifier la durée fermes pour le Deal
-                    nPeriodeTotale = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
-                    nDureeInitiale = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
+                    nPeriodeTotale = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
+                    nDureeInitiale = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
                     nDureeDeVentile = oForm.DataSources.UserDataSources.Item("Duree").Value
                     nDureeVentiles = nDureeDeVentile
 
@@ -592,13 +592,13 @@ Partial Module frmAssistantRenouvellement
                 'Alerte
                 'Insertion de la dernière CS renouvellée dans la MG2S_ContratService
 
-                SBOTools.AddLog("Renouvellement_ValidationFE : Ajout d'une extention du contrat dans MG2S_ContratService", SBOTools.enumAlertLevel.Debug)
+                SBOTools.AddLog("Renouvellement_ValidationFE : Ajout d'une extention du contrat dans IXVINOR_ContratService", SBOTools.enumAlertLevel.Debug)
 
                 Dim oTableAlerte As SAPbobsCOM.UserTable
                 ' Code and Name both take the new contract ID, so there is one alert row per
                 ' contract. If a row with that code already exists, Add fails and the whole
                 ' renewal is rolled back.
-                oTableAlerte = SBOcomp.UserTables.Item("MG2S_ContratService")
+                oTableAlerte = SBOcomp.UserTables.Item("IXVINOR_ContratService")
                 'Ajout dans la table
                 oTableAlerte.Code = newCS
                 oTableAlerte.Name = newCS
@@ -634,7 +634,7 @@ Partial Module frmAssistantRenouvellement
 
                 End If
 
-                SBOTools.AddLog("Renouvellement_ValidationFE : Ajout d'une extention du contrat dans MG2S_ContratService effectuée", SBOTools.enumAlertLevel.Trace)
+                SBOTools.AddLog("Renouvellement_ValidationFE : Ajout d'une extention du contrat dans IXVINOR_ContratService effectuée", SBOTools.enumAlertLevel.Trace)
 
                 ' Once this commit runs, nothing below is rolled back. A failure in the
                 ' model-quote update, document generation or next-key correction leaves the
@@ -660,7 +660,7 @@ Partial Module frmAssistantRenouvellement
 
                 Select Case oForm.TypeEx
 
-                    Case "MG2S_FAssREN", "MG2S_FAssREND"
+                    Case "IXVINOR_FAssREN", "IXVINOR_FAssREND"
 
                         ' Answering Yes to the amendment then asks whether the direct-debit
                         ' authorisation is generated with it, via Load(True). Answering No offers

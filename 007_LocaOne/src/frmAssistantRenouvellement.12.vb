@@ -405,7 +405,7 @@ Partial Module frmAssistantRenouvellement
                 eClass.DevisModeleOfUpdatedCtr = GetSelect("SELECT DocNum from OQUT where DocNum in (Select U_NumDevis from [@IXVINOR_CONTRATSERVICE] where Code = '" & sUpdatedCtr.ToString & "')")
 
                 'If devis open, we close it
-                If eClass.DevisModeleOfUpdatedCtr <> "" Then CloseDevis(eClass.DevisModeleOfUpdatedCtr)
+                If eClass.DevisModeleOfUpdatedCtr <> "" Then frmDevis.CloseDevis(eClass.DevisModeleOfUpdatedCtr)
 
                 ' Sauvegarde des données complémentaires
                 oRS.DoQuery("DELETE FROM [@IXVINOR_CONTRATSERVICE] where Code = '" & sUpdatedCtr.ToString & "'")

@@ -40,11 +40,11 @@ Partial Module frmAssistantRenouvellement
 
             ' On the REND form with selection type "C", the contract code is the first column of
             ' the first selected grid row. Otherwise it comes from the NumContrat data source.
-            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
+            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
                 oGrid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
-                oRecordSet.DoQuery("Select U_NumDevis from [@MG2S_ContratService] where code='" & StrClean(oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString) & "'")
+                oRecordSet.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & StrClean(oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString) & "'")
             Else
-                oRecordSet.DoQuery("Select U_NumDevis from [@MG2S_ContratService] where code='" & StrClean(SBOTools.GetValDataSource(pFormUID, "NumContrat", True)) & "'")
+                oRecordSet.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & StrClean(SBOTools.GetValDataSource(pFormUID, "NumContrat", True)) & "'")
             End If
             ' DocEnt stays Nothing when no contract row is found. The branches below then fall
             ' back to the business partner's own defaults instead of the quote's. U_NumDevis is
@@ -116,7 +116,7 @@ Partial Module frmAssistantRenouvellement
             ' Row 0, the partner's own method, sorts before row 1, the default from the parameters
             ' table. Reading only the first row therefore lets the partner value win whenever it
             ' is set.
-            oRecordSet.DoQuery("SELECT 0, U_MG2S_CntModPay FROM OCRD WHERE CardCode='" & StrClean(CardCode) & "' and isnull(U_MG2S_CntModPay,'')<>'' union all select 1, U_DfModPay from [@MG2S_LocaOne_Params] order by 1 ")
+            oRecordSet.DoQuery("SELECT 0, U_IXVINOR_CntModPay FROM OCRD WHERE CardCode='" & StrClean(CardCode) & "' and isnull(U_IXVINOR_CntModPay,'')<>'' union all select 1, U_DfModPay from [@IXVINOR_LocaOne_Params] order by 1 ")
             If Not oRecordSet.EoF Then
                 Try
                     oCdModPay.Select(oRecordSet.Fields.Item(1).Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
@@ -131,7 +131,7 @@ Partial Module frmAssistantRenouvellement
             End While
             ' Same precedence as the payment method: the partner's terms win over the parameter
             ' default.
-            oRecordSet.DoQuery("SELECT 0, U_MG2S_CntCdtPay FROM OCRD WHERE CardCode='" & StrClean(CardCode) & "' and isnull(U_MG2S_CntCdtPay,'')<>'' union all select 1, U_DfCdtPay from [@MG2S_LocaOne_Params] order by 1 ")
+            oRecordSet.DoQuery("SELECT 0, U_IXVINOR_CntCdtPay FROM OCRD WHERE CardCode='" & StrClean(CardCode) & "' and isnull(U_IXVINOR_CntCdtPay,'')<>'' union all select 1, U_DfCdtPay from [@IXVINOR_LocaOne_Params] order by 1 ")
             If Not oRecordSet.EoF Then
                 Try
                     oCdCdtPay.Select(oRecordSet.Fields.Item(1).Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
@@ -141,7 +141,7 @@ Partial Module frmAssistantRenouvellement
 
             ' On the RENE form the rental and buy-back columns are hidden, but they are still
             ' filled below.
-            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRENE" Then
+            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRENE" Then
                 oMatrix.Columns.Item("ArticleLoc").Visible = False
                 oMatrix.Columns.Item("PrixLoc").Visible = False
                 oMatrix.Columns.Item("OptionRac").Visible = False
@@ -149,7 +149,7 @@ Partial Module frmAssistantRenouvellement
                 oMatrix.Columns.Item("PrixRac").Visible = False
             End If
             oMatrix.Clear()
-            Sql = "SELECT OITM.ItemCode, InternalSN, U_MG2S_ArtLoc, U_MG2S_ArtEnt, U_MG2S_ArtRac FROM OINS INNER JOIN OITM ON OITM.ItemCode=OINS.ItemCode " & _
+            Sql = "SELECT OITM.ItemCode, InternalSN, U_IXVINOR_ArtLoc, U_IXVINOR_ArtEnt, U_IXVINOR_ArtRac FROM OINS INNER JOIN OITM ON OITM.ItemCode=OINS.ItemCode " & _
                     "INNER JOIN OITB ON OITB.ItmsGrpCod=OITM.ItmsGrpCod " & _
                     "WHERE InsID IN ("
             For Each I In frmAssistantRenouvellement_colListeFE
@@ -168,7 +168,7 @@ Partial Module frmAssistantRenouvellement
             While Not oRecordSet.EoF
                 oMatrix.Columns.Item("Machine").Cells.Item(oMatrix.RowCount).Specific.value = oRecordSet.Fields.Item("ItemCode").Value.ToString
                 oMatrix.Columns.Item("NumSerie").Cells.Item(oMatrix.RowCount).Specific.value = oRecordSet.Fields.Item("InternalSN").Value.ToString
-                ArticleLoc = oRecordSet.Fields.Item("U_MG2S_ArtLoc").Value.ToString
+                ArticleLoc = oRecordSet.Fields.Item("U_IXVINOR_ArtLoc").Value.ToString
                 oMatrix.Columns.Item("ArticleLoc").Cells.Item(oMatrix.RowCount).Specific.value = ArticleLoc
                 If Not ArticleLoc = "" Then
                     ' Price is the ITM1 price for list NumPL, or this value if that list has no
@@ -193,7 +193,7 @@ Partial Module frmAssistantRenouvellement
                     oMatrix.Columns.Item("PrixLoc").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                 End If
-                ArticleEnt = oRecordSet.Fields.Item("U_MG2S_ArtEnt").Value.ToString
+                ArticleEnt = oRecordSet.Fields.Item("U_IXVINOR_ArtEnt").Value.ToString
                 oMatrix.Columns.Item("ArticleEnt").Cells.Item(oMatrix.RowCount).Specific.value = ArticleEnt
                 If Not ArticleEnt = "" Then
                     ' Same price and discount rule as the rental article.
@@ -214,7 +214,7 @@ Partial Module frmAssistantRenouvellement
                     oMatrix.Columns.Item("PrixEnt").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                 End If
-                ArticleRac = oRecordSet.Fields.Item("U_MG2S_ArtRac").Value.ToString
+                ArticleRac = oRecordSet.Fields.Item("U_IXVINOR_ArtRac").Value.ToString
                 oMatrix.Columns.Item("ArticleRac").Cells.Item(oMatrix.RowCount).Specific.value = ArticleRac
                 If Not ArticleRac = "" Then
                     ' Same price and discount rule as the rental article.

@@ -41,11 +41,11 @@ Partial Module frmAssistantRenouvellement
 
                 ' Only the MG2S_FAssREND form applies commitment limits and shows the duration
                 ' controls. Other forms use the template duration as is.
-                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" Then
+                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" Then
                     Dim dureeMax As Integer
                     Dim dureeAff As Integer
-                    dureeMax = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
-                    dureeAff = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
+                    dureeMax = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
+                    dureeAff = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
                     ' Takes the larger of the template duration and the commitment months left.
                     ' Duration 12, total 60, initial 36 gives 24.
                     dureeContrat = IIf(dureeContrat > dureeMax - dureeAff, dureeContrat, dureeMax - dureeAff)
@@ -92,15 +92,15 @@ Partial Module frmAssistantRenouvellement
             If oTmpl.GetByKey(StrClean(cModeleCon.Selected.Value)) Then
                 Dim vStr As String
 
-                vStr = oTmpl.UserFields.Fields.Item("U_MG2S_FQte").Value
+                vStr = oTmpl.UserFields.Fields.Item("U_IXVINOR_FQte").Value
                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FrequQte").Value = vStr
 
-                vStr = oTmpl.UserFields.Fields.Item("U_MG2S_FUnite").Value
+                vStr = oTmpl.UserFields.Fields.Item("U_IXVINOR_FUnite").Value
                 If vStr <> "" Then
                     CType(SBOforms.Item(pFormUID).Items.Item("cFrequUnit").Specific, SAPbouiCOM.ComboBox).Select(vStr, SAPbouiCOM.BoSearchKey.psk_ByValue)
                 End If
 
-                vStr = oTmpl.UserFields.Fields.Item("U_MG2S_TypeDoc").Value
+                vStr = oTmpl.UserFields.Fields.Item("U_IXVINOR_TypeDoc").Value
                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeDoc").Value = vStr
                 If vStr <> "" Then
                     ' Rebuilds the series list for the new document type and resets it to the
@@ -108,7 +108,7 @@ Partial Module frmAssistantRenouvellement
                     frmAssistantRenouvellement_cTypeDoc_Select(pFormUID)
                 End If
 
-                vStr = oTmpl.UserFields.Fields.Item("U_MG2S_Souche").Value
+                vStr = oTmpl.UserFields.Fields.Item("U_IXVINOR_Souche").Value
                 CType(SBOforms.Item(pFormUID).Items.Item("cSouche").Specific, SAPbouiCOM.ComboBox).Select(vStr, SAPbouiCOM.BoSearchKey.psk_ByValue)
 
 
@@ -156,7 +156,7 @@ Partial Module frmAssistantRenouvellement
 
                         dureeContrat = rsetT.Fields.Item("Duration").Value
 
-                        If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" Then
+                        If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" Then
                             ' Keeps the duration already adjusted for commitment when the template
                             ' was chosen.
                             dureeContrat = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Duree").Value
@@ -174,8 +174,8 @@ Partial Module frmAssistantRenouvellement
                     Dim dureeMax As Integer
                     Dim dureeAff As Integer
 
-                    dureeMax = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
-                    dureeAff = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
+                    dureeMax = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
+                    dureeAff = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx) & "'")
                     dureeContrat = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Duree").Value
 
                     Dim dureeNF As Integer = dureeContrat

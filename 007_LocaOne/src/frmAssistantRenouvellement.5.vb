@@ -19,26 +19,26 @@ Partial Module frmAssistantRenouvellement
 
                 ' Billed months are computed only for the MG2S_FAssREND form type; every other
                 ' type gets "0" below.
-                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" Then
+                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" Then
                     ' Billed months are invoiced quantities minus credit-note quantities, matched
                     ' by serial number. For example, 12 invoiced and 2 credited gives 10, and no
                     ' invoices gives 0. TOP 1 has no ORDER BY, so only one equipment line's total
                     ' is kept. Within this branch the form-type test inside the query always gives
                     ' the FA item prefix.
                     oRecordSet.DoQuery("SELECT TOP 1 CTR1.insID 'FE No', CTR1.internalSN 'No Série', CTR1.ItemName as 'Nom article', " &
-        "coalesce(CONVERT(VARCHAR(10),CAST(SUM(V.Quantity) AS FLOAT)), 0) as 'Mois facturés', ISNULL([@MG2S_DealFE].Name,'') as 'Engagement' " & vbCrLf &
+        "coalesce(CONVERT(VARCHAR(10),CAST(SUM(V.Quantity) AS FLOAT)), 0) as 'Mois facturés', ISNULL([@IXVINOR_DealFE].Name,'') as 'Engagement' " & vbCrLf &
         "FROM CTR1  " & vbCrLf &
         "LEFT JOIN " & vbCrLf &
-        " ( SELECT CTR1.InsID , INV1.Quantity FROM CTR1 INNER JOIN INV1 ON INV1.U_MG2S_SERIAL = CTR1.InternalSN  " & vbCrLf &
-        "  WHERE INV1.ItemCode like('" & IIf(SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPTE", "FE", "FA") & "%') and CTR1.contractid ='" & Replace(ContratSilNo, "'", "''") & "'" & vbCrLf &
+        " ( SELECT CTR1.InsID , INV1.Quantity FROM CTR1 INNER JOIN INV1 ON INV1.U_IXVINOR_SERIAL = CTR1.InternalSN  " & vbCrLf &
+        "  WHERE INV1.ItemCode like('" & IIf(SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPTE", "FE", "FA") & "%') and CTR1.contractid ='" & Replace(ContratSilNo, "'", "''") & "'" & vbCrLf &
         "  UNION ALL " & vbCrLf &
-        "  SELECT CTR1.InsID , -RIN1.Quantity FROM CTR1 INNER JOIN RIN1 ON RIN1.U_MG2S_SERIAL = CTR1.InternalSN  " & vbCrLf &
-        "  WHERE RIN1.ItemCode like('" & IIf(SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPTE", "FE", "FA") & "%') AND  CTR1.contractid = '" & Replace(ContratSilNo, "'", "''") & "'" & vbCrLf &
+        "  SELECT CTR1.InsID , -RIN1.Quantity FROM CTR1 INNER JOIN RIN1 ON RIN1.U_IXVINOR_SERIAL = CTR1.InternalSN  " & vbCrLf &
+        "  WHERE RIN1.ItemCode like('" & IIf(SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPTE", "FE", "FA") & "%') AND  CTR1.contractid = '" & Replace(ContratSilNo, "'", "''") & "'" & vbCrLf &
         "  ) V ON V.InsID = CTR1.insID  " & vbCrLf &
         "LEFT JOIN OINS ON OINS.InsID=CTR1.insID " & vbCrLf &
-        "LEFT JOIN [@MG2S_DealFE] ON [@MG2S_DealFE].Code=OINS.U_MG2S_Deal " & vbCrLf &
+        "LEFT JOIN [@IXVINOR_DealFE] ON [@IXVINOR_DealFE].Code=OINS.U_IXVINOR_Deal " & vbCrLf &
         "WHERE CTR1.contractid ='" & Replace(ContratSilNo, "'", "''") & "'" & vbCrLf &
-        "GROUP BY CTR1.InsID, CTR1.internalSN, CTR1.ItemName, ISNULL([@MG2S_DealFE].Name,'') ")
+        "GROUP BY CTR1.InsID, CTR1.internalSN, CTR1.ItemName, ISNULL([@IXVINOR_DealFE].Name,'') ")
                     ' With no equipment lines, DureeFact keeps its previous value.
                     If Not oRecordSet.EoF Then
 
@@ -50,7 +50,7 @@ Partial Module frmAssistantRenouvellement
                 ' And evaluates both sides, so every form type using this routine needs a
                 ' cTypeSelec combo with a selected value. Otherwise the exception skips the rest
                 ' of the load.
-                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
+                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
 
                     ' In mode "C", the contract number becomes the first column of the first
                     ' selected grid row. A row must be selected, and both queries below use this
@@ -59,9 +59,9 @@ Partial Module frmAssistantRenouvellement
                     ContratSilNo = oMatrix.DataTable.GetValue(0, oMatrix.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))
                     ' In mode "C" the new start date is the old start date. Otherwise it is the
                     ' day after the old end date, so an end of 31 Dec gives a start of 1 Jan.
-                    oRecordSet.DoQuery("Select OCTR.*, OCTR.StartDate as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@MG2S_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" & Replace(ContratSilNo, "'", "''") & "'")
+                    oRecordSet.DoQuery("Select OCTR.*, OCTR.StartDate as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@IXVINOR_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" & Replace(ContratSilNo, "'", "''") & "'")
                 Else
-                    oRecordSet.DoQuery("Select OCTR.*, DateAdd(dd, 1, OCTR.EndDate) as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@MG2S_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" & Replace(ContratSilNo, "'", "''") & "'")
+                    oRecordSet.DoQuery("Select OCTR.*, DateAdd(dd, 1, OCTR.EndDate) as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@IXVINOR_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" & Replace(ContratSilNo, "'", "''") & "'")
                 End If
                 ' Both queries need a matching [@MG2S_ContratService] row. Without one, none of
                 ' these header fields are loaded.
@@ -76,9 +76,9 @@ Partial Module frmAssistantRenouvellement
                         ' This runs after ModeleCon is set, so the handler sees the loaded
                         ' template.
                         Call frmAssistantRenouvellement_cModeleCon_ComboSelect(pFormUID)
-                        SBOTools.SetValDataSource(pFormUID, "TermEchu", .Item("U_MG2S_TermEchu").Value, True)
+                        SBOTools.SetValDataSource(pFormUID, "TermEchu", .Item("U_IXVINOR_TermEchu").Value, True)
                         SBOTools.SetValDataSource(pFormUID, "Owner", .Item("Owner").Value, True)
-                        frmAssistantRenouvellement_AncienSuiviRen = .Item("U_MG2S_SUIVIREN").Value.ToString
+                        frmAssistantRenouvellement_AncienSuiviRen = .Item("U_IXVINOR_SUIVIREN").Value.ToString
                         ' The bank-details combo is filled from the customer before its select
                         ' handler runs.
                         LoadCustomerRIB(pFormUID, "cRIB", .Item("CstMrCode").Value)
@@ -86,7 +86,7 @@ Partial Module frmAssistantRenouvellement
                         Call frmAssistantRenouvellement_RenseigneAdresse(.Item("U_NumDevis").Value.ToString, pFormUID, Nothing)
                     End With
                 End If
-                oRecordSet.DoQuery("Select * from [@MG2S_CONTRATSERVICE] where code='" & Replace(ContratSilNo, "'", "''") & "'")
+                oRecordSet.DoQuery("Select * from [@IXVINOR_CONTRATSERVICE] where code='" & Replace(ContratSilNo, "'", "''") & "'")
                 If Not oRecordSet.EoF Then
                     With oRecordSet.Fields
                         SBOTools.SetValDataSource(pFormUID, "FrequQte", .Item("U_FrequQte").Value, True)

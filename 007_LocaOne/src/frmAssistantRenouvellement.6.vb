@@ -93,13 +93,13 @@ Partial Module frmAssistantRenouvellement
             ' REND, "C" or "P" to RENP, and anything else or NULL to RENE.
             Select Case SBOforms.Item(pFormUID).TypeEx
 
-                Case "MG2S_FAssREN", "MG2S_FAssREND"
+                Case "IXVINOR_FAssREN", "IXVINOR_FAssREND"
                     strUserReq = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and U_TypeLoc='L'"
 
-                Case "MG2S_FAssRENP"
+                Case "IXVINOR_FAssRENP"
                     strUserReq = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and (U_TypeLoc='C' or U_TypeLoc='P')"
 
-                Case "MG2S_FAssRENE"
+                Case "IXVINOR_FAssRENE"
                     strUserReq = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and (U_TypeLoc IS NULL OR (U_TypeLoc<>'C' and U_TypeLoc<>'L' and U_TypeLoc<>'P'))"
 
                 Case Else
@@ -256,8 +256,8 @@ Partial Module frmAssistantRenouvellement
             pFE.CustomerCode = frmAssistantRenouvellement_CardCode
         End If
 
-        If Not pFE.UserFields.Fields.Item("U_MG2S_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation = SBOTools.GetValEditText(pFormUID, "tNom")) Then
-            pFE.UserFields.Fields.Item("U_MG2S_HistoChantier").Value = pFE.InstallLocation + vbCr + pFE.UserFields.Fields.Item("U_MG2S_HistoChantier").Value
+        If Not pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation = SBOTools.GetValEditText(pFormUID, "tNom")) Then
+            pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value = pFE.InstallLocation + vbCr + pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value
         End If
 
         pFE.InstallLocation = SBOTools.GetValEditText(pFormUID, "tNom")
@@ -276,7 +276,7 @@ Partial Module frmAssistantRenouvellement
                 SvgDoc.AddElements(CStr(pOldInsId), clsAnnulation.enTypeElement.FicheEquipement)
                 SvgDoc.SaveInfoFE(pOldInsId, OldFE)
                 pFE.ReplaceSN = pOldInsId
-                pFE.UserFields.Fields.Item("U_MG2S_DEAL").Value = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx
+                pFE.UserFields.Fields.Item("U_IXVINOR_DEAL").Value = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx
                 OldFE.ReplacedBySN = pInsID
                 ' The old card is written immediately. If that fails, pFE has already been changed
                 ' in memory but the caller gets -1.
@@ -289,7 +289,7 @@ Partial Module frmAssistantRenouvellement
         End If
 
         ' The intermediate agency is always cleared on renewal.
-        pFE.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
+        pFE.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = ""
         If pFE.UserFields.Fields.Item("U_Marche").Value.ToString <> SBOTools.GetValComboBox(pFormUID, "cMarche") Then
             pFE.UserFields.Fields.Item("U_Marche").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
         Else
@@ -298,7 +298,7 @@ Partial Module frmAssistantRenouvellement
 
         ' Nothing leaves the agency unchanged. An empty string overwrites it.
         If Not strAgence Is Nothing Then
-            pFE.UserFields.Fields.Item("U_MG2S_AGENCE").Value = strAgence
+            pFE.UserFields.Fields.Item("U_IXVINOR_AGENCE").Value = strAgence
         End If
 
         Return 0

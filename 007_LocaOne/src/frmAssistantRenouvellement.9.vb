@@ -4,7 +4,6 @@ Imports LorriNo.SBOStrings
 
 Imports ObsaTix.Objets
 Imports LorriNo
-Imports Interop = LocaOne.Interop
 
 Partial Module frmAssistantRenouvellement
 
@@ -45,17 +44,17 @@ Partial Module frmAssistantRenouvellement
             oQteRecordset.DoQuery("SELECT Descriptio FROM OCTT WHERE TmpltName='" & StrClean(GetValComboBox(pFormUID, "cModeleCon")) & "'")
             If oQteRecordset.EoF = False Then Descrip = oQteRecordset.Fields.Item("Descriptio").Value.ToString()
             ' For MG2S_FAssREND, the heading replaces the contract template description.
-            If oForm.TypeEx = "MG2S_FAssREND" Then Descrip = "LOCATION FULL SERVICE"
+            If oForm.TypeEx = "IXVINOR_FAssREND" Then Descrip = "LOCATION FULL SERVICE"
             ' This positions the parameter table on record "1", so the UserFields reads below come
             ' from that row.
-            SBOcomp.UserTables.Item("MG2S_LocaOne_Params").GetByKey("1")
+            SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey("1")
             Select Case SBOforms.Item(pFormUID).TypeEx
-                Case "MG2S_FAssREN"
-                    oDI_Devis.Series = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
-                Case "MG2S_FAssREN"
-                    oDI_Devis.Series = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_SoucheE").Value.ToString
+                Case "IXVINOR_FAssREN"
+                    oDI_Devis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
+                Case "IXVINOR_FAssREN"
+                    oDI_Devis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_SoucheE").Value.ToString
                 Case Else
-                    oDI_Devis.Series = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
+                    oDI_Devis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
             End Select
 
             oDI_Devis.CardCode = oItems.Item("tCardCode").Specific.Value
@@ -106,7 +105,7 @@ Partial Module frmAssistantRenouvellement
 
                     ' The rental line is written only for the MG2S_FAssREN and MG2S_FAssREND
                     ' forms. The servicing line below is written for every form type.
-                    If oForm.TypeEx = "MG2S_FAssREN" OrElse oForm.TypeEx = "MG2S_FAssREND" Then
+                    If oForm.TypeEx = "IXVINOR_FAssREN" OrElse oForm.TypeEx = "IXVINOR_FAssREND" Then
                         .ItemCode = mDevis.Columns.Item("ArticleLoc").Cells.Item(i).Specific.Value.ToString
                         .UnitPrice = SBOVal(frmAssistantRenouvellement_DevisModel_ColPrixLoc.Cells.Item(i).Specific.Value.ToString)
                         ' The discount and line total are set only when the discount is not zero.
@@ -118,7 +117,7 @@ Partial Module frmAssistantRenouvellement
                         End If
                         ' Each priced line carries the machine's serial number, so the rental,
                         ' servicing and extra service lines of one machine share it.
-                        .UserFields.Fields.Item("U_MG2S_SERIAL").Value = mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific.Value.ToString()
+                        .UserFields.Fields.Item("U_IXVINOR_SERIAL").Value = mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific.Value.ToString()
                         .Quantity = Qte
                         .SalesPersonCode = SlpCode
                         .Add()
@@ -130,13 +129,13 @@ Partial Module frmAssistantRenouvellement
                         .DiscountPercent = SBOVal(frmAssistantRenouvellement_DevisModel_ColRemiseEnt.Cells.Item(i).Specific.Value.ToString)
                         .LineTotal = SBOVal(frmAssistantRenouvellement_DevisModel_ColPrixNetEnt.Cells.Item(i).Specific.Value.ToString) * Qte
                     End If
-                    .UserFields.Fields.Item("U_MG2S_SERIAL").Value = mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific.Value.ToString()
+                    .UserFields.Fields.Item("U_IXVINOR_SERIAL").Value = mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific.Value.ToString()
                     .Quantity = Qte
                     .SalesPersonCode = SlpCode
                     ' The extra service line is written only for MG2S_FAssREN and only when
                     ' OptionRac is ticked. Its Add() first commits the servicing line that was
                     ' just filled.
-                    If oForm.TypeEx = "MG2S_FAssREN" Then
+                    If oForm.TypeEx = "IXVINOR_FAssREN" Then
                         If CType(mDevis.Columns.Item("OptionRac").Cells.Item(i).Specific, SAPbouiCOM.CheckBox).Checked = True Then
                             .Add()
                             .ItemCode = mDevis.Columns.Item("ArticleRac").Cells.Item(i).Specific.Value.ToString
@@ -145,7 +144,7 @@ Partial Module frmAssistantRenouvellement
                                 .DiscountPercent = SBOVal(frmAssistantRenouvellement_DevisModel_ColRemiseRac.Cells.Item(i).Specific.Value.ToString)
                                 .LineTotal = SBOVal(frmAssistantRenouvellement_DevisModel_ColPrixNetRac.Cells.Item(i).Specific.Value.ToString) * Qte
                             End If
-                            .UserFields.Fields.Item("U_MG2S_SERIAL").Value = mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific.Value.ToString()
+                            .UserFields.Fields.Item("U_IXVINOR_SERIAL").Value = mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific.Value.ToString()
                             .Quantity = Qte
                             .SalesPersonCode = SlpCode
                         End If
@@ -161,7 +160,7 @@ Partial Module frmAssistantRenouvellement
             ' GetByKey needs a DocEntry, but the contract stores the previous quote's DocNum, so
             ' it is translated here. If no quote is found, the copied header fields stay unset,
             ' and only the first row is used.
-            oQteRecordset.DoQuery("SELECT DocEntry FROM OQUT WHERE DocNum in (Select U_NumDevis from [@MG2S_ContratService] where code ='" & StrClean(GetValDataSource(pFormUID, "NumContrat", True)) & "')")
+            oQteRecordset.DoQuery("SELECT DocEntry FROM OQUT WHERE DocNum in (Select U_NumDevis from [@IXVINOR_ContratService] where code ='" & StrClean(GetValDataSource(pFormUID, "NumContrat", True)) & "')")
             If Not oQteRecordset.EoF Then
                 If oDI_DevisAvoir.GetByKey(oQteRecordset.Fields.Item(0).Value.ToString()) Then
                     oDI_Devis.TransportationCode = oDI_DevisAvoir.TransportationCode

@@ -4,7 +4,6 @@ Imports LorriNo.SBOTools
 
 Partial Module frmAssistantRenouvellement
     Public frmAssistantRenouvellement_NbEcran As Integer = 5
-    Public MG2S_FAssREN_Count As Integer
     Public frmAssistantRenouvellement_ReqSql As String
     Public frmAssistantRenouvellement_ReqSql_OrderBy As String = ""
     Public frmAssistantRenouvellement_Key As String

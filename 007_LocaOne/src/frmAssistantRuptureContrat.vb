@@ -86,7 +86,7 @@ Module frmAssistantRuptureContrat
         Try
             ' Only the "MG2S_FAssRUPT" type loads rental contracts. Any other form type gets the
             ' maintenance list.
-            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPT" Then
+            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPT" Then
                 CType(CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).ExecuteQuery(frmAssistantRuptureContrat_ReqSql)
             Else
                 CType(CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).ExecuteQuery(frmAssistantRuptureContratEntretien_ReqSql)
@@ -182,7 +182,7 @@ Module frmAssistantRuptureContrat
         Dim strContrat As String
         ' The form type picks the undo record. The maintenance wizard ("MG2S_FAssRUPTE") uses
         ' clsAnnulRuptureCE, and every other type uses clsAnnulRuptureLD.
-        If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPTE" Then
+        If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPTE" Then
             oAnnul = New clsAnnulRuptureCE
         Else
             oAnnul = New clsAnnulRuptureLD
@@ -217,8 +217,8 @@ Module frmAssistantRuptureContrat
 
             ' Parameters are read from row key 1. An empty internal customer blocks the whole
             ' termination.
-            SBOcomp.UserTables.Item("MG2S_LocaOne_Params").GetByKey(1)
-            strClientInt = Trim(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
+            SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey(1)
+            strClientInt = Trim(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
             If strClientInt.Equals("") Then
                 SBOTools.SetStatusBarMessage("LocaOne : frmAssistantRuptureContrat_Validation : Rupture du contrat impossible : Vous n'avez pas défini de client interne ! (paramétrage)", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 Exit Sub
@@ -284,11 +284,11 @@ Module frmAssistantRuptureContrat
             '******
             ' maj du champ Fin du contrat
             '******
-            oServiceContract.UserFields.Fields.Item("U_MG2S_FINCTR").Value = oServiceContract.TerminationDate
+            oServiceContract.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = oServiceContract.TerminationDate
             '******
             'maj du champ Suivi Renouvellement
             '******
-            oServiceContract.UserFields.Fields.Item("U_MG2S_SUIVIREN").Value = "-"
+            oServiceContract.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = "-"
             For i = 0 To oServiceContract.Lines.Count - 1
                 oServiceContract.Lines.SetCurrentLine(i)
                 oServiceContract.Lines.EndDate = oServiceContract.EndDate
@@ -308,7 +308,7 @@ Module frmAssistantRuptureContrat
             '******
             'Passage à zéro de la facturation du contrat
             '******
-            oRecordset.DoQuery("Select U_NumDevis from [@MG2S_CONTRATSERVICE] where Code='" & strContrat & "'")
+            oRecordset.DoQuery("Select U_NumDevis from [@IXVINOR_CONTRATSERVICE] where Code='" & strContrat & "'")
             If oRecordset.EoF = False Then
                 oAnnul.AncienDevis = oRecordset.Fields.Item(0).Value.ToString
                 frmDevis.CloseDevis(oRecordset.Fields.Item(0).Value.ToString)
@@ -327,19 +327,19 @@ Module frmAssistantRuptureContrat
             For Each idIns In strIdIns
                 ' Market and reason are saved into the undo record before the update clears them.
                 ' Reversing the two steps would lose the values to restore.
-                oRecordset2.DoQuery("Select U_MG2S_MotifPrl, U_MARCHE from OINS where insid = " & idIns.ToString)
+                oRecordset2.DoQuery("Select U_IXVINOR_MotifPrl, U_MARCHE from OINS where insid = " & idIns.ToString)
                 If oRecordset2.EoF = False Then
                     oAnnul.LastMarche().add(idIns, oRecordset2.Fields.Item(1).Value.ToString)
                     oAnnul.LastMotifPrl().add(idIns, oRecordset2.Fields.Item(0).Value.ToString)
-                    oRecordset2.DoQuery("Update OINS set  U_MARCHE = NULL , U_MG2S_MotifPrl = '' where insid = " & idIns.ToString)
+                    oRecordset2.DoQuery("Update OINS set  U_MARCHE = NULL , U_IXVINOR_MotifPrl = '' where insid = " & idIns.ToString)
                 End If
 
 
-                AddLog(frmAssistantRuptureContrat_MethodeName & "Création d'un enregistrement dans MG2S_LOCAONE_EVTFE pour la FE " & idIns.ToString, Enumerations.Notifytype.Message)
+                AddLog(frmAssistantRuptureContrat_MethodeName & "Création d'un enregistrement dans IXVINOR_LOCAONE_EVTFE pour la FE " & idIns.ToString, Enumerations.Notifytype.Message)
                 ' An aggregate SELECT without GROUP BY yields exactly one row, so each call
                 ' inserts one event. Code and name both get max(code)+1, or '0' on an empty table.
                 ' Example: highest code 41 gives "42".
-                sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " & _
+                sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " & _
                         "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & idIns.ToString & ", "
                 sSQL = sSQL & "'" & StrClean(cardName) & "', "
                 ' U_Date and U_Heure record when the event was logged. U_Date1 carries the chosen
@@ -356,15 +356,15 @@ Module frmAssistantRuptureContrat
                 sSQL = sSQL & "'" & StrClean(My.Computer.Name) & "',"
                 ' The contract ID is written unquoted, so it must be numeric.
                 sSQL = sSQL & strContrat.ToString
-                sSQL = sSQL & " FROM [@MG2S_LOCAONE_EVTFE]"
+                sSQL = sSQL & " FROM [@IXVINOR_LOCAONE_EVTFE]"
                 SBOTools.AddLog(frmAssistantRuptureContrat_MethodeName & sSQL, Enumerations.Notifytype.Debug)
                 oRecordset2.DoQuery(sSQL)
                 oAnnul.AddLastEvtFE()
             Next
-            AddLog(frmAssistantRuptureContrat_MethodeName & "Création d'un enregistrement dans MG2S_LOCAONE_EVTCS pour le CS " & strContrat.ToString, Enumerations.Notifytype.Message)
+            AddLog(frmAssistantRuptureContrat_MethodeName & "Création d'un enregistrement dans IXVINOR_LOCAONE_EVTCS pour le CS " & strContrat.ToString, Enumerations.Notifytype.Message)
             ' Same one-row insert and code numbering as the equipment events, here for the
             ' contract itself.
-            sSQL = "INSERT INTO [@MG2S_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " & _
+            sSQL = "INSERT INTO [@IXVINOR_LOCAONE_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " & _
                     "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & strContrat & ", "
             sSQL = sSQL & "'" & StrClean(oServiceContract.CustomerCode) & "', "
             sSQL = sSQL & "'" & Format(Date.Now(), "yyyyMMdd") & "',"
@@ -377,7 +377,7 @@ Module frmAssistantRuptureContrat
             sSQL = sSQL & "'" & StrClean(oForm.DataSources.UserDataSources.Item("AntComm").Value.ToString) & "',"
             sSQL = sSQL & "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL = sSQL & "'" & StrClean(My.Computer.Name) & "'"
-            sSQL = sSQL & " FROM [@MG2S_LOCAONE_EVTCS]"
+            sSQL = sSQL & " FROM [@IXVINOR_LOCAONE_EVTCS]"
 
             SBOTools.AddLog(frmAssistantRuptureContrat_MethodeName & sSQL, Enumerations.Notifytype.Debug)
             oRecordset2.DoQuery(sSQL)
@@ -432,21 +432,21 @@ Module frmAssistantRuptureContrat
 
                 CType(oFactureForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value = cardName
                 'add du numéro de ContractID 
-                CType(CType(SBOForms.GetFormByTypeAndCount(-133, oFactureForm.TypeCount).Items.Item("U_MG2S_ContractID").Specific, SAPbouiCOM.EditText), SAPbouiCOM.EditText).Value = strContrat
+                CType(CType(SBOForms.GetFormByTypeAndCount(-133, oFactureForm.TypeCount).Items.Item("U_IXVINOR_ContractID").Specific, SAPbouiCOM.EditText), SAPbouiCOM.EditText).Value = strContrat
 
                 '******
                 'Ajout de la souche 
                 oMatrix = oFactureForm.Items.Item("38").Specific
                 ' The penalty item from the parameters goes into the first row of the item column.
                 oEditText = oMatrix.Columns.Item("1").Cells.Item(1).Specific
-                oEditText.Value = Trim(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_ArtPen").Value.ToString)
+                oEditText.Value = Trim(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_ArtPen").Value.ToString)
 
                 ' The document series follows the wizard variant: U_SoucheE for maintenance,
                 ' U_Souche for rental.
-                If oForm.TypeEx = "MG2S_FAssRUPTE" Then
-                    oRecordset.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_SoucheE").Value.ToString))
+                If oForm.TypeEx = "IXVINOR_FAssRUPTE" Then
+                    oRecordset.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_SoucheE").Value.ToString))
                 Else
-                    oRecordset.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString))
+                    oRecordset.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString))
                 End If
 
 

@@ -19,7 +19,7 @@ Partial Module frmAssistantTransfert
 
         ' Forms of type MG2S_FAssTRFW skip the site, customer and market checks and go straight to
         ' the date check.
-        If SBOForms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
+        If SBOForms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
 
 
             If SBOForms.Item(pFormUID).DataSources.UserDataSources.Item("Nom").ValueEx = "" Or SBOForms.Item(pFormUID).DataSources.UserDataSources.Item("cardCode").ValueEx = "" Then
@@ -36,9 +36,9 @@ Partial Module frmAssistantTransfert
                     ' For a life sheet, column 0 of the first selected row (in row order) is
                     ' converted to an integer and mapped to its service contract. In the other
                     ' branch that cell is the contract code itself.
-                    oRecordset.DoQuery("Select U_NumDevis from [@MG2S_ContratService] where code='" & GetCSLocFromFE(CInt(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))))).ToString & "'")
+                    oRecordset.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & GetCSLocFromFE(CInt(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))))).ToString & "'")
                 Else
-                    oRecordset.DoQuery("Select U_NumDevis from [@MG2S_ContratService] where code='" & Objets.StrClean(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))).ToString) & "'")
+                    oRecordset.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & Objets.StrClean(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))).ToString) & "'")
                 End If
 
                 ' If no contract matches, the market prompts are skipped and validation goes on.
@@ -119,10 +119,10 @@ Partial Module frmAssistantTransfert
             oRecordset = SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If NumDevis IsNot Nothing Then
                 ' A non-numeric quote number throws in CInt and is reported by the Catch below.
-                strSQL = "select cardCode, U_MG2S_Chantier, U_DEP_LIV from OQUT where Docnum=" & CInt(NumDevis).ToString & ""
+                strSQL = "select cardCode, U_IXVINOR_Chantier, U_DEP_LIV from OQUT where Docnum=" & CInt(NumDevis).ToString & ""
                 oRecordset.DoQuery(strSQL)
                 If Not oRecordset.EoF Then
-                    nomChantier = oRecordset.Fields.Item("U_MG2S_Chantier").Value
+                    nomChantier = oRecordset.Fields.Item("U_IXVINOR_Chantier").Value
                     CardCode = oRecordset.Fields.Item("cardcode").Value
                     ' The delivery department comes from the quote even when the site lookup below
                     ' finds nothing.
@@ -131,7 +131,7 @@ Partial Module frmAssistantTransfert
                 ' When the quote is not found, nomChantier stays empty, so the address fields are
                 ' cleared.
                 If nomChantier.Trim() <> "" Then
-                    oRecordset.DoQuery("select * from [@MG2S_Chantiers] where U_codecli='" & Objets.StrClean(CardCode) & "' and U_Nom = '" & Objets.StrClean(nomChantier) & "'")
+                    oRecordset.DoQuery("select * from [@IXVINOR_Chantiers] where U_codecli='" & Objets.StrClean(CardCode) & "' and U_Nom = '" & Objets.StrClean(nomChantier) & "'")
                     ' A site name on the quote with no match in the sites table leaves the fields
                     ' as they were.
                     If Not oRecordset.EoF Then
@@ -152,7 +152,7 @@ Partial Module frmAssistantTransfert
                 End If
             Else
                 If codeChantier IsNot Nothing Then
-                    oRecordset.DoQuery("select * from [@MG2S_Chantiers] where [code]='" & Objets.StrClean(codeChantier) & "'")
+                    oRecordset.DoQuery("select * from [@IXVINOR_Chantiers] where [code]='" & Objets.StrClean(codeChantier) & "'")
                     If Not oRecordset.EoF Then
                         SBOForms.Item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = oRecordset.Fields.Item("U_Nom").Value
                         SBOForms.Item(pformUID).DataSources.UserDataSources.Item("Adresse1").ValueEx = oRecordset.Fields.Item("U_Adr1").Value
@@ -168,7 +168,7 @@ Partial Module frmAssistantTransfert
                 Else
                     ' This reads the EditText items directly, not the data sources, and trims the
                     ' name before matching.
-                    oRecordset.DoQuery("Select * from [@MG2S_Chantiers] where U_codecli='" & Objets.StrClean(CType(SBOForms.Item(pformUID).Items.Item("cardCode").Specific, SAPbouiCOM.EditText).Value.ToString) _
+                    oRecordset.DoQuery("Select * from [@IXVINOR_Chantiers] where U_codecli='" & Objets.StrClean(CType(SBOForms.Item(pformUID).Items.Item("cardCode").Specific, SAPbouiCOM.EditText).Value.ToString) _
                                            & "' and U_Nom = '" & Objets.StrClean(CType(SBOForms.Item(pformUID).Items.Item("Nom").Specific, SAPbouiCOM.EditText).Value.ToString.Trim()) & "'")
                     If Not oRecordset.EoF Then
                         SBOForms.Item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = oRecordset.Fields.Item("U_Nom").Value

@@ -17,22 +17,22 @@ Module frmAssistantTransfert
     ''' flagged for return (U_MG2S_DmdRestitu = 'Y'). The "1=1" keeps the WHERE clause valid when
     ''' further AND conditions are appended.
     ''' </summary>
-    Public frmAssistantTransfert_ReqSqlFE As String = "select distinct OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.',instLction as 'Lieu d''installation', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID WHERE 1=1 AND OINS.Status='A' And OCTR.SrvcType='R' and OCTR.U_TypeLoc='L' AND ISNULL(OINS.U_MG2S_DmdRestitu,'')<>'Y'"
+    Public frmAssistantTransfert_ReqSqlFE As String = "select distinct OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.',instLction as 'Lieu d''installation', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID WHERE 1=1 AND OINS.Status='A' And OCTR.SrvcType='R' and OCTR.U_TypeLoc='L' AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y'"
     ''' <summary>
     ''' Active rental contracts of type 'S' with U_TypeLoc 'L'. A contract is dropped as soon as any
     ''' one of its equipment cards is flagged for return.
     ''' </summary>
-    Public frmAssistantTransfert_ReqSqlCS As String = "SELECT ContractID AS 'Contrat', GroupName as 'Groupe du client', CstmrCode as 'Code Client', CstmrName as 'Nom Client', CntctCode as 'Contact', Descriptio as 'Description', StartDate as 'Du', EndDate as 'Au' FROM OCTR LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='R' and OCTR.U_TypeLoc='L' and OCTR.CntrcType='S' and OCTR.Status='A' and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_MG2S_DmdRestitu,'')='Y')"
+    Public frmAssistantTransfert_ReqSqlCS As String = "SELECT ContractID AS 'Contrat', GroupName as 'Groupe du client', CstmrCode as 'Code Client', CstmrName as 'Nom Client', CntctCode as 'Contact', Descriptio as 'Description', StartDate as 'Du', EndDate as 'Au' FROM OCTR LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='R' and OCTR.U_TypeLoc='L' and OCTR.CntrcType='S' and OCTR.Status='A' and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_IXVINOR_DmdRestitu,'')='Y')"
     ''' <summary>
     ''' Same filter as the contract query above, but for U_TypeLoc 'A' or 'E' instead of 'L'.
     ''' </summary>
-    Public frmAssistantTransfert_ReqSqlCS_Entretien As String = "SELECT ContractID AS 'Contrat', GroupName as 'Groupe du client', CstmrCode as 'Code Client', CstmrName as 'Nom Client', CntctCode as 'Contact', Descriptio as 'Description', StartDate as 'Du', EndDate as 'Au' FROM OCTR LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='R' and (OCTR.U_TypeLoc='A' OR OCTR.U_TypeLoc='E') and OCTR.CntrcType='S' and OCTR.Status='A' and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_MG2S_DmdRestitu,'')='Y')"
+    Public frmAssistantTransfert_ReqSqlCS_Entretien As String = "SELECT ContractID AS 'Contrat', GroupName as 'Groupe du client', CstmrCode as 'Code Client', CstmrName as 'Nom Client', CntctCode as 'Contact', Descriptio as 'Description', StartDate as 'Du', EndDate as 'Au' FROM OCTR LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='R' and (OCTR.U_TypeLoc='A' OR OCTR.U_TypeLoc='E') and OCTR.CntrcType='S' and OCTR.Status='A' and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_IXVINOR_DmdRestitu,'')='Y')"
     ''' <summary>
     ''' Equipment cards on warranty contracts ('W'). Warranty contracts covering a card that also
     ''' sits on an 'S' rental contract are excluded.
     ''' </summary>
-    Public frmAssistantTransfert_ReqSqlFE_Garantie As String = "select OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.',instLction as 'Lieu d''installation', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID WHERE OINS.Status='A' And OCTR.SrvcType='W' and CTR1.CONTRACTID not in(select OCTR.ContractID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.InsId in(select INSID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='R' and OCTR.CntrcType='S')) AND ISNULL(OINS.U_MG2S_DmdRestitu,'')<>'Y'"
-    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT OCTR.ContractID AS 'Contrat', GroupName as 'Groupe du client', OCTR.CstmrCode as 'Code Client', OCTR.CstmrName as 'Nom Client', OCTR.CntctCode as 'Contact', OCTR.Descriptio as 'Description', OCTR.StartDate as 'Du', OCTR.EndDate as 'Au' FROM OCTR inner join CTR1 ON CTR1.ContractID=OCTR.ContractID LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.CONTRACTID not in(select OCTR.ContractID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.InsId in(select INSID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='R' and OCTR.CntrcType='S'  and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_MG2S_DmdRestitu,'')='Y')))"
+    Public frmAssistantTransfert_ReqSqlFE_Garantie As String = "select OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.',instLction as 'Lieu d''installation', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID WHERE OINS.Status='A' And OCTR.SrvcType='W' and CTR1.CONTRACTID not in(select OCTR.ContractID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.InsId in(select INSID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='R' and OCTR.CntrcType='S')) AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y'"
+    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT OCTR.ContractID AS 'Contrat', GroupName as 'Groupe du client', OCTR.CstmrCode as 'Code Client', OCTR.CstmrName as 'Nom Client', OCTR.CntctCode as 'Contact', OCTR.Descriptio as 'Description', OCTR.StartDate as 'Du', OCTR.EndDate as 'Au' FROM OCTR inner join CTR1 ON CTR1.ContractID=OCTR.ContractID LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.CONTRACTID not in(select OCTR.ContractID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.InsId in(select INSID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='R' and OCTR.CntrcType='S'  and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_IXVINOR_DmdRestitu,'')='Y')))"
 
     Public frmAssistantTransfert_NumDoc As String
     Public frmAssistantTransfert_CardCode As String
@@ -109,9 +109,9 @@ Module frmAssistantTransfert
             oGrid = oForm.Items.Item("gSelection").Specific
             ' GetByKey positions the parameters table on record "1", so the field read below comes
             ' from that record.
-            SBOComp.UserTables.Item("MG2S_LocaOne_Params").GetByKey("1")
+            SBOComp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey("1")
 
-            clientInt = SBOComp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString
+            clientInt = SBOComp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString
 
             If Not pEvent.ColUID = "RowsHeader" Then
                 If pEvent.Row = -1 Then
@@ -142,7 +142,7 @@ Module frmAssistantTransfert
 
                 ' Outside MG2S_FAssTRFW forms, the customer lookup is limited to customers
                 ' (CardType 'C') in the same group as the selected row.
-                If Not oForm.TypeEx = "MG2S_FAssTRFW" Then
+                If Not oForm.TypeEx = "IXVINOR_FAssTRFW" Then
                     Dim Condition_Client As SAPbouiCOM.Conditions
                     Dim oCondition As SAPbouiCOM.Condition
 
@@ -196,7 +196,7 @@ Module frmAssistantTransfert
                 ' query: 8 in the card queries (FE, article, description, two serial numbers,
                 ' location, customer code, customer name, group), and 1 in the contract queries.
                 If CType(oForm.Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "E" Then
-                    If Not oForm.TypeEx = "MG2S_FAssTRFW" Then
+                    If Not oForm.TypeEx = "IXVINOR_FAssTRFW" Then
                         ' Only the first selected row is read. With single selection, that is the
                         ' clicked row.
                         If oGrid.DataTable.GetValue(8, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString.ToUpper = "0 - CLIENTS" Then
@@ -209,7 +209,7 @@ Module frmAssistantTransfert
 
                     frmAssistantTransfert_LoadDataFromFE(pFormUID, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))
                 Else
-                    If Not oForm.TypeEx = "MG2S_FAssTRFW" Then
+                    If Not oForm.TypeEx = "IXVINOR_FAssTRFW" Then
                         If oGrid.DataTable.GetValue(1, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString.ToUpper = "0 - CLIENTS" Then
                             SBOApp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = False
                         Else

@@ -8,7 +8,6 @@ Imports LorriNo.SBOTools
 
 Partial Module frmGenereDocs
     Public MG2S_GenDoc_Count As Integer
-    Public MG2S_GenDoc_DoNotSave As Boolean = False
     Public OnAGenereDesFactures As Boolean
     Public OnAGenereDesBL As Boolean
     Public OnAGenereDesBC As Boolean
@@ -121,12 +120,12 @@ Partial Module frmGenereDocs
         FormUID = ""
 
         Try
-            MG2S_GenDoc_DoNotSave = pDoNotSave
+            IXVINOR_GenDoc_DoNotSave = pDoNotSave
             oRS = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             oRS.DoQuery("SELECT TmpltName FROM OCTT")
             ' Each load takes the next counter value, so several screens can be open at once with
-            ' distinct UIDs, such as MG2S_GenDoc0 and then MG2S_GenDoc1.
-            FormUID = "MG2S_GenDoc" & MG2S_GenDoc_Count.ToString : MG2S_GenDoc_Count += 1
+            ' distinct UIDs, such as IXVINOR_GenDoc0 and then IXVINOR_GenDoc1.
+            FormUID = "IXVINOR_GenDoc" & MG2S_GenDoc_Count.ToString : MG2S_GenDoc_Count += 1
 
             Xml.Load(AppPath & "frmGenereDocs.srf")
             ' The form definition holds absolute image paths; rewriting them to AppPath lets the
@@ -181,7 +180,7 @@ Partial Module frmGenereDocs
                 End If
 
                 ' A saved layout is applied only when saving is allowed, matching the flag kept in
-                ' MG2S_GenDoc_DoNotSave.
+                ' IXVINOR_GenDoc_DoNotSave.
                 If Not pDoNotSave Then
                     LoadSettings(FormUID)
                 End If
@@ -264,7 +263,7 @@ Partial Module frmGenereDocs
                 If CType(Matrix.Columns.Item("mcGen").Cells.Item(ixMat).Specific, SAPbouiCOM.CheckBox).Checked Then
                     ' CLng rejects a non-numeric contract cell, so only a number reaches the
                     ' query; the exception ends the whole loop and Impression is not reached.
-                    RS.DoQuery("SELECT * FROM OCTR LEFT JOIN [@MG2S_CONTRATSERVICE] ON Code=ContractID WHERE ContractID=" & CLng(CType(Matrix.Columns.Item("mcContrat").Cells.Item(ixMat).Specific, SAPbouiCOM.EditText).Value.ToString).ToString)
+                    RS.DoQuery("SELECT * FROM OCTR LEFT JOIN [@IXVINOR_CONTRATSERVICE] ON Code=ContractID WHERE ContractID=" & CLng(CType(Matrix.Columns.Item("mcContrat").Cells.Item(ixMat).Specific, SAPbouiCOM.EditText).Value.ToString).ToString)
                     ' The result of GenereDoc is written into the row's info column; the oPreenr
                     ' option decides whether draft documents are produced.
                     CType(Matrix.Columns.Item("mcInfo").Cells.Item(ixMat).Specific, SAPbouiCOM.EditText).Value = GenereDoc(RS, CDate(CType(Matrix.Columns.Item("mcDate").Cells.Item(ixMat).Specific, SAPbouiCOM.EditText).Value.ToString), CType(SBOforms.Item(pFormUID).Items.Item("oPreenr").Specific, SAPbouiCOM.OptionBtn).Selected)

@@ -34,7 +34,7 @@ Module frmParametres
         Try
             ' The counter makes each open window get its own form UID, e.g. MG2S_FParm0 then
             ' MG2S_FParm1, because UI API form UIDs must be unique among open forms.
-            mFormID = "MG2S_FParm" & MG2S_FParm_Count.ToString
+            mFormID = "IXVINOR_FParm" & MG2S_FParm_Count.ToString
             MG2S_FParm_Count += 1
 
             mXML.Load(AppPath & "frmParams.srf")
@@ -195,10 +195,10 @@ Module frmParametres
             Dim RetCode As Integer
             Dim sMode As String
             Dim Params As SAPbobsCOM.UserTable
-            Params = SBOcomp.UserTables.Item("MG2S_LOCAONE_PARAMS")
+            Params = SBOcomp.UserTables.Item("IXVINOR_LOCAONE_PARAMS")
 
             Dim Form As SAPbouiCOM.DBDataSource
-            Form = SBOforms.Item(pFormUID).DataSources.DBDataSources.Item("@MG2S_LOCAONE_PARAMS")
+            Form = SBOforms.Item(pFormUID).DataSources.DBDataSources.Item("@IXVINOR_LOCAONE_PARAMS")
 
             ' The table keeps one record with key "1". Whether it is found decides between Update
             ' and Add below.
@@ -253,7 +253,7 @@ Module frmParametres
             ' When this form has no data source for the parameter table,
             ' frmContratDeService.ContratDeService_Load is called on this form before the query
             ' below uses that data source.
-            If Not SBOTools.DBSourceExists(pFormUID, "@MG2S_LOCAONE_PARAMS") Then
+            If Not SBOTools.DBSourceExists(pFormUID, "@IXVINOR_LOCAONE_PARAMS") Then
                 frmContratDeService.ContratDeService_Load(pFormUID)
             End If
 
@@ -266,16 +266,16 @@ Module frmParametres
                 .Alias = "Code" : .Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL : .CondVal = "1"
                 .BracketCloseNum = 1
             End With
-            Form.DataSources.DBDataSources.Item("@MG2S_LOCAONE_PARAMS").Query(oConditions)
+            Form.DataSources.DBDataSources.Item("@IXVINOR_LOCAONE_PARAMS").Query(oConditions)
 
             ' Size 0 means there is no parameter record yet. One is added with Code and Name "1",
             ' then the query runs again so the form binds to the new record.
-            If Form.DataSources.DBDataSources.Item("@MG2S_LOCAONE_PARAMS").Size = 0 Then
-                Params = SBOcomp.UserTables.Item("MG2S_LOCAONE_PARAMS")
+            If Form.DataSources.DBDataSources.Item("@IXVINOR_LOCAONE_PARAMS").Size = 0 Then
+                Params = SBOcomp.UserTables.Item("IXVINOR_LOCAONE_PARAMS")
                 Params.Code = "1"
                 Params.Name = "1"
                 Params.Add()
-                Form.DataSources.DBDataSources.Item("@MG2S_LOCAONE_PARAMS").Query(oConditions)
+                Form.DataSources.DBDataSources.Item("@IXVINOR_LOCAONE_PARAMS").Query(oConditions)
             End If
 
         Catch ex As Exception

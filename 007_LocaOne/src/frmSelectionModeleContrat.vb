@@ -85,7 +85,7 @@ Module frmSelectionModeleContrat
     ''' </summary>
     Public MultiRowsDoc As Boolean = False
 
-    Public STRXML As String = "<?xml version=""1.0"" encoding=""UTF-16"" ?><Application><forms><action type=""add""><form appformnumber=""MG2S_SelModCont"" FormType=""MG2S_SelModCont"" type=""0"" BorderStyle=""0"" uid=""SBOFormEditor_13"" title=""Sélection du modèle à utiliser"" visible=""1"" default_button="""" pane=""0"" color=""0"" left=""440"" top=""113"" width=""514"" height=""246"" client_width=""506"" client_height=""219"" AutoManaged=""0"" SupportedModes=""15"" ObjectType="""">" & _
+    Public STRXML As String = "<?xml version=""1.0"" encoding=""UTF-16"" ?><Application><forms><action type=""add""><form appformnumber=""IXVINOR_SelModCont"" FormType=""IXVINOR_SelModCont"" type=""0"" BorderStyle=""0"" uid=""SBOFormEditor_13"" title=""Sélection du modèle à utiliser"" visible=""1"" default_button="""" pane=""0"" color=""0"" left=""440"" top=""113"" width=""514"" height=""246"" client_width=""506"" client_height=""219"" AutoManaged=""0"" SupportedModes=""15"" ObjectType="""">" & _
         "<datasources><dbdatasources><action type=""add""/></dbdatasources><userdatasources><action type=""add""><datasource uid=""dsMatrix"" type=""0"" size=""4""/><datasource uid=""NomFic"" type=""9"" size=""250""/></action></userdatasources></datasources>" & _
         "<Menus><action type=""enable""/><action type=""disable""><Menu uid=""5890""/></action></Menus>" & _
         "<items><action type=""add"">" & _
@@ -159,20 +159,20 @@ Module frmSelectionModeleContrat
 
                     Dim BParleProfond As Boolean = False
                     Dim rsetTiers As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                    rsetTiers.DoQuery("SELECT U_MG2S_ContratC FROM OCRD WHERE CardCode='" & Objets.StrClean(CardCode) & "'")
+                    rsetTiers.DoQuery("SELECT U_IXVINOR_ContratC FROM OCRD WHERE CardCode='" & Objets.StrClean(CardCode) & "'")
                     ' For a contract, a path already stored on the customer bypasses the selector:
                     ' ShowContrat opens that document read-only and Nothing is returned. An empty
                     ' or stale path fails File.Exists, and the selector is shown as usual.
                     If Not rsetTiers.EoF Then
-                        If System.IO.File.Exists(rsetTiers.Fields.Item("U_MG2S_ContratC").Value.ToString) Then
+                        If System.IO.File.Exists(rsetTiers.Fields.Item("U_IXVINOR_ContratC").Value.ToString) Then
                             BParleProfond = True
                         End If
                     End If
                     If BParleProfond Then
-                        ShowContrat(rsetTiers.Fields.Item("U_MG2S_ContratC").Value.ToString)
+                        ShowContrat(rsetTiers.Fields.Item("U_IXVINOR_ContratC").Value.ToString)
                     Else
 
-                        NomFormulaire = "MG2S_SelModCont" & MG2S_SelModCont_Count.ToString
+                        NomFormulaire = "IXVINOR_SelModCont" & MG2S_SelModCont_Count.ToString
                         MG2S_SelModCont_Count += 1
                         xDoc.Load(AppPath & "frmSelection.srf")
                         ' The form file carries a fixed design-time image folder. Replacing it
@@ -187,7 +187,7 @@ Module frmSelectionModeleContrat
 
                 Case EnumTypeModele.Avenant
 
-                    NomFormulaire = "MG2S_SelModAvt" & MG2S_SelModCont_Count.ToString
+                    NomFormulaire = "IXVINOR_SelModAvt" & MG2S_SelModCont_Count.ToString
                     MG2S_SelModCont_Count += 1
                     xDoc.Load(AppPath & "frmSelection.srf")
                     xDoc.InnerXml = xDoc.InnerXml.Replace("F:\Valdanor\MG2S\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
@@ -198,7 +198,7 @@ Module frmSelectionModeleContrat
 
                 Case EnumTypeModele.AutorisationDePrelevement
 
-                    NomFormulaire = "MG2S_SelModPre" & MG2S_SelModCont_Count.ToString
+                    NomFormulaire = "IXVINOR_SelModPre" & MG2S_SelModCont_Count.ToString
                     MG2S_SelModCont_Count += 1
                     xDoc.Load(AppPath & "frmSelection.srf")
                     xDoc.InnerXml = xDoc.InnerXml.Replace("F:\Valdanor\MG2S\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
@@ -365,16 +365,16 @@ Module frmSelectionModeleContrat
         oMatrix = SBOforms.Item(pFormUID).Items.Item("Matrix").Specific
         ' Positions the parameter table on the row with key "1"; every Fields read below returns
         ' that row.
-        SBOcomp.UserTables.Item("MG2S_LocaOne_Params").GetByKey("1")
+        SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey("1")
 
         Select Case TypeModele
             Case EnumTypeModele.Contrat
                 ' In .NET a three-letter extension pattern also matches longer extensions, so
                 ' ".docx" files are listed too, as are folders whose names end in ".doc". A
                 ' missing folder throws here.
-                NomFic = System.IO.Directory.GetFileSystemEntries(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossCont").Value.ToString, "*.doc")
+                NomFic = System.IO.Directory.GetFileSystemEntries(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossCont").Value.ToString, "*.doc")
             Case EnumTypeModele.Avenant, EnumTypeModele.AutorisationDePrelevement
-                NomFic = System.IO.Directory.GetFileSystemEntries(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAven").Value.ToString, "*.doc")
+                NomFic = System.IO.Directory.GetFileSystemEntries(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAven").Value.ToString, "*.doc")
 
         End Select
 
@@ -389,10 +389,10 @@ Module frmSelectionModeleContrat
                     Case EnumTypeModele.Contrat
                         ' The display name drops the folder prefix and every backslash: folder
                         ' "D:\Modeles" and entry "D:\Modeles\Contrat.doc" give "Contrat.doc".
-                        SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Fichier").Value = NomFic(i).Replace(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossCont").Value.ToString, "").Replace("\", "")
+                        SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Fichier").Value = NomFic(i).Replace(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossCont").Value.ToString, "").Replace("\", "")
 
                     Case EnumTypeModele.Avenant, EnumTypeModele.AutorisationDePrelevement
-                        SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Fichier").Value = NomFic(i).Replace(SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAven").Value.ToString, "").Replace("\", "")
+                        SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Fichier").Value = NomFic(i).Replace(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAven").Value.ToString, "").Replace("\", "")
 
                 End Select
 
@@ -447,7 +447,7 @@ Module frmSelectionModeleContrat
 
                     ' Contracts and direct-debit authorisations are also written to the U_DossAve2
                     ' folder.
-                    DossMod = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
+                    DossMod = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
                     ' The name holds only the prefix, the customer and a timestamp. File.Copy does
                     ' not overwrite, so a second document for the same customer with the same
                     ' timestamp text makes it throw into the Catch.
@@ -456,8 +456,8 @@ Module frmSelectionModeleContrat
 
                 Case EnumTypeModele.Avenant
 
-                    DocPath = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
-                    DossMod = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
+                    DocPath = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
+                    DossMod = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
                     FileName = PrefixDoc & "_" & CardCode
                     If ContractID <> 0 Then FileName = FileName & "_Cnt" & ContractID.ToString
                     If IdFe <> 0 Then FileName = FileName & "_FE" & IdFe.ToString
@@ -484,7 +484,7 @@ Module frmSelectionModeleContrat
                 ' nothing and the merge carries on.
                 If oBP.GetByKey(CardCode) Then
 
-                    oBP.UserFields.Fields.Item("U_MG2S_ContratC").Value = DocPath
+                    oBP.UserFields.Fields.Item("U_IXVINOR_ContratC").Value = DocPath
                     rs = oBP.Update
 
                     If rs = 0 Then
@@ -592,9 +592,9 @@ Module frmSelectionModeleContrat
                 ' customer name. The previous and replacing equipment (replcIns, repByIns) come
                 ' back as empty strings rather than DBNull when there are none. Style 103 formats
                 ' dates as dd/mm/yyyy.
-                ADOda.SelectCommand = New OleDb.OleDbCommand("select oins.*, (case when len(OINS.U_MG2S_Agence)>1 then OINS.U_MG2S_Agence else OINS.custmrname end) as locataire, isnull(AG.Name,'') as Entrepot, convert(varchar,OINS.U_MG2S_RESTDATE,103) as SmallU_MG2S_RESTDATE, isnull(PrevSN.InternalSN,'') as 'InternalSN_Prec', isnull(PrevSN.itemName,'') as 'ItemName_Prec' , isnull(PrevSN.ItemCode,'') as 'ItemCode_Prec', isnull(NewSN.InternalSN,'') as 'InternalSN_New', isnull(NewSN.ItemName,'') as 'ItemName_New' , isnull(NewSN.ItemCode,'') as 'ItemCode_New'" & _
+                ADOda.SelectCommand = New OleDb.OleDbCommand("select oins.*, (case when len(OINS.U_IXVINOR_Agence)>1 then OINS.U_IXVINOR_Agence else OINS.custmrname end) as locataire, isnull(AG.Name,'') as Entrepot, convert(varchar,OINS.U_IXVINOR_RESTDATE,103) as SmallU_IXVINOR_RESTDATE, isnull(PrevSN.InternalSN,'') as 'InternalSN_Prec', isnull(PrevSN.itemName,'') as 'ItemName_Prec' , isnull(PrevSN.ItemCode,'') as 'ItemCode_Prec', isnull(NewSN.InternalSN,'') as 'InternalSN_New', isnull(NewSN.ItemName,'') as 'ItemName_New' , isnull(NewSN.ItemCode,'') as 'ItemCode_New'" & _
                                                              " from oins" & _
-                                                             " left Join [@MG2S_AgencesInt] AG on AG.Code=OINS.U_MG2S_AgenceInt" & _
+                                                             " left Join [@IXVINOR_AgencesInt] AG on AG.Code=OINS.U_IXVINOR_AgenceInt" & _
                                                              " left Join OINS PrevSN on PrevSN.InsId = OINS.replcIns" & _
                                                              " left Join OINS NewSN on NewSN.InsId = OINS.repByIns " & _
                                                              " where OINS.insID='" & IdFe.ToString & "'", ADOcnSBO)
@@ -614,13 +614,13 @@ Module frmSelectionModeleContrat
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "CTR1")
 
                 'Fusion de(s) adresse(s) de livraison Tout
-                ADOda.SelectCommand = New OleDb.OleDbCommand("select * from crd1 where cardcode='" & Objets.StrClean(CardCode) & "' and adrestype='S' and Address IN (select U_MG2S_Agence from OINS where InsID=" & IdFe.ToString & ")", ADOcnSBO)
+                ADOda.SelectCommand = New OleDb.OleDbCommand("select * from crd1 where cardcode='" & Objets.StrClean(CardCode) & "' and adrestype='S' and Address IN (select U_IXVINOR_Agence from OINS where InsID=" & IdFe.ToString & ")", ADOcnSBO)
                 ' Ship-to addresses whose name equals the equipment's U_MG2S_Agence.
                 ADOda.Fill(aDSdata, "CRD1L")
 
                 'Fusion de(s) adresse(s) de livraison Devis
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select * from crd1 where cardcode='" & Objets.StrClean(CardCode) & "' and adrestype='S' " & _
-                                                             "and Address IN (select ShipToCode FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis WHERE t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID =" & IdFe.ToString & " AND SrvcType='R')  )", ADOcnSBO)
+                                                             "and Address IN (select ShipToCode FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis WHERE t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID =" & IdFe.ToString & " AND SrvcType='R')  )", ADOcnSBO)
 
                 ' The ship-to address chosen on the quote of the equipment's contract.
                 ADOda.Fill(aDSdata, "CRD1D")
@@ -628,7 +628,7 @@ Module frmSelectionModeleContrat
 
                 'Fusion de(s) événement(s) fe ayant permis de basculer la config PAC
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select top 1 T1.*, convert(varchar,T1.U_Date1,103) as SmallDate1, convert(varchar,T1.U_Date2,103) as SmallDate2, isnull(T2.Name,'') as 'AncienEntrepot' " & _
-                                                             " from [@MG2S_LOCAONE_EVTFE] T1 left Join [@MG2S_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14'" & _
+                                                             " from [@IXVINOR_LOCAONE_EVTFE] T1 left Join [@IXVINOR_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14'" & _
                                                              " where T1.U_insID=" & IdFe.ToString & " order by cast(T1.code as int) desc", ADOcnSBO)
                 ' The latest event for this equipment, ranked by code as a number so code 10 comes
                 ' before 9. A non-numeric code makes the query fail.
@@ -641,30 +641,30 @@ Module frmSelectionModeleContrat
                 ' keeps 0 when no line matches, and an aggregate without GROUP BY always returns
                 ' one row, so Rows(0) exists later.
                 mySqlCmd = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code In (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R') "
                 ' Without a "<FOREACH:" tag, the totals cover only the lines whose U_MG2S_SERIAL
                 ' equals this equipment's serial. OINS must then hold a row for IdFe, or Rows(0)
                 ' throws.
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "LOY")
 
                 'Fusion de(s) événement(s) fe ayant permis de basculer la config PAC
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2" & _
-                                                             " from [@MG2S_LOCAONE_EVTFE]" & _
+                                                             " from [@IXVINOR_LOCAONE_EVTFE]" & _
                                                              " where U_insID=" & IdFe.ToString & " order by cast(code as int) desc", ADOcnSBO)
                 ADOda.Fill(aDSdata, "EVTFE")
 
                 ' The before-discount variant: PriceBefDi 55 with Quantity 24 gives Total 1320.00
                 ' and Mens 55.00.
                 mySqlCmd = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code In (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R') "
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "LOYBRUT")
@@ -672,19 +672,19 @@ Module frmSelectionModeleContrat
 
                 ' The same totals for lines starting "FE".
                 mySqlCmd = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FE%') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID =" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "SRV")
 
                 mySqlCmd = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FE%') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID =" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "SRVBRUT")
@@ -694,10 +694,10 @@ Module frmSelectionModeleContrat
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
                                                              "END AS Total, CASE WHEN CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' " & _
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
-                                                             "END AS Mens FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode = 'FA90000') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "RA")
@@ -706,20 +706,20 @@ Module frmSelectionModeleContrat
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
                                                              "END AS Total, CASE WHEN CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' " & _
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
-                                                             "END AS Mens FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode = 'FA90000') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "RABRUT")
 
                 'premier service loyers
                 mySqlCmd = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
 
@@ -727,10 +727,10 @@ Module frmSelectionModeleContrat
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "1ER")
                 'premier service loyers
                 mySqlCmd = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
 
@@ -738,10 +738,10 @@ Module frmSelectionModeleContrat
 
                 'second service loyers
                 mySqlCmd = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2))  as VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode <> 'FA90000') AND t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ' 2ND covers every line except FA90000. Its label ends at the contract length in
                 ' months: a contract ending on the last day of its 60th month gives "du 25ème au
@@ -751,10 +751,10 @@ Module frmSelectionModeleContrat
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "2ND")
                 'second service loyers
                 mySqlCmd = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2))  as VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode <> 'FA90000') AND t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 If MultiRowsDoc = False Then
-                    mySqlCmd = mySqlCmd & " AND (U_MG2S_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
+                    mySqlCmd = mySqlCmd & " AND (U_IXVINOR_SERIAL='" & Objets.StrClean(aDSdata.Tables("OINS").Rows(0).Item("internalSN").ToString) & "') "
                 End If
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySqlCmd, ADOcnSBO)
 
@@ -797,7 +797,7 @@ Module frmSelectionModeleContrat
                 If ForceLectureInfosCS = False Then ADOda.Fill(aDSdata, "ECHBRUT")
 
                 ' Modes de réglement
-                mySqlCmd = "SELECT PymntGroup, OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' AS ModePaiement, OPYM2.Descript+' ('+Replace(Replace(U_MG2S_CCLI_DST,'Cl - ',''),'Fr - ','')+')' AS ModePaiement2, CASE WHEN OPYM2.Descript IS NULL THEN OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' ELSE OPYM2.Descript+' ('+Replace(Replace(U_MG2S_CCLI_DST,'Cl - ',''),'Fr - ','')+')' END AS ModePaiementAuto, * FROM [@MG2S_ContratService] T0 INNER JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN OCTG ON OCTG.GroupNum=OQUT.GroupNum INNER JOIN OPYM ON OPYM.PayMethCod=OQUT.PeyMethod LEFT JOIN OPYM OPYM2 ON OPYM2.PayMethCod=OQUT.U_MG2S_PCLI_DST WHERE T0.Code IN (SELECT OCTR.ContractID FROM CTR1 LEFT JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE CTR1.insID=" & IdFe.ToString & " AND SrvcType='R')"
+                mySqlCmd = "SELECT PymntGroup, OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' AS ModePaiement, OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' AS ModePaiement2, CASE WHEN OPYM2.Descript IS NULL THEN OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' ELSE OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' END AS ModePaiementAuto, * FROM [@IXVINOR_ContratService] T0 INNER JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN OCTG ON OCTG.GroupNum=OQUT.GroupNum INNER JOIN OPYM ON OPYM.PayMethCod=OQUT.PeyMethod LEFT JOIN OPYM OPYM2 ON OPYM2.PayMethCod=OQUT.U_IXVINOR_PCLI_DST WHERE T0.Code IN (SELECT OCTR.ContractID FROM CTR1 LEFT JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE CTR1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 ' ModePaiement joins the payment method with the payment terms, stripped of "Cl -
                 ' " and "Fr - ". ModePaiementAuto uses the method from U_MG2S_PCLI_DST when one is
                 ' found, otherwise the quote's own. The inner joins drop a quote that has no
@@ -823,9 +823,9 @@ Module frmSelectionModeleContrat
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select * from ctr1 where ctr1.contractid=" & ContractID.ToString, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("CTR1") Then ADOda.Fill(aDSdata, "CTR1")
 
-                ADOda.SelectCommand = New OleDb.OleDbCommand("select *, (case when len(OINS.U_MG2S_Agence)>1 then OINS.U_MG2S_Agence else OINS.custmrname end) as locataire ," & _
+                ADOda.SelectCommand = New OleDb.OleDbCommand("select *, (case when len(OINS.U_IXVINOR_Agence)>1 then OINS.U_IXVINOR_Agence else OINS.custmrname end) as locataire ," & _
                                                              " isnull(AG.Name,'') as Entrepot , isnull(PrevSN.InternalSN,'') as 'InternalSN_Prec', isnull(PrevSN.itemName,'') as 'itemName_Prec' , isnull(PrevSN.itemCode,'') as 'itemCode_Prec', isnull(NewSN.InternalSN,'') as 'InternalSN_New', isnull(NewSN.itemName,'') as 'itemName_New' , isnull(NewSN.itemCode,'') as 'itemCode_New' " & _
-                                                             " from OINS left Join [@MG2S_AgencesInt] AG on AG.Code=OINS.U_MG2S_AgenceInt" & _
+                                                             " from OINS left Join [@IXVINOR_AgencesInt] AG on AG.Code=OINS.U_IXVINOR_AgenceInt" & _
                                                              " left join ctr1 on ctr1.insID=OINS.InsId " & _
                                                              " left Join OINS PrevSN on PrevSN.InsId = OINS.replcIns" & _
                                                              " left Join OINS NewSN on NewSN.InsId = OINS.repByIns " & _
@@ -835,24 +835,24 @@ Module frmSelectionModeleContrat
                 ' Only equipment whose item group name starts with "A", "IMO" or "OCC" is loaded.
                 If Not aDSdata.Tables.Contains("OINS") Then ADOda.Fill(aDSdata, "OINS")
 
-                ADOda.SelectCommand = New OleDb.OleDbCommand("select * from crd1 where cardcode='" & Objets.StrClean(CardCode) & "' and adrestype='S' and Address IN (select U_MG2S_Agence from OINS left join ctr1 on ctr1.insID=OINS.InsId where ctr1.contractid=" & ContractID.ToString & ")", ADOcnSBO)
+                ADOda.SelectCommand = New OleDb.OleDbCommand("select * from crd1 where cardcode='" & Objets.StrClean(CardCode) & "' and adrestype='S' and Address IN (select U_IXVINOR_Agence from OINS left join ctr1 on ctr1.insID=OINS.InsId where ctr1.contractid=" & ContractID.ToString & ")", ADOcnSBO)
                 If Not aDSdata.Tables.Contains("CRD1L") Then ADOda.Fill(aDSdata, "CRD1L")
 
                 'Fusion de(s) adresse(s) de livraison Devis
-                mySQLcmdCNC = "select * from crd1 where cardcode='" & Objets.StrClean(CardCode) & "' and adrestype='S' and Address IN (select ShipToCode FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis WHERE t0.code =" & ContractID.ToString & " )"
+                mySQLcmdCNC = "select * from crd1 where cardcode='" & Objets.StrClean(CardCode) & "' and adrestype='S' and Address IN (select ShipToCode FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis WHERE t0.code =" & ContractID.ToString & " )"
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 ADOda.Fill(aDSdata, "CRD1D")
 
                 'Fusion de(s) événement(s) fe ayant permis de basculer la config PAC
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2" & _
-                                                             " from [@MG2S_LOCAONE_EVTCS]" & _
+                                                             " from [@IXVINOR_LOCAONE_EVTCS]" & _
                                                              " where U_ContractID=" & ContractID.ToString & " order by cast(code as int) desc", ADOcnSBO)
                 ' The latest contract event, ranked by numeric code.
                 If Not aDSdata.Tables.Contains("EVTCS") Then ADOda.Fill(aDSdata, "EVTCS")
 
                 'Fusion de(s) événement(s) fe ayant permis de basculer la config PAC
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select top 1 T1.*, convert(varchar,T1.U_Date1,103) as SmallDate1, convert(varchar,T1.U_Date2,103) as SmallDate2, isnull(T2.Name,'') as 'AncienEntrepot' " & _
-                                                             " from [@MG2S_LOCAONE_EVTFE] T1 left Join [@MG2S_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14'" & _
+                                                             " from [@IXVINOR_LOCAONE_EVTFE] T1 left Join [@IXVINOR_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14'" & _
                                                              " where T1.U_insID IN (select InsID from ctr1 where contractid=" & ContractID.ToString & ") order by cast(T1.code as int) desc", ADOcnSBO)
                 ' The latest event of any equipment on the contract, ranked by numeric code.
                 If Not aDSdata.Tables.Contains("EVTFE") Then ADOda.Fill(aDSdata, "EVTFE")
@@ -886,7 +886,7 @@ Module frmSelectionModeleContrat
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
 
                 mySQLcmdCNC = "SELECT CAST(SUM(LineTotal) AS Numeric(19,2)) AS Total, CAST(SUM(LineTotal/Quantity) AS Numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 ' Unlike the equipment block, these two sums have no COALESCE, so with no matching
@@ -895,20 +895,20 @@ Module frmSelectionModeleContrat
 
 
                 mySQLcmdCNC = "SELECT CAST(SUM(PriceBefDi*Quantity) AS Numeric(19,2)) AS Total, CAST(SUM(PriceBefDi) AS Numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("LOYBRUT") Then ADOda.Fill(aDSdata, "LOYBRUT")
 
 
                 mySQLcmdCNC = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FE%') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("SRV") Then ADOda.Fill(aDSdata, "SRV")
 
                 mySQLcmdCNC = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FE%') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("SRVBRUT") Then ADOda.Fill(aDSdata, "SRVBRUT")
@@ -919,7 +919,7 @@ Module frmSelectionModeleContrat
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
                                                              "END AS Total, CASE WHEN CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' " & _
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
-                                                             "END AS Mens FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode = 'FA90000') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("RA") Then ADOda.Fill(aDSdata, "RA")
@@ -928,7 +928,7 @@ Module frmSelectionModeleContrat
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
                                                              "END AS Total, CASE WHEN CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' " & _
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
-                                                             "END AS Mens FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode = 'FA90000') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("RABRUT") Then ADOda.Fill(aDSdata, "RABRUT")
@@ -936,33 +936,33 @@ Module frmSelectionModeleContrat
 
                 'premier service loyers
                 mySQLcmdCNC = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("1ER") Then ADOda.Fill(aDSdata, "1ER")
 
                 'premier service loyers
                 mySQLcmdCNC = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("1ERBRUT") Then ADOda.Fill(aDSdata, "1ERBRUT")
 
                 'second service loyers
                 mySQLcmdCNC = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode <> 'FA90000') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("2ND") Then ADOda.Fill(aDSdata, "2ND")
                 'second service loyers
                 mySQLcmdCNC = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode <> 'FA90000') AND t0.code =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("2NDBRUT") Then ADOda.Fill(aDSdata, "2NDBRUT")
 
                 ' Modes de réglement
-                mySQLcmdCNC = "SELECT PymntGroup, OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' AS ModePaiement, OPYM2.Descript+' ('+Replace(Replace(U_MG2S_CCLI_DST,'Cl - ',''),'Fr - ','')+')' AS ModePaiement2, CASE WHEN OPYM2.Descript IS NULL THEN OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' ELSE OPYM2.Descript+' ('+Replace(Replace(U_MG2S_CCLI_DST,'Cl - ',''),'Fr - ','')+')' END AS ModePaiementAuto, * FROM [@MG2S_ContratService] T0 INNER JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN OCTG ON OCTG.GroupNum=OQUT.GroupNum INNER JOIN OPYM ON OPYM.PayMethCod=OQUT.PeyMethod LEFT JOIN OPYM OPYM2 ON OPYM2.PayMethCod=OQUT.U_MG2S_PCLI_DST WHERE T0.Code = " & ContractID.ToString
+                mySQLcmdCNC = "SELECT PymntGroup, OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' AS ModePaiement, OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' AS ModePaiement2, CASE WHEN OPYM2.Descript IS NULL THEN OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' ELSE OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' END AS ModePaiementAuto, * FROM [@IXVINOR_ContratService] T0 INNER JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN OCTG ON OCTG.GroupNum=OQUT.GroupNum INNER JOIN OPYM ON OPYM.PayMethCod=OQUT.PeyMethod LEFT JOIN OPYM OPYM2 ON OPYM2.PayMethCod=OQUT.U_IXVINOR_PCLI_DST WHERE T0.Code = " & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
                 If Not aDSdata.Tables.Contains("OQUT") Then ADOda.Fill(aDSdata, "OQUT")
 
@@ -1299,13 +1299,13 @@ Module frmSelectionModeleContrat
                         ' it differs. This rollback entry gets the full path, whereas the others
                         ' get only FileName.
                         If oBP.GetByKey(CardCode) Then
-                            If oBP.UserFields.Fields.Item("U_MG2S_AuthPrel").Value <> SBOcomp.AttachMentPath & "\" & FileName & "." & FileExt Then
+                            If oBP.UserFields.Fields.Item("U_IXVINOR_AuthPrel").Value <> SBOcomp.AttachMentPath & "\" & FileName & "." & FileExt Then
 
-                                oBP.UserFields.Fields.Item("U_MG2S_AuthPrel").Value = SBOcomp.AttachMentPath & "\" & FileName & "." & FileExt
+                                oBP.UserFields.Fields.Item("U_IXVINOR_AuthPrel").Value = SBOcomp.AttachMentPath & "\" & FileName & "." & FileExt
                                 rs = oBP.Update
                                 If rs = 0 Then
 
-                                    clsAnnulation.AddPieceJointes(Operation, CardCode, clsAnnulation.enTypeElement.TiersClient, SBOcomp.AttachMentPath & "\" & FileName & "." & FileExt)
+                                    clsAnnulation.AddPieceJointes(Operation, CardCode, clsAnnulation.enTypeElement.FichePartenaire, SBOcomp.AttachMentPath & "\" & FileName & "." & FileExt)
 
                                 Else
 
@@ -1414,8 +1414,8 @@ Module frmSelectionModeleContrat
                     '######################
                     '## Dossier cible    ##
                     '######################
-                    DocPath = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
-                    DossMod = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
+                    DocPath = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
+                    DossMod = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
                     FileName = PrefixDoc & "_" & CardCode
                     If ContractID <> 0 Then FileName = FileName & "_Cnt" & ContractID.ToString
                     FileName = FileName & "_" & Format(Now, "yyyyMMddhhmm")
@@ -1480,7 +1480,7 @@ Module frmSelectionModeleContrat
             ' the customer.
             ADOda.Fill(aDSdata, "OITM")
 
-            ADOda.SelectCommand = New OleDb.OleDbCommand("select * from [@MG2S_CHANTIERS] where U_Nom='" & Objets.StrClean(chantier) & "' and U_CodeCli='" & Objets.StrClean(CardCode) & "'", ADOcnSBO)
+            ADOda.SelectCommand = New OleDb.OleDbCommand("select * from [@IXVINOR_CHANTIERS] where U_Nom='" & Objets.StrClean(chantier) & "' and U_CodeCli='" & Objets.StrClean(CardCode) & "'", ADOcnSBO)
             ADOda.Fill(aDSdata, "CHANTIER")
 
 
@@ -1490,10 +1490,10 @@ Module frmSelectionModeleContrat
                 mySQLcmdCNC = "select *, convert(varchar,U_N_VISITE_1,103) as SmallU_N_VISITE_1, convert(varchar,U_N_VISITE_2,103) as SmallU_N_VISITE_2, convert(varchar,U_N_VISITE_3,103) as SmallU_N_VISITE_3, convert(varchar,U_N_VISITE_4,103) as SmallU_N_VISITE_4, " & _
                 "convert(varchar,U_N1_VISITE_1,103) as SmallU_N1_VISITE_1, convert(varchar,U_N1_VISITE_2,103) as SmallU_N1_VISITE_2, convert(varchar,U_N1_VISITE_3,103) as SmallU_N1_VISITE_3, convert(varchar,U_N1_VISITE_4,103) as SmallU_N1_VISITE_4, " & _
                 "convert(varchar,U_N2_VISITE_1,103) as SmallU_N2_VISITE_1, convert(varchar,U_N2_VISITE_2,103) as SmallU_N2_VISITE_2, convert(varchar,U_N2_VISITE_3,103) as SmallU_N2_VISITE_3, convert(varchar,U_N2_VISITE_4,103) as SmallU_N2_VISITE_4, " & _
-                "convert(varchar,startdate,103) as SmallStartDate, convert(varchar,enddate,103) as SmallEndDate, convert(varchar,U_MG2S_FININIT,103) as SmallU_MG2S_FININIT, convert(varchar,U_MG2S_FINCTR,103) as SmallU_MG2S_FINCTR," & _
+                "convert(varchar,startdate,103) as SmallStartDate, convert(varchar,enddate,103) as SmallEndDate, convert(varchar,U_IXVINOR_FININIT,103) as SmallU_IXVINOR_FININIT, convert(varchar,U_IXVINOR_FINCTR,103) as SmallU_IXVINOR_FINCTR," & _
                 "DATEDIFF(m,startdate,DATEADD(d,1,enddate)) AS NBMOIS, " & _
                 "CASE when U_FrequUnite='M' and U_FrequQTE=1 then 'Mensuelle' when U_FrequUnite='M' and U_FrequQTE=2 then 'Bimestrielle' when U_FrequUnite='M' and U_FrequQTE=3 then 'Trimestrielle' when U_FrequUnite='M' and U_FrequQTE>3 then cast(U_FrequQTE as varchar(3))+' mois' when U_FrequUnite='A' then 'Annuelle' when U_FrequUnite='S' then 'Hebdomadaire' when U_FrequUnite='J' then 'Journalière'END as Periodicite" & _
-                                         " from octr LEFT JOIN [@MG2S_ContratService] ON [@MG2S_ContratService].Code=octr.ContractID" & _
+                                         " from octr LEFT JOIN [@IXVINOR_ContratService] ON [@IXVINOR_ContratService].Code=octr.ContractID" & _
                                          " where octr.contractid=" & ContractID.ToString
                 ' Visit dates in dd/mm/yyyy, NBMOIS counted as in DoFusion's schedule, and
                 ' Periodicite in words. M with 1, 2 or 3 gives Mensuelle, Bimestrielle or
@@ -1509,7 +1509,7 @@ Module frmSelectionModeleContrat
 
                 'Fusion du dernier(s) événement(s) fe
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2" & _
-                                                             " from [@MG2S_LOCAONE_EVTFE]" & _
+                                                             " from [@IXVINOR_LOCAONE_EVTFE]" & _
                                                              " where U_InsID IN (select InsID from ctr1 where contractid=" & ContractID.ToString & ") order by cast(code as int) desc", ADOcnSBO)
 
             End If
@@ -1657,9 +1657,9 @@ Module frmSelectionModeleContrat
 
         Try
 
-            DocPath = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
+            DocPath = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
 
-            DossMod = SBOcomp.UserTables.Item("MG2S_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
+            DossMod = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
             FileName = PrefixDoc & "_" & CardCode
             ' Needs insID with at least two entries; Nothing or a shorter array throws into the
             ' Catch before any file is copied.
@@ -1729,10 +1729,10 @@ Module frmSelectionModeleContrat
             mySQLcmdCNC = "select *,  convert(varchar,U_N_VISITE_1,103) as SmallU_N_VISITE_1, convert(varchar,U_N_VISITE_2,103) as SmallU_N_VISITE_2, convert(varchar,U_N_VISITE_3,103) as SmallU_N_VISITE_3, convert(varchar,U_N_VISITE_4,103) as SmallU_N_VISITE_4, " & _
                 "convert(varchar,U_N1_VISITE_1,103) as SmallU_N1_VISITE_1, convert(varchar,U_N1_VISITE_2,103) as SmallU_N1_VISITE_2, convert(varchar,U_N1_VISITE_3,103) as SmallU_N1_VISITE_3, convert(varchar,U_N1_VISITE_4,103) as SmallU_N1_VISITE_4, " & _
                 "convert(varchar,U_N2_VISITE_1,103) as SmallU_N2_VISITE_1, convert(varchar,U_N2_VISITE_2,103) as SmallU_N2_VISITE_2, convert(varchar,U_N2_VISITE_3,103) as SmallU_N2_VISITE_3, convert(varchar,U_N2_VISITE_4,103) as SmallU_N2_VISITE_4, " & _
-                "convert(varchar,startdate,103) as SmallStartDate, convert(varchar,enddate,103) as SmallEndDate, convert(varchar,U_MG2S_FININIT,103) as SmallU_MG2S_FININIT, convert(varchar,U_MG2S_FINCTR,103) as SmallU_MG2S_FINCTR," & _
+                "convert(varchar,startdate,103) as SmallStartDate, convert(varchar,enddate,103) as SmallEndDate, convert(varchar,U_IXVINOR_FININIT,103) as SmallU_IXVINOR_FININIT, convert(varchar,U_IXVINOR_FINCTR,103) as SmallU_IXVINOR_FINCTR," & _
                 "DATEDIFF(m,startdate,DATEADD(d,1,enddate)) AS NBMOIS, " & _
                 "CASE when U_FrequUnite='M' and U_FrequQTE=1 then 'Mensuelle' when U_FrequUnite='M' and U_FrequQTE=2 then 'Bimestrielle' when U_FrequUnite='M' and U_FrequQTE=3 then 'Trimestrielle' when U_FrequUnite='M' and U_FrequQTE>3 then cast(U_FrequQTE as varchar(3))+' mois' when U_FrequUnite='A' then 'Annuelle' when U_FrequUnite='S' then 'Hebdomadaire' when U_FrequUnite='J' then 'Journalière'END as Periodicite" & _
-                                         " from octr LEFT JOIN [@MG2S_ContratService] ON [@MG2S_ContratService].Code=octr.ContractID" & _
+                                         " from octr LEFT JOIN [@IXVINOR_ContratService] ON [@IXVINOR_ContratService].Code=octr.ContractID" & _
                                          " where octr.contractid=(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ' The "=" subquery allows at most one type 'R' contract line for insID(1); more than
             ' one makes SQL Server raise an error, and none leaves OCTR empty.
@@ -1746,7 +1746,7 @@ Module frmSelectionModeleContrat
             ' This takes the latest event with U_Nature 6 across the whole table, not only these
             ' two equipment cards. The code is compared as a number, so code 10 ranks above 9; a
             ' non-numeric code makes the query fail.
-            ADOda.SelectCommand = New OleDb.OleDbCommand("select convert(varchar,U_date1,103) as Ope from [@MG2S_LOCAONE_EVTFE] where U_Nature=6 and code=(select max(cast(code as integer)) from [@MG2S_LOCAONE_EVTFE] where U_Nature=6)", ADOcnSBO)
+            ADOda.SelectCommand = New OleDb.OleDbCommand("select convert(varchar,U_date1,103) as Ope from [@IXVINOR_LOCAONE_EVTFE] where U_Nature=6 and code=(select max(cast(code as integer)) from [@IXVINOR_LOCAONE_EVTFE] where U_Nature=6)", ADOcnSBO)
             ADOda.Fill(aDSdata, "DATE")
             'fusion de lechéancier mensuel
             mySQLcmdCNC = "select (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) " & _
@@ -1761,26 +1761,26 @@ Module frmSelectionModeleContrat
             ADOda.Fill(aDSdata, "ECH")
 
             mySQLcmdCNC = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS Mens " & _
-                                         "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                         "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                          "WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "LOY")
 
 
             mySQLcmdCNC = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS Mens " & _
-                                         "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                         "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                          "WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "LOYBRUT")
 
             mySQLcmdCNC = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FE%') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "SRV")
 
             mySQLcmdCNC = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode LIKE 'FE%') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "SRVBRUT")
@@ -1790,7 +1790,7 @@ Module frmSelectionModeleContrat
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
                                                              "END AS Total, CASE WHEN CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' " & _
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
-                                                             "END AS Mens FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode = 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "RA")
@@ -1799,14 +1799,14 @@ Module frmSelectionModeleContrat
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
                                                              "END AS Total, CASE WHEN CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' " & _
                                                              "ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' " & _
-                                                             "END AS Mens FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode = 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "RABRUT")
 
             'premier service loyers
             mySQLcmdCNC = "SELECT N'du 1er au 24ème mois' as Periode, cast (CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ' These 1ER and 2ND amounts keep the decimal point, e.g. "1234.50 € H.T.", where
             ' DoFusion writes "1234,50 € H.T.".
@@ -1814,20 +1814,20 @@ Module frmSelectionModeleContrat
             ADOda.Fill(aDSdata, "1ER")
             'premier service loyers
             mySQLcmdCNC = "SELECT N'du 1er au 24ème mois' as Periode, cast (CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "1ERBRUT")
 
             'second service loyers
             mySQLcmdCNC = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, cast (CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode <> 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "2ND")
             'second service loyers
             mySQLcmdCNC = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, cast (CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens " & _
-                                                             "FROM [@MG2S_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
+                                                             "FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
                                                              "WHERE (ItemCode <> 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "2NDBRUT")

@@ -4,13 +4,12 @@ Imports LorriNo
 
 Partial Module modLocaOne
 
-    Private Const H As Integer = 30
 
     Private Sub SBOapp_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean) Handles SBOapp.ItemEvent
 
         Try
             ' Gestion des sélection
-            frmSelect.ItemEvents(pFormUID, pEvent, pBubbleEvent)
+            LorriNo.frmSelect.ItemEvents(pFormUID, pEvent, pBubbleEvent)
 
             If pEvent.FormTypeEx = "MG2S_Licence" Then LorriNo.LicenseLib.FrmLicense_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
@@ -21,13 +20,13 @@ Partial Module modLocaOne
                     Case "60126"
                         frmContratDeService.ContratDeService_BeforeItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssRAC"
+                    Case "IXVINOR_FAssRAC"
 
                         ' Every before-event on this wizard, except those on gSelection, reloads
                         ' the document page.
                         If pEvent.ItemUID <> "gSelection" Then frmAssistantRachat.frmAssistantRachat_LoadDocumentPage(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_Chant"
+                    Case "IXVINOR_Chant"
                         frmChantiers.frmChantiers_BeforeItemEvent(pFormUID, pEvent, pBubbleEvent)
 
                     Case "-133"
@@ -57,9 +56,9 @@ Partial Module modLocaOne
 
                 End Select
 
-                ' Only form types starting with "MG2S_FAss" are checked. MG2S_FAsDLoc does not
+                ' Only form types starting with "IXVINOR_FAss" are checked. IXVINOR_FAsDLoc does not
                 ' match, so its Next button skips the activity check.
-                If pEvent.FormTypeEx.StartsWith("MG2S_FAss") Then
+                If pEvent.FormTypeEx.StartsWith("IXVINOR_FAss") Then
 
                     If pEvent.ItemUID = "bSuivant" Then
 
@@ -105,70 +104,70 @@ Partial Module modLocaOne
                     Case "134"
                         frmFicheClient.FicheClient_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_GenDoc"
+                    Case "IXVINOR_GenDoc"
                         frmGenereDocs.GenereDocs_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_Chant"
+                    Case "IXVINOR_Chant"
                         frmChantiers.frmChantiers_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_LocaOne_Params"
+                    Case "IXVINOR_LocaOne_Params"
                         frmParametres.frmParametres_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_RemplSouche"
+                    Case "IXVINOR_RemplSouche"
                         frmRemplaceSouche.frmRemplaceSouche_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_SelModCont"
+                    Case "IXVINOR_SelModCont"
                         frmSelectionModeleContrat.frmSelectionModeleContrat_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssMES", "MG2S_FAssMESP", "MG2S_FAssMESE"
+                    Case "IXVINOR_FAssMES", "IXVINOR_FAssMESP", "IXVINOR_FAssMESE"
                         frmAssistantMiseEnService.frmAssistantMiseEnService_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssREN", "MG2S_FAssREND"
+                    Case "IXVINOR_FAssREN", "IXVINOR_FAssREND"
                         frmAssistantRenouvellement.frmAssistantRenouvellement_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssTRF", "MG2S_FAssTRFW", "MG2S_FAssTRFE"
+                    Case "IXVINOR_FAssTRF", "IXVINOR_FAssTRFW", "IXVINOR_FAssTRFE"
                         frmAssistantTransfert.frmAssistantTransfert_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssTRFDep"
+                    Case "IXVINOR_FAssTRFDep"
                         frmAssistantTransfertDepot.frmAssistantTransfertDepot_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssGEL"
+                    Case "IXVINOR_FAssGEL"
                         frmAssistantGelContrat.frmAssistantGelContrat_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAsDLoc"
+                    Case "IXVINOR_FAsDLoc"
                         frmAssistantDemandeLocPonc.frmAssistantDemandeLocPonc_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssDGEL"
+                    Case "IXVINOR_FAssDGEL"
                         frmAssistantDegelContrat.frmAssistantDegelContrat_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssRUPT", "MG2S_FAssRUPTE"
+                    Case "IXVINOR_FAssRUPT", "IXVINOR_FAssRUPTE"
                         frmAssistantRuptureContrat.frmAssistantRuptureContrat_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssECH"
+                    Case "IXVINOR_FAssECH"
                         frmAssistantEchange.frmAssistantEchange_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssPRL", "MG2S_FAssPRLE", "MG2S_FAssPRLC"
+                    Case "IXVINOR_FAssPRL", "IXVINOR_FAssPRLE", "IXVINOR_FAssPRLC"
                         frmAssistantProlongeContrat.frmAssistantProlongeContrat_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssRIN"
+                    Case "IXVINOR_FAssRIN"
                         frmAssistantReintegration.frmAssistantReintegration_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssRES"
+                    Case "IXVINOR_FAssRES"
                         frmAssistantDemandeRestitution.frmAssistantDemandeRestitution_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssFIN"
+                    Case "IXVINOR_FAssFIN"
                         frmAssistantFinContrat.frmAssistantFinContrat_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssDES", "MG2S_FAssDESc"
+                    Case "IXVINOR_FAssDES", "IXVINOR_FAssDESc"
                         frmAssistantDestruction.frmAssistantDestruction_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssRAC"
+                    Case "IXVINOR_FAssRAC"
                         frmAssistantRachat.frmAssistantRachat_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssATR"
+                    Case "IXVINOR_FAssATR"
                         frmAssistantActuTarifs.frmAssistantActuTarifs_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
-                    Case "MG2S_FAssANN"
+                    Case "IXVINOR_FAssANN"
                         frmAssistantAnnulations.frmAssistantAnnulation_ItemEvent(pFormUID, pEvent, pBubbleEvent)
 
                 End Select

@@ -17,7 +17,6 @@ Partial Module modLocaOne
     ''' Changing it affects only fields created afterwards, because fields that already exist are
     ''' skipped and never altered.
     ''' </summary>
-    Private Const H As Integer = 30
 
 #Region "Tables systèmes"
 

@@ -11,8 +11,6 @@ Module modLocaOne
     ''' object comes from it.
     ''' </summary>
     Public SBOcomp As SAPbobsCOM.Company
-    Private Const H = 30
-    Public SBOTools As LorriNo.SBOTools
 #End Region
 
 #Region "Check installation des champs et tables"

@@ -118,21 +118,21 @@ Partial Module modLocaOne
                     NewServiceContractor.TerminationDate = ServiceContractor.TerminationDate
                 End If
                 'ajout des informations User Défined
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_TermEchu").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_TermEchu").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value
                 NewServiceContractor.UserFields.Fields.Item("U_TypeLoc").Value = ServiceContractor.UserFields.Fields.Item("U_TypeLoc").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_FININIT").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_FININIT").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_FINCTR").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_FINCTR").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_SUIVIREN").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_SUIVIREN").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_CTRREN").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_CTRREN").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_ID").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_ID").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_NAME").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_NAME").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_BANK").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_BANK").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_BRCH").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_BRCH").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_ACCT").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_ACCT").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_KEY").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_KEY").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_BIC").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_BIC").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_IBAN").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RIB_IBAN").Value
-                NewServiceContractor.UserFields.Fields.Item("U_MG2S_RUM_NO").Value = ServiceContractor.UserFields.Fields.Item("U_MG2S_RUM_NO").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_FININIT").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_CTRREN").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_CTRREN").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_ID").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_ID").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_NAME").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_NAME").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_BANK").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_BANK").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_BRCH").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_BRCH").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_ACCT").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_ACCT").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_KEY").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_KEY").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_BIC").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_BIC").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_IBAN").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RIB_IBAN").Value
+                NewServiceContractor.UserFields.Fields.Item("U_IXVINOR_RUM_NO").Value = ServiceContractor.UserFields.Fields.Item("U_IXVINOR_RUM_NO").Value
 
                 NewServiceContractor.Owner = ServiceContractor.Owner
 
@@ -189,12 +189,12 @@ Partial Module modLocaOne
 
                         ' Ajouter l'extention du nouveau contrat après scindage
                         Dim UsertableService As SAPbobsCOM.UserTable
-                        AddLog("ScindeContrat : Ajout d'une extention du nouveau contrat (" & ContratManuel & ") dans MG2S_ContratService", 4)
+                        AddLog("ScindeContrat : Ajout d'une extention du nouveau contrat (" & ContratManuel & ") dans IXVINOR_ContratService", 4)
                         ' Extension rows in MG2S_ContratService are keyed by the contract ID in
                         ' Code. The copy gets the new key as both Code and Name.
-                        oRs.DoQuery(" select * from [@MG2S_ContratService] where code=" & ServiceContractor.ContractID.ToString)
+                        oRs.DoQuery(" select * from [@IXVINOR_ContratService] where code=" & ServiceContractor.ContractID.ToString)
                         If Not oRs.EoF Then
-                            UsertableService = SBOcomp.UserTables.Item("MG2S_ContratService")
+                            UsertableService = SBOcomp.UserTables.Item("IXVINOR_ContratService")
                             UsertableService.Code = ContratManuel
                             UsertableService.Name = ContratManuel
                             UsertableService.UserFields.Fields.Item("U_AlerteTxt").Value = oRs.Fields.Item("U_AlerteTxt").Value
@@ -209,7 +209,7 @@ Partial Module modLocaOne
                             If UsertableService.Add() Then
                                 Return ""
                             End If
-                            AddLog("ScindeContrat :  Ajout d'une extention du nouveau contrat (" & ContratManuel & ")  dans MG2S_ContratService effectuée", 5)
+                            AddLog("ScindeContrat :  Ajout d'une extention du nouveau contrat (" & ContratManuel & ")  dans IXVINOR_ContratService effectuée", 5)
                         End If
 
                         'mise a jour du contrat initial
@@ -247,7 +247,7 @@ Partial Module modLocaOne
             Dim oRs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             ' COUNT(*) returns one row even on an empty table, so an empty table yields False
             ' through the > 0 test.
-            oRs.DoQuery("SELECT COUNT(*) FROM [@MG2S_AGENCESINT]")
+            oRs.DoQuery("SELECT COUNT(*) FROM [@IXVINOR_AGENCESINT]")
             If oRs.EoF Then
                 Return False
             Else
@@ -281,7 +281,7 @@ Partial Module modLocaOne
                 ' such line, so later matching lines are left unchanged.
                 If oDoc.Lines.ItemCode = "-" AndAlso (oDoc.Lines.ItemDescription.ToLower.StartsWith("chantier") Or oDoc.Lines.ItemDescription.ToLower.StartsWith("site")) Then
                     ' For example, a U_MG2S_Chantier value of "Nord 12" gives "SITE : Nord 12".
-                    oDoc.Lines.ItemDescription = "SITE : " & oDoc.UserFields.Fields.Item("U_MG2S_Chantier").Value.ToString
+                    oDoc.Lines.ItemDescription = "SITE : " & oDoc.UserFields.Fields.Item("U_IXVINOR_Chantier").Value.ToString
                     If oDoc.Update = 0 Then
                         Return True
                     Else
@@ -299,9 +299,9 @@ Partial Module modLocaOne
         Dim oRset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         ' Only extension rows with a non-zero U_NumDevis count. That value is then treated as the
         ' quotation's DocNum, not its DocEntry.
-        oRset.DoQuery("SELECT U_NumDevis from [@MG2S_CONTRATSERVICE] where Code ='" & pContractid.ToString & "' and COALESCE(U_NumDevis,0) <>0")
+        oRset.DoQuery("SELECT U_NumDevis from [@IXVINOR_CONTRATSERVICE] where Code ='" & pContractid.ToString & "' and COALESCE(U_NumDevis,0) <>0")
         If Not oRset.EoF Then
-            oRset.DoQuery("Update OQUT SET U_MG2S_ContractID = " & pContractid.ToString & " where DocNum=" & oRset.Fields.Item(0).Value.ToString)
+            oRset.DoQuery("Update OQUT SET U_IXVINOR_ContractID = " & pContractid.ToString & " where DocNum=" & oRset.Fields.Item(0).Value.ToString)
         End If
     End Sub
     Public Function UpdateQuotationLineChantierByDocNum(ByVal DocNum As String) As Boolean

@@ -13,14 +13,12 @@ Partial Module modLocaOne
         Dim Serial As String
     End Structure
     Public Enum enTypeContrat
+        NonDefini = 0
         LocationCourteDuree = 1
         LocationLongueDuree = 2
         Entretien = 3
         Garantie = 4
     End Enum
-    Public SBOTools As LorriNo.SBOTools
-    Public SBOcomp As SAPbobsCOM.Company
-    Public SBOforms As SAPbouiCOM.Forms
     ''' <summary>
     ''' Prepends a block to the contract history holding the site and the list of machines with
     ''' their serial numbers. Earlier history is kept after it.

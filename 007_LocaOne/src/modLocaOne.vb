@@ -17,7 +17,7 @@ Partial Module modLocaOne
     #Region "Constantes"
     'Nom court de l'Application
     Public Const AppName As String = "LocaOne"
-    Private Const H As Integer = 30
+    Public Const TailleCode As Integer = 50 ' Longueur des champs qui portent un code (article, contrat)
     Public Const LOCAONE_VERSION As String = "4.0.0.0"
     Public CSmodifiables As Boolean
     #End Region
@@ -133,7 +133,7 @@ Partial Module modLocaOne
     ''' </summary>
     ''' <param name="pEvent">Ref des paramètres (cf SDK) passés par valeur</param>
     ''' <param name="BubbleEvent">Ref de l'objet annulation de l'event passé par valeur</param>
-    Public Sub MenuEvents(ByRef pEvent As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
+    Public Sub MenuEvents(ByRef pEvent As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.MenuEvent
         ' Any failure in a handler is reported in the status bar rather than raised back into the
         ' host's menu event.
         Try
@@ -155,7 +155,7 @@ Partial Module modLocaOne
                                 'Contrat de Service SAP_Family" : Recherche Enregistrement
                                 frmContratDeService.ContratDeService_MoveRec(SBOapp.Forms.ActiveForm.UniqueID)
 
-                            Case "MG2S_Chant"
+                            Case "IXVINOR_Chant"
                                 frmChantiers.frmChantiers_MenuEvent(pEvent, BubbleEvent)
                         End Select
                 End Select
@@ -164,114 +164,114 @@ Partial Module modLocaOne
 
                     ' Several menus open the same wizard. The contract type passed in is what
                     ' distinguishes them.
-                    Case "MG2S_LocaOne_FicheEquipement"
+                    Case "IXVINOR_LocaOne_FicheEquipement"
                         ' The built-in screens are opened through their host menu identifiers, so
                         ' the standard form behaviour applies.
                         SBOapp.ActivateMenuItem("3591")
 
-                    Case "MG2S_LocaOne_ContratService"
+                    Case "IXVINOR_LocaOne_ContratService"
                         SBOapp.ActivateMenuItem("3585")
 
-                    Case "MG2S_LocaOne_GenereDocuments"
+                    Case "IXVINOR_LocaOne_GenereDocuments"
                         frmGenereDocs.GenereDocs_Load(False)
 
-                    Case "MG2S_LocaOne_Chantiers"
+                    Case "IXVINOR_LocaOne_Chantiers"
                         frmChantiers.frmChantiers_Load(Nothing, Nothing)
 
-                    Case "MG2S_LocaOne_AssMES"
+                    Case "IXVINOR_LocaOne_AssMES"
                         frmAssistantMiseEnService.frmAssistantMiseEnService_Load(enTypeContrat.LocationLongueDuree)
 
-                    Case "MG2S_LocaOne_AssRen"
+                    Case "IXVINOR_LocaOne_AssRen"
                         frmAssistantRenouvellement.frmAssistantRenouvellement_Load(enTypeContrat.LocationLongueDuree, False)
 
-                    Case "MG2S_LocaOne_AssRenDEAL"
+                    Case "IXVINOR_LocaOne_AssRenDEAL"
                         frmAssistantRenouvellement.frmAssistantRenouvellement_Load(enTypeContrat.LocationLongueDuree, True)
 
-                    Case "MG2S_LocaOne_AssMesP"
+                    Case "IXVINOR_LocaOne_AssMesP"
                         frmAssistantMiseEnService.frmAssistantMiseEnService_Load(enTypeContrat.LocationCourteDuree)
 
-                    Case "MG2S_LocaOne_LDemLP"
-                        LorriNo.SBOTools.ExecuteUserQuery("MG2S_LocaOne", "Liste_DemandeLP_EnAttente")
+                    Case "IXVINOR_LocaOne_LDemLP"
+                        LorriNo.SBOTools.ExecuteUserQuery("IXVINOR_LocaOne", "Liste_DemandeLP_EnAttente")
 
-                    Case "MG2S_LocaOne_LResLD"
-                        LorriNo.SBOTools.ExecuteUserQuery("MG2S_LocaOne", "Liste_DemandeRestitutions")
+                    Case "IXVINOR_LocaOne_LResLD"
+                        LorriNo.SBOTools.ExecuteUserQuery("IXVINOR_LocaOne", "Liste_DemandeRestitutions")
 
-                    Case "MG2S_LocaOne_AssDLP"
+                    Case "IXVINOR_LocaOne_AssDLP"
                         frmAssistantDemandeLocPonc.frmAssistantDemandeLocPonc_Load()
 
-                    Case "MG2S_LocaOne_AssTrf"
+                    Case "IXVINOR_LocaOne_AssTrf"
                         frmAssistantTransfert.frmAssistantTransfert_Load(enTypeContrat.LocationLongueDuree)
 
-                    Case "MG2S_LocaOne_cgTrf"
+                    Case "IXVINOR_LocaOne_cgTrf"
                         frmAssistantTransfert.frmAssistantTransfert_Load(enTypeContrat.Garantie)
 
-                    Case "MG2S_LocaOne_AssGel"
+                    Case "IXVINOR_LocaOne_AssGel"
                         frmAssistantGelContrat.frmAssistantGelContrat_Load()
 
-                    Case "MG2S_LocaOne_AssDGel"
+                    Case "IXVINOR_LocaOne_AssDGel"
                         frmAssistantDegelContrat.frmAssistantDegelContrat_Load()
 
-                    Case "MG2S_LocaOne_AssRup"
+                    Case "IXVINOR_LocaOne_AssRup"
                         frmAssistantRuptureContrat.frmAssistantRuptureContrat_Load(enTypeContrat.LocationLongueDuree)
 
-                    Case "MG2S_LocaOne_ceRup"
+                    Case "IXVINOR_LocaOne_ceRup"
                         frmAssistantRuptureContrat.frmAssistantRuptureContrat_Load(enTypeContrat.Entretien)
 
-                    Case "MG2S_LocaOne_AssEch"
+                    Case "IXVINOR_LocaOne_AssEch"
                         frmAssistantEchange.frmAssistantEchange_Load()
 
-                    Case "MG2S_LocaOne_AssProl"
+                    Case "IXVINOR_LocaOne_AssProl"
                         frmAssistantProlongeContrat.frmAssistantProlongeContrat_Load(enTypeContrat.LocationLongueDuree)
 
-                    Case "MG2S_LocaOne_AssPrlC"
+                    Case "IXVINOR_LocaOne_AssPrlC"
                         frmAssistantProlongeContrat.frmAssistantProlongeContrat_Load(enTypeContrat.LocationCourteDuree)
 
-                    Case "MG2S_LocaOne_AssFinC"
+                    Case "IXVINOR_LocaOne_AssFinC"
                         frmAssistantFinContrat.frmAssistantFinContrat_Load()
 
-                    Case "MG2S_LocaOne_AssREST"
+                    Case "IXVINOR_LocaOne_AssREST"
                         frmAssistantDemandeRestitution.frmAssistantDemandeRestitution_Load(enTypeContrat.LocationLongueDuree)
 
-                    Case "MG2S_LocaOne_AssReint"
+                    Case "IXVINOR_LocaOne_AssReint"
                         frmAssistantReintegration.frmAssistantReintegration_Load()
 
-                    Case "MG2S_LocaOne_AssDest"
+                    Case "IXVINOR_LocaOne_AssDest"
                         frmAssistantDestruction.frmAssistantDestruction_Load(frmAssistantDestruction.enTypeMateriel.ParcSociete)
 
-                    Case "MG2S_LocaOne_cePrl"
+                    Case "IXVINOR_LocaOne_cePrl"
                         frmAssistantProlongeContrat.frmAssistantProlongeContrat_Load(enTypeContrat.Entretien)
 
-                    Case "MG2S_LocaOne_ceMes"
+                    Case "IXVINOR_LocaOne_ceMes"
                         frmAssistantMiseEnService.frmAssistantMiseEnService_Load(enTypeContrat.Entretien)
 
-                    Case "MG2S_LocaOne_ceTrf"
+                    Case "IXVINOR_LocaOne_ceTrf"
                         frmAssistantTransfert.frmAssistantTransfert_Load(enTypeContrat.Entretien)
 
-                    Case "MG2S_LocaOne_pcDes"
+                    Case "IXVINOR_LocaOne_pcDes"
                         frmAssistantDestruction.frmAssistantDestruction_Load(frmAssistantDestruction.enTypeMateriel.ParcClient)
 
-                    Case "MG2S_LocaOne_deTrf"
+                    Case "IXVINOR_LocaOne_deTrf"
                         frmAssistantTransfertDepot.frmAssistantTransfertDepot_Load()
 
-                    Case "MG2S_LocaOne_Params"
+                    Case "IXVINOR_LocaOne_Params"
                         frmParametres.frmParametres_Load()
 
-                    Case "MG2S_LocaOne_Annuler"
+                    Case "IXVINOR_LocaOne_Annuler"
                         frmAssistantAnnulations.frmAssistantAnnulation_Load()
 
-                    Case "MG2S_LocaOne_Test"
+                    Case "IXVINOR_LocaOne_Test"
                         SBOapp.SendKeys("(>{TAB})")
 
-                    Case "MG2S_LocaOne_RenumSouches"
+                    Case "IXVINOR_LocaOne_RenumSouches"
                         frmRemplaceSouche.frmRemplaceSouche_Load()
 
-                    Case "MG2S_LocaOne_AssRach"
+                    Case "IXVINOR_LocaOne_AssRach"
                         frmAssistantRachat.frmAssistantRachat_Load()
 
-                    Case "MG2S_LocaOne_ActuTarifs"
+                    Case "IXVINOR_LocaOne_ActuTarifs"
                         frmAssistantActuTarifs.frmAssistantActuTarifs_Load()
 
-                    Case "MG2S_LocaOne_Quitter"
+                    Case "IXVINOR_LocaOne_Quitter"
                         DoQuit()
 
                     Case "2053" 'Vue Barre des Menus
