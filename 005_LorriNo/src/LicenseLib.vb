@@ -24,7 +24,7 @@ Public Class LicenseLib
     End Enum
 
     ''' <summary>Type (et UID) du formulaire de licence</summary>
-    Public Const FormTypeLicence As String = "MG2S_Licence"
+    Private Const FormTypeLicence As String = "MG2S_Licence"
     Private Const TableLicence As String = "IXVINOR_LICENCE"
     Private Const PublicKeyXml As String = "<RSAKeyValue><Modulus>77KoR82jgwbF1l7EbRQrvGv9q2r4Ge7HfW2BtwNCGhfUE1RSrSxFXmoXo6OTwUxGgAPCvf1We62mpF2gEG1p8koSiVm3gMrq5tAhlZ0Pwpq/mCFsGWHT0kJ613cka+66MjUIC5akYvQ6ZyO+QIBK9z4CPBetPa4zOHy1S3yilF2M9FmGBFa4P8qyXWsmdiyWbeY0WWOmIJ7SJJlEaFn61hB87SmPckDeZ4MHLNo3q3n+iXvMlqnsGywAJZ2pv/ieWkYVZRhIXxXA9s5cnqDVYa0YhcB4yKURB2KotZdIpBLYZ9F5MJiW6gQWJes5kQQe39qiDYuOgKai0GQJxTzw1Q==</Modulus><Exponent>AQAB</Exponent></RSAKeyValue>"
 

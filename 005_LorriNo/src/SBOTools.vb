@@ -126,7 +126,7 @@ Public Class SBOTools
     Private Shared LogCounter As Integer = 0
 
     ''' <summary>Fichier du journal</summary>
-    Public Shared ReadOnly Property LogFile() As String
+    Private Shared ReadOnly Property LogFile() As String
         Get
             Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), AppName, AppName & ".log")
         End Get
@@ -706,11 +706,9 @@ Public Class SBOTools
         Return CStr(GetSelect("SELECT TOP 1 OINS.instLction FROM CTR1 INNER JOIN OINS ON OINS.insID=CTR1.InsID WHERE CTR1.ContractID=" & CInt(pContractID).ToString & " AND COALESCE(OINS.instLction,'')<>''"))
     End Function
 
-    ''' <summary>Souche par défaut d'un type de document</summary>
+    ''' <summary>Souche par défaut d'un type de document : la première de ce type</summary>
     Public Shared Function GetDefaultSerie(ByVal pObjType As SAPbobsCOM.BoObjectTypes) As Integer
-        Dim lSerie As Object = GetSelect("SELECT DfltSeries FROM ONNM WHERE ObjectCode='" & CInt(pObjType).ToString & "'")
-        If CStr(lSerie) = "" Then lSerie = GetSelect("SELECT MIN(Series) FROM NNM1 WHERE ObjectCode='" & CInt(pObjType).ToString & "'")
-        Return CInt(ObsaTix.Objets.xVal(lSerie))
+        Return CInt(ObsaTix.Objets.xVal(GetSelect("SELECT MIN(Series) FROM NNM1 WHERE ObjectCode='" & CInt(pObjType).ToString & "'")))
     End Function
 
     ''' <summary>Intitulé d'une souche</summary>

@@ -377,7 +377,7 @@ Public Class ADOTools
                 Dim RsTst As New Recordset
                 RsTst.Open("SELECT * FROM " & cTable & " WHERE 1=2", pADOcn)
                 RsTst.Close()
-                If System.Runtime.InteropServices.Marshal.IsComObject(RsTst) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RsTst)
+                Runtime.InteropServices.Marshal.ReleaseComObject(RsTst)
                 RsTst = Nothing
 
                 Return True
@@ -865,7 +865,7 @@ Public Class ADOTools
             GetSelect = RsSelect.Fields(0).Value
         End If
 
-        If System.Runtime.InteropServices.Marshal.IsComObject(RsSelect) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RsSelect)
+        Runtime.InteropServices.Marshal.ReleaseComObject(RsSelect)
         RsSelect = Nothing
 
     End Function

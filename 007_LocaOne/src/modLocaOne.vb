@@ -40,7 +40,7 @@ Partial Module modLocaOne
     Public fSplash As frmMessageBulle
 
     'Connexion ADO dabs la base du client
-    Public ADOcnSBO As New System.Data.OleDb.OleDbConnection
+    Public ADOcnSBO As System.Data.OleDb.OleDbConnection
     Public ADOda As New System.Data.OleDb.OleDbDataAdapter
 
     Public colSBOForms As New Collection 'Conservé pour gestion modale

@@ -45,7 +45,7 @@ namespace ADODB
                 {
                     using (DbCommand cmd = db.CreateCommand())
                     {
-                        cmd.CommandText = CompanyDb.Translate(sql);
+                        cmd.CommandText = CompanyDb.Translate(db, sql);
                         using (DbDataReader r = cmd.ExecuteReader())
                         {
                             if (r.FieldCount == 0) return;

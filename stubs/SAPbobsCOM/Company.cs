@@ -17,7 +17,6 @@ namespace SAPbobsCOM
 
         public string UserName { get { return CompanyDb.UserName; } }
         public string CompanyDB { get { return CompanyDb.CompanyName; } }
-        public bool Connected { get { return true; } }
         /// <summary>The database server: here the folder of the company databases.</summary>
         public string Server { get { return CompanyDb.DataDir; } }
         public BoXmlExportTypes XmlExportType { get; set; }

@@ -18,6 +18,13 @@ namespace SAPbobsCOM
         private static readonly HashSet<string> ready = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         private static Company session;
 
+        // the add-on names the DI API's types by the host's interop assembly (Type.GetType("SAPbobsCOM.Documents,Interop.SAPbobsCOM"))
+        static CompanyDb()
+        {
+            AppDomain.CurrentDomain.AssemblyResolve += (s, e) =>
+                new System.Reflection.AssemblyName(e.Name).Name == "Interop.SAPbobsCOM" ? typeof(CompanyDb).Assembly : null;
+        }
+
         private static string Env(string name, string dflt)
         {
             var v = Environment.GetEnvironmentVariable(name);
@@ -50,7 +57,14 @@ namespace SAPbobsCOM
         public static string Translate(string tsql) { return TSql.Translate(TSqlCatalog.Rewrite(tsql)); }
 
         /// <summary>Translate, for that connection (ALTER TABLE .. ALTER COLUMN reads the table's definition there).</summary>
-        public static string Translate(DbConnection cn, string tsql) { return TSql.Translate(TSqlCatalog.Rewrite(cn, tsql)); }
+        public static string Translate(DbConnection cn, string tsql)
+        {
+            return TSql.Translate(TSqlCatalog.Rewrite(cn, tsql), table =>
+            {
+                try { var set = new HashSet<string>(StringComparer.OrdinalIgnoreCase); foreach (var c in Row.Schema(cn, table)) set.Add(c.Key); return set; }
+                catch (System.Runtime.InteropServices.COMException) { return null; }
+            });
+        }
 
         /// <summary>The one shared open connection to that file.</summary>
         public static DbConnection Connect(string path)
@@ -198,6 +212,7 @@ namespace SAPbobsCOM
                     for (int i = 0; i < r.FieldCount; i++) vals[i] = Value(r, i, kinds[i]);
                     dt.Rows.Add(vals);
                 }
+                while (r.NextResult()) { } // the statements after the first result set run too
             }
             return dt;
         }

@@ -125,18 +125,48 @@ namespace SAPbobsCOM
             return r;
         }
 
-        public void ToXml(StringBuilder sb, string element)
+        /// <summary>The row as the DI API's XML: one element per property (map: property, column; null: the columns),
+        /// then the user fields; dates as yyyyMMdd.</summary>
+        public void ToXml(StringBuilder sb, string[,] map, IEnumerable<KeyValuePair<string, string>> always)
         {
             sb.Append("<row>");
-            foreach (var c in Columns)
-                if (!(values[c] is DBNull)) sb.Append("<").Append(c).Append(">").Append(System.Security.SecurityElement.Escape(Convert.ToString(values[c], TSql.Inv))).Append("</").Append(c).Append(">");
+            var done = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            if (always != null)
+                foreach (var a in always) { Element(sb, a.Key, a.Value); done.Add(a.Key); }
+            int n = map == null ? Columns.Count : map.GetLength(0);
+            for (int i = 0; i < n; i++)
+            {
+                string prop = map == null ? Columns[i] : map[i, 0], col = map == null ? Columns[i] : map[i, 1];
+                if (done.Contains(prop) || !kinds.ContainsKey(col) || values[col] is DBNull) continue;
+                Element(sb, prop, XmlValue(col));
+            }
+            if (map != null)
+                foreach (var c in Columns)
+                    if (c.StartsWith("U_", StringComparison.OrdinalIgnoreCase) && !(values[c] is DBNull)) Element(sb, c, XmlValue(c));
             sb.Append("</row>");
         }
 
-        public void FromXml(System.Xml.XmlNode row)
+        private string XmlValue(string col)
+        {
+            var v = Get(col);
+            return v is DateTime ? ((DateTime)v).ToString("yyyyMMdd", TSql.Inv) : Convert.ToString(v, TSql.Inv);
+        }
+
+        private static void Element(StringBuilder sb, string name, string value)
+        {
+            sb.Append("<").Append(name).Append(">").Append(System.Security.SecurityElement.Escape(value)).Append("</").Append(name).Append(">");
+        }
+
+        /// <summary>Reads a row of the DI API's XML: the properties of the map (and the user fields), or the columns.</summary>
+        public void FromXml(System.Xml.XmlNode row, string[,] map)
         {
             foreach (System.Xml.XmlNode n in row.ChildNodes)
-                if (kinds.ContainsKey(n.Name)) values[n.Name] = DiValue.In(n.InnerText, Kind(n.Name));
+            {
+                string col = null;
+                if (map == null || n.Name.StartsWith("U_", StringComparison.OrdinalIgnoreCase)) col = n.Name;
+                else for (int i = 0; i < map.GetLength(0); i++) if (string.Equals(map[i, 0], n.Name, StringComparison.OrdinalIgnoreCase)) col = map[i, 1];
+                if (col != null && kinds.ContainsKey(col)) values[col] = DiValue.In(n.InnerText, Kind(col));
+            }
         }
     }
 
@@ -231,34 +261,56 @@ namespace SAPbobsCOM
         public int Add() { return Save(true); }
         public int Update() { return Save(false); }
 
-        /// <summary>The object as XML (header row, then the rows of its lines).</summary>
+        // the DI API's XML: the element of the object, its properties (property, column), those written always, its lines
+        internal virtual string XmlName { get { return Table; } }
+        internal virtual string[,] XmlMap { get { return null; } }
+        internal virtual IEnumerable<KeyValuePair<string, string>> XmlAlways() { return null; }
+        internal virtual DiLines XmlLines { get { return null; } }
+        internal virtual string XmlLinesName { get { return null; } }
+        internal virtual string[,] XmlLinesMap { get { return null; } }
+
+        /// <summary>The object as the DI API's XML: BOM/BO with AdmInfo/Object, the object's row, then its lines' rows.</summary>
         public string GetAsXML()
         {
-            var sb = new StringBuilder("<?xml version=\"1.0\"?><BOM><BO><AdmInfo><Object>" + Table + "</Object></AdmInfo><" + Table + ">");
-            Head.ToXml(sb, Table);
-            sb.Append("</" + Table + ">");
-            foreach (var l in AllLines()) { sb.Append("<" + l.Key + ">"); foreach (var r in l.Value) r.ToXml(sb, l.Key); sb.Append("</" + l.Key + ">"); }
+            var sb = new StringBuilder("<?xml version=\"1.0\"?><BOM><BO><AdmInfo><Object>" + (ObjectCode ?? Table) + "</Object></AdmInfo>");
+            sb.Append("<" + XmlName + ">");
+            Head.ToXml(sb, XmlMap, XmlAlways());
+            sb.Append("</" + XmlName + ">");
+            if (XmlLines != null)
+            {
+                sb.Append("<" + XmlLinesName + ">");
+                foreach (var r in XmlLines.Rows) if (!XmlLines.IsEmpty(r)) r.ToXml(sb, XmlLinesMap, null);
+                sb.Append("</" + XmlLinesName + ">");
+            }
             sb.Append("</BO></BOM>");
             return sb.ToString();
         }
 
         public void SaveToFile(string fileName) { System.IO.File.WriteAllText(fileName, GetAsXML()); }
 
-        internal virtual IEnumerable<KeyValuePair<string, List<Row>>> AllLines() { yield break; }
-
-        /// <summary>Reads an XML written by GetAsXML/SaveToFile into this object (as a new object: keys left out).</summary>
+        /// <summary>Reads the DI API's XML (text, or a file) into this object, as a new object: its key is left out.</summary>
         internal void ReadXml(string xmlOrFile)
         {
             var doc = new System.Xml.XmlDocument();
-            if (xmlOrFile.TrimStart().StartsWith("<")) doc.LoadXml(xmlOrFile); else doc.Load(xmlOrFile);
-            var head = doc.SelectSingleNode("//BO/*[2]/row");
+            if (xmlOrFile.TrimStart().StartsWith("<")) doc.LoadXml(xmlOrFile); else doc.LoadXml(System.IO.File.ReadAllText(xmlOrFile));
+            var head = doc.SelectSingleNode("/BOM/BO/" + XmlName + "/row") ?? doc.SelectSingleNode("/BOM/BO/*[2]/row");
             Head = new Row(Co, Table);
             Loaded = false;
-            if (head != null) { Head.FromXml(head); Head[Key] = DBNull.Value; }
-            ReadLines(doc);
+            if (head != null) { Head.FromXml(head, XmlMap); Head[Key] = DBNull.Value; }
+            if (XmlLines == null) return;
+            XmlLines.Rows.Clear();
+            var rows = doc.SelectNodes("/BOM/BO/" + XmlLinesName + "/row");
+            if (rows.Count == 0) rows = doc.SelectNodes("/BOM/BO/*[3]/row");
+            foreach (System.Xml.XmlNode n in rows)
+            {
+                var r = new Row(Co, XmlLines.Table);
+                r.FromXml(n, XmlLinesMap);
+                r[XmlLines.Parent] = DBNull.Value;
+                XmlLines.Rows.Add(r);
+            }
+            if (XmlLines.Rows.Count == 0) XmlLines.Rows.Add(new Row(Co, XmlLines.Table));
+            XmlLines.Cur = 0;
         }
-
-        internal virtual void ReadLines(System.Xml.XmlDocument doc) { }
     }
 
     /// <summary>The lines of a business object: rows of a line table, one of them current.</summary>

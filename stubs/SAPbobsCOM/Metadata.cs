@@ -15,8 +15,6 @@ namespace SAPbobsCOM
 
         public string Value { get { return Values[cur][0]; } set { Values[cur][0] = value; } }
         public string Description { get { return Values[cur][1]; } set { Values[cur][1] = value; } }
-        public int Count { get { return Values.Count; } }
-        public void SetCurrentLine(int index) { cur = index; }
         public void Add() { Values.Add(new[] { "", "" }); cur = Values.Count - 1; }
     }
 
@@ -41,7 +39,6 @@ namespace SAPbobsCOM
         public BoYesNoEnum Mandatory { get; set; }
         public string LinkedTable { get; set; }
         public ValidValuesMD ValidValues { get; private set; }
-        public int FieldID { get { return fieldID; } }
 
         private static object Db(object v) { return v ?? DBNull.Value; }
 
@@ -217,14 +214,6 @@ namespace SAPbobsCOM
         public string TableDescription { get; set; }
         public BoUTBTableType TableType { get; set; }
 
-        public bool GetByKey(string tableName)
-        {
-            var r = Row.Load(co, "OUTB", "TableName = @p0", tableName);
-            if (r.Count == 0) return false;
-            TableName = r[0].Str("TableName"); TableDescription = r[0].Str("Descr"); TableType = (BoUTBTableType)r[0].Int("ObjectType");
-            return true;
-        }
-
         /// <summary>Creates the table [@TableName] (Code, Name) and records it in OUTB.</summary>
         public int Add()
         {
@@ -282,32 +271,17 @@ namespace SAPbobsCOM
         string Name { get; set; }
         int Add();
         int Update();
-        int Remove();
     }
 
     /// <summary>A row of a user table [@NAME], by its Code.</summary>
     public class UserTable : DiObject, IUserTable
     {
-        internal UserTable(Company co, string name) : base(co, "@" + name, "Code") { TableName = name; }
+        internal UserTable(Company co, string name) : base(co, "@" + name, "Code") { }
 
-        public string TableName { get; private set; }
         public bool GetByKey(string code) { return Load(code); }
         public string Code { get { return Head.Str("Code"); } set { Head.Set("Code", value); } }
         public string Name { get { return Head.Str("Name"); } set { Head.Set("Name", value); } }
         internal override object NextKey() { return null; }
-
-        public int Remove()
-        {
-            if (!Loaded) return Co.Result(-5002, "No matching records found (ODBC -2028)");
-            using (var cmd = Co.Cn.CreateCommand())
-            {
-                cmd.CommandText = "DELETE FROM [" + Table + "] WHERE Code = @c";
-                CompanyDb.Param(cmd, "@c", Head["Code"]);
-                cmd.ExecuteNonQuery();
-            }
-            Loaded = false;
-            return Co.Result(0, "");
-        }
     }
 }
 
@@ -318,8 +292,6 @@ namespace SAPbobsCOM
         internal readonly List<string> Columns = new List<string> { "" };
         private int cur;
         public string ColumnAlias { get { return Columns[cur]; } set { Columns[cur] = value; } }
-        public int Count { get { return Columns.Count; } }
-        public void SetCurrentLine(int index) { cur = index; }
         public void Add() { Columns.Add(""); cur = Columns.Count - 1; }
     }
 

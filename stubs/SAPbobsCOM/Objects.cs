@@ -48,7 +48,7 @@ namespace SAPbobsCOM
         public BoContractTypes ContractType { get { return Codes.ContractType(Head.Str("CntrcType")); } set { Head.Set("CntrcType", Codes.Of(value)); } }
         public BoServiceTypes ServiceType { get { return Codes.ServiceType(Head.Str("SrvcType")); } set { Head.Set("SrvcType", Codes.Of(value)); } }
         public string Description { get { return Head.Str("Descriptio"); } set { Head.Set("Descriptio", value); } }
-        public string Remarks { get { return Head.Str("Remarks1"); } set { Head.Set("Remarks1", value); } }
+        public string Remarks { get { return Head.Str("Remarks2"); } set { Head.Set("Remarks2", value); } }
         public int Owner { get { return Head.Int("Owner"); } set { Head.Set("Owner", value); } }
         public string ContractTemplate { get { return Head.Str("CntrcTmplt"); } set { Head.Set("CntrcTmplt", value); } }
         public int AttachmentEntry { get { return Head.Int("AtcEntry"); } set { Head.Set("AtcEntry", value); } }
@@ -76,12 +76,24 @@ namespace SAPbobsCOM
 
         internal override void LoadLines() { lines.Load(Head["ContractID"]); }
         internal override void SaveLines() { lines.Save(); }
-        internal override IEnumerable<KeyValuePair<string, List<Row>>> AllLines() { yield return new KeyValuePair<string, List<Row>>("CTR1", lines.Rows); }
+        internal override string XmlName { get { return "ServiceContracts"; } }
+        internal override string[,] XmlMap { get { return map; } }
+        internal override DiLines XmlLines { get { return lines; } }
+        internal override string XmlLinesName { get { return "ServiceContract_Lines"; } }
+        internal override string[,] XmlLinesMap { get { return ServiceContract_Lines.Map; } }
+        private static readonly string[,] map = {
+            { "ContractID", "ContractID" }, { "CustomerCode", "CstmrCode" }, { "CustomerName", "CstmrName" }, { "ContactCode", "CntctCode" },
+            { "StartDate", "StartDate" }, { "EndDate", "EndDate" }, { "TerminationDate", "TermDate" }, { "Status", "Status" }, { "ContractType", "CntrcType" },
+            { "ServiceType", "SrvcType" }, { "Description", "Descriptio" }, { "Remarks", "Remarks2" }, { "Owner", "Owner" }, { "ContractTemplate", "CntrcTmplt" },
+            { "AttachmentEntry", "AtcEntry" } };
     }
 
     public class ServiceContract_Lines : DiLines
     {
         internal ServiceContract_Lines(ServiceContracts owner) : base(owner, "CTR1", "ContractID", "Line") { }
+        internal static readonly string[,] Map = {
+            { "ItemCode", "ItemCode" }, { "ItemName", "ItemName" }, { "ItemGroup", "ItemGroup" }, { "InternalSerialNum", "InternalSN" }, { "ManufacturerSerialNum", "ManufSN" },
+            { "StartDate", "StartDate" }, { "EndDate", "EndDate" }, { "TerminationDate", "TermDate" }, { "EquipmentCardNum", "InsID" } };
         internal override bool IsEmpty(Row r) { return r.Empty("ItemCode") && r.Empty("InternalSN") && r.Empty("ItemGroup") && r.Empty("InsID"); }
 
         public object ItemCode { get { return R.Str("ItemCode"); } set { R.Set("ItemCode", value); } }
@@ -92,7 +104,6 @@ namespace SAPbobsCOM
         public DateTime StartDate { get { return R.Date("StartDate"); } set { R.Set("StartDate", value); } }
         public DateTime EndDate { get { return R.Date("EndDate"); } set { R.Set("EndDate", value); } }
         public DateTime TerminationDate { get { return R.Date("TermDate"); } set { R.Set("TermDate", value); } }
-        public int EquipmentCardNum { get { return R.Int("InsID"); } }
 
         internal new void Save()
         {
@@ -113,7 +124,6 @@ namespace SAPbobsCOM
         internal override string ObjectCode { get { return "176"; } }
 
         public bool GetByKey(int equipmentCardNum) { return Load(equipmentCardNum); }
-        public int EquipmentCardNum { get { return Head.Int("insID"); } }
         public string CustomerCode { get { return Head.Str("customer"); } set { Head.Set("customer", value); } }
         public string CustomerName { get { return Head.Str("custmrName"); } set { Head.Set("custmrName", value); } }
         public string ItemCode { get { return Head.Str("itemCode"); } set { Head.Set("itemCode", value); } }
@@ -129,8 +139,8 @@ namespace SAPbobsCOM
         public string CountryCode { get { return Head.Str("country"); } set { Head.Set("country", value); } }
         public string StateCode { get { return Head.Str("state"); } set { Head.Set("state", value); } }
         public int AttachmentEntry { get { return Head.Int("AtcEntry"); } set { Head.Set("AtcEntry", value); } }
-        public int ReplaceSN { get { return Head.Int("ReplaceSN"); } set { Head.Set("ReplaceSN", value); } }
-        public int ReplacedBySN { get { return Head.Int("ReplacedBy"); } set { Head.Set("ReplacedBy", value); } }
+        public int ReplaceSN { get { return Head.Int("replcIns"); } set { Head.Set("replcIns", value); } }
+        public int ReplacedBySN { get { return Head.Int("repByIns"); } set { Head.Set("repByIns", value); } }
         public BoSerialNumberStatus StatusOfSerialNumber { get { return Codes.Serial(Head.Str("status")); } set { Head.Set("status", Codes.Of(value)); } }
 
         internal override string Check()
@@ -163,7 +173,63 @@ namespace SAPbobsCOM
         public void ReadXml(string fileName, int index) { owner.ReadXml(fileName); }
     }
 
-    public class Documents : DiObject
+    /// <summary>The properties of a document (the host's XML names them; read-only ones can't be imported).</summary>
+    public interface IDocuments
+    {
+        int DocEntry { get; }
+        int DocNum { get; set; }
+        int Series { get; set; }
+        DateTime DocDate { get; set; }
+        DateTime DocDueDate { get; set; }
+        DateTime TaxDate { get; set; }
+        string CardCode { get; set; }
+        string CardName { get; set; }
+        int ContactPersonCode { get; set; }
+        string NumAtCard { get; set; }
+        string Address { get; set; }
+        string Address2 { get; set; }
+        string ShipToCode { get; set; }
+        string PayToCode { get; set; }
+        int SalesPersonCode { get; set; }
+        string JournalMemo { get; set; }
+        string Comments { get; set; }
+        string PaymentMethod { get; set; }
+        int PaymentGroupCode { get; set; }
+        int TransportationCode { get; set; }
+        string Project { get; set; }
+        string Indicator { get; set; }
+        string FederalTaxID { get; set; }
+        string BPChannelCode { get; set; }
+        int BPChannelContact { get; set; }
+        double DocTotal { get; }
+        double VatSum { get; }
+        string DocumentStatus { get; }
+        string Cancelled { get; }
+        string DocCurrency { get; set; }
+        BoObjectTypes DocObjectCode { get; set; }
+        Document_Lines Lines { get; }
+        UserFields UserFields { get; }
+        IDataBrowser Browser { get; }
+    }
+
+    public interface IDocument_Lines
+    {
+        int LineNum { get; }
+        string ItemCode { get; set; }
+        string ItemDescription { get; set; }
+        double Quantity { get; set; }
+        double UnitPrice { get; set; }
+        double Price { get; set; }
+        double DiscountPercent { get; set; }
+        double LineTotal { get; set; }
+        string VatGroup { get; set; }
+        int SalesPersonCode { get; set; }
+        string WarehouseCode { get; set; }
+        string LineStatus { get; }
+        UserFields UserFields { get; }
+    }
+
+    public class Documents : DiObject, IDocuments
     {
         private static readonly Dictionary<BoObjectTypes, string> tables = new Dictionary<BoObjectTypes, string> {
             { BoObjectTypes.oQuotations, "QUT" }, { BoObjectTypes.oOrders, "RDR" }, { BoObjectTypes.oDeliveryNotes, "DLN" }, { BoObjectTypes.oInvoices, "INV" },
@@ -205,6 +271,11 @@ namespace SAPbobsCOM
         public string BPChannelCode { get { return Head.Str("BPChCode"); } set { Head.Set("BPChCode", value); } }
         public int BPChannelContact { get { return Head.Int("BPChCntc"); } set { Head.Set("BPChCntc", value); } }
         public double DocTotal { get { return Head.Dbl("DocTotal"); } }
+        public double VatSum { get { return Head.Dbl("VatSum"); } }
+        public string DocumentStatus { get { return Head.Str("DocStatus"); } }
+        public string Cancelled { get { return Head.Str("CANCELED"); } }
+        public string DocCurrency { get { return Head.Str("DocCur"); } set { Head.Set("DocCur", value); } }
+        public int ContactPersonCode { get { return Head.Int("CntctCode"); } set { Head.Set("CntctCode", value); } }
         public BoObjectTypes DocObjectCode { get { return (BoObjectTypes)Head.Int("ObjType"); } set { Head.Set("ObjType", (int)value); } }
 
         /// <summary>Closes an open document (DocStatus C).</summary>
@@ -271,30 +342,43 @@ namespace SAPbobsCOM
 
         internal override void LoadLines() { lines.Load(Head["DocEntry"]); }
         internal override void SaveLines() { lines.Save(); }
-        internal override IEnumerable<KeyValuePair<string, List<Row>>> AllLines() { yield return new KeyValuePair<string, List<Row>>(lines.Table, lines.Rows); }
+        internal override string XmlName { get { return "Documents"; } }
+        internal override string[,] XmlMap { get { return map; } }
+        internal override DiLines XmlLines { get { return lines; } }
+        internal override string XmlLinesName { get { return "Document_Lines"; } }
+        internal override string[,] XmlLinesMap { get { return Document_Lines.Map; } }
+        private static readonly string[,] map = {
+            { "DocEntry", "DocEntry" }, { "DocNum", "DocNum" }, { "Series", "Series" }, { "DocDate", "DocDate" }, { "DocDueDate", "DocDueDate" }, { "TaxDate", "TaxDate" },
+            { "CardCode", "CardCode" }, { "CardName", "CardName" }, { "ContactPersonCode", "CntctCode" }, { "NumAtCard", "NumAtCard" }, { "Address", "Address" },
+            { "Address2", "Address2" }, { "ShipToCode", "ShipToCode" }, { "PayToCode", "PayToCode" }, { "SalesPersonCode", "SlpCode" }, { "JournalMemo", "JrnlMemo" },
+            { "Comments", "Comments" }, { "PaymentMethod", "PeyMethod" }, { "PaymentGroupCode", "GroupNum" }, { "TransportationCode", "TrnspCode" },
+            { "Project", "Project" }, { "Indicator", "Indicator" }, { "FederalTaxID", "LicTradNum" }, { "BPChannelCode", "BPChCode" }, { "BPChannelContact", "BPChCntc" },
+            { "DocTotal", "DocTotal" }, { "VatSum", "VatSum" }, { "DocumentStatus", "DocStatus" }, { "Cancelled", "CANCELED" }, { "DocCurrency", "DocCur" } };
 
-        internal override void ReadLines(System.Xml.XmlDocument doc)
+        // written always, as the host writes them
+        internal override IEnumerable<KeyValuePair<string, string>> XmlAlways()
         {
-            lines.Rows.Clear();
-            foreach (System.Xml.XmlNode n in doc.SelectNodes("//BO/*[3]/row"))
-            {
-                var r = new Row(Co, lines.Table);
-                r.FromXml(n);
-                r["DocEntry"] = DBNull.Value;
-                lines.Rows.Add(r);
-            }
-            if (lines.Rows.Count == 0) lines.Rows.Add(new Row(Co, lines.Table));
-            lines.Cur = 0;
-            foreach (var c in new[] { "DocNum", "DocStatus" }) Head[c] = DBNull.Value;
+            return new[] {
+                new KeyValuePair<string, string>("DocumentSubType", "bod_None"),
+                new KeyValuePair<string, string>("DocObjectCode", ((BoObjectTypes)(Head.Empty("ObjType") ? (int)type : Head.Int("ObjType"))).ToString()),
+                new KeyValuePair<string, string>("WareHouseUpdateType", "dwh_No"),
+                new KeyValuePair<string, string>("NumberOfInstallments", "1"),
+                new KeyValuePair<string, string>("DocDueDate", Head.Empty("DocDueDate") ? "" : Head.Date("DocDueDate").ToString("yyyyMMdd", TSql.Inv)) };
         }
     }
 
-    public class Document_Lines : DiLines
+    public class Document_Lines : DiLines, IDocument_Lines
     {
         internal Document_Lines(Documents owner, string table) : base(owner, table, "DocEntry", "LineNum") { }
+        internal static readonly string[,] Map = {
+            { "LineNum", "LineNum" }, { "ItemCode", "ItemCode" }, { "ItemDescription", "Dscription" }, { "Quantity", "Quantity" }, { "UnitPrice", "PriceBefDi" },
+            { "Price", "Price" }, { "DiscountPercent", "DiscPrcnt" }, { "LineTotal", "LineTotal" }, { "VatGroup", "VatGroup" }, { "SalesPersonCode", "SlpCode" },
+            { "WarehouseCode", "WhsCode" }, { "LineStatus", "LineStatus" } };
         internal override bool IsEmpty(Row r) { return r.Empty("ItemCode"); }
 
         public int LineNum { get { return R.Int("LineNum"); } }
+        public string WarehouseCode { get { return R.Str("WhsCode"); } set { R.Set("WhsCode", value); } }
+        public string LineStatus { get { return R.Str("LineStatus"); } }
         public string ItemCode { get { return R.Str("ItemCode"); } set { R.Set("ItemCode", value); if (R.Empty("Dscription")) { var it = Row.Load(Owner.Co, "OITM", "ItemCode = @p0", R["ItemCode"]); if (it.Count > 0) R["Dscription"] = it[0]["ItemName"]; } } }
         public string ItemDescription { get { return R.Str("Dscription"); } set { R.Set("Dscription", value); } }
         public double Quantity { get { return R.Dbl("Quantity"); } set { R.Set("Quantity", value); } }
@@ -345,8 +429,6 @@ namespace SAPbobsCOM
     {
         internal ContractTemplates(Company co) : base(co, "OCTT", "TmpltName") { }
         public bool GetByKey(string name) { return Load(name); }
-        public string TemplateName { get { return Head.Str("TmpltName"); } set { Head.Set("TmpltName", value); } }
-        public string Description { get { return Head.Str("Descriptio"); } set { Head.Set("Descriptio", value); } }
         internal override object NextKey() { return null; }
     }
 
@@ -355,9 +437,6 @@ namespace SAPbobsCOM
         internal Contacts(Company co) : base(co, "OCLG", "ClgCode") { }
         internal override string ObjectCode { get { return "33"; } }
         public bool GetByKey(int contactCode) { return Load(contactCode); }
-        public int ContactCode { get { return Head.Int("ClgCode"); } }
-        public string CardCode { get { return Head.Str("CardCode"); } set { Head.Set("CardCode", value); } }
-        public string Details { get { return Head.Str("Details"); } set { Head.Set("Details", value); } }
     }
 
     public class Items : DiObject
@@ -366,7 +445,6 @@ namespace SAPbobsCOM
         public bool GetByKey(string itemCode) { return Load(itemCode); }
         public string ItemCode { get { return Head.Str("ItemCode"); } set { Head.Set("ItemCode", value); } }
         public string ItemName { get { return Head.Str("ItemName"); } set { Head.Set("ItemName", value); } }
-        public int ItemsGroupCode { get { return Head.Int("ItmsGrpCod"); } set { Head.Set("ItmsGrpCod", value); } }
         public BoYesNoEnum ManageSerialNumbers { get { return Codes.YN(Head.Str("ManSerNum")); } set { Head.Set("ManSerNum", Codes.YN(value)); } }
         internal override object NextKey() { return null; }
         internal override string Check() { return Head.Empty("ItemName") ? "Enter an item name (OITM.ItemName)" : null; }
@@ -377,7 +455,6 @@ namespace SAPbobsCOM
         internal ServiceCalls(Company co) : base(co, "OSCL", "callID") { }
         internal override string ObjectCode { get { return "191"; } }
         public bool GetByKey(int serviceCallID) { return Load(serviceCallID); }
-        public int ServiceCallID { get { return Head.Int("callID"); } }
         public string CustomerCode { get { return Head.Str("customer"); } set { Head.Set("customer", value); } }
         public int ContactCode { get { return Head.Int("contctCode"); } set { Head.Set("contctCode", value); } }
         public string ItemCode { get { return Head.Str("itemCode"); } set { Head.Set("itemCode", value); } }
@@ -385,7 +462,6 @@ namespace SAPbobsCOM
         public string ManufacturerSerialNum { get { return Head.Str("manufSN"); } set { Head.Set("manufSN", value); } }
         public int ContractID { get { return Head.Int("ContractID"); } set { Head.Set("ContractID", value); } }
         public int Status { get { return Head.Int("status"); } set { Head.Set("status", value); } }
-        public string Subject { get { return Head.Str("subject"); } set { Head.Set("subject", value); } }
     }
 
     public class Attachments2 : DiObject
@@ -395,7 +471,6 @@ namespace SAPbobsCOM
         internal override string ObjectCode { get { return "221"; } }
         public Attachments2_Lines Lines { get { return lines; } }
         public bool GetByKey(int absEntry) { return Load(absEntry); }
-        public int AbsoluteEntry { get { return Head.Int("AbsEntry"); } }
         internal override void LoadLines() { lines.Load(Head["AbsEntry"]); }
         internal override string Check()
         {

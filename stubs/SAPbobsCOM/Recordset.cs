@@ -27,6 +27,17 @@ namespace SAPbobsCOM
             }
         }
 
+        // a number; text is read in the user's culture (as the host reads it), else invariant
+        private static double Num(object v)
+        {
+            var s = v as string;
+            if (s == null) return Convert.ToDouble(v, TSql.Inv);
+            double d;
+            const System.Globalization.NumberStyles f = System.Globalization.NumberStyles.Float;
+            if (double.TryParse(s, f, System.Globalization.CultureInfo.CurrentCulture, out d) || double.TryParse(s, f, TSql.Inv, out d)) return d;
+            throw new COMException("Invalid numeric value: " + s, -10);
+        }
+
         /// <summary>A value written through the DI API, as stored in a column of that kind.</summary>
         internal static object In(object v, char kind)
         {
@@ -41,10 +52,10 @@ namespace SAPbobsCOM
                     return d == NullDate || d == DateTime.MinValue ? (object)DBNull.Value : TSql.DateText(d);
                 case 'I':
                     if (v is string && ((string)v).Trim() == "") return DBNull.Value;
-                    return Convert.ToInt64(Convert.ToDouble(v, TSql.Inv));
+                    return Convert.ToInt64(Num(v));
                 case 'R':
                     if (v is string && ((string)v).Trim() == "") return DBNull.Value;
-                    return Convert.ToDouble(v, TSql.Inv);
+                    return Num(v);
                 default:
                     if (v is DateTime) return TSql.DateText((DateTime)v);
                     if (v is double) return ((double)v).ToString(TSql.Inv);
@@ -65,7 +76,6 @@ namespace SAPbobsCOM
         }
 
         public string Name { get; private set; }
-        public string Description { get { return Name; } }
 
         public object Value
         {
@@ -80,11 +90,6 @@ namespace SAPbobsCOM
         public void SetNullValue() { if (setter != null) setter(DBNull.Value); }
 
         public object DefaultValue { get { return DiValue.Out(null, kind); } }
-
-        public BoFieldTypes Type
-        {
-            get { return kind == 'D' ? BoFieldTypes.db_Date : kind == 'I' ? BoFieldTypes.db_Numeric : kind == 'R' ? BoFieldTypes.db_Float : BoFieldTypes.db_Alpha; }
-        }
     }
 
     public class Fields
@@ -156,11 +161,7 @@ namespace SAPbobsCOM
 
         public int RecordCount { get { return table.Rows.Count; } }
         public bool EoF { get { return pos >= table.Rows.Count; } }
-        public bool BoF { get { return pos <= 0; } }
         public void MoveNext() { if (pos < table.Rows.Count) pos++; }
-        public void MoveFirst() { pos = 0; }
-        public void MoveLast() { pos = Math.Max(0, table.Rows.Count - 1); }
-        public void MovePrevious() { if (pos > 0) pos--; }
 
         public Fields Fields
         {

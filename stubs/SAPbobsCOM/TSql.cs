@@ -97,7 +97,11 @@ namespace SAPbobsCOM
         private static readonly HashSet<string> DateTypes = new HashSet<string>(StringComparer.OrdinalIgnoreCase) { "DATETIME", "DATE", "SMALLDATETIME", "DATETIME2" };
 
         /// <summary>T-SQL (SQL Server) statement or batch -> SQLite SQL.</summary>
-        public static string Translate(string tsql)
+        public static string Translate(string tsql) { return Translate(tsql, null); }
+
+        /// <summary>Translate; with the tables' columns known, a bare column of a JOIN's ON condition is also resolved as
+        /// SQL Server does (among the tables joined so far only).</summary>
+        public static string Translate(string tsql, Func<string, ICollection<string>> columns)
         {
             if (tsql == null) return null;
             var t = Tokenize(tsql);
@@ -106,7 +110,7 @@ namespace SAPbobsCOM
             {
                 var k = t[i];
                 // dbo. prefix, table hints
-                if (k.Is("dbo") && Next(t, i, ".")) { t[i + 2].Pre = k.Pre; t.RemoveRange(i, 2); i--; continue; }
+                if ((k.Is("dbo") || (k.Kind == 'Q' && (k.Text.Equals("[dbo]", StringComparison.OrdinalIgnoreCase) || k.Text.Equals("\"dbo\"", StringComparison.OrdinalIgnoreCase)))) && Next(t, i, ".")) { t[i + 2].Pre = k.Pre; t.RemoveRange(i, 2); i--; continue; }
                 if (k.Kind == 'W' && Hints.Contains(k.Text) && !Next(t, i, "(")) { t.RemoveAt(i); i--; continue; }
                 if (k.Is("WITH") && Next(t, i, "(") && i + 2 < t.Count && t[i + 2].Kind == 'W' && Hints.Contains(t[i + 2].Text)) { t.RemoveRange(i, Match(t, i + 1) - i + 1); i--; continue; }
                 if (k.Is("ISNULL") && Next(t, i, "(")) { k.Text = "IFNULL"; continue; }
@@ -126,6 +130,15 @@ namespace SAPbobsCOM
                     int m = Match(t, i + 1), d = 0, asAt = -1;
                     for (int j = i + 1; j < m; j++) { if (t[j].Is("(")) d++; else if (t[j].Is(")")) d--; else if (d == 1 && t[j].Is("AS")) asAt = j; }
                     if (asAt > 0 && asAt + 1 < m && DateTypes.Contains(t[asAt + 1].Text)) { k.Text = "TODATE"; t.RemoveRange(asAt, m - asAt); }
+                    else if (asAt > 0 && asAt + 2 < m && (t[asAt + 1].Is("NUMERIC") || t[asAt + 1].Is("DECIMAL")) && t[asAt + 2].Is("("))
+                    {   // CAST(x AS NUMERIC(p,s)) rounds to s decimals: CONVERT('numeric(p,s)', x)
+                        string type = "";
+                        for (int j = asAt + 1; j < m; j++) type += t[j].Text;
+                        t.RemoveRange(asAt, m - asAt);
+                        k.Text = "CONVERT";
+                        t.Insert(i + 2, T(",", 'P'));
+                        t.Insert(i + 2, Str(type));
+                    }
                     continue;
                 }
                 if (k.Kind == 'S')
@@ -136,12 +149,84 @@ namespace SAPbobsCOM
                 }
                 if (k.Is("DECLARE")) vars.Add("");
             }
+            Statements(t);
+            if (columns != null) OnScope(t, columns);
             Concat(t, 0, t.Count);
             Top(t);
             if (vars.Count > 0 || HasTran(t)) t = Batch(t);
             var sb = new StringBuilder();
             foreach (var k in t) sb.Append(k.Pre).Append(k.Text);
             return sb.ToString().Trim();
+        }
+
+        // T-SQL needs no ';' between statements, nor INTO after INSERT
+        private static void Statements(List<Tok> t)
+        {
+            int d = 0;
+            for (int i = 0; i < t.Count; i++)
+            {
+                if (t[i].Is("(")) d++; else if (t[i].Is(")")) d--;
+                if (d != 0 || !(t[i].Is("INSERT") || t[i].Is("UPDATE") || t[i].Is("DELETE"))) continue;
+                if (i > 0 && !t[i - 1].Is(";") && !t[i - 1].Is("ON") && !t[i - 1].Is("FOR") && !t[i - 1].Is("AFTER") && !t[i - 1].Is("OF") && !t[i - 1].Is("INSTEAD") && !t[i - 1].Is("BEFORE") && !t[i - 1].Is(","))
+                    t.Insert(i++, T(";", 'P'));
+                if (t[i].Is("INSERT") && i + 1 < t.Count && !t[i + 1].Is("INTO") && !t[i + 1].Is("OR")) t.Insert(i + 1, T("INTO", 'W'));
+            }
+        }
+
+        private static string Bare(string s) { return s.Trim('[', ']', '"'); }
+
+        // FROM a [x] JOIN b [y] ON cond ...: in cond, a bare column that a later table of the FROM also has is qualified
+        // with the one table joined so far that has it (SQLite would look at all the tables and call it ambiguous).
+        private static void OnScope(List<Tok> t, Func<string, ICollection<string>> columns)
+        {
+            for (int i = 0; i < t.Count; i++)
+            {
+                if (!t[i].Is("FROM")) continue;
+                int d = 0, end = t.Count;
+                var tables = new List<KeyValuePair<string, string>>(); // table, name to qualify with
+                var ons = new List<KeyValuePair<int, int>>(); // [start, end) of each ON condition, with the tables before it
+                var onTables = new List<int>();
+                int onStart = -1;
+                for (int j = i + 1; j < t.Count; j++)
+                {
+                    var k = t[j];
+                    if (k.Is("(")) { d++; continue; }
+                    if (k.Is(")")) { if (d == 0) { end = j; break; } d--; continue; }
+                    if (d > 0) continue;
+                    if (k.Is("WHERE") || k.Is("GROUP") || k.Is("ORDER") || k.Is("HAVING") || k.Is("UNION") || k.Is(";") || k.Is("LIMIT") || k.Is("EXCEPT") || k.Is("INTERSECT")) { end = j; break; }
+                    bool tableStart = (j == i + 1 || k.Is("JOIN") || k.Is(",")) && j + 1 < t.Count;
+                    if (tableStart)
+                    {
+                        if (onStart >= 0) { ons.Add(new KeyValuePair<int, int>(onStart, j)); onStart = -1; }
+                        int n = k.Is("JOIN") || k.Is(",") ? j + 1 : j;
+                        if (n >= t.Count || (t[n].Kind != 'W' && t[n].Kind != 'Q') || Next(t, n, "(") || Next(t, n, ".")) continue;
+                        string name = Bare(t[n].Text), alias = name;
+                        int a = n + 1;
+                        if (a < t.Count && t[a].Is("AS")) a++;
+                        if (a < t.Count && (t[a].Kind == 'W' || t[a].Kind == 'Q') && !Boundaries.Contains(t[a].Text) && !t[a].Is("ON")) alias = Bare(t[a].Text);
+                        tables.Add(new KeyValuePair<string, string>(name, alias));
+                    }
+                    else if (k.Is("ON")) { onStart = j + 1; onTables.Add(tables.Count); }
+                }
+                if (onStart >= 0) ons.Add(new KeyValuePair<int, int>(onStart, end));
+                if (ons.Count == 0) continue;
+                var cols = new List<ICollection<string>>();
+                foreach (var tb in tables) cols.Add(columns(tb.Key) ?? new string[0]);
+                for (int o = 0; o < ons.Count && o < onTables.Count; o++)
+                {
+                    int inScope = onTables[o];
+                    for (int j = ons[o].Key; j < ons[o].Value; j++)
+                    {
+                        var k = t[j];
+                        if ((k.Kind != 'W' && k.Kind != 'Q') || (j > 0 && t[j - 1].Is(".")) || Next(t, j, ".") || Next(t, j, "(") || (k.Kind == 'W' && Boundaries.Contains(k.Text))) continue;
+                        string c = Bare(k.Text);
+                        int owner = -1, owners = 0; bool later = false;
+                        for (int x = 0; x < tables.Count; x++)
+                            if (cols[x].Contains(c)) { if (x < inScope) { owner = x; owners++; } else later = true; }
+                        if (later && owners == 1) k.Text = "[" + tables[owner].Value + "]." + k.Text;
+                    }
+                }
+            }
         }
 
         private static bool HasTran(List<Tok> t)
