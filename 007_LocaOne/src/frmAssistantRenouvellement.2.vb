@@ -203,10 +203,8 @@ Partial Module frmAssistantRenouvellement
                     lform.Items.Item("tDemande").ToPane = 1
                     lform.Items.Item("cDemande").ToPane = 1
 
-                    'Suite Défaut 1936 (Mode création différent en location courte durée)
-                    lform.Items.Item("cDemande")
 
-                    CType(lform.Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Select("E", SAPbouiCOM.BoSearchKey.psk_Index)
+                    CType(lform.Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Select("E", SAPbouiCOM.BoSearchKey.psk_ByValue)
 
                     'Mode Normal
                     lform.Items.Item("tFiltre").Click()

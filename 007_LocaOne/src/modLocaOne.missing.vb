@@ -6,12 +6,14 @@ Partial Module modLocaOne
     ''' SBOTools for its unlinking routines.
     ''' </summary>
     Public Function AssistantParamsOK() As Boolean
-        SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey("1")
-        If SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
+        Dim oParams As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params")
+
+        oParams.GetByKey("1")
+        If oParams.UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
             SBOapp.MessageBox("Le paramètre obligatoire ""Groupe utilisé pour delink"" n'est pas renseigné. Exécution de l'assistant impossible.", 1, "Ok", "", "")
             Return False
         End If
-        SBOTools.oItemGroupsDeLink = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_GrpDelnk").Value
+        SBOTools.oItemGroupsDeLink = oParams.UserFields.Fields.Item("U_GrpDelnk").Value
         Return True
     End Function
 
