@@ -58,7 +58,7 @@ Imports LorriNo
                     Mat.Update()
                 End If
                 ' Released on every pass, whether the card was found or not.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Mat)
+                Runtime.InteropServices.Marshal.ReleaseComObject(Mat)
             Next
 
 

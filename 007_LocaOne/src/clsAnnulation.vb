@@ -842,7 +842,7 @@ Imports ObsaTix.Objets
             oRs.MoveNext()
         End While
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+        Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
     End Sub
 
     Public MustOverride Sub DoAnnulation()

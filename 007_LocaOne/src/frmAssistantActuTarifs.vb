@@ -455,7 +455,7 @@ Module frmAssistantActuTarifs
 
             ' A new quote object is created for each contract and released here, so that COM
             ' objects do not pile up during the loop.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocOfr)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oDocOfr)
             oDocOfr = Nothing
             rsetContrats.MoveNext()
         Loop
@@ -479,9 +479,9 @@ Module frmAssistantActuTarifs
 
         ' The form closes whatever the outcome, and then the remaining COM objects are released.
         SBOforms.Item(pFormUID).Close()
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rsetContrats)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rsetTMP)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Progress)
+        Runtime.InteropServices.Marshal.ReleaseComObject(rsetContrats)
+        Runtime.InteropServices.Marshal.ReleaseComObject(rsetTMP)
+        Runtime.InteropServices.Marshal.ReleaseComObject(Progress)
 
         rsetContrats = Nothing
         rsetTMP = Nothing

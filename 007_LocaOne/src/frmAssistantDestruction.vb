@@ -203,7 +203,7 @@ Module frmAssistantDestruction
             CheckFrozenServiceContract = True
         End If
         ' Releases the recordset COM object so it does not wait for garbage collection.
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+        Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
     End Function
 
     Public Sub frmAssistantDestruction_Validation(ByVal pFormUID As String)

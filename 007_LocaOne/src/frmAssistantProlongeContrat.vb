@@ -407,7 +407,7 @@ Module frmAssistantProlongeContrat
                             End If
                             ' The DI object is released on each pass, because a new one is created
                             ' for every selected card.
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(FE)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(FE)
                             FE = Nothing
                         End If
                     Next

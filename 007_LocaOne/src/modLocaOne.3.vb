@@ -39,7 +39,7 @@ Partial Module modLocaOne
             If UDT.Add <> 0 Then
                 Fatal("Impossible de créer la table IXVINOR_ContratService : " & SBOcomp.GetLastErrorDescription)
             End If
-            Marshal.ReleaseComObject(UDT)
+            Runtime.InteropServices.Marshal.ReleaseComObject(UDT)
             ' The result is set to True only after an Add, so it reports creation, not existence.
             CheckInstall_IXVINOR_ContratService = True
         End If
@@ -59,7 +59,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'NumDevis' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -78,7 +78,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'FrequQte' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -113,7 +113,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'FrequUnite' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -141,7 +141,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'TypeDoc' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -158,7 +158,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'JourGen' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -176,7 +176,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'Souche' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -195,7 +195,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'AlerteTxt' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -212,7 +212,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'AlerteDate' pour la table 'IXVINOR_ContratService' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_ContratService = True
         End If
 
@@ -236,7 +236,7 @@ Partial Module modLocaOne
             If UDT.Add <> 0 Then
                 Fatal("Impossible de créer la table IXVINOR_AgencesInt : " & SBOcomp.GetLastErrorDescription)
             End If
-            Marshal.ReleaseComObject(UDT)
+            Runtime.InteropServices.Marshal.ReleaseComObject(UDT)
             CheckInstall_IXVINOR_AgencesInt = True
         End If
     End Function
@@ -264,7 +264,7 @@ Partial Module modLocaOne
             If UDT.Add <> 0 Then
                 Fatal("Impossible de créer la table IXVINOR_DealFE : " & SBOcomp.GetLastErrorDescription)
             End If
-            Marshal.ReleaseComObject(UDT)
+            Runtime.InteropServices.Marshal.ReleaseComObject(UDT)
             CheckInstall_IXVINOR_DealFE = True
         End If
 
@@ -283,7 +283,7 @@ Partial Module modLocaOne
             If LocalErr <> 0 Then
                 Fatal("Impossible de créer le champ 'DureeInitiale' pour la table 'IXVINOR_DealFE' : " & SBOcomp.GetLastErrorDescription())
             End If
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_DealFE = True
         End If
 
@@ -300,7 +300,7 @@ Partial Module modLocaOne
             If LocalErr <> 0 Then
                 Fatal("Impossible de créer le champ 'DureeTotale' pour la table 'IXVINOR_DealFE' : " & SBOcomp.GetLastErrorDescription())
             End If
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             ' The SQL uses the database names the DI API gives to user objects: the table gets an
             ' @ prefix and the fields get a U_ prefix. The UPDATE has no WHERE clause, so every
             ' existing row is set to 48 initial and 84 total months. This also overwrites
@@ -330,7 +330,7 @@ Partial Module modLocaOne
             If UDT.Add <> 0 Then
                 Fatal("Impossible de créer la table IXVINOR_LocaOne_MotPrl : " & SBOcomp.GetLastErrorDescription)
             End If
-            Marshal.ReleaseComObject(UDT)
+            Runtime.InteropServices.Marshal.ReleaseComObject(UDT)
             CheckInstall_IXVINOR_LocaOne_MotPrl = True
         End If
 
@@ -354,7 +354,7 @@ Partial Module modLocaOne
 
             LocalErr = oUDF.Add
             If LocalErr <> 0 Then Fatal("Impossible de créer le champ 'Actif' pour la table 'IXVINOR_LocaOne_MotPrl' : " & SBOcomp.GetLastErrorDescription())
-            Marshal.ReleaseComObject(oUDF)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             CheckInstall_IXVINOR_LocaOne_MotPrl = True
         End If
 

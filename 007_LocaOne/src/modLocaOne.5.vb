@@ -32,7 +32,7 @@ Module modLocaOne
             If l_ret <> 0 Then Fatal("Impossible de créer la table IXVINOR_LocaOne_TypOp : " & SBOcomp.GetLastErrorDescription)
             ' DI API metadata objects must be released before another metadata object is created,
             ' or later table and field creation fails.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(odt)
+            Runtime.InteropServices.Marshal.ReleaseComObject(odt)
             l_rtn = True
         End If
 
@@ -51,7 +51,7 @@ Module modLocaOne
             If l_ret <> 0 Then Fatal("Impossible de créer le champ 'Libelle' pour la table 'IXVINOR_LocaOne_TypOp' : " & SBOcomp.GetLastErrorDescription)
             ' Released for the same reason as the table object, so the next field in this method
             ' can be created.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
             l_rtn = True
         End If
 
@@ -72,7 +72,7 @@ Module modLocaOne
             oudf.ValidValues.Description = "Non"
             l_ret = oudf.Add
             If l_ret <> 0 Then Fatal("Impossible de créer le champ 'ReqAct' pour la table 'IXVINOR_LocaOne_TypOp' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
             l_rtn = True
         End If
 
@@ -86,7 +86,7 @@ Module modLocaOne
             oudf.Size = 250
             l_ret = oudf.Add
             If l_ret <> 0 Then Fatal("Impossible de créer le champ 'SujetAct' pour la table 'IXVINOR_LocaOne_TypOp' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
             l_rtn = True
         End If
 
@@ -107,7 +107,7 @@ Module modLocaOne
             oudf.ValidValues.Description = "Non"
             l_ret = oudf.Add
             If l_ret <> 0 Then Fatal("Impossible de créer le champ 'ChkSujetAct' pour la table 'IXVINOR_LocaOne_TypOp' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
             l_rtn = True
         End If
 
@@ -168,7 +168,7 @@ Module modLocaOne
 
             l_ret = oudf.Add
             If l_ret <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LOCAONE_OPNUM' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
             l_rtn = True
         End If
 
@@ -185,7 +185,7 @@ Module modLocaOne
 
             l_ret = oudf.Add
             If l_ret <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LOCAONE_OPTYP' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
             l_rtn = True
         End If
 
@@ -208,7 +208,7 @@ Module modLocaOne
             oudf.LinkedTable = "IXVINOR_LocaOne_MotPrl"
             l_ret = oudf.Add
             If l_ret <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_LOCAONE_MOTPR' pour la table 'QUT1' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
             l_rtn = True
         End If
         Return l_rtn

@@ -2160,8 +2160,8 @@ Partial Module modLocaOne
 
       'Type d'assistant
       If SBOTools.UDFExists("@IXVINOR_DataAnnulation", "Type") = False Then
-        ' The Then branch creates the field with its full list. The Else branch only tops up a
-        ' field that already exists.
+        ' The field is created with its first list; the values added later are topped up below,
+        ' on a new field as on an existing one.
         Dim _userfd As SAPbobsCOM.UserFieldsMD
         _userfd = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
         _userfd.TableName = "@IXVINOR_DataAnnulation"
@@ -2256,7 +2256,7 @@ Partial Module modLocaOne
         End If
         Runtime.InteropServices.Marshal.ReleaseComObject(_userfd)
         _Reboot = True
-      Else
+      End If
         ' Only 230 is tested; 230 and 240 are added together.
         If SBOTools.ValidValueExists("@IXVINOR_DataAnnulation", "Type", "230") = False Then
           Dim _userfd As SAPbobsCOM.UserFieldsMD
@@ -2348,7 +2348,6 @@ Partial Module modLocaOne
             Fatal("Impossible de d'accéder au champ 'Type' pour la table '@IXVINOR_DataAnnulation' pour y rajouter les validvalues 245 : " & SBOcomp.GetLastErrorDescription)
           End If
         End If
-      End If
 
       'serialistion XML
       If SBOTools.UDFExists("IXVINOR_DataAnnulation", "DATA_XML") = False Then

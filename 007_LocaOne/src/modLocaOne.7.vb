@@ -324,6 +324,9 @@ Partial Module modLocaOne
             ApplyFilterOnApplication()
             ObsaTix.Objets.MaximizeRam(True)
 
+            ' Serves the host's events until DoQuit or DoUrgentQuit ends the process.
+            Application.Run()
+
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             End

@@ -41,7 +41,7 @@ Partial Module modLocaOne
 
     'Connexion ADO dabs la base du client
     Public ADOcnSBO As System.Data.OleDb.OleDbConnection
-    Public ADOda As New System.Data.OleDb.OleDbDataAdapter
+    Public ADOda As New OleDb.OleDbDataAdapter
 
     Public colSBOForms As New Collection 'Conservé pour gestion modale
     #End Region

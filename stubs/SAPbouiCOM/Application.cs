@@ -22,6 +22,7 @@ namespace SAPbouiCOM
             if (string.IsNullOrEmpty(ConnectionString))
                 throw new ArgumentException("Connection string is empty");
             Host.ConnectionString = ConnectionString;
+            Session.Start();
         }
 
         public Application GetApplication(int ConnectionID = -1)
@@ -66,7 +67,7 @@ namespace SAPbouiCOM
         private bool autoRefresh = true;
         private long metadataAtStop;
 
-        /// <summary>Turned back on after user tables or fields were added while it was off, the
+        /// <summary>Turned back on after user tables, fields or valid values were added while it was off, the
         /// client reloads its metadata: it asks to close all windows and, on "yes", closes them.</summary>
         public bool MetadataAutoRefresh
         {
@@ -86,7 +87,7 @@ namespace SAPbouiCOM
         {
             try
             {
-                var t = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, "SELECT (SELECT COUNT(*) FROM OUTB) + (SELECT COUNT(*) FROM CUFD)");
+                var t = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, "SELECT (SELECT COUNT(*) FROM OUTB) + (SELECT COUNT(*) FROM CUFD) + (SELECT COUNT(*) FROM UFD1)");
                 return Convert.ToInt64(t.Rows[0][0]);
             }
             catch (DbException) { return 0; }
@@ -133,6 +134,7 @@ namespace SAPbouiCOM
         public int MessageBox(string Text, int DefaultBtn = 1, string Btn1Caption = "Ok", string Btn2Caption = "", string Btn3Caption = "")
         {
             Host.Messages.Add(Text);
+            Session.Write("Message : " + Text);
             if (Host.Answers.Count > 0) return Host.Answers.Dequeue();
             return DefaultBtn;
         }
@@ -331,6 +333,7 @@ namespace SAPbouiCOM
         public void SetText(string Text, BoMessageTime Seconds = BoMessageTime.bmt_Short, BoStatusBarMessageType Type = BoStatusBarMessageType.smt_Error)
         {
             Host.StatusMessages.Add(new Host.Status(Text, Type));
+            Session.Write(Type + " : " + Text);
         }
 
         public ProgressBar CreateProgressBar(string Text, int Maximum, bool Stoppable)

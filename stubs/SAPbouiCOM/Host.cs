@@ -26,7 +26,7 @@ namespace SAPbouiCOM
         public static string ConnectionString { get; internal set; }
 
         /// <summary>True once the session has ended: the client's forms can no longer be reached.</summary>
-        public static bool Ended { get; private set; }
+        public static bool Ended { get; internal set; }
 
         /// <summary>Texts of the message boxes shown, in order.</summary>
         public static readonly List<string> Messages = new List<string>();
