@@ -84,7 +84,7 @@ Module frmAssistantRuptureContrat
 
     Public Sub frmAssistantRuptureContrat_LoadSelect(ByVal pFormUID As String)
         Try
-            ' Only the "MG2S_FAssRUPT" type loads rental contracts. Any other form type gets the
+            ' Only the "IXVINOR_FAssRUPT" type loads rental contracts. Any other form type gets the
             ' maintenance list.
             If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPT" Then
                 CType(CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).ExecuteQuery(frmAssistantRuptureContrat_ReqSql)
@@ -180,7 +180,7 @@ Module frmAssistantRuptureContrat
         Dim strIdContrat As New Collection
         Dim oAnnul As Object
         Dim strContrat As String
-        ' The form type picks the undo record. The maintenance wizard ("MG2S_FAssRUPTE") uses
+        ' The form type picks the undo record. The maintenance wizard ("IXVINOR_FAssRUPTE") uses
         ' clsAnnulRuptureCE, and every other type uses clsAnnulRuptureLD.
         If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPTE" Then
             oAnnul = New clsAnnulRuptureCE

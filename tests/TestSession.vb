@@ -1,0 +1,23 @@
+Imports LorriNo
+Imports SAPbouiCOM
+Imports LocaOne
+
+' The program as Sub Main leaves it behind the licence check, on a new company database: connected,
+' installed, with its menus. The job tests start from here and act as the user through the host.
+Public Module TestSession
+
+    Public Sub Open()
+        SAPbobsCOM.CompanyDb.DataDir = IO.Path.Combine(IO.Path.GetTempPath(), "locaone-job-" & Guid.NewGuid.ToString("N"))
+        SAPbobsCOM.CompanyDb.Reset()
+        Host.Reset()
+        SBOTools.LogInDB = False
+        If Not SBOTools.Connect("0030002C0030", False) Then Throw New Exception(SBOTools.LastErrorString)
+        modLocaOne.SBOapp = SBOTools.SBOapp
+        modLocaOne.SBOcomp = SBOTools.SBOcomp
+        modLocaOne.SBOforms = SBOTools.SBOforms
+        modLocaOne.AppPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/"
+        modLocaOne.CheckInstall()
+        modLocaOne.InitMenu()
+    End Sub
+
+End Module
