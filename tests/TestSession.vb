@@ -16,6 +16,11 @@ Public Module TestSession
         modLocaOne.SBOcomp = SBOTools.SBOcomp
         modLocaOne.SBOforms = SBOTools.SBOforms
         modLocaOne.AppPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/"
+        ' The installation gives its placeholder equipment card to the first customer: a company has one.
+        Dim bp As SAPbobsCOM.BusinessPartners = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
+        bp.CardCode = "C0001"
+        bp.CardName = "Client"
+        If bp.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription())
         modLocaOne.CheckInstall()
         modLocaOne.InitMenu()
     End Sub

@@ -105,6 +105,8 @@ Module frmRemplaceSouche
                                            "<AutoManagedAttribute/>" & _
                                            "<specific caption=""OK""/>" & _
                                            "</item>" & _
+                                           "<item uid=""cSoucheIni"" type=""113"" left=""90"" width=""300"" top=""23"" height=""14"" visible=""1"" enabled=""1""/>" & _
+                                           "<item uid=""cSoucheFin"" type=""113"" left=""90"" width=""300"" top=""54"" height=""14"" visible=""1"" enabled=""1""/>" & _
                                            "<item uid=""2"" type=""4"" left=""342"" tab_order=""0"" width=""65"" top=""94"" height=""19"" visible=""1""" & _
                                            " enabled=""1"" from_pane=""0"" to_pane=""0"" disp_desc=""0"" right_just=""0"" description=""""" & _
                                            " linkto="""" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0""" & _

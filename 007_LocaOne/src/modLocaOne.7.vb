@@ -122,8 +122,9 @@ Partial Module modLocaOne
     End Sub
 
     Public Sub CloseMenu()
-        SBOapp.Menus.RemoveEx("IXVINOR_LocaOne_MainMenu")
-        SBOapp.Menus.RemoveEx("IXVINOR_LocaOne_Definition")
+        ' Without a licence no menu was built.
+        If SBOapp.Menus.Exists("IXVINOR_LocaOne_MainMenu") Then SBOapp.Menus.RemoveEx("IXVINOR_LocaOne_MainMenu")
+        If SBOapp.Menus.Exists("IXVINOR_LocaOne_Definition") Then SBOapp.Menus.RemoveEx("IXVINOR_LocaOne_Definition")
     End Sub
 
     Public Sub DoQuit()

@@ -66,7 +66,8 @@ namespace SAPbobsCOM
             }
         }
 
-        public UserTables UserTables { get { return new UserTables(this); } }
+        private UserTables userTables;
+        public UserTables UserTables { get { return userTables ?? (userTables = new UserTables(this)); } }
 
         public void StartTransaction()
         {

@@ -115,7 +115,7 @@ namespace SAPbobsCOM
             }
             using (var cmd = cn.CreateCommand())
             {
-                cmd.CommandText = "UPDATE OADM SET CompnyName = @name; INSERT OR IGNORE INTO OUSR (USERID, USER_CODE, U_NAME, SUPERUSER) VALUES (1, @user, @user, 'Y')";
+                cmd.CommandText = "UPDATE OADM SET CompnyName = @name; INSERT OR IGNORE INTO OUSR (USERID, INTERNAL_K, USER_CODE, U_NAME, SUPERUSER) VALUES (1, 1, @user, @user, 'Y')";
                 Param(cmd, "@name", CompanyName);
                 Param(cmd, "@user", UserName);
                 cmd.ExecuteNonQuery();

@@ -249,6 +249,9 @@ namespace SAPbobsCOM
     public class UserTables
     {
         private readonly Company co;
+        // One UserTable per name in a session, as the DI hands out: a GetByKey on one Item() call
+        // is seen by the next Item() call.
+        private readonly Dictionary<string, UserTable> tables = new Dictionary<string, UserTable>(StringComparer.OrdinalIgnoreCase);
         internal UserTables(Company co) { this.co = co; }
 
         [System.Runtime.CompilerServices.IndexerName("Item")]
@@ -258,7 +261,9 @@ namespace SAPbobsCOM
             {
                 string name = Convert.ToString(index).TrimStart('@');
                 if (Row.Load(co, "OUTB", "TableName = @p0", name).Count == 0) throw new COMException("User table '" + name + "' not found (OUTB)", -1);
-                return new UserTable(co, name);
+                UserTable t;
+                if (!tables.TryGetValue(name, out t)) tables[name] = t = new UserTable(co, name);
+                return t;
             }
         }
     }

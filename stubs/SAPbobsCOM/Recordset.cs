@@ -179,10 +179,10 @@ namespace SAPbobsCOM
         }
 
         // an expression column: the kind of its values (text that is all dates, as the database stores them, is a date);
-        // all null counts as text
+        // all null counts as text, but an aggregate of integers (as SQL Server types it) is an integer, 0 when null
         private char Guess(DataColumn col)
         {
-            char kind = 'T';
+            char kind = System.Text.RegularExpressions.Regex.IsMatch(col.Caption, @"(?i)^\s*(count\s*\(|(max|min|sum)\s*\(\s*cast\s*\(.*\bas\s+(int|integer|bigint|smallint)\s*\)\s*\)\s*$)") ? 'I' : 'T';
             foreach (DataRow r in table.Rows)
             {
                 var v = r[col];

@@ -541,6 +541,9 @@ namespace SAPbobsCOM
         [SqliteFunction(Name = "GETDATE", Arguments = 0, FuncType = FunctionType.Scalar)]
         public class FGetDate : SqliteFunction { public override object Invoke(object[] a) { return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", Inv); } }
 
+        [SqliteFunction(Name = "HOST_NAME", Arguments = 0, FuncType = FunctionType.Scalar)]
+        public class FHostName : SqliteFunction { public override object Invoke(object[] a) { return Environment.MachineName; } }
+
         [SqliteFunction(Name = "DATEADD", Arguments = 3, FuncType = FunctionType.Scalar)]
         public class FDateAdd : SqliteFunction { public override object Invoke(object[] a) { return DateAdd(a[0], a[1], a[2]); } }
 

@@ -32,10 +32,30 @@ namespace SAPbouiCOM
 
     public class UserDataSource : IUserDataSource
     {
-        internal UserDataSource(string uid) { UID = uid; Value = ""; }
+        internal UserDataSource(string uid, BoDataType type = BoDataType.dt_SHORT_TEXT) { UID = uid; DataType = type; Value = ""; }
         internal readonly string UID;
-        public string Value { get; set; }
-        public string ValueEx { get { return Value; } set { Value = value ?? ""; } }
+        internal readonly BoDataType DataType;
+        private string raw = "";
+        // A date source keeps the day, yyyyMMdd in ValueEx: it takes the date as the add-on or the
+        // user writes it (yyyyMMdd, ddMMyyyy as typed, or as shown) and shows it in Value in the
+        // client's short date format.
+        public string Value
+        {
+            get { return DataType == BoDataType.dt_DATE && raw != "" ? DateTime.ParseExact(raw, "yyyyMMdd", CultureInfo.InvariantCulture).ToString("d") : raw; }
+            set { ValueEx = value; }
+        }
+        public string ValueEx
+        {
+            get { return raw; }
+            set
+            {
+                raw = value ?? "";
+                DateTime d;
+                if (DataType != BoDataType.dt_DATE || raw == "") return;
+                if (DateTime.TryParseExact(raw, new[] { "yyyyMMdd", "ddMMyyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out d) || DateTime.TryParse(raw, out d)) raw = d.ToString("yyyyMMdd");
+                else throw new ArgumentException("Invalid date \"" + value + "\"");
+            }
+        }
     }
 
     public class UserDataSources
@@ -47,20 +67,20 @@ namespace SAPbouiCOM
             get
             {
                 if (!(Index is string)) return List[Convert.ToInt32(Index)];
-                foreach (var u in List) if (u.UID == (string)Index) return u;
+                foreach (var u in List) if (string.Equals(u.UID, (string)Index, StringComparison.OrdinalIgnoreCase)) return u;
                 throw new ArgumentException("UserDataSource \"" + Index + "\" not found");
             }
         }
 
         public UserDataSource Add(string UID, BoDataType DataType, int Length = 0)
         {
-            return Add(UID);
+            return Add(UID, DataType);
         }
 
-        internal UserDataSource Add(string uid)
+        internal UserDataSource Add(string uid, BoDataType type = BoDataType.dt_SHORT_TEXT)
         {
-            foreach (var u in List) if (u.UID == uid) throw new ArgumentException("UserDataSource \"" + uid + "\" already exists");
-            var n = new UserDataSource(uid);
+            foreach (var u in List) if (string.Equals(u.UID, uid, StringComparison.OrdinalIgnoreCase)) throw new ArgumentException("UserDataSource \"" + uid + "\" already exists");
+            var n = new UserDataSource(uid, type);
             List.Add(n);
             return n;
         }

@@ -9,7 +9,7 @@ namespace SAPbouiCOM
     public enum BoConditionOperation { co_EQUAL = 1, co_NOT_EQUAL = 6, co_IS_NULL = 13 }
     public enum BoConditionRelationship { cr_NONE = 0, cr_AND = 1, cr_OR = 2 }
     public enum BoCreatableObjectType { cot_Conditions = 15 }
-    public enum BoDataType { dt_SHORT_TEXT = 9 }
+    public enum BoDataType { dt_SHORT_TEXT = 9, dt_DATE = 10 }
     public enum BoEventTypes
     {
         et_ITEM_PRESSED = 1, et_GOT_FOCUS = 3, et_LOST_FOCUS = 4, et_COMBO_SELECT = 5, et_CLICK = 6,

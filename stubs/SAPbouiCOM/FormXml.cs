@@ -57,7 +57,7 @@ namespace SAPbouiCOM
             foreach (XmlElement d in fx.SelectNodes("datasources/dbdatasources/action[@type='add']/datasource"))
                 f.DataSources.DBDataSources.Add(d.GetAttribute("tablename"));
             foreach (XmlElement d in fx.SelectNodes("datasources/userdatasources/action[@type='add']/datasource"))
-                f.DataSources.UserDataSources.Add(d.GetAttribute("uid"));
+                f.DataSources.UserDataSources.Add(d.GetAttribute("uid"), (BoDataType)Int(d, "type", 9));
             foreach (XmlElement d in fx.SelectNodes("datasources/DataTables/DataTable"))
             {
                 DataTable t = f.DataSources.DataTables.Add(d.GetAttribute("Uid"));

@@ -81,6 +81,7 @@ namespace SAPbouiCOM
         {
             app.RaiseItemPair(f, BoEventTypes.et_FORM_LOAD, "");
             if (List.Contains(f)) f.Select();
+            Session.Write("Fenêtre ouverte : " + f.TypeEx + " " + f.Title);
         }
     }
 
@@ -268,7 +269,9 @@ namespace SAPbouiCOM
         {
             if (!Enabled && !(Specific is Grid)) return;
             Form.ActiveItemUID = UniqueID; Form.ActiveCol = colUID; Form.ActiveRow = row;
-            Form.App.RaiseItemPair(Form, type, UniqueID, colUID, row, modifiers);
+            // The client raises et_ITEM_PRESSED after the click on a grid cell or title.
+            if (Form.App.RaiseItemPair(Form, type, UniqueID, colUID, row, modifiers) && type == BoEventTypes.et_CLICK && Specific is Grid)
+                Form.App.RaiseItemPair(Form, BoEventTypes.et_ITEM_PRESSED, UniqueID, colUID, row, modifiers);
         }
     }
 

@@ -2,7 +2,8 @@
 // client window, so the session is closed from the terminal. Started when the add-on connects from a Windows Forms
 // thread (its Sub Main); a test's thread starts nothing. Ctrl+C or SIGTERM closes the session as the client does on
 // exit (AppEvent aet_ShutDown, raised on the add-on's thread); SIGHUP makes the client stop answering without a word
-// (its forms can no longer be reached). The status bar and the message boxes are written to the terminal.
+// (its forms can no longer be reached). The status bar, the message boxes and the windows opened are written to the
+// terminal.
 using System;
 using System.Threading;
 using Mono.Unix;
