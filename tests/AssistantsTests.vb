@@ -95,7 +95,7 @@ Public Class AssistantsTests
         Assert.Equal("IXVINOR_FAssGEL", f.TypeEx)
         Assert.Equal(5, LorriNo.SBOTools.oItemGroupsDeLink)
         Assert.Equal("1;2;", Contrats(f))
-        Assert.Equal(Format(Now, "ddMMyyyy"), f.DataSources.UserDataSources.Item("Date").Value)
+        Assert.Equal(Format(Now, "yyyyMMdd"), f.DataSources.UserDataSources.Item("Date").ValueEx)
         Assert.Equal(1, CType(f.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).ValidValues.Count)
         Assert.False(f.Items.Item("bSuivant").Enabled)
     End Sub

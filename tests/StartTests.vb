@@ -73,5 +73,7 @@ Public Class StartTests
         modLocaOne.CloseMenu()
         Assert.False(SBOTools.SBOapp.Menus.Exists("IXVINOR_LocaOne_Definition"))
         Assert.False(SBOTools.SBOapp.Menus.Exists("IXVINOR_LocaOne_Params"))
+        ' Without a licence no menu was built: the way out finds none to remove.
+        modLocaOne.CloseMenu()
     End Sub
 End Class

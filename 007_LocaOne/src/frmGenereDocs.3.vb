@@ -142,7 +142,7 @@ Partial Module frmGenereDocs
             '=====================================================
             'Copier -> Document
             '=====================================================
-            oType = Type.GetType("SAPbobsCOM.Documents,Interop.SAPbobsCOM", False, True)
+            oType = Type.GetType("SAPbobsCOM.Documents,SAPbobsCOM", False, True)
             ' Read-only properties are taken out before ReadXml. A failed removal is only logged,
             ' and the loop moves on to the next property.
             For Each Prop In oType.GetInterface("IDocuments").GetProperties
@@ -160,7 +160,7 @@ Partial Module frmGenereDocs
             '=====================================================
             'Copier -> Document_Lines
             '=====================================================
-            oType = Type.GetType("SAPbobsCOM.Document_Lines,Interop.SAPbobsCOM", False, True)
+            oType = Type.GetType("SAPbobsCOM.Document_Lines,SAPbobsCOM", False, True)
             For Each Prop In oType.GetInterface("IDocument_Lines").GetProperties
                 If Prop.CanWrite = False Then
                     Try

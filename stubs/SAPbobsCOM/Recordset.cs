@@ -52,6 +52,7 @@ namespace SAPbobsCOM
                     return d == NullDate || d == DateTime.MinValue ? (object)DBNull.Value : TSql.DateText(d);
                 case 'I':
                     if (v is string && ((string)v).Trim() == "") return DBNull.Value;
+                    if (v is DateTime) return (long)(((DateTime)v).Hour * 100 + ((DateTime)v).Minute); // a time field (st_Time) keeps HHmm
                     return Convert.ToInt64(Num(v));
                 case 'R':
                     if (v is string && ((string)v).Trim() == "") return DBNull.Value;

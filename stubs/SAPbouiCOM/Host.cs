@@ -111,10 +111,15 @@ namespace SAPbouiCOM
             Form.App.RaiseItemPair(Form, BoEventTypes.et_DOUBLE_CLICK, ItemUID, ColUID, Row);
         }
 
-        /// <summary>The user presses the link arrow of a matrix or grid cell.</summary>
+        /// <summary>The user presses the link arrow of a matrix or grid cell. Unless the add-on
+        /// cancels it, the arrow of a grid column with a LinkedObjectType opens the client's form
+        /// of that object on the key the cell holds.</summary>
         public static void PressLink(Form Form, string ItemUID, string ColUID, int Row)
         {
-            Form.App.RaiseItemPair(Form, BoEventTypes.et_MATRIX_LINK_PRESSED, ItemUID, ColUID, Row);
+            var g = Form.Items[ItemUID].Specific as Grid;
+            string type = g == null ? "" : g.Columns[ColUID].LinkedObjectType;
+            Form.App.RaiseItemPair(Form, BoEventTypes.et_MATRIX_LINK_PRESSED, ItemUID, ColUID, Row, between: type == "" ? (Action)null :
+                () => HostForms.Open(Form.App, type, Db.Text(g.DataTable.GetValue(ColUID, g.GetDataTableRowIndex(Row)))));
         }
 
         /// <summary>The user resizes the form.</summary>

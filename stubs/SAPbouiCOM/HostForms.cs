@@ -1,6 +1,6 @@
 // Stand-in of the SAP Business One UI API (SAPbouiCOM): the client's own forms that the add-on
 // opens through the client's menus (3585 service contract, 3591 equipment card, 2049 quotation,
-// 2051 delivery, 2053 invoice, 2306 purchase invoice, 2058 document printing, 6913 the user-fields
+// 2050 sales order, 2051 delivery, 2053 invoice, 2306 purchase invoice, 2058 document printing, 6913 the user-fields
 // window "-<type>") with the items the add-on reads, bound to a DB data source on the record's
 // table. The record menus (1281 find, 1282 add, 1288-1291 next/previous/first/last) and button "1"
 // (find, add, update, OK) load and save the record on the company database and raise FormDataEvent;
@@ -38,6 +38,7 @@ namespace SAPbouiCOM
             { "3591", new Def { Type = "60150", Table = "OINS", Key = "insID", ObjectType = "176", KeyXml = "CustomerEquipmentCardParams", Items = new[] {
                 new[] { "1", "4", "" }, new[] { "2", "4", "" }, new[] { "48", "16", "customer" }, new[] { "43", "16", "internalSN" } } } },
             { "2049", new Def { Type = "149", Table = "OQUT", Lines = "QUT1", Key = "DocEntry", ObjectType = "23", KeyXml = "DocumentParams", Items = DocItems } },
+            { "2050", new Def { Type = "139", Table = "ORDR", Lines = "RDR1", Key = "DocEntry", ObjectType = "17", KeyXml = "DocumentParams", Items = DocItems } },
             { "2051", new Def { Type = "140", Table = "ODLN", Lines = "DLN1", Key = "DocEntry", ObjectType = "15", KeyXml = "DocumentParams", Items = DocItems.Concat(new[] { new[] { "10000329", "113", "" } }).ToArray() } },
             { "2053", new Def { Type = "133", Table = "OINV", Lines = "INV1", Key = "DocEntry", ObjectType = "13", KeyXml = "DocumentParams", Items = DocItems } },
             { "2306", new Def { Type = "141", Table = "OPCH", Lines = "PCH1", Key = "DocEntry", ObjectType = "18", KeyXml = "DocumentParams", Items = DocItems } },

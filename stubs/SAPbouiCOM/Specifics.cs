@@ -303,6 +303,15 @@ namespace SAPbouiCOM
         }
 
         public void AutoResizeColumns() { }
+
+        /// <summary>The client's selection on a click on a row (not a title): in single mode, or
+        /// without Ctrl, only that row; Ctrl+click in auto mode adds it.</summary>
+        internal void Clicked(int row, int modifiers)
+        {
+            if (row < 0 || row >= Rows.Count || SelectionMode == BoMatrixSelect.ms_None) return;
+            if (SelectionMode == BoMatrixSelect.ms_Single || (modifiers & (int)BoModifiersEnum.mt_CTRL) == 0) Rows.SelectedRows.Clear();
+            Rows.SelectedRows.Add(row);
+        }
     }
 
     public class GridRows
@@ -352,11 +361,13 @@ namespace SAPbouiCOM
 
     public class GridColumn : ComboBoxColumn
     {
-        internal GridColumn(string uid) { UniqueID = uid; ValidValues = new ValidValues(); Type = BoGridColumnType.gct_EditText; }
+        internal GridColumn(string uid) { UniqueID = uid; ValidValues = new ValidValues(); Type = BoGridColumnType.gct_EditText; LinkedObjectType = ""; }
         public string UniqueID { get; private set; }
         public BoGridColumnType Type { get; set; }
         public ValidValues ValidValues { get; private set; }
         public BoComboDisplayType DisplayType { get; set; }
+        /// <summary>Of an edit text column: the object its link arrow opens (none when "").</summary>
+        public string LinkedObjectType { get; set; }
     }
 
     public class GridColumns

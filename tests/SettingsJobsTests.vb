@@ -1,0 +1,207 @@
+Imports Xunit
+Imports LorriNo
+Imports SAPbouiCOM
+Imports LocaOne
+
+' The settings jobs of LocaOne run from their menus: parameters, sites, series, depot transfer,
+' price update, saved queries, and the add-on's hooks on the host's forms.
+<Collection("CompanyDb")>
+Public Class SettingsJobsTests
+
+    Private Shared Sub Sql(ByVal ParamArray statements() As String)
+        For Each s As String In statements
+            SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, s)
+        Next
+    End Sub
+
+    Private Shared Function Value(ByVal tsql As String) As String
+        Dim t As System.Data.DataTable = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, tsql)
+        If t.Rows.Count = 0 Then Return Nothing
+        Return t.Rows(0)(0).ToString()
+    End Function
+
+    <Fact>
+    Public Sub Parametres_fills_its_combos_saves_row_1_and_shows_it_again()
+        TestSession.Open()
+        Sql("INSERT INTO NNM1 (Series, ObjectCode, SeriesName) VALUES (71,'23','DM'), (72,'15','LIV')",
+            "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('CINT','Interne','C'), ('F1','Fournisseur','S')",
+            "INSERT INTO OCRG (GroupCode, GroupName, GroupType) VALUES (105,'Financeurs','C')",
+            "INSERT INTO OITB (ItmsGrpCod, ItmsGrpNam) VALUES (110,'Délié')",
+            "INSERT INTO OPYM (PayMethCod, Descript) VALUES ('PRLV','Prélèvement')",
+            "INSERT INTO OCTG (GroupNum, PymntGroup) VALUES (3,'30 jours')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Params")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("IXVINOR_LocaOne_Params", f.TypeEx)
+        Dim clients As ComboBox = f.Items.Item("ClientInt").Specific
+        Assert.Equal(2, clients.ValidValues.Count)
+        Host.Type(f, "cSouche", "71")
+        Host.Type(f, "cSoucheP", "72")
+        Host.Type(f, "ClientInt", "CINT")
+        Host.Type(f, "cGrpFin", "105")
+        Host.Type(f, "cGrpDLink", "110")
+        Host.Type(f, "cModPay", "PRLV")
+        Host.Type(f, "cCdtPay", "3")
+        Host.Type(f, "tDossCont", "/modeles/contrats")
+        f.Items.Item("1").Click()
+        Assert.Equal("71|72|CINT|105|110|PRLV|3|/modeles/contrats",
+                     Value("SELECT U_Souche || '|' || U_SoucheP || '|' || U_ClientInt || '|' || U_GrpFin || '|' || U_GrpDelnk || '|' || U_DfModPay || '|' || U_DfCdtPay || '|' || U_DossCont FROM [@IXVINOR_LOCAONE_PARAMS] WHERE Code='1'"))
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Params")
+        Dim g As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("CINT", CType(g.Items.Item("ClientInt").Specific, ComboBox).Value)
+        Assert.Equal("110", CType(g.Items.Item("cGrpDLink").Specific, ComboBox).Value)
+    End Sub
+
+    <Fact>
+    Public Sub Souches_moves_every_contract_extension_row_of_the_old_series_to_the_new_one()
+        TestSession.Open()
+        Sql("INSERT INTO NNM1 (Series, ObjectCode, SeriesName) VALUES (71,'23','DM'), (73,'23','DM2'), (75,'23','DM3')",
+            "INSERT INTO [@IXVINOR_CONTRATSERVICE] (Code, Name, U_Souche) VALUES ('1','1','71'), ('2','2','75'), ('3','3','71')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_RenumSouches")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("71", CType(f.Items.Item("cSoucheIni").Specific, ComboBox).Value)
+        Host.Type(f, "cSoucheFin", "73")
+        f.Items.Item("bOK").Click()
+        Assert.Equal("1:73 2:75 3:73", Value("SELECT group_concat(Code || ':' || U_Souche, ' ') FROM (SELECT * FROM [@IXVINOR_CONTRATSERVICE] ORDER BY Code)"))
+    End Sub
+
+    ' A model quotation (DocNum 9 in series 71, one line at 100 in VAT group C6) behind the active
+    ' contract 40 of C0001 (customer group 100), and a contract 41 of C0002 (group 101) on quotation 10.
+    Private Shared Sub DevisModeles()
+        Sql("INSERT INTO OCRG (GroupCode, GroupName, GroupType) VALUES (100,'Grands comptes','C'), (101,'Autres','C')",
+            "UPDATE OCRD SET GroupCode=100 WHERE CardCode='C0001'",
+            "INSERT INTO OCRD (CardCode, CardName, CardType, GroupCode) VALUES ('C0002','Client Deux','C',101)",
+            "INSERT INTO OITM (ItemCode, ItemName) VALUES ('LOC','Location')",
+            "INSERT INTO NNM1 (Series, ObjectCode, SeriesName, Indicator) VALUES (71,'23','DM','2026')",
+            "INSERT INTO OFPR (AbsEntry, Code, F_RefDate, T_RefDate, Indicator) VALUES (1,'2026','2026-01-01','2026-12-31','2026')",
+            "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, Status) VALUES (40,'C0001','Client Un','R','A'), (41,'C0002','Client Deux','R','A')",
+            "INSERT INTO [@IXVINOR_CONTRATSERVICE] (Code, Name, U_NumDevis) VALUES ('40','40','9'), ('41','41','10')")
+        For Each d In {New With {.Num = 9, .Card = "C0001"}, New With {.Num = 10, .Card = "C0002"}}
+            Dim q As SAPbobsCOM.Documents = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+            q.CardCode = d.Card
+            q.Series = 71
+            q.DocNum = d.Num
+            q.DocDate = Today
+            q.DocDueDate = Today
+            q.Lines.ItemCode = "LOC"
+            q.Lines.Quantity = 1
+            q.Lines.UnitPrice = 100
+            q.Lines.VatGroup = "C6"
+            Assert.Equal(0, q.Add())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ActuTarifs_previews_the_selected_model_quotations_and_updates_their_prices()
+        TestSession.Open()
+        DevisModeles()
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ActuTarifs")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("IXVINOR_FAssATR", f.TypeEx)
+        Host.Type(f, "cSelGrpCli", "100")
+        f.Items.Item("chRecalc").Click()
+        Host.Type(f, "tFacteur", "1.1")
+        f.Items.Item("bSuivant").Click()
+        Dim g As Grid = f.Items.Item("ZeGrid").Specific
+        Assert.Equal(1, g.Rows.Count)
+        Assert.Equal(40, CInt(g.DataTable.GetValue("Contrat", 0)))
+        Host.QueueAnswer(1) : Host.QueueAnswer(1)
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("110", Value("SELECT CAST(PriceBefDi AS INTEGER) FROM QUT1 INNER JOIN OQUT ON OQUT.DocEntry=QUT1.DocEntry WHERE DocNum=9"))
+        Assert.Equal("100", Value("SELECT CAST(PriceBefDi AS INTEGER) FROM QUT1 INNER JOIN OQUT ON OQUT.DocEntry=QUT1.DocEntry WHERE DocNum=10"))
+        Assert.Equal("15", Value("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=40"))
+    End Sub
+
+    <Fact>
+    Public Sub ActuTarifs_refuses_to_go_on_without_a_customer_group_and_changes_nothing_when_nothing_is_asked()
+        TestSession.Open()
+        DevisModeles()
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ActuTarifs")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("Vous devez sélectionner un groupe client.", Host.Messages.Last())
+        Assert.Equal(1, f.PaneLevel)
+        Host.Type(f, "cSelGrpCli", "(tous)")
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal(2, CType(f.Items.Item("ZeGrid").Specific, Grid).Rows.Count)
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("Rien à effectuer.", Host.Messages.Last())
+        Assert.Equal("100", Value("SELECT group_concat(DISTINCT CAST(PriceBefDi AS INTEGER)) FROM QUT1"))
+    End Sub
+
+    <Fact>
+    Public Sub Saved_query_menus_list_pending_requests_and_equipment_asked_back()
+        TestSession.Open()
+        Sql("INSERT INTO OCTR (ContractID, CstmrCode, SrvcType, Status, U_TypeLoc) VALUES (40,'C0001','R','D','C'), (41,'C0001','R','A','C'), (42,'C0001','R','A','L')",
+            "INSERT INTO OINS (insID, customer, itemCode, internalSN) VALUES (501,'C0001','GRUE','SN-501'), (502,'C0001','GRUE','SN-502')",
+            "INSERT INTO [@IXVINOR_LOCAONE_EVTFE] (Code, Name, U_insID, U_CardCode, U_ContractID, U_Date, U_Nature, U_Annule) VALUES ('1','1',501,'C0001',42,'20260301','12','N'), ('2','2',502,'C0001',42,'20260301','12','N'), ('3','3',502,'C0001',42,'20260302','7','N')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_LDemLP")
+        Dim g As Grid = SBOTools.SBOapp.Forms.ActiveForm.Items.Item("gResult").Specific
+        Assert.Equal("40", String.Join(",", Enumerable.Range(0, g.Rows.Count).Select(Function(i) g.DataTable.GetValue(0, i).ToString())))
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_LResLD")
+        g = SBOTools.SBOapp.Forms.ActiveForm.Items.Item("gResult").Specific
+        Assert.Equal("501", String.Join(",", Enumerable.Range(0, g.Rows.Count).Select(Function(i) g.DataTable.GetValue(1, i).ToString())))
+    End Sub
+
+    <Fact>
+    Public Sub ContratService_shows_the_addon_fields_saves_them_with_the_contract_and_opens_its_model_quotation()
+        TestSession.Open()
+        DevisModeles()
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ContratService")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("60126", f.TypeEx)
+        For Each uid In {"IXVINOR_Vtes", "IXVINOR_Hist", "IXVINOR_Avt", "IXVINOR_FNDoc", "IXVINOR_BPrev", "IXVINOR_GHis", "IXVINOR_FQte"}
+            Assert.NotNull(f.Items.Item(uid))
+        Next
+        SBOTools.SBOapp.ActivateMenuItem("1281")
+        Host.Type(f, "10", "40")
+        f.Items.Item("1").Click()
+        Assert.Equal("9", f.DataSources.UserDataSources.Item("IXVINOR_TNDoc").ValueEx)
+        Host.Type(f, "IXVINOR_FQte", "3")
+        f.Items.Item("1").Click()
+        Assert.Equal("3 9", Value("SELECT U_FrequQte || ' ' || U_NumDevis FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='40'"))
+        f.Items.Item("IXVINOR_FNDoc").Click()
+        Dim q As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("149", q.TypeEx)
+        Assert.Equal("C0001", CType(q.Items.Item("4").Specific, EditText).Value)
+    End Sub
+
+    <Fact>
+    Public Sub FicheEquipement_shows_the_framework_contract_button_by_whether_the_contract_file_exists()
+        TestSession.Open()
+        Dim doc As String = IO.Path.Combine(SAPbobsCOM.CompanyDb.DataDir, "ContratCadre_C0001.doc")
+        IO.File.WriteAllText(doc, "contrat")
+        Sql("UPDATE OCRD SET U_IXVINOR_ContratC='" & doc & "' WHERE CardCode='C0001'",
+            "INSERT INTO OCRD (CardCode, CardName, CardType, U_IXVINOR_ContratC) VALUES ('C0002','Client Deux','C','/nulle/part.doc')",
+            "INSERT INTO OINS (insID, customer, itemCode, internalSN) VALUES (501,'C0001','GRUE','SN-501'), (502,'C0002','GRUE','SN-502')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_FicheEquipement")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("60150", f.TypeEx)
+        Dim b As Button = f.Items.Item("IXVINOR_CtCd").Specific
+        For Each c In {New With {.SN = "SN-501", .Caption = "Contrat Cadre"}, New With {.SN = "SN-502", .Caption = "Créer contrat cadre"}}
+            SBOTools.SBOapp.ActivateMenuItem("1281")
+            Host.Type(f, "43", c.SN)
+            f.Items.Item("1").Click()
+            Assert.Equal(c.Caption, b.Caption)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Devis_modele_opened_for_update_cannot_be_closed_until_it_is_saved()
+        TestSession.Open()
+        DevisModeles()
+        Dim d As frmDevis = frmDevis.OpenDevisUpdate("9", "40")
+        Dim q As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("149", q.TypeEx)
+        q.Close()
+        Assert.Equal("Vous devez modifier le devis avant de fermer la fenêtre", Host.Messages.Last())
+        Assert.Same(q, SBOTools.SBOapp.Forms.ActiveForm)
+        Host.Type(q, "14", "Contrat 40")
+        q.Items.Item("1").Click()
+        Assert.True(d.Updated)
+        Dim n As Integer = Host.Messages.Count
+        q.Close()
+        Assert.Equal(n, Host.Messages.Count)
+        Assert.ThrowsAny(Of Exception)(Function() SBOTools.SBOapp.Forms.Item(q.UniqueID))
+    End Sub
+
+End Class
