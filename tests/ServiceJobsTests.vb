@@ -4,7 +4,9 @@ Imports SAPbouiCOM
 Imports LocaOne
 
 ' The service jobs run from their menus as the user goes through their wizards: Mise en service
-' (a contract from a delivery note).
+' (a contract from a delivery note), Renouvellement (a new contract after the old one),
+' Demande de location ponctuelle (a draft contract request),
+' Réintégration en stock (cards back to the internal customer).
 <Collection("CompanyDb")>
 Public Class ServiceJobsTests
 
@@ -22,7 +24,11 @@ Public Class ServiceJobsTests
     ' site of the customer; an activity of subject "Mise en service".
     Private Shared Sub Open()
         TestSession.Open()
-        Sql("UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_GrpDelnk=100 WHERE Code='1'")
+        ' A new process: no contract or card left delinked by an earlier session.
+        SBOTools.colBackupLinkServiceContract.Clear()
+        SBOTools.colBackupLinkCustomerEquipmentCard.Clear()
+        Sql("UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_GrpDelnk=100, U_ClientInt='C0001' WHERE Code='1'")
+        Sql("INSERT INTO [@IXVINOR_AGENCESINT] (Code, Name) VALUES ('A1', 'Agence 1')")
         Sql("INSERT INTO OCRD (CardCode, CardName, CardType, ListNum, SlpCode, ShipToDef) VALUES ('C001', 'Client Un', 'C', 1, 1, 'LIV')")
         Sql("INSERT INTO OSLP (SlpCode, SlpName) VALUES (1, 'Vendeur')")
         Sql("INSERT INTO CRD1 (CardCode, Address, AdresType, City) VALUES ('C001', 'LIV', 'S', 'Lyon')")
@@ -41,6 +47,7 @@ Public Class ServiceJobsTests
         Sql("INSERT INTO SRI1 (ItemCode, SysSerial, BaseType, BaseEntry) VALUES ('MACH1', 1, 15, 1)")
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (10, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN1')")
         Sql("INSERT INTO OCTT (TmpltName, Duration, U_TypeLoc, U_IXVINOR_FQte, U_IXVINOR_FUnite, U_IXVINOR_TypeDoc, U_IXVINOR_Souche) VALUES ('LLD36', 36, 'L', '1', 'M', 'F', '10')")
+        Sql("INSERT INTO OCTT (TmpltName, Duration, U_TypeLoc) VALUES ('LP3', 3, 'C')")
         Sql("INSERT INTO NNM1 (Series, ObjectCode, SeriesName) VALUES (10, '13', 'FACT')")
         Sql("INSERT INTO [@IXVINOR_CHANTIERS] (Code, Name, U_Nom, U_CodeCli, U_Ville) VALUES ('1', '1', 'Site A', 'C001', 'Lyon')")
         Sql("INSERT INTO OCLS (Code, Name) VALUES (1, 'Mise en service')")
@@ -76,16 +83,20 @@ Public Class ServiceJobsTests
         Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
     End Sub
 
+    ' Terminer on the last pane, confirmed; no amendment, no direct debit authorisation printed.
+    Private Shared Sub Terminer(ByVal f As Form)
+        Host.QueueAnswer(1)
+        Host.QueueAnswer(2)
+        Host.QueueAnswer(2)
+        f.Items.Item("bSuivant").Click()
+    End Sub
+
     <Fact>
     Public Sub MiseEnService_LLD_from_a_delivery_note_makes_the_contract()
         Open()
         Dim f As Form = StartMES()
         FillMES(f, "1")
-        ' Confirmed; no amendment, no direct debit authorisation printed.
-        Host.QueueAnswer(1)
-        Host.QueueAnswer(2)
-        Host.QueueAnswer(2)
-        f.Items.Item("bSuivant").Click()
+        Terminer(f)
 
         Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
         Assert.Equal("C001|LLD36|L|Site A", Val("SELECT CstmrCode || '|' || CntrcTmplt || '|' || U_TypeLoc || '|' || Remarks2 FROM OCTR WHERE Status='A'"))
@@ -130,6 +141,141 @@ Public Class ServiceJobsTests
         f.Items.Item("bSuivant").Click()
         Assert.Equal("Veuillez renseigner le commercial à indiquer sur le devis modèle", Host.Messages.Last)
         Assert.Equal("0", Val("SELECT COUNT(*) FROM OCTR"))
+    End Sub
+
+    <Fact>
+    Public Sub Renouvellement_makes_the_new_contract_and_marks_the_old_one_renewed()
+        Open()
+        Dim f As Form = StartMES()
+        FillMES(f, "1")
+        Terminer(f)
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN9')")
+        ' Contract 1 renewed on card 20 (second row after the placeholder card); the new contract
+        ' takes the old one's template, site, frequency and series, and starts after its end.
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRen")
+        f = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(f, "tClgCode", "1")
+        Host.ClickCell(f, "gSelCTR", "Contrat", 0)
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cTypeSelec", "E")
+        Host.ClickCell(f, "gSelection", "N° de série", 1)
+        f.Items.Item("bSuivant").Click()
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cCommercia", "1")
+        Host.Type(f, "cAdrLiv", "LIV")
+        Host.Type(f, "tDepLiv", "69")
+        Host.Type(f, "cModPay", "VIR")
+        Host.Type(f, "cCdtPay", "1")
+        Terminer(f)
+
+        Assert.Equal("Renouvellement effectuée.", Host.Messages.Last)
+        Assert.Equal("A|LLD36|20|SN9", Val("SELECT Status || '|' || CntrcTmplt || '|' || InsID || '|' || InternalSN FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=2"))
+        Assert.Equal(CDate(Today.AddMonths(36)), CDate(Val("SELECT StartDate FROM OCTR WHERE ContractID=2")))
+        Assert.Equal("2|-", Val("SELECT U_IXVINOR_CTRREN || '|' || U_IXVINOR_SUIVIREN FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("2|1|M|5|10", Val("SELECT U_NumDevis || '|' || U_FrequQte || '|' || U_FrequUnite || '|' || U_JourGen || '|' || U_Souche FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='2'"))
+        Assert.Equal("120", Val("SELECT DocTotal FROM OQUT WHERE U_IXVINOR_ContractID=2"))
+        Assert.Equal("11|1", Val("SELECT U_Nature || '|' || U_Libelle1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=2"))
+    End Sub
+
+    ' Demande de location from its menu: customer, site, short-term template (end date from its
+    ' 3 months), material asked for (unless left out), remarks; then Terminer, confirmed, no document.
+    Private Shared Function DemandeLoc(ByVal pTypeMat As String) As Form
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssDLP")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ChooseFromList(f, "tCardCode", "C001")
+        Host.Type(f, "tNom", "Site A")
+        Host.Type(f, "cModeleCon", "LP3")
+        If pTypeMat <> "" Then Host.Type(f, "tTypeMat", pTypeMat)
+        Host.Type(f, "tRemarques", "Urgent")
+        Host.QueueAnswer(1)
+        Host.QueueAnswer(2)
+        f.Items.Item("bSuivant").Click()
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub DemandeLocation_adds_updates_then_deletes_a_draft_request()
+        Open()
+        DemandeLoc("Nacelle")
+        Assert.Equal("Demande de location enregistrée", Host.Messages.Last)
+        Assert.Equal("D|C|C001|Client Un|LP3|Chantier : Site A|Nacelle|Urgent", Val("SELECT Status || '|' || U_TypeLoc || '|' || CstmrCode || '|' || CstmrName || '|' || CntrcTmplt || '|' || Remarks2 || '|' || U_IXVINOR_DMDMAT || '|' || U_IXVINOR_DMDREM FROM OCTR WHERE ContractID=1"))
+        Assert.Equal(CDate(Today.AddMonths(3).AddDays(-1)), CDate(Val("SELECT EndDate FROM OCTR WHERE ContractID=1")))
+        ' The request keeps one empty line of the delink group.
+        Assert.Equal("1|100|", Val("SELECT COUNT(*) || '|' || MAX(ItemGroup) || '|' || IFNULL(MAX(ItemCode), '') FROM CTR1 WHERE ContractID=1"))
+
+        ' Chosen again, its remarks changed.
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssDLP")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ChooseFromList(f, "tDemandNum", "1")
+        Assert.Equal("Mettre à jour", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
+        Host.Type(f, "tRemarques", "Très urgent")
+        Host.QueueAnswer(1)
+        Host.QueueAnswer(2)
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("D|Très urgent", Val("SELECT Status || '|' || U_IXVINOR_DMDREM FROM OCTR WHERE ContractID=1"))
+
+        ' Chosen again and deleted: the request is locked, ended at its end date.
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssDLP")
+        f = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ChooseFromList(f, "tDemandNum", "1")
+        Host.QueueAnswer(1)
+        f.Items.Item("bDelete").Click()
+        Assert.Equal("F", Val("SELECT Status FROM OCTR WHERE ContractID=1"))
+        Assert.Equal(Val("SELECT EndDate FROM OCTR WHERE ContractID=1"), Val("SELECT TermDate FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("3", Val("SELECT COUNT(*) FROM [@IXVINOR_DATAANNULATION]"))
+    End Sub
+
+    <Fact>
+    Public Sub DemandeLocation_is_not_saved_without_the_material_asked_for()
+        Open()
+        DemandeLoc("")
+        Assert.Equal("Veuillez renseigner une information correcte dans le champ Type de matériel demandé", Host.Messages.Last)
+        Assert.Equal("0", Val("SELECT COUNT(*) FROM OCTR"))
+    End Sub
+
+    ' Two long-term rental contracts of C001: 1 with card 10 (SN1, asked back), 2 with cards 11
+    ' and 12; then the reintegration wizard from its menu on activity 1, by contract or by card,
+    ' the row pRow chosen, branch A1, the operation confirmed, no document.
+    Private Shared Function Reintegration(ByVal pType As String, ByVal pColonne As String, ByVal pRow As Integer) As Form
+        Sql("UPDATE OINS SET U_IXVINOR_DmdRestitu='Y' WHERE insID=10")
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (11, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN2')")
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (12, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN3')")
+        For Each c As String In New String() {"1, 0, 10, 'SN1'", "2, 0, 11, 'SN2'", "2, 1, 12, 'SN3'"}
+            Sql("INSERT INTO CTR1 (ContractID, Line, InsID, InternalSN) VALUES (" & c & ")")
+        Next
+        Sql("UPDATE CTR1 SET ItemCode='MACH1'")
+        Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, U_TypeLoc, StartDate, EndDate) VALUES (1, 'C001', 'Client Un', 'R', 'L', '20260101', '20281231')")
+        Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, U_TypeLoc, StartDate, EndDate) VALUES (2, 'C001', 'Client Un', 'R', 'L', '20260101', '20281231')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssReint")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(f, "tClgCode", "1")
+        Host.Type(f, "cTypeObjet", pType)
+        Host.ClickCell(f, "gSelection", pColonne, pRow)
+        Host.Type(f, "cAgenceInt", "A1")
+        Host.QueueAnswer(1)
+        Host.QueueAnswer(2)
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("Réintégration effectuée.", Host.Messages.Last)
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub Reintegration_of_a_contract_brings_its_cards_back_and_ends_it()
+        Open()
+        Reintegration("CS", "Contrat", 0)
+        Assert.Equal("C0001|A1|N", Val("SELECT customer || '|' || U_IXVINOR_AgenceInt || '|' || U_IXVINOR_DmdRestitu FROM OINS WHERE insID=10"))
+        Assert.Equal("T|A", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=1) || '|' || (SELECT Status FROM OCTR WHERE ContractID=2)"))
+        Assert.Equal("7|7", Val("SELECT (SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10) || '|' || (SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=1)"))
+    End Sub
+
+    <Fact>
+    Public Sub Reintegration_of_a_card_rebuilds_its_contract_with_the_others()
+        Open()
+        ' Card 11, the second of the list.
+        Reintegration("FE", "FE", 1)
+        Assert.Equal("C0001|A1", Val("SELECT customer || '|' || U_IXVINOR_AgenceInt FROM OINS WHERE insID=11"))
+        Assert.Equal("A|C001", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=1) || '|' || (SELECT customer FROM OINS WHERE insID=10)"))
+        Assert.Equal("A|12", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=2) || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=2)"))
     End Sub
 
 End Class

@@ -64,6 +64,30 @@ Public Class SettingsJobsTests
         Assert.Equal("1:73 2:75 3:73", Value("SELECT group_concat(Code || ':' || U_Souche, ' ') FROM (SELECT * FROM [@IXVINOR_CONTRATSERVICE] ORDER BY Code)"))
     End Sub
 
+    <Fact>
+    Public Sub TransfertDepot_moves_the_cards_of_the_agency_and_writes_their_events()
+        TestSession.Open()
+        Sql("INSERT INTO [@IXVINOR_AGENCESINT] (Code, Name) VALUES ('A1','Nord'), ('A2','Sud')",
+            "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, U_IXVINOR_AgenceInt) VALUES (501,'C0001','Client Un','GRUE','Grue','SN-501','A1'), (502,'C0001','Client Un','GRUE','Grue','SN-502','A2')",
+            "INSERT INTO OCTR (ContractID, CstmrCode, SrvcType, Status) VALUES (40,'C0001','R','A')",
+            "INSERT INTO CTR1 (ContractID, Line, InsID, InternalSN) VALUES (40,0,501,'SN-501')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_deTrf")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("IXVINOR_FAssTRFDep", f.TypeEx)
+        Host.Type(f, "cAgenceAct", "A1")
+        f.Items.Item("bfiltrer").Click()
+        Dim g As Grid = f.Items.Item("gSelection").Specific
+        Assert.Equal(1, g.Rows.Count)
+        Host.ClickCell(f, "gSelection", "FE", 0)
+        Host.Type(f, "cAgenceNew", "A2")
+        Host.QueueAnswer(1) : Host.QueueAnswer(2) : Host.QueueAnswer(1)
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("A2", Value("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=501"))
+        Assert.Equal("14 A1 A2 Matériel en parc 40", Value("SELECT U_Nature || ' ' || U_Libelle1 || ' ' || U_Libelle2 || ' ' || U_Libelle3 || ' ' || U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=501"))
+        Assert.Equal("14 " & Format(Today, "yyyy-MM-dd"), Value("SELECT U_Nature || ' ' || U_Date1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=40"))
+        Assert.Equal("Transfert effectué.", Host.Messages.Last())
+    End Sub
+
     ' A model quotation (DocNum 9 in series 71, one line at 100 in VAT group C6) behind the active
     ' contract 40 of C0001 (customer group 100), and a contract 41 of C0002 (group 101) on quotation 10.
     Private Shared Sub DevisModeles()
@@ -146,6 +170,9 @@ Public Class SettingsJobsTests
     Public Sub ContratService_shows_the_addon_fields_saves_them_with_the_contract_and_opens_its_model_quotation()
         TestSession.Open()
         DevisModeles()
+        Sql("INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1,'C0001','M. Martin')",
+            "UPDATE OCTR SET CntctCode=1, Descriptio='Contrat grue' WHERE ContractID=40",
+            "UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_Souche='71' WHERE Code='1'")
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ContratService")
         Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
         Assert.Equal("60126", f.TypeEx)
@@ -163,25 +190,31 @@ Public Class SettingsJobsTests
         Dim q As Form = SBOTools.SBOapp.Forms.ActiveForm
         Assert.Equal("149", q.TypeEx)
         Assert.Equal("C0001", CType(q.Items.Item("4").Specific, EditText).Value)
+        f.Select()
+        f.Items.Item("IXVINOR_BNDoc").Click()
+        Dim n As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("149 " & CInt(BoFormMode.fm_ADD_MODE) & " 71 C0001", n.TypeEx & " " & CInt(n.Mode) & " " & CType(n.Items.Item("88").Specific, ComboBox).Value & " " & CType(n.Items.Item("4").Specific, EditText).Value)
     End Sub
 
     <Fact>
-    Public Sub FicheEquipement_shows_the_framework_contract_button_by_whether_the_contract_file_exists()
+    Public Sub FicheEquipement_and_FicheClient_show_the_framework_contract_button_by_whether_the_contract_file_exists()
         TestSession.Open()
         Dim doc As String = IO.Path.Combine(SAPbobsCOM.CompanyDb.DataDir, "ContratCadre_C0001.doc")
         IO.File.WriteAllText(doc, "contrat")
         Sql("UPDATE OCRD SET U_IXVINOR_ContratC='" & doc & "' WHERE CardCode='C0001'",
             "INSERT INTO OCRD (CardCode, CardName, CardType, U_IXVINOR_ContratC) VALUES ('C0002','Client Deux','C','/nulle/part.doc')",
             "INSERT INTO OINS (insID, customer, itemCode, internalSN) VALUES (501,'C0001','GRUE','SN-501'), (502,'C0002','GRUE','SN-502')")
-        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_FicheEquipement")
-        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
-        Assert.Equal("60150", f.TypeEx)
-        Dim b As Button = f.Items.Item("IXVINOR_CtCd").Specific
-        For Each c In {New With {.SN = "SN-501", .Caption = "Contrat Cadre"}, New With {.SN = "SN-502", .Caption = "Créer contrat cadre"}}
+        For Each c In {New With {.Menu = "IXVINOR_LocaOne_FicheEquipement", .Type = "60150", .Item = "43", .Key = "SN-501", .Caption = "Contrat Cadre"},
+                       New With {.Menu = "", .Type = "60150", .Item = "43", .Key = "SN-502", .Caption = "Créer contrat cadre"},
+                       New With {.Menu = "2561", .Type = "134", .Item = "5", .Key = "C0001", .Caption = "Contrat Cadre"},
+                       New With {.Menu = "", .Type = "134", .Item = "5", .Key = "C0002", .Caption = "Créer contrat cadre"}}
+            If c.Menu <> "" Then SBOTools.SBOapp.ActivateMenuItem(c.Menu)
+            Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+            Assert.Equal(c.Type, f.TypeEx)
             SBOTools.SBOapp.ActivateMenuItem("1281")
-            Host.Type(f, "43", c.SN)
+            Host.Type(f, c.Item, c.Key)
             f.Items.Item("1").Click()
-            Assert.Equal(c.Caption, b.Caption)
+            Assert.Equal(c.Caption, CType(f.Items.Item("IXVINOR_CtCd").Specific, Button).Caption)
         Next
     End Sub
 

@@ -836,6 +836,8 @@ Public Class SBOTools
             Dim lContract As New structBackupLinkServiceContract
             If Not DeLink(CInt(lRS.Fields.Item(0).Value), lContract) Then Return False
             lBackup.Contracts.Add(lContract)
+            ' Each contract is delinked as by UnLinkServiceContract too: the caller that rebuilds it removes it.
+            If Not colBackupLinkServiceContract.Contains(CStr(lContract.ContractID)) Then colBackupLinkServiceContract.Add(lContract, CStr(lContract.ContractID))
             lRS.MoveNext()
         Loop
         If colBackupLinkCustomerEquipmentCard.Contains(lKey) Then

@@ -124,12 +124,12 @@ Partial Module frmAssistantDegelContrat
                 info.Value = GetInfosContrat(grid.DataTable.GetValue(0, sel.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                 ' The market is preselected from the first card (TOP 1) of the contract. If the
                 ' cards have different markets, only one of them is shown.
-                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(SBOTools.GetSelect("SELECT TOP 1 U_MARCHE FROM OINS INNER JOIN CTR1 on OINS.InsId=CTR1.InsId where CTR1.ContractId=" & grid.DataTable.GetValue(0, sel.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString()))
+                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(SBOTools.GetSelect("SELECT TOP 1 U_MARCHE FROM OINS INNER JOIN CTR1 on OINS.InsId=CTR1.InsId where CTR1.ContractId=" & grid.DataTable.GetValue(0, sel.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString()), SAPbouiCOM.BoSearchKey.psk_ByValue)
                 SBOApp.Forms.Item(pFormUID).Items.Item("tInfos").Visible = True
 
             Else
                 info.Value = String.Empty
-                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select("")
+                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select("", SAPbouiCOM.BoSearchKey.psk_ByValue)
                 ' Focus is moved to numserie before tInfos is hidden, because the UI API will not
                 ' hide the item that has focus.
                 SBOApp.Forms.Item(pFormUID).Items.Item("numserie").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -296,9 +296,9 @@ Partial Module frmAssistantDegelContrat
                 Try
                     ' Select raises an error when the previous address is no longer in the list.
                     ' The catch then selects the blank entry.
-                    adrCombo.Select(soldAdr)
+                    adrCombo.Select(soldAdr, SAPbouiCOM.BoSearchKey.psk_ByValue)
                 Catch
-                    adrCombo.Select("")
+                    adrCombo.Select("", SAPbouiCOM.BoSearchKey.psk_ByValue)
                 End Try
 
             Catch ex As Exception

@@ -17,6 +17,9 @@ Partial Module frmAssistantEchange
 
             CType(oForm.Items.Item("bSuivant").Specific, SAPbouiCOM.Button).Caption = "Terminer"
             oForm.DataSources.UserDataSources.Item("Date").Value = Format(Now, "ddMMyyyy")
+            ' The replaced card and its warranty contract go to the internal customer.
+            SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").GetByKey("1")
+            frmAssistantEchange_ClientInt = Trim(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
             loadAgence(FormUID, "cAgenceInt")
             frmAssistantEchange_RefreshgSel(FormUID, 1)
             frmAssistantEchange_RefreshgSel(FormUID, 2)

@@ -483,7 +483,7 @@ Module frmAssistantFinContrat
                 RecSet.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(CType(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params"), SAPbobsCOM.UserTable).UserFields.Fields.Item("U_SoucheP").Value.ToString))
                 If Not RecSet.EoF() Then
                     Try
-                        CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(CType(RecSet.Fields.Item("SeriesName").Value, Object).ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                        CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(CType(RecSet.Fields.Item("SeriesName").Value, Object).ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByDescription)
                     Catch
                     End Try
                 End If

@@ -838,7 +838,7 @@ Module frmAssistantProlongeContrat
                         If rs.EoF = False Then
                             ' If the series name is not found, the combo keeps its default series.
                             Try
-                                CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(rs.Fields.Item("SeriesName").Value.ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(rs.Fields.Item("SeriesName").Value.ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByDescription)
                             Catch ecept As Exception
                             End Try
                         End If

@@ -102,7 +102,7 @@ Module frmAssistantReintegration
 
             CType(newForm.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("CS", "Contrat de location")
             CType(newForm.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("FE", "Fiche équipement")
-            CType(newForm.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Select("CS", SAPbouiCOM.BoSearchKey.psk_Index)
+            CType(newForm.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Select("CS", SAPbouiCOM.BoSearchKey.psk_ByValue)
 
 
 

@@ -108,7 +108,7 @@ Partial Module frmAssistantRenouvellement
             lcombo = CType(lform.Items.Item("cTermEchu").Specific, SAPbouiCOM.ComboBox)
             lcombo.ValidValues.Add("Y", "Oui")
             lcombo.ValidValues.Add("N", "Non")
-            lcombo.SelectExclusive("N", SAPbouiCOM.BoSearchKey.psk_Index)
+            lcombo.SelectExclusive("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
 
             'Types Engagement
             If pRenewDEAL = True Then

@@ -67,7 +67,7 @@ Module frmChantiers
             End If
         End If
 
-        If pEvent.ItemUID = "bDelete" Then
+        If pEvent.ItemUID = "bDelete" AndAlso pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
             Dim nom As String = SBOforms.Item(pFormUID).DataSources.DataTables.Item("IXVINOR_Chan").GetValue("U_Nom", 0)
 
             ' The usage checks run in order: equipment cards, quotations, orders, deliveries,
@@ -485,7 +485,7 @@ Module frmChantiers
 
                         If oRs.EoF = False Then
 
-                            Dim strSubstring As String = Parent_FormUID.Substring(0, 11)
+                            Dim strSubstring As String = Parent_FormUID.Substring(0, 14)
 
                             Select Case strSubstring
                                 Case "IXVINOR_FAsTRF"

@@ -341,6 +341,9 @@ Partial Module frmContratDeService
                     " <item uid=""IXVINOR_BSDoc"" type=""4"" left=""144"" tab_order=""0"" width=""78"" top=""158"" height=""19"" visible=""1"" enabled=""1"" from_pane=""8"" to_pane=""8"" disp_desc=""0"" right_just=""0"" description="""" linkto="""" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1"">" & _
                     "  <AutoManagedAttribute />" & _
                     "  <specific caption=""Selectionner"" />" & _
+                    "  </item>" & _
+                    " <item uid=""IXVINOR_BNDoc"" type=""4"" left=""226"" width=""78"" top=""158"" height=""19"" visible=""1"" enabled=""1"" from_pane=""8"" to_pane=""8"">" & _
+                    "  <specific caption=""Nouveau"" />" & _
                     "  </item>"
 
             PosXML = PosXML & _

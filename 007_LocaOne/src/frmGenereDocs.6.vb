@@ -119,7 +119,7 @@ Partial Module frmGenereDocs
         sSql = "SELECT MAX(Fin) FROM (" & _
                "SELECT MAX(U_IXVINOR_FinPer) AS Fin " & _
                "FROM " & pTableDoc & " T0 INNER JOIN " & tableDocL & " T1 ON T1.DocEntry=T0.DocEntry " & _
-               "WHERE U_IXVINOR_ContractID=" & SqlEntier(pContractID) & " AND CANCELED='N' AND ISNULL(TargetType,0)<>14"
+               "WHERE U_IXVINOR_ContractID=" & SqlEntier(pContractID) & " AND CANCELED='N' AND ISNULL(T1.TargetType,0)<>14"
         If pPreEnr = True Then
             ' Cas cela doive prendre en compte les préenregistrés
             sSql = sSql & " UNION ALL " & _

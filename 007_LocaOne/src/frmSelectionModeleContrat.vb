@@ -767,7 +767,7 @@ Module frmSelectionModeleContrat
                 "AS MENS,CAST(((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE)*12 as Numeric(19,2)) " & _
                 "AS AN,CAST((OQUT.DocTotal-OQUT.VatSum) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, " & _
                 "CAST((OQUT.DocTotal) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC" & _
-                                         " from [@mg2S_ContratService] t0" & _
+                                         " from [@IXVINOR_ContratService] t0" & _
                                          " inner join octr on octr.contractid=t0.code" & _
                                          " inner join oqut on oqut.docnum=t0.U_numdevis" & _
                                          " where t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
@@ -787,7 +787,7 @@ Module frmSelectionModeleContrat
                 "AS MENS,CAST(((oqutbrut.TotalHTBefDI) / U_frequQTE)*12 as Numeric(19,2)) " & _
                 "AS AN,CAST((oqutbrut.TotalHTBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, " & _
                 "CAST((oqutbrut.TotalTTCBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC" & _
-                                         " from [@mg2S_ContratService] t0" & _
+                                         " from [@IXVINOR_ContratService] t0" & _
                                          " inner join octr on octr.contractid=t0.code" & _
                                          " inner join (select qut1.docentry, docnum, sum(PriceBefDi*Quantity) as TotalHTBefDI, sum(LineTotal) as TotalHT, sum(PriceBefDi*Quantity*(1+(VatPrcnt/100))) as TotalTTCBefDI, sum(LineTotal*(1+(VatPrcnt/100))) as TotalTTC from qut1 inner join oqut on oqut.docentry=qut1.docentry group by qut1.docentry, docnum) oqutbrut on oqutbrut.docnum=t0.U_numdevis" & _
                                          " where t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
@@ -864,7 +864,7 @@ Module frmSelectionModeleContrat
                 "AS MENS,CAST(((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE)*12 as Numeric(19,2)) " & _
                 "AS AN,CAST((OQUT.DocTotal-OQUT.VatSum) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, " & _
                 "CAST((OQUT.DocTotal) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC" & _
-                                         " from [@mg2S_ContratService] t0" & _
+                                         " from [@IXVINOR_ContratService] t0" & _
                                          " inner join octr on octr.contractid=t0.code" & _
                                          " inner join oqut on oqut.docnum=t0.U_numdevis" & _
                                          " where t0.code =" & ContractID.ToString
@@ -878,7 +878,7 @@ Module frmSelectionModeleContrat
                 "AS MENS,CAST(((oqutbrut.TotalHTBefDI) / U_frequQTE)*12 as Numeric(19,2)) " & _
                 "AS AN,CAST((oqutbrut.TotalHTBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, " & _
                 "CAST((oqutbrut.TotalTTCBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC" & _
-                                         " from [@mg2S_ContratService] t0" & _
+                                         " from [@IXVINOR_ContratService] t0" & _
                                          " inner join octr on octr.contractid=t0.code" & _
                                          " inner join (select qut1.docentry, docnum, sum(PriceBefDi*Quantity) as TotalHTBefDI, sum(LineTotal) as TotalHT, sum(PriceBefDi*Quantity*(1+(VatPrcnt/100))) as TotalTTCBefDI, sum(LineTotal*(1+(VatPrcnt/100))) as TotalTTC" & _
                                          " from qut1 inner join oqut on oqut.docentry=qut1.docentry group by qut1.docentry, docnum) oqutbrut on oqutbrut.docnum=t0.U_numdevis" & _
@@ -1753,7 +1753,7 @@ Module frmSelectionModeleContrat
                 "AS NBECH,  CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECH, CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECHTTC, CAST((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE as Numeric(19,2)) " & _
                 "AS MENS,CAST((OQUT.DocTotal-OQUT.VatSum) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, " & _
                 "CAST((OQUT.DocTotal) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC" & _
-                                         " from [@mg2S_ContratService] t0" & _
+                                         " from [@IXVINOR_ContratService] t0" & _
                                          " inner join octr on octr.contractid=t0.code" & _
                                          " inner join oqut on oqut.docnum=t0.U_numdevis" & _
                                          " where t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"

@@ -287,6 +287,8 @@ namespace SAPbobsCOM
         public string Code { get { return Head.Str("Code"); } set { Head.Set("Code", value); } }
         public string Name { get { return Head.Str("Name"); } set { Head.Set("Name", value); } }
         internal override object NextKey() { return null; }
+        // the table's one object adds row after row, read or not: each Add writes the Code given
+        public new int Add() { Loaded = false; return base.Add(); }
     }
 }
 

@@ -38,7 +38,8 @@ namespace SAPbobsCOM
         public ServiceContract_Lines Lines { get { return lines; } }
         public bool GetByKey(int contractID) { return Load(contractID); }
         public int ContractID { get { return Head.Int("ContractID"); } }
-        public string CustomerCode { get { return Head.Str("CstmrCode"); } set { Head.Set("CstmrCode", value); } }
+        // another customer brings its own name (filled on save)
+        public string CustomerCode { get { return Head.Str("CstmrCode"); } set { if (value != Head.Str("CstmrCode")) Head.Set("CstmrName", ""); Head.Set("CstmrCode", value); } }
         public string CustomerName { get { return Head.Str("CstmrName"); } set { Head.Set("CstmrName", value); } }
         public int ContactCode { get { return Head.Int("CntctCode"); } set { Head.Set("CntctCode", value); } }
         public DateTime StartDate { get { return Head.Date("StartDate"); } set { Head.Set("StartDate", value); } }
@@ -57,6 +58,13 @@ namespace SAPbobsCOM
         {
             if (Head.Empty("CstmrCode")) return "Enter a customer code (OCTR.CstmrCode)";
             if (!Codes.Exists(Co, "OCRD", "CardCode", Head["CstmrCode"])) return "Customer " + Head["CstmrCode"] + " does not exist (OCRD)";
+            if (Head.Empty("ContractID") && !Head.Empty("CntrcTmplt"))
+            {
+                // a new contract on a template starts today and lasts the template's duration
+                var tt = Row.Load(Co, "OCTT", "TmpltName = @p0", Head["CntrcTmplt"]);
+                if (Head.Empty("StartDate")) Head.Set("StartDate", DateTime.Today);
+                if (Head.Empty("EndDate") && tt.Count > 0 && !(tt[0]["Duration"] is DBNull)) Head.Set("EndDate", Head.Date("StartDate").AddMonths(Convert.ToInt32(tt[0]["Duration"])).AddDays(-1));
+            }
             if (Head.Empty("StartDate") || Head.Empty("EndDate")) return "Enter the start and end dates of the contract";
             if (Head.Date("EndDate") < Head.Date("StartDate")) return "The end date is earlier than the start date";
             return null;

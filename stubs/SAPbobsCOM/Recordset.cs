@@ -152,6 +152,7 @@ namespace SAPbobsCOM
         /// <summary>Runs the statement; a failing one throws with the database's message.</summary>
         public void DoQuery(string queryStr)
         {
+            query = queryStr;
             try { table = CompanyDb.Query(company.Cn, queryStr); }
             catch (Exception ex) when (ex is Mono.Data.Sqlite.SqliteException || ex is FormatException || ex is ArgumentException)
             {
@@ -195,7 +196,31 @@ namespace SAPbobsCOM
                     kind = 'D';
                 }
             }
-            return kind;
+            return kind == 'T' && DateAggregate(col.Caption) ? 'D' : kind;
+        }
+
+        // MAX/MIN of a date column is a date, as SQL Server types it, also when it is null; the column
+        // may stand under an alias given in the query (MAX(col) AS alias, also through a subquery)
+        private string query = "";
+        private bool DateAggregate(string caption)
+        {
+            const string agg = @"(?i)(max|min)\s*\(\s*(\[?\w+\]?\.)?\[?(\w+)\]?\s*\)";
+            var m = System.Text.RegularExpressions.Regex.Match(caption, "^\\s*" + agg + "\\s*$");
+            string name = m.Success ? m.Groups[3].Value : caption;
+            for (int i = 0; i < 3 && System.Text.RegularExpressions.Regex.IsMatch(name, @"^\w+$"); i++)
+            {
+                if (i > 0 || m.Success)
+                    using (var cmd = company.Cn.CreateCommand())
+                    {
+                        cmd.CommandText = "SELECT COUNT(*) FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type='table' AND p.name=@n COLLATE NOCASE AND p.type IN ('DATETIME','DATE')";
+                        var p = cmd.CreateParameter(); p.ParameterName = "@n"; p.Value = name; cmd.Parameters.Add(p);
+                        if (Convert.ToInt64(cmd.ExecuteScalar()) > 0) return true;
+                    }
+                m = System.Text.RegularExpressions.Regex.Match(query, agg + @"\s*(as\s+)?\[?" + name + @"\]?\b");
+                if (!m.Success) return false;
+                name = m.Groups[3].Value;
+            }
+            return false;
         }
     }
 }

@@ -279,7 +279,7 @@ namespace SAPbouiCOM
             this.app = app;
             // The client's own entries the add-on hangs its menus on or activates.
             foreach (var id in new[] { "43520", "43525", "1281", "1282", "1283", "1284", "1285", "1286", "1287", "1288", "1289", "1290", "1291",
-                                       "2049", "2050", "2051", "2053", "2058", "2306", "3585", "3591", "6913" })
+                                       "2049", "2050", "2051", "2053", "2058", "2306", "2561", "3585", "3591", "6913" })
                 All[id] = new MenuItem(app, id, "");
         }
 

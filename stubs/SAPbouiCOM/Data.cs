@@ -178,6 +178,13 @@ namespace SAPbouiCOM
             }
         }
 
+        /// <summary>The data table an item bound to that name shows (none when a DB data source has the name).</summary>
+        internal DataTable Bound(string uid, DataSources ds)
+        {
+            if (ds.DBDataSources.List.Exists(d => string.Equals(d.TableName, uid, StringComparison.OrdinalIgnoreCase))) return null;
+            return List.Find(d => d.UniqueID == uid);
+        }
+
         public DataTable Add(string UID)
         {
             foreach (var d in List) if (d.UniqueID == UID) throw new ArgumentException("DataTable \"" + UID + "\" already exists");
@@ -200,16 +207,41 @@ namespace SAPbouiCOM
         public string UniqueID { get; private set; }
         public DataRows Rows { get; private set; }
 
+        private bool empty;
+
+        /// <summary>Runs the query.</summary>
         public void ExecuteQuery(string Query)
         {
             T = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, Query);
+            empty = T.Rows.Count == 0;
+        }
+
+        /// <summary>True when the last query gave no row.</summary>
+        public bool IsEmpty { get { return empty || T.Rows.Count == 0; } }
+
+        /// <summary>What an item bound to the column shows: row 0, as text ("" when empty).</summary>
+        internal string Cell(string column)
+        {
+            var c = Col(column);
+            return T.Rows.Count == 0 ? "" : Db.Text(T.Rows[0][c]);
+        }
+
+        /// <summary>What an item bound to the column writes: row 0 (added when there is none).</summary>
+        internal void SetCell(string column, string value)
+        {
+            var c = Col(column);
+            if (T.Rows.Count == 0) T.Rows.Add(T.NewRow());
+            c.ReadOnly = false;
+            T.Rows[0][c] = string.IsNullOrEmpty(value) ? DBNull.Value : c.DataType == typeof(DateTime) ? Db.Date(value) : value;
         }
 
         /// <summary>The cell's value; an empty cell gives "" (text), 0 (number) or 1899-12-30 (date).</summary>
         public object GetValue(object Column, int rowIndex)
         {
             var c = Col(Column);
-            if (rowIndex < 0 || rowIndex >= T.Rows.Count) throw new ArgumentException("Row " + rowIndex + " out of range in " + UniqueID);
+            // a query without result leaves the client's one empty row: row 0 reads as ""
+            if (rowIndex < 0 || rowIndex >= Math.Max(T.Rows.Count, 1)) throw new ArgumentException("Row " + rowIndex + " out of range in " + UniqueID);
+            if (T.Rows.Count == 0) return "";
             object v = T.Rows[rowIndex][c];
             if (v != DBNull.Value) return v;
             if (c.DataType == typeof(string) || c.DataType == typeof(object)) return "";
@@ -221,6 +253,8 @@ namespace SAPbouiCOM
         {
             var c = Col(Column);
             c.ReadOnly = false;
+            // writing the empty row left by a query without result makes it a row of the table
+            if (rowIndex == 0 && T.Rows.Count == 0) T.Rows.Add(T.NewRow());
             T.Rows[rowIndex][c] = Value ?? DBNull.Value;
         }
 

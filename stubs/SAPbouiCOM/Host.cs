@@ -1,6 +1,6 @@
 // Stand-in of the SAP Business One UI API (SAPbouiCOM): what only the person at the client, or a
 // test acting as that person, does. Answers queued for message boxes, messages shown, the status
-// bar's last messages, typing in a field, picking in a choose-from-list, clicking a grid or matrix
+// bar's last messages, typing in a field, picking in a choose-from-list or a formatted search, clicking a grid or matrix
 // cell, and the end of the session (AppEvent).
 using System;
 using System.Collections.Generic;
@@ -33,6 +33,7 @@ namespace SAPbouiCOM
         /// <summary>Status bar messages, in order; the last one is LastStatus.</summary>
         public static readonly List<Status> StatusMessages = new List<Status>();
         internal static readonly Queue<int> Answers = new Queue<int>();
+        internal static readonly Queue<string> Picks = new Queue<string>();
         internal static ProgressBar Progress;
 
         public static string LastStatus { get { return StatusMessages.Count == 0 ? null : StatusMessages[StatusMessages.Count - 1].Text; } }
@@ -40,11 +41,14 @@ namespace SAPbouiCOM
         /// <summary>The next message box returns this button (1-based) instead of its default.</summary>
         public static void QueueAnswer(int Button) { Answers.Enqueue(Button); }
 
+        /// <summary>In the next formatted search list the user opens, the row whose first column holds the key is picked.</summary>
+        public static void QueuePick(string Key) { Picks.Enqueue(Key); }
+
         /// <summary>A new client session: no forms, only the client's own menus, nothing recorded.</summary>
         public static void Reset()
         {
             app = null; ConnectionString = null; Progress = null; Ended = false;
-            Messages.Clear(); StatusMessages.Clear(); Answers.Clear();
+            Messages.Clear(); StatusMessages.Clear(); Answers.Clear(); Picks.Clear();
         }
 
         /// <summary>The client session ends: raises AppEvent to the add-on.</summary>

@@ -1,5 +1,5 @@
 // Stand-in of the SAP Business One UI API (SAPbouiCOM): the client's own forms that the add-on
-// opens through the client's menus (3585 service contract, 3591 equipment card, 2049 quotation,
+// opens through the client's menus (3585 service contract, 3591 equipment card, 2561 business partner, 2049 quotation,
 // 2050 sales order, 2051 delivery, 2053 invoice, 2306 purchase invoice, 2058 document printing, 6913 the user-fields
 // window "-<type>") with the items the add-on reads, bound to a DB data source on the record's
 // table. The record menus (1281 find, 1282 add, 1288-1291 next/previous/first/last) and button "1"
@@ -18,6 +18,7 @@ namespace SAPbouiCOM
         internal class Def
         {
             internal string Type, Table, Key, ObjectType, KeyXml, Lines;
+            internal bool KeyTyped; // the user gives the key (a code) instead of the client numbering it
             internal string[][] Items; // uid, item type, bound column or ""
         }
 
@@ -37,6 +38,8 @@ namespace SAPbouiCOM
                 new[] { "107", "113", "SrvcType" }, new[] { "89", "8", "" }, new[] { "540000151", "99", "" } } } },
             { "3591", new Def { Type = "60150", Table = "OINS", Key = "insID", ObjectType = "176", KeyXml = "CustomerEquipmentCardParams", Items = new[] {
                 new[] { "1", "4", "" }, new[] { "2", "4", "" }, new[] { "48", "16", "customer" }, new[] { "43", "16", "internalSN" } } } },
+            { "2561", new Def { Type = "134", Table = "OCRD", Key = "CardCode", KeyTyped = true, ObjectType = "2", KeyXml = "BusinessPartnerParams", Items = new[] {
+                new[] { "1", "4", "" }, new[] { "2", "4", "" }, new[] { "5", "16", "CardCode" }, new[] { "7", "16", "CardName" } } } },
             { "2049", new Def { Type = "149", Table = "OQUT", Lines = "QUT1", Key = "DocEntry", ObjectType = "23", KeyXml = "DocumentParams", Items = DocItems } },
             { "2050", new Def { Type = "139", Table = "ORDR", Lines = "RDR1", Key = "DocEntry", ObjectType = "17", KeyXml = "DocumentParams", Items = DocItems } },
             { "2051", new Def { Type = "140", Table = "ODLN", Lines = "DLN1", Key = "DocEntry", ObjectType = "15", KeyXml = "DocumentParams", Items = DocItems.Concat(new[] { new[] { "10000329", "113", "" } }).ToArray() } },
@@ -227,6 +230,11 @@ namespace SAPbouiCOM
             {
                 bool add = f.Mode == BoFormMode.fm_ADD_MODE;
                 var type = add ? BoEventTypes.et_FORM_DATA_ADD : BoEventTypes.et_FORM_DATA_UPDATE;
+                if (add && d.KeyTyped && db.GetValue(d.Key, db.Offset) == "")
+                {
+                    f.App.StatusBar.SetText("Renseigner le champ " + d.Key, BoMessageTime.bmt_Short, BoStatusBarMessageType.smt_Error);
+                    return;
+                }
                 if (!f.App.RaiseFormData(f, type, true, "")) return;
                 string key = Save(f, add);
                 f.App.RaiseFormData(f, type, false, ObjectKey(d, key));
@@ -276,7 +284,8 @@ namespace SAPbouiCOM
             string key = Db.Text(row[d.Key]);
             if (add)
             {
-                key = Scalar("SELECT COALESCE(MAX(CAST([" + d.Key + "] AS INTEGER)), 0) + 1 FROM [" + d.Table + "]");
+                // The client numbers the record unless the user gives its code (business partner).
+                if (!d.KeyTyped) key = Scalar("SELECT COALESCE(MAX(CAST([" + d.Key + "] AS INTEGER)), 0) + 1 FROM [" + d.Table + "]");
                 row[d.Key] = key;
                 if (db.T.Columns.Contains("DocNum") && Db.Text(row["DocNum"]) == "")
                     row["DocNum"] = Scalar("SELECT COALESCE(MAX([DocNum]), 0) + 1 FROM [" + d.Table + "]");

@@ -59,6 +59,8 @@ namespace SAPbouiCOM
             if (!DataBound) return own;
             var ds = item.Form.DataSources;
             if (TableName == "") return ds.UserDataSources[Alias].ValueEx;
+            var dt = ds.DataTables.Bound(TableName, ds);
+            if (dt != null) return dt.Cell(Alias);
             var db = ds.DBDataSources[TableName];
             return db.Size == 0 ? "" : db.GetValue(Alias, db.Offset);
         }
@@ -68,6 +70,7 @@ namespace SAPbouiCOM
             if (!DataBound) return false;
             var ds = item.Form.DataSources;
             if (TableName == "") ds.UserDataSources[Alias].ValueEx = value;
+            else if (ds.DataTables.Bound(TableName, ds) != null) ds.DataTables.Bound(TableName, ds).SetCell(Alias, value);
             else
             {
                 var db = ds.DBDataSources[TableName];
@@ -111,10 +114,23 @@ namespace SAPbouiCOM
         public string ChooseFromListUID { get; set; }
         public string ChooseFromListAlias { get; set; }
 
-        /// <summary>Opens the choose-from-list; the user closes it without choosing.</summary>
+        /// <summary>Opens the choose-from-list; the user closes it without choosing. A field without
+        /// one opens the formatted search saved for it (CSHS on the form type, item, column -1): the
+        /// rows of its query, of which the user picks the one queued by Host.QueuePick (none queued:
+        /// the list is closed); its first column goes in the field.</summary>
         public void ClickPicker()
         {
-            if (ChooseFromListUID == "") throw new InvalidOperationException("No choose-from-list on " + Item.UniqueID);
+            if (ChooseFromListUID == "")
+            {
+                var fms = Db.Select("CSHS", " WHERE [FormID] = @p0 AND [ItemID] = @p1 AND [ColID] = '-1'", new List<object> { Item.Form.TypeEx, Item.UniqueID });
+                if (fms.Rows.Count == 0) throw new InvalidOperationException("No choose-from-list nor formatted search on " + Item.UniqueID);
+                var q = Db.Select("OUQR", " WHERE [IntrnalKey] = @p0", new List<object> { fms.Rows[0]["QueryId"] });
+                var rows = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, Db.Text(q.Rows[0]["QString"]));
+                if (Host.Picks.Count == 0) return;
+                string key = Host.Picks.Dequeue();
+                foreach (System.Data.DataRow r in rows.Rows) if (Db.Text(r[0]) == key) { Raw = key; return; }
+                throw new ArgumentException("No row \"" + key + "\" in the formatted search of " + Item.UniqueID);
+            }
             var cfl = Item.Form.ChooseFromLists[ChooseFromListUID];
             Item.Form.App.RaiseItemPair(Item.Form, BoEventTypes.et_CHOOSE_FROM_LIST, Item.UniqueID, cfl: cfl, keys: null);
         }
@@ -419,7 +435,14 @@ namespace SAPbouiCOM
         public void AddRow(int RowCount = 1, int Position = -1)
         {
             int at = Position < 0 || Position > RowsData.Count ? RowsData.Count : Position;
-            for (int i = 0; i < RowCount; i++) RowsData.Insert(at + i, new Dictionary<string, string>());
+            // a column bound to a user data source takes the source's current value
+            for (int i = 0; i < RowCount; i++)
+            {
+                var row = new Dictionary<string, string>();
+                foreach (var c in Columns.List)
+                    if (c.DataBind.DataBound && c.DataBind.TableName == "") row[c.UniqueID] = Item.Form.DataSources.UserDataSources[c.DataBind.Alias].ValueEx;
+                RowsData.Insert(at + i, row);
+            }
         }
 
         public void Clear() { RowsData.Clear(); Selection.Clear(); }

@@ -1,0 +1,230 @@
+Imports Xunit
+Imports LorriNo
+Imports SAPbouiCOM
+Imports LocaOne
+
+' The wizards that end or change the life of a contract or a card: prolong, end of a one-off
+' rental, return request, destruction and buy-back. Each runs from its menu on data made here.
+<Collection("CompanyDb")>
+Public Class EndJobsTests
+
+    Private Shared Sub Sql(ByVal pSql As String)
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, pSql)
+    End Sub
+
+    Private Shared Function Val(ByVal pSql As String) As String
+        Return CStr(SBOTools.GetSelect(pSql))
+    End Function
+
+    ' Company with the parameters the wizards need (delink group, internal customer), an internal
+    ' agency, customer C001 and the serial-managed item ITM.
+    Private Shared Sub OpenCompany()
+        ' As TestSession.Open, but the company has its customers before CheckInstall, which puts its
+        ' placeholder card on one of them.
+        SAPbobsCOM.CompanyDb.DataDir = IO.Path.Combine(IO.Path.GetTempPath(), "locaone-end-" & Guid.NewGuid.ToString("N"))
+        SAPbobsCOM.CompanyDb.Reset()
+        Host.Reset()
+        SBOTools.LogInDB = False
+        Assert.True(SBOTools.Connect("0030002C0030", False), SBOTools.LastErrorString)
+        Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001','Client 1','C'), ('CINT','Interne','C')")
+        modLocaOne.SBOapp = SBOTools.SBOapp
+        modLocaOne.SBOcomp = SBOTools.SBOcomp
+        modLocaOne.SBOforms = SBOTools.SBOforms
+        modLocaOne.AppPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/"
+        modLocaOne.CheckInstall()
+        modLocaOne.InitMenu()
+        Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_GrpDelnk=100, U_ClientInt='CINT' WHERE Code='1'")
+        Sql("INSERT INTO OITM (ItemCode, ItemName, ManSerNum, ItmsGrpCod) VALUES ('ITM','Nacelle','Y',100)")
+        Sql("INSERT INTO [@IXVINOR_AgencesInt] (Code, Name) VALUES ('AG1','Agence 1')")
+        ' Activity 1 of type "Contrat", subject "Prolongation"; activity 2, subject "Restitution".
+        Sql("INSERT INTO OCLT (Code, Name) VALUES (1,'Contrat')")
+        Sql("INSERT INTO OCLS (Code, Name) VALUES (1,'Prolongation'), (2,'Restitution')")
+        Sql("INSERT INTO OCLG (ClgCode, CardCode, CntctSbjct, CntctType, Closed) VALUES (1,'C001',1,1,'N'), (2,'C001',2,1,'N')")
+    End Sub
+
+    ' An equipment card of customer pCard, serial pSN; returns its insID.
+    Private Shared Function Card(ByVal pCard As String, ByVal pSN As String, Optional ByVal pStatutFin As String = "") As Integer
+        Dim oCus As SAPbobsCOM.CustomerEquipmentCards = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
+        oCus.CustomerCode = pCard
+        oCus.ItemCode = "ITM"
+        oCus.InternalSerialNum = pSN
+        oCus.UserFields.Fields.Item("U_STATUT_FIN").Value = pStatutFin
+        Assert.Equal(0, oCus.Add())
+        Return CInt(Val("SELECT MAX(insID) FROM OINS"))
+    End Function
+
+    ' An active rental contract (status pStatus) of customer pCard on the cards pIns, 01/01/2026 to
+    ' 31/12/2026; returns its id.
+    Private Shared Function Contract(ByVal pCard As String, ByVal pTypeLoc As String, ByVal ParamArray pIns() As Integer) As Integer
+        Dim lId As Integer = CInt(Val("SELECT COALESCE(MAX(ContractID),0)+1 FROM OCTR"))
+        Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, CntrcType, SrvcType, U_TypeLoc, U_IXVINOR_FININIT, U_IXVINOR_FINCTR) VALUES (" & lId & ",'" & pCard & "','Client','20260101','20261231','A','S','R','" & pTypeLoc & "','20261231','20261231')")
+        For i As Integer = 0 To pIns.Length - 1
+            Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN, StartDate, EndDate) SELECT " & lId & "," & i & ", insID, itemCode, internalSN, '20260101', '20261231' FROM OINS WHERE insID=" & pIns(i))
+        Next
+        Return lId
+    End Function
+
+    Private Shared Function Wizard(ByVal pMenu As String) As Form
+        SBOTools.SBOapp.ActivateMenuItem(pMenu)
+        Return SBOTools.SBOapp.Forms.ActiveForm
+    End Function
+
+    ' Selects the grid row holding pKey in its first column.
+    Private Shared Sub Pick(ByVal pForm As Form, ByVal pGrid As String, ByVal pKey As Integer)
+        Dim oGrid As Grid = pForm.Items.Item(pGrid).Specific
+        For i As Integer = 0 To oGrid.Rows.Count - 1
+            If CInt(oGrid.DataTable.GetValue(0, i)) = pKey Then
+                Host.ClickCell(pForm, pGrid, oGrid.Columns.Item(1).UniqueID, i)
+                Exit Sub
+            End If
+        Next
+        Throw New Exception(pKey & " not listed in " & pGrid)
+    End Sub
+
+    <Fact>
+    Public Sub Destruction_ParcSociete_terminates_the_card_at_the_internal_customer()
+        OpenCompany()
+        Dim lIns As Integer = Card("CINT", "SN-D1", "4")
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssDest")
+        Host.Type(oForm, "tClgCode", "1")
+        Pick(oForm, "gSelection", lIns)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2026-12-15")
+        Host.Type(oForm, "cAgenceInt", "AG1")
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("T", Val("SELECT status FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("AG1", Val("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("8", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub Rachat_marks_the_financed_card_bought_back()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-R1", "1")
+        Sql("INSERT INTO OPDN (DocEntry, DocNum, ObjType, DocDate, CardCode, CardName) VALUES (7, 107, 20, '20260301', 'F001', 'Financeur')")
+        Sql("INSERT INTO PDN1 (DocEntry, LineNum, ItemCode, Quantity, WhsCode, U_IXVINOR_SERIAL) VALUES (7, 0, 'ITM', 1, '01', 'SN-R1')")
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssRach")
+        Pick(oForm, "gSelection", lIns)
+        oForm.Items.Item("bSuivant").Click()
+        Dim oDocs As Grid = oForm.Items.Item("gSelDoc").Specific
+        Assert.Equal(1, oDocs.Rows.Count)
+        Host.ClickCell(oForm, "gSelDoc", oDocs.Columns.Item(2).UniqueID, 0)
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("4", Val("SELECT U_STATUT_FIN FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("107", Val("SELECT U_Libelle3 FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=9 AND U_insID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub DemandeRestitution_by_card_marks_the_card_for_return()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-S1")
+        Dim lCtr As Integer = Contract("C001", "L", lIns)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssREST")
+        Host.Type(oForm, "tClgCode", "2")
+        Host.Type(oForm, "cTypeSelec", "E")
+        Pick(oForm, "gSelection", lIns)
+        Host.Type(oForm, "RestDate", "2026-12-20")
+        Host.Type(oForm, "RestInfos", "Fin de chantier")
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("Y", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("Fin de chantier", Val("SELECT U_IXVINOR_RestInfos FROM OINS WHERE insID=" & lIns))
+        Assert.Equal(lCtr.ToString, Val("SELECT U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=12 AND U_insID=" & lIns))
+    End Sub
+
+    ' By contract, the cards left unselected on the second pane are not asked back: a partial return.
+    <Fact>
+    Public Sub DemandeRestitution_by_contract_asks_back_the_selected_cards()
+        OpenCompany()
+        Dim lIns1 As Integer = Card("C001", "SN-S2")
+        Dim lIns2 As Integer = Card("C001", "SN-S3")
+        Dim lCtr As Integer = Contract("C001", "L", lIns1, lIns2)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssREST")
+        Host.Type(oForm, "tClgCode", "2")
+        Pick(oForm, "gSelection", lCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal(2, oForm.PaneLevel)
+        Pick(oForm, "gSelFe", lIns2)
+        Host.Type(oForm, "RestDate", "2026-12-20")
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("Y", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns2))
+        Assert.Equal("N", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns1))
+        Assert.Equal("Restitution partielle", Val("SELECT U_Libelle1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_Nature=12 AND U_ContractID=" & lCtr))
+    End Sub
+
+    ' The one-off rental ends: its cards go back to the internal customer and agency, the contract is
+    ' terminated and the delivery note opens on the series of the one-off rentals.
+    <Fact>
+    Public Sub FinContrat_returns_the_cards_and_terminates_the_contract()
+        OpenCompany()
+        Sql("INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('15', 61, 'BLLOCP')")
+        Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_SoucheP='61', U_ArtLocP='ITM' WHERE Code='1'")
+        Dim lIns As Integer = Card("C001", "SN-F1")
+        Dim lCtr As Integer = Contract("C001", "P", lIns)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssFinC")
+        Pick(oForm, "gSelection", lCtr)
+        Host.Type(oForm, "Date", "2026-12-10")
+        Host.Type(oForm, "cAgenceInt", "AG1")
+        Host.QueueAnswer(1) : Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("CINT", Val("SELECT customer FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("AG1", Val("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("T", Val("SELECT Status FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("20261210", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("7", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr))
+        Dim oBL As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(140, 1)
+        Assert.Equal("61", CType(oBL.Items.Item("88").Specific, ComboBox).Selected.Value)
+        Assert.Equal(lCtr.ToString, CType(SBOTools.SBOapp.Forms.GetFormByTypeAndCount(-140, oBL.TypeCount).Items.Item("U_IXVINOR_ContractID").Specific, EditText).Value)
+    End Sub
+
+    <Fact>
+    Public Sub Destruction_ParcClient_terminates_the_card_of_the_customer()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-D2")
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_pcDes")
+        Pick(oForm, "gSelection", lIns)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2026-12-15")
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("T", Val("SELECT status FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("C001", Val("SELECT customer FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("13", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub Destruction_is_refused_for_a_frozen_contract()
+        OpenCompany()
+        Dim lIns As Integer = Card("CINT", "SN-D3", "4")
+        Sql("UPDATE OCTR SET Status='F' WHERE ContractID=" & Contract("CINT", "L", lIns))
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssDest")
+        Host.Type(oForm, "tClgCode", "1")
+        Pick(oForm, "gSelection", lIns)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2026-12-15")
+        Host.Type(oForm, "cAgenceInt", "AG1")
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Contains("contrat gelé", Host.Messages.Last())
+        Assert.Equal("A", Val("SELECT status FROM OINS WHERE insID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub Destruction_is_refused_for_an_open_service_call()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-D4")
+        Sql("INSERT INTO OSCL (callID, customer, insID, status) VALUES (1,'C001'," & lIns & ",-3)")
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_pcDes")
+        Pick(oForm, "gSelection", lIns)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2026-12-15")
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("Validation impossible, un appel de service existe sur cette FE", Host.Messages.Last())
+        Assert.Equal("A", Val("SELECT status FROM OINS WHERE insID=" & lIns))
+    End Sub
+
+End Class

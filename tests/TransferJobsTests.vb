@@ -1,0 +1,269 @@
+Imports Xunit
+Imports LorriNo
+Imports SAPbouiCOM
+Imports LocaOne
+
+' The contract jobs (transfer, freeze, unfreeze, termination, exchange), run from their menu
+' entries through their wizards on an active rental contract that the test builds: two cards,
+' a model quotation named by the contract's extension row.
+<Collection("CompanyDb")>
+Public Class TransferJobsTests
+
+    Private ContractID As Integer
+    Private FE1 As Integer
+    Private FE2 As Integer
+    Private DocNum As String
+
+    Public Sub New()
+        TestSession.Open()
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_GrpDelnk=100, U_ClientInt='CINT' WHERE Code='1'")
+        AddBP("C001", "Client A")
+        AddBP("C002", "Client B")
+        AddBP("CINT", "Client interne")
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "INSERT INTO OCRG (GroupCode, GroupName) VALUES (100, 'Clients')")
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCRD SET GroupCode=100")
+        Dim oItem As SAPbobsCOM.Items = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oItems)
+        oItem.ItemCode = "LOC1" : oItem.ItemName = "Photocopieur" : oItem.ManageSerialNumbers = SAPbobsCOM.BoYesNoEnum.tYES
+        Assert.Equal(0, oItem.Add())
+        FE1 = AddFE("SN1")
+        FE2 = AddFE("SN2")
+        Dim oCS As SAPbobsCOM.ServiceContracts = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+        oCS.CustomerCode = "C001"
+        oCS.StartDate = Today.AddMonths(-6) : oCS.EndDate = Today.AddMonths(30)
+        oCS.Description = "Location photocopieurs"
+        oCS.UserFields.Fields.Item("U_TypeLoc").Value = "L"
+        oCS.Lines.ItemCode = "LOC1" : oCS.Lines.InternalSerialNum = "SN1"
+        oCS.Lines.Add()
+        oCS.Lines.ItemCode = "LOC1" : oCS.Lines.InternalSerialNum = "SN2"
+        Assert.Equal(0, oCS.Add())
+        ContractID = CInt(SBOTools.SBOcomp.GetNewObjectKey())
+        ' The model quotation of the contract, named by its extension row.
+        Dim oDM As SAPbobsCOM.Documents = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+        oDM.CardCode = "C001" : oDM.DocDate = Today : oDM.DocDueDate = Today
+        oDM.Lines.ItemCode = "LOC1" : oDM.Lines.Quantity = 1 : oDM.Lines.UnitPrice = 100
+        Assert.Equal(0, oDM.Add())
+        DocNum = Scalar("SELECT MAX(DocNum) FROM OQUT").ToString
+        Dim oExt As SAPbobsCOM.UserTable = SBOTools.SBOcomp.UserTables.Item("IXVINOR_ContratService")
+        oExt.Code = ContractID.ToString : oExt.Name = ContractID.ToString
+        oExt.UserFields.Fields.Item("U_NumDevis").Value = DocNum
+        Assert.Equal(0, oExt.Add())
+    End Sub
+
+    Private Sub AddBP(ByVal pCode As String, ByVal pName As String)
+        Dim oBP As SAPbobsCOM.BusinessPartners = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
+        oBP.CardCode = pCode : oBP.CardName = pName
+        Assert.Equal(0, oBP.Add())
+    End Sub
+
+    Private Function AddFE(ByVal pSN As String) As Integer
+        Dim oFE As SAPbobsCOM.CustomerEquipmentCards = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
+        oFE.CustomerCode = "C001" : oFE.ItemCode = "LOC1" : oFE.InternalSerialNum = pSN
+        Assert.Equal(0, oFE.Add())
+        Return CInt(SBOTools.SBOcomp.GetNewObjectKey())
+    End Function
+
+    Private Function Scalar(ByVal pSql As String) As Object
+        Return SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, pSql).Rows(0)(0)
+    End Function
+
+    ' An activity of the given subject, as each wizard asks for one before it moves on.
+    Private Function Activity(ByVal pSujet As String) As String
+        Dim cmd As Data.Common.DbCommand = SAPbobsCOM.CompanyDb.Connection.CreateCommand()
+        cmd.CommandText = "INSERT INTO OCLS (Code, Name) SELECT COALESCE(MAX(Code),0)+1, @s FROM OCLS; INSERT INTO OCLG (ClgCode, CardCode, CntctSbjct) SELECT COALESCE(MAX(ClgCode),0)+1, 'C001', (SELECT MAX(Code) FROM OCLS) FROM OCLG"
+        Dim p As Data.Common.DbParameter = cmd.CreateParameter()
+        p.ParameterName = "@s" : p.Value = pSujet
+        cmd.Parameters.Add(p)
+        cmd.ExecuteNonQuery()
+        Return Scalar("SELECT MAX(ClgCode) FROM OCLG").ToString
+    End Function
+
+    ' Runs a menu entry and returns the wizard it opens, its first grid row selected and the
+    ' activity of its subject given.
+    Private Function OpenWizard(ByVal pMenu As String, ByVal pSujet As String) As Form
+        SBOTools.SBOapp.ActivateMenuItem(pMenu)
+        Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(oForm, "tClgCode", Activity(pSujet))
+        Host.ClickCell(oForm, "gSelection", "Contrat", 0)
+        Return oForm
+    End Function
+
+    ' A site of customer C002, where the contract moves.
+    Private Sub AddSite()
+        Dim oSite As SAPbobsCOM.UserTable = SBOTools.SBOcomp.UserTables.Item("IXVINOR_Chantiers")
+        oSite.Code = "CH1" : oSite.Name = "CH1"
+        oSite.UserFields.Fields.Item("U_Nom").Value = "Chantier B"
+        oSite.UserFields.Fields.Item("U_CodeCli").Value = "C002"
+        oSite.UserFields.Fields.Item("U_Ville").Value = "Lyon"
+        Assert.Equal(0, oSite.Add())
+    End Sub
+
+    <Fact>
+    Public Sub Gel_freezes_the_contract_and_moves_it_with_its_cards_to_the_internal_customer()
+        Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssGel", "Gel")
+        oForm.Items.Item("bSuivant").Click()
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("F", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal("CINT", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='CINT'"))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
+        Assert.Equal(3L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Gel_is_refused_when_a_service_call_exists_on_the_contract()
+        Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
+        oCall.CustomerCode = "C001" : oCall.ContractID = ContractID
+        Assert.Equal(0, oCall.Add())
+        Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssGel", "Gel")
+        oForm.Items.Item("bSuivant").Click()
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Contains("Validation impossible, un appel de service existe sur ce contrat", Host.Messages)
+        Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Rupture_terminates_the_contract_and_closes_its_model_quotation()
+        Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssRup", "Rupture")
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", Today.AddDays(10).ToString("ddMMyyyy"))
+        Host.QueueAnswer(1) : Host.QueueAnswer(2) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("T", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(Today.AddDays(10), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & ContractID)))
+        Assert.Equal("C", Scalar("SELECT DocStatus FROM OQUT WHERE DocNum=" & DocNum))
+        Assert.Equal(5L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Degel_moves_the_frozen_contract_to_the_new_customer_site_and_end_date()
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET Status='F', CstmrCode='CINT'")
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OINS SET customer='CINT'")
+        AddSite()
+        Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssDGel", "Dégel")
+        oForm.Items.Item("bSuivant").Click()
+        Host.ChooseFromList(oForm, "tCardCode", "C002")
+        Host.Type(oForm, "tNom", "Chantier B")
+        Host.Type(oForm, "DateFIN", Today.AddYears(2).ToString("ddMMyyyy"))
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(Today.AddYears(2), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & ContractID)))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C002'"))
+        Assert.Equal(4L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    ' The transfer wizard in contract mode, the contract selected, up to its last pane where the
+    ' new customer and site are given.
+    Private Function TransferContract(ByVal pMenu As String) As Form
+        AddSite()
+        SBOTools.SBOapp.ActivateMenuItem(pMenu)
+        Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(oForm, "tClgCode", Activity("Transfert"))
+        CType(oForm.Items.Item("cTypeSelec").Specific, ComboBox).Select("C", BoSearchKey.psk_ByValue)
+        Host.ClickCell(oForm, "gSelection", "Contrat", 0)
+        oForm.Items.Item("bSuivant").Click()
+        Return oForm
+    End Function
+
+    Private Sub FinishTransfer(ByVal oForm As Form, ByVal ParamArray pAnswers() As Integer)
+        FinishTransfer(oForm, "Chantier B", pAnswers)
+    End Sub
+
+    Private Sub FinishTransfer(ByVal oForm As Form, ByVal pSite As String, ByVal ParamArray pAnswers() As Integer)
+        If oForm.PaneLevel < 3 Then oForm.Items.Item("bSuivant").Click()
+        Host.ChooseFromList(oForm, "cardCode", "C002")
+        Host.Type(oForm, "Nom", pSite)
+        Host.Type(oForm, "DepLiv", "69")
+        For Each lAnswer As Integer In pAnswers
+            Host.QueueAnswer(lAnswer)
+        Next
+        oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_moves_the_contract_and_its_cards_to_the_new_customer_and_site()
+        FinishTransfer(TransferContract("IXVINOR_LocaOne_AssTrf"), 1, 2)
+        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C002' AND instLction='Chantier B'"))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
+        Assert.Equal(2L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_of_part_of_the_cards_splits_the_contract()
+        Dim oForm As Form = TransferContract("IXVINOR_LocaOne_AssTrf")
+        Host.ClickCell(oForm, "gSelFe", "FE", 0)
+        FinishTransfer(oForm, 1, 1, 2)
+        Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
+        Assert.NotEqual(CObj(ContractID), CInt(lNewCS))
+        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lNewCS.ToString))
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(CLng(FE2), Scalar("SELECT InsID FROM CTR1 WHERE ContractID=" & ContractID))
+        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE2))
+    End Sub
+
+    <Fact>
+    Public Sub Echange_swaps_the_replaced_and_the_replacing_card_on_the_contract()
+        Dim FE3 As Integer = AddFE("SN3")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssEch")
+        Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(oForm, "tClgCode", Activity("Echange"))
+        Host.Type(oForm, "numserie1", "SN1")
+        oForm.Items.Item("bFiltrer1").Click()
+        Host.Type(oForm, "numserie2", "SN3")
+        oForm.Items.Item("bFiltrer2").Click()
+        Host.ClickCell(oForm, "gSel1", "#", 0)
+        Host.ClickCell(oForm, "gSel2", "#", 0)
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal(CLng(ContractID), Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE3))
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE InsID=" & FE1))
+        Assert.Equal("CINT", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
+        Assert.Equal(6L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & FE1))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_CE_moves_the_maintenance_contract_to_the_new_customer()
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET U_TypeLoc='E'")
+        FinishTransfer(TransferContract("IXVINOR_LocaOne_ceTrf"), 1, 2)
+        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C002'"))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_garantie_moves_the_warranty_contract_and_its_card()
+        Dim FE3 As Integer = AddFE("SN3")
+        Dim oCS As SAPbobsCOM.ServiceContracts = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+        oCS.CustomerCode = "C001" : oCS.ServiceType = SAPbobsCOM.BoServiceTypes.st_Warranty
+        oCS.StartDate = Today.AddMonths(-1) : oCS.EndDate = Today.AddMonths(11)
+        oCS.Lines.ItemCode = "LOC1" : oCS.Lines.InternalSerialNum = "SN3"
+        Assert.Equal(0, oCS.Add())
+        Dim lGarantie As String = SBOTools.SBOcomp.GetNewObjectKey()
+        Dim oForm As Form = TransferContract("IXVINOR_LocaOne_cgTrf")
+        Host.Type(oForm, "tDateDeb", Today.ToString("ddMMyyyy"))
+        FinishTransfer(oForm, 1, 2)
+        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lGarantie))
+        Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE3))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_is_refused_on_a_site_the_new_customer_does_not_have()
+        FinishTransfer(TransferContract("IXVINOR_LocaOne_AssTrf"), "Chantier inconnu", 1)
+        Assert.Contains("Le chantier et/ou le client n'est pas renseigné. Validation Impossible", Host.Messages)
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Rupture_CE_terminates_the_maintenance_contract()
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET U_TypeLoc='E'")
+        Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_ceRup", "Rupture")
+        oForm.Items.Item("bSuivant").Click()
+        Host.QueueAnswer(1) : Host.QueueAnswer(2) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("T", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+    End Sub
+
+End Class
