@@ -93,6 +93,8 @@ Public Class LorriNoTests
 
     <Fact>
     Public Sub A_service_contract_is_unlinked_then_relinked()
+        ' The backups live as long as the process: the other tests' contracts had the same keys.
+        SBOTools.colBackupLinkServiceContract.Clear()
         SBOTools.SQLExec("INSERT INTO OCRD (CardCode, CardName) VALUES ('C1', 'Client 1')")
         SBOTools.SQLExec("INSERT INTO OITM (ItemCode, ItemName, ManSerNum) VALUES ('LOC1', 'Nacelle', 'Y')")
         Dim lCard As SAPbobsCOM.CustomerEquipmentCards = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)

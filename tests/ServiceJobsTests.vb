@@ -111,6 +111,60 @@ Public Class ServiceJobsTests
         Assert.Equal("2", Val("SELECT COUNT(*) FROM [@IXVINOR_ELEMENTSANNULE] WHERE U_IDOperation=(SELECT U_IdOperation FROM [@IXVINOR_DATAANNULATION])"))
     End Sub
 
+    ' Mise en service from its menu pMenu, on equipment card 20 (after the placeholder card; at
+    ' pClient), activity 1, for customer C001, on site A with template pModele.
+    Private Shared Function StartMESCard(ByVal pMenu As String, ByVal pClient As String, ByVal pModele As String) As Form
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, '" & pClient & "', 'Client', 'MACH1', 'Machine un', 'SN9')")
+        SBOTools.SBOapp.ActivateMenuItem(pMenu)
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        CType(f.Items.Item("cTypeSelec").Specific, ComboBox).Select("E", BoSearchKey.psk_ByValue)
+        Dim g As Grid = f.Items.Item("gSelection").Specific
+        For i As Integer = 0 To g.DataTable.Rows.Count - 1
+            If CStr(g.DataTable.GetValue(0, i)) = "20" Then Host.ClickCell(f, "gSelection", "N° de série", i)
+        Next
+        Host.Type(f, "tClgCode", "1")
+        f.Items.Item("bSuivant").Click()
+        Host.ChooseFromList(f, "tCardCode", "C001")
+        Host.Type(f, "tNom", "Site A")
+        Host.Type(f, "cModeleCon", pModele)
+        Host.Type(f, "cOwner", "0")
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub MiseEnService_LLD_from_an_equipment_card()
+        Open()
+        Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMES", "C001", "LLD36")
+        Host.Type(f, "tJourGen", "5")
+        f.Items.Item("bSuivant").Click()
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cCommercia", "1")
+        Host.Type(f, "cAdrLiv", "LIV")
+        Host.Type(f, "tDepLiv", "69")
+        Host.Type(f, "cModPay", "VIR")
+        Host.Type(f, "cCdtPay", "1")
+        Terminer(f)
+        Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
+        Assert.Equal("C001|L|20|SN9", Val("SELECT CstmrCode || '|' || U_TypeLoc || '|' || InsID || '|' || InternalSN FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
+        Assert.Equal("1|1", Val("SELECT U_Nature || '|' || U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20"))
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_one_off_rents_an_internal_card_to_the_customer()
+        Open()
+        ' Three panes: the frequency, document type and series are on the last one.
+        Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMesP", "C0001", "LP3")
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cTypeDoc", "F")
+        Host.Type(f, "cSouche", "10")
+        Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
+        Terminer(f)
+        Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
+        Assert.Equal("C001|C|LP3|20", Val("SELECT CstmrCode || '|' || U_TypeLoc || '|' || CntrcTmplt || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
+        Assert.Equal(CDate(Today.AddMonths(3).AddDays(-1)), CDate(Val("SELECT EndDate FROM OCTR")))
+        Assert.Equal("C001|Client Un|Site A", Val("SELECT customer || '|' || custmrName || '|' || instLction FROM OINS WHERE insID=20"))
+    End Sub
+
     <Fact>
     Public Sub MiseEnService_refuses_a_delivery_note_already_in_an_active_contract()
         Open()

@@ -193,7 +193,7 @@ Public Class SettingsJobsTests
         f.Select()
         f.Items.Item("IXVINOR_BNDoc").Click()
         Dim n As Form = SBOTools.SBOapp.Forms.ActiveForm
-        Assert.Equal("149 " & CInt(BoFormMode.fm_ADD_MODE) & " 71 C0001", n.TypeEx & " " & CInt(n.Mode) & " " & CType(n.Items.Item("88").Specific, ComboBox).Value & " " & CType(n.Items.Item("4").Specific, EditText).Value)
+        Assert.Equal("149 " & CInt(BoFormMode.fm_ADD_MODE) & " 71 C0001 1 Contrat grue", n.TypeEx & " " & CInt(n.Mode) & " " & CType(n.Items.Item("88").Specific, ComboBox).Value & " " & CType(n.Items.Item("4").Specific, EditText).Value & " " & CType(n.Items.Item("85").Specific, ComboBox).Value & " " & CType(n.Items.Item("14").Specific, EditText).Value)
     End Sub
 
     <Fact>
@@ -235,6 +235,42 @@ Public Class SettingsJobsTests
         q.Close()
         Assert.Equal(n, Host.Messages.Count)
         Assert.ThrowsAny(Of Exception)(Function() SBOTools.SBOapp.Forms.Item(q.UniqueID))
+    End Sub
+
+    ' The user adds a site on the Chantiers screen: new record, customer, name, address, OK.
+    Private Shared Sub AjouteChantier(ByVal f As Form, ByVal nom As String)
+        SBOTools.SBOapp.ActivateMenuItem("1282")
+        Host.Type(f, "tCodeCli", "C0001")
+        Host.Type(f, "tNomChan", nom)
+        Host.Type(f, "tAdr1Chan", "1 rue du Quai")
+        Host.Type(f, "tVille", "Lille")
+        f.Items.Item("1").Click()
+    End Sub
+
+    ' The user finds a site: find mode, OK, then picks its code in the formatted search.
+    Private Shared Sub TrouveChantier(ByVal f As Form, ByVal code As String)
+        SBOTools.SBOapp.ActivateMenuItem("1281")
+        Host.QueuePick(code)
+        f.Items.Item("1").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Chantiers_created_from_a_wizard_fills_the_wizards_address()
+        TestSession.Open()
+        Sql("INSERT INTO OCRY (Code, Name) VALUES ('FR','France')", "UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_GrpDelnk=110 WHERE Code='1'")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssMES")
+        Dim mes As Form = SBOTools.SBOapp.Forms.ActiveForm
+        mes.DataSources.UserDataSources.Item("Client").ValueEx = "C0001"
+        frmAssistantMiseEnService.frmAssistantMiseEnService_bCreer_Click(mes.UniqueID)
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("IXVINOR_Chant", f.TypeEx)
+        Assert.Equal(BoFormMode.fm_ADD_MODE, f.Mode)
+        Assert.Equal("C0001", CType(f.Items.Item("tCodeCli").Specific, EditText).Value)
+        Host.Type(f, "tNomChan", "Gare")
+        Host.Type(f, "tAdr1Chan", "1 rue du Quai")
+        f.Items.Item("1").Click()
+        Assert.Same(mes, SBOTools.SBOapp.Forms.ActiveForm)
+        Assert.Equal("Gare|1 rue du Quai", mes.DataSources.UserDataSources.Item("Nom").ValueEx & "|" & mes.DataSources.UserDataSources.Item("Adresse1").ValueEx)
     End Sub
 
 End Class

@@ -11,6 +11,7 @@ Public Module TestSession
         SAPbobsCOM.CompanyDb.Reset()
         Host.Reset()
         SBOTools.LogInDB = False
+        SBOTools.colBackupLinkServiceContract.Clear()
         If Not SBOTools.Connect("0030002C0030", False) Then Throw New Exception(SBOTools.LastErrorString)
         modLocaOne.SBOapp = SBOTools.SBOapp
         modLocaOne.SBOcomp = SBOTools.SBOcomp

@@ -190,6 +190,7 @@ Public Class TransferJobsTests
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C002' AND instLction='Chantier B'"))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
         Assert.Equal(2L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM [@IXVINOR_DataAnnulation]"))
     End Sub
 
     <Fact>

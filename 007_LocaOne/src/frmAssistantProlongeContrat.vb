@@ -160,7 +160,7 @@ Module frmAssistantProlongeContrat
                 If oForm.TypeEx <> "IXVINOR_FAssPRLC" Then
                     RS.DoQuery("select * from [@IXVINOR_ContratService] where code='" & StrClean(sboGridFE.DataTable.GetValue(0, oSelectedRowsFE.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString) & "'")
                     If Not RS.EoF Then
-                        CType(SBOforms.Item(pFormUID).Items.Item("cFrequUnit").Specific, SAPbouiCOM.ComboBox).Select(RS.Fields.Item("U_FrequUnite").Value)
+                        CType(SBOforms.Item(pFormUID).Items.Item("cFrequUnit").Specific, SAPbouiCOM.ComboBox).Select(RS.Fields.Item("U_FrequUnite").Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
                         SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FreqQte").Value = RS.Fields.Item("U_FrequQte").Value
                     End If
                 End If

@@ -132,7 +132,8 @@ namespace SAPbobsCOM
         internal override string ObjectCode { get { return "176"; } }
 
         public bool GetByKey(int equipmentCardNum) { return Load(equipmentCardNum); }
-        public string CustomerCode { get { return Head.Str("customer"); } set { Head.Set("customer", value); } }
+        // another customer brings its own name (filled on save)
+        public string CustomerCode { get { return Head.Str("customer"); } set { if (value != Head.Str("customer")) Head.Set("custmrName", ""); Head.Set("customer", value); } }
         public string CustomerName { get { return Head.Str("custmrName"); } set { Head.Set("custmrName", value); } }
         public string ItemCode { get { return Head.Str("itemCode"); } set { Head.Set("itemCode", value); } }
         public string ItemDescription { get { return Head.Str("itemName"); } set { Head.Set("itemName", value); } }

@@ -90,6 +90,8 @@ namespace SAPbouiCOM
                 Item it = f.Items.Add(i[0], (BoFormItemTypes)int.Parse(i[1]));
                 object s = it.Specific;
                 if (i[0] == "10000329") ((ComboBox)s).ValidValues.Add("16", "Retour client");
+                // The contact combo holds the contacts of the business partner the form shows.
+                if (i[0] == "85" || i[0] == "7" && d.Type == "60126") ((ComboBox)s).Source = () => Contacts(f, d.Type == "60126" ? "2" : "4");
                 // A field whose column the company database lacks holds its value on the form only.
                 if (i[2] != "" && columns.Contains(i[2])) ((Holder)s).DataBind.SetBound(true, d.Table, i[2]);
                 if (s is Matrix && d.Lines != null)
@@ -135,6 +137,13 @@ namespace SAPbouiCOM
                 if (c.ColumnName.StartsWith("U_"))
                     ((Holder)f.Items.Add(c.ColumnName, BoFormItemTypes.it_EDIT).Specific).DataBind.SetBound(true, main.Host.Table, c.ColumnName);
             app.RaiseItemPair(f, BoEventTypes.et_FORM_LOAD, "");
+        }
+
+        private static List<ValidValue> Contacts(Form f, string cardItem)
+        {
+            var card = ((Holder)f.Items[cardItem].Specific).Raw;
+            return Db.Select("OCPR", " WHERE [CardCode] = @p0 ORDER BY [CntctCode]", new List<object> { card }).Rows.Cast<SD.DataRow>()
+                .Select(r => new ValidValue(Db.Text(r["CntctCode"]), Db.Text(r["Name"]))).ToList();
         }
 
         /// <summary>An empty record (find or add mode).</summary>

@@ -219,8 +219,17 @@ namespace SAPbouiCOM
 
     public class ComboBox : Holder, IComboBox
     {
-        internal ComboBox(Item item) : base(item) { ValidValues = new ValidValues(); }
-        public ValidValues ValidValues { get; private set; }
+        private readonly ValidValues values = new ValidValues();
+        internal Func<List<ValidValue>> Source; // values the client fills in from the form's record
+        internal ComboBox(Item item) : base(item) { }
+        public ValidValues ValidValues
+        {
+            get
+            {
+                if (Source != null) { values.List.Clear(); values.List.AddRange(Source()); }
+                return values;
+            }
+        }
         public BoExpandType ExpandType { get; set; }
 
         public string Value { get { return Raw; } }
