@@ -19,23 +19,12 @@ Public Class EndJobsTests
     ' Company with the parameters the wizards need (delink group, internal customer), an internal
     ' agency, customer C001 and the serial-managed item ITM.
     Private Shared Sub OpenCompany()
-        ' As TestSession.Open, but the company has its customers before CheckInstall, which puts its
-        ' placeholder card on one of them.
-        SAPbobsCOM.CompanyDb.DataDir = IO.Path.Combine(IO.Path.GetTempPath(), "locaone-end-" & Guid.NewGuid.ToString("N"))
-        SAPbobsCOM.CompanyDb.Reset()
-        Host.Reset()
-        SBOTools.LogInDB = False
-        Assert.True(SBOTools.Connect("0030002C0030", False), SBOTools.LastErrorString)
+        TestSession.Open()
         Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001','Client 1','C'), ('CINT','Interne','C')")
-        modLocaOne.SBOapp = SBOTools.SBOapp
-        modLocaOne.SBOcomp = SBOTools.SBOcomp
-        modLocaOne.SBOforms = SBOTools.SBOforms
-        modLocaOne.AppPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/"
-        modLocaOne.CheckInstall()
-        modLocaOne.InitMenu()
         Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_GrpDelnk=100, U_ClientInt='CINT' WHERE Code='1'")
         Sql("INSERT INTO OITM (ItemCode, ItemName, ManSerNum, ItmsGrpCod) VALUES ('ITM','Nacelle','Y',100)")
         Sql("INSERT INTO [@IXVINOR_AgencesInt] (Code, Name) VALUES ('AG1','Agence 1')")
+        Sql("INSERT INTO [@IXVINOR_LocaOne_MotPrl] (Code, Name, U_Actif) VALUES ('CHANT','Chantier prolongé','Y')")
         ' Activity 1 of type "Contrat", subject "Prolongation"; activity 2, subject "Restitution".
         Sql("INSERT INTO OCLT (Code, Name) VALUES (1,'Contrat')")
         Sql("INSERT INTO OCLS (Code, Name) VALUES (1,'Prolongation'), (2,'Restitution')")
@@ -53,7 +42,7 @@ Public Class EndJobsTests
         Return CInt(Val("SELECT MAX(insID) FROM OINS"))
     End Function
 
-    ' An active rental contract (status pStatus) of customer pCard on the cards pIns, 01/01/2026 to
+    ' An active rental contract (U_TypeLoc pTypeLoc) of customer pCard on the cards pIns, 01/01/2026 to
     ' 31/12/2026; returns its id.
     Private Shared Function Contract(ByVal pCard As String, ByVal pTypeLoc As String, ByVal ParamArray pIns() As Integer) As Integer
         Dim lId As Integer = CInt(Val("SELECT COALESCE(MAX(ContractID),0)+1 FROM OCTR"))
@@ -63,6 +52,13 @@ Public Class EndJobsTests
         Next
         Return lId
     End Function
+
+    ' The contract's extension row and its model quotation (DocNum 500 + contract id, one line).
+    Private Shared Sub ModelQuotation(ByVal pCtr As Integer)
+        Sql("INSERT INTO OQUT (DocEntry, DocNum, ObjType, DocDate, CardCode, CardName, DocStatus) VALUES (" & pCtr & "," & (500 + pCtr) & ",23,'20260101','C001','Client 1','O')")
+        Sql("INSERT INTO QUT1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (" & pCtr & ",0,'ITM',1,100)")
+        Sql("INSERT INTO [@IXVINOR_ContratService] (Code, Name, U_NumDevis, U_FrequQte, U_FrequUnite) VALUES ('" & pCtr & "','" & pCtr & "','" & (500 + pCtr) & "','1','M')")
+    End Sub
 
     Private Shared Function Wizard(ByVal pMenu As String) As Form
         SBOTools.SBOapp.ActivateMenuItem(pMenu)
@@ -85,6 +81,7 @@ Public Class EndJobsTests
     Public Sub Destruction_ParcSociete_terminates_the_card_at_the_internal_customer()
         OpenCompany()
         Dim lIns As Integer = Card("CINT", "SN-D1", "4")
+        Contract("CINT", "L", lIns)
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssDest")
         Host.Type(oForm, "tClgCode", "1")
         Pick(oForm, "gSelection", lIns)
@@ -96,6 +93,102 @@ Public Class EndJobsTests
         Assert.Equal("T", Val("SELECT status FROM OINS WHERE insID=" & lIns))
         Assert.Equal("AG1", Val("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=" & lIns))
         Assert.Equal("8", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+        Assert.Equal("0", Val("SELECT COUNT(*) FROM CTR1 WHERE InsID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub Prolongation_LLD_sets_the_end_date_and_motive()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-P1")
+        Dim lCtr As Integer = Contract("C001", "L", lIns)
+        ModelQuotation(lCtr)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssProl")
+        Host.Type(oForm, "tClgCode", "1")
+        Pick(oForm, "gSelection", lCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2027-06-30")
+        Host.Type(oForm, "cMotif", "CHANT")
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("20270630", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("-", Val("SELECT U_IXVINOR_SUIVIREN FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("CHANT", Val("SELECT U_IXVINOR_MotifPrl FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("CHANT", Val("SELECT U_IXVINOR_LOCAONE_MOTPR FROM QUT1 WHERE DocEntry=" & lCtr))
+        Assert.Equal("10", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr))
+    End Sub
+
+    <Fact>
+    Public Sub Prolongation_CE_sets_the_end_date()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-P4")
+        Dim lCtr As Integer = Contract("C001", "E", lIns)
+        ModelQuotation(lCtr)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_cePrl")
+        Assert.Equal("IXVINOR_FAssPRLE", oForm.TypeEx)
+        Host.Type(oForm, "tClgCode", "1")
+        Pick(oForm, "gSelection", lCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2027-03-31")
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("20270331", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("10", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr))
+    End Sub
+
+    ' The one-off rental is extended, then its delivery note opens with the contract and its period.
+    <Fact>
+    Public Sub Prolongation_LP_offers_the_delivery_note_of_the_period()
+        OpenCompany()
+        Sql("INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('15', 61, 'BLLOCP')")
+        Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_SoucheP='61', U_ArtLocP='ITM' WHERE Code='1'")
+        Dim lIns As Integer = Card("C001", "SN-P5")
+        Dim lCtr As Integer = Contract("C001", "C", lIns)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssPrlC")
+        Pick(oForm, "gSelection", lCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2027-01-31")
+        Host.QueueAnswer(1) : Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal("20270131", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Dim oBL As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(140, 1)
+        Assert.Equal("61", CType(oBL.Items.Item("88").Specific, ComboBox).Selected.Value)
+        Dim oUDF As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(-140, oBL.TypeCount)
+        Assert.Equal(lCtr.ToString, CType(oUDF.Items.Item("U_IXVINOR_ContractID").Specific, EditText).Value)
+        Assert.Equal("20260101", CType(oUDF.Items.Item("U_IXVINOR_DebPer").Specific, EditText).Value)
+    End Sub
+
+    ' Only the card left selected is extended: it moves to a contract split from the original one,
+    ' and each contract gets its own copy of the model quotation.
+    <Fact>
+    Public Sub Prolongation_of_some_cards_splits_the_contract()
+        OpenCompany()
+        Sql("INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('23', 41, 'DM')")
+        Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_Souche='41' WHERE Code='1'")
+        Dim lIns1 As Integer = Card("C001", "SN-P2")
+        Dim lIns2 As Integer = Card("C001", "SN-P3")
+        Dim lCtr As Integer = Contract("C001", "L", lIns1, lIns2)
+        ModelQuotation(lCtr)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssProl")
+        Host.Type(oForm, "tClgCode", "1")
+        Pick(oForm, "gSelection", lCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Pick(oForm, "gSelFE", lIns2)
+        Host.Type(oForm, "Date", "2027-06-30")
+        Host.QueueAnswer(1) : Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        Dim lNew As String = Val("SELECT ContractID FROM CTR1 WHERE InsID=" & lIns2)
+        Assert.NotEqual(lCtr.ToString, lNew)
+        Assert.Equal("20270630", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lNew))
+        Assert.Equal("20261231", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal(lCtr.ToString, Val("SELECT ContractID FROM CTR1 WHERE InsID=" & lIns1))
+        Assert.NotEqual(Val("SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='" & lCtr & "'"), Val("SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='" & lNew & "'"))
+        ' The user then updates the two quotations the wizard left open, as it asks.
+        For i As Integer = 1 To 2
+            Dim q As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(149, i)
+            Host.Type(q, "14", "Prolongation")
+            q.Items.Item("1").Click()
+        Next
+        Assert.True(frmDevis.colFormsDevis.Cast(Of frmDevis).Reverse().Take(2).All(Function(d) d.Updated))
     End Sub
 
     <Fact>

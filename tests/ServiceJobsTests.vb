@@ -4,11 +4,24 @@ Imports SAPbouiCOM
 Imports LocaOne
 
 ' The service jobs run from their menus as the user goes through their wizards: Mise en service
-' (a contract from a delivery note), Renouvellement (a new contract after the old one),
+' (a contract from a delivery note, an equipment card or a warranty contract), Renouvellement (a new
+' contract after the old one, also replacing committed equipment),
 ' Demande de location ponctuelle (a draft contract request),
 ' Réintégration en stock (cards back to the internal customer).
 <Collection("CompanyDb")>
 Public Class ServiceJobsTests
+    Implements IDisposable
+
+    ' What lives as long as the program's process, forgotten between the tests' sessions.
+    Private Shared Sub EndProcess()
+        SBOTools.colBackupLinkServiceContract.Clear()
+        SBOTools.colBackupLinkCustomerEquipmentCard.Clear()
+        frmDevis.colFormsDevis.Clear()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        EndProcess()
+    End Sub
 
     Private Shared Sub Sql(ByVal pSql As String)
         SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, pSql)
@@ -24,9 +37,8 @@ Public Class ServiceJobsTests
     ' site of the customer; an activity of subject "Mise en service".
     Private Shared Sub Open()
         TestSession.Open()
-        ' A new process: no contract or card left delinked by an earlier session.
-        SBOTools.colBackupLinkServiceContract.Clear()
-        SBOTools.colBackupLinkCustomerEquipmentCard.Clear()
+        ' A new process: no contract or card left delinked, no quotation form left to update.
+        EndProcess()
         Sql("UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_GrpDelnk=100, U_ClientInt='C0001' WHERE Code='1'")
         Sql("INSERT INTO [@IXVINOR_AGENCESINT] (Code, Name) VALUES ('A1', 'Agence 1')")
         Sql("INSERT INTO OCRD (CardCode, CardName, CardType, ListNum, SlpCode, ShipToDef) VALUES ('C001', 'Client Un', 'C', 1, 1, 'LIV')")
@@ -166,6 +178,38 @@ Public Class ServiceJobsTests
     End Sub
 
     <Fact>
+    Public Sub MiseEnService_maintenance_from_a_warranty_contract()
+        Open()
+        Sql("UPDATE OITM SET U_IXVINOR_ArtMaint='ENT1' WHERE ItemCode='MACH1'")
+        Sql("INSERT INTO OCTT (TmpltName, Duration, U_IXVINOR_FQte, U_IXVINOR_FUnite, U_IXVINOR_TypeDoc, U_IXVINOR_Souche) VALUES ('CE12', 12, '1', 'M', 'F', '10')")
+        Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, StartDate, EndDate) VALUES (7, 'C001', 'Client Un', 'W', '20260101', '20271231')")
+        Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (7, 0, 10, 'MACH1', 'SN1')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ceMes")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        CType(f.Items.Item("cTypeSelec").Specific, ComboBox).Select("G", BoSearchKey.psk_ByValue)
+        Host.ClickCell(f, "gSelection", "N° Contrat", 0)
+        Host.Type(f, "tClgCode", "1")
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "tNom", "Site A")
+        Host.Type(f, "cModeleCon", "CE12")
+        Host.Type(f, "tJourGen", "5")
+        Host.Type(f, "cOwner", "0")
+        f.Items.Item("bSuivant").Click()
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cCommercia", "1")
+        Host.Type(f, "cAdrLiv", "LIV")
+        Host.Type(f, "tDepLiv", "69")
+        Host.Type(f, "cModPay", "VIR")
+        Host.Type(f, "cCdtPay", "1")
+        Terminer(f)
+        Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
+        ' A maintenance contract of the warranty's card, the warranty kept; its quotation bills the maintenance only.
+        Assert.Equal("R|CE12|C001|10", Val("SELECT SrvcType || '|' || CntrcTmplt || '|' || CstmrCode || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=8"))
+        Assert.Equal("A|10", Val("SELECT Status || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=7"))
+        Assert.Equal("20", Val("SELECT DocTotal FROM OQUT WHERE U_IXVINOR_ContractID=8"))
+    End Sub
+
+    <Fact>
     Public Sub MiseEnService_refuses_a_delivery_note_already_in_an_active_contract()
         Open()
         Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, Status, SrvcType, Descriptio) VALUES (5, 'C001', 'Client Un', 'A', 'R', 'Ancien')")
@@ -229,6 +273,44 @@ Public Class ServiceJobsTests
         Assert.Equal("2|1|M|5|10", Val("SELECT U_NumDevis || '|' || U_FrequQte || '|' || U_FrequUnite || '|' || U_JourGen || '|' || U_Souche FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='2'"))
         Assert.Equal("120", Val("SELECT DocTotal FROM OQUT WHERE U_IXVINOR_ContractID=2"))
         Assert.Equal("11|1", Val("SELECT U_Nature || '|' || U_Libelle1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=2"))
+    End Sub
+
+    <Fact>
+    Public Sub Renouvellement_of_committed_equipment_closes_the_old_commitment()
+        Open()
+        Dim f As Form = StartMES()
+        FillMES(f, "1")
+        Terminer(f)
+        ' Card 10 of contract 1 is committed for 48 months of 84; card 20 replaces it.
+        Sql("INSERT INTO [@IXVINOR_DEALFE] (Code, Name, U_DureeInitiale, U_DureeTotale) VALUES ('D48', 'Deal 48', 48, 84)")
+        Sql("UPDATE OINS SET U_IXVINOR_DEAL='D48' WHERE insID=10")
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN9')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRenDEAL")
+        f = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(f, "tClgCode", "1")
+        Host.ClickCell(f, "gSelCTR", "Contrat", 0)
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cTypeSelec", "E")
+        Host.ClickCell(f, "gSelection", "N° de série", 1)
+        f.Items.Item("bSuivant").Click()
+        ' Pane 3: the old card that the new one replaces, chosen in the row's combo.
+        CType(f.Items.Item("gSelFE").Specific, Grid).DataTable.SetValue("Ancien équipement", 0, "10")
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("84", f.DataSources.UserDataSources.Item("Duree").Value)
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cCommercia", "1")
+        Host.Type(f, "cAdrLiv", "LIV")
+        Host.Type(f, "tDepLiv", "69")
+        Host.Type(f, "cModPay", "VIR")
+        Host.Type(f, "cCdtPay", "1")
+        Terminer(f)
+
+        Assert.Equal("Renouvellement effectuée.", Host.Messages.Last)
+        Assert.Equal("T|A|20", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=1) || '|' || (SELECT Status FROM OCTR WHERE ContractID=2) || '|' || (SELECT InsID FROM CTR1 WHERE ContractID=2)"))
+        Assert.Equal(CDate(Today.AddMonths(36 + 84).AddDays(-1)), CDate(Val("SELECT EndDate FROM OCTR WHERE ContractID=2")))
+        Assert.Equal("|2|20", Val("SELECT IFNULL(U_IXVINOR_DEAL, '') || '|' || U_IXVINOR_RemplPar || '|' || repByIns FROM OINS WHERE insID=10"))
+        Assert.Equal("D48", Val("SELECT U_IXVINOR_DEAL FROM OINS WHERE insID=20"))
+        Assert.Equal("5", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10 AND U_Libelle3='Renouvellement DEAL D48'"))
     End Sub
 
     ' Demande de location from its menu: customer, site, short-term template (end date from its

@@ -11,7 +11,10 @@ Public Module TestSession
         SAPbobsCOM.CompanyDb.Reset()
         Host.Reset()
         SBOTools.LogInDB = False
+        ' What the program keeps for the life of its process starts empty, as in a new process.
         SBOTools.colBackupLinkServiceContract.Clear()
+        SBOTools.colBackupLinkCustomerEquipmentCard.Clear()
+        frmDevis.colFormsDevis.Clear()
         If Not SBOTools.Connect("0030002C0030", False) Then Throw New Exception(SBOTools.LastErrorString)
         modLocaOne.SBOapp = SBOTools.SBOapp
         modLocaOne.SBOcomp = SBOTools.SBOcomp
