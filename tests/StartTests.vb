@@ -9,15 +9,7 @@ Imports LocaOne
 Public Class StartTests
 
     Public Sub New()
-        SAPbobsCOM.CompanyDb.DataDir = IO.Path.Combine(IO.Path.GetTempPath(), "locaone-start-" & Guid.NewGuid.ToString("N"))
-        SAPbobsCOM.CompanyDb.Reset()
-        Host.Reset()
-        SBOTools.LogInDB = False
-        Assert.True(SBOTools.Connect("0030002C0030", False), SBOTools.LastErrorString)
-        modLocaOne.SBOapp = SBOTools.SBOapp
-        modLocaOne.SBOcomp = SBOTools.SBOcomp
-        modLocaOne.SBOforms = SBOTools.SBOforms
-        modLocaOne.AppPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/"
+        TestSession.Connect()
     End Sub
 
     Private Shared Function Count(ByVal pSQL As String) As Integer

@@ -6,7 +6,8 @@ Imports LocaOne
 ' installed, with its menus. The job tests start from here and act as the user through the host.
 Public Module TestSession
 
-    Public Sub Open()
+    ' Connected to a new company database and client session, as a new process.
+    Public Sub Connect()
         SAPbobsCOM.CompanyDb.DataDir = IO.Path.Combine(IO.Path.GetTempPath(), "locaone-job-" & Guid.NewGuid.ToString("N"))
         SAPbobsCOM.CompanyDb.Reset()
         Host.Reset()
@@ -20,6 +21,10 @@ Public Module TestSession
         modLocaOne.SBOcomp = SBOTools.SBOcomp
         modLocaOne.SBOforms = SBOTools.SBOforms
         modLocaOne.AppPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "/"
+    End Sub
+
+    Public Sub Open()
+        Connect()
         ' The installation gives its placeholder equipment card to the first customer: a company has one.
         Dim bp As SAPbobsCOM.BusinessPartners = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
         bp.CardCode = "C0001"
