@@ -237,23 +237,6 @@ Public Class SettingsJobsTests
         Assert.ThrowsAny(Of Exception)(Function() SBOTools.SBOapp.Forms.Item(q.UniqueID))
     End Sub
 
-    ' The user adds a site on the Chantiers screen: new record, customer, name, address, OK.
-    Private Shared Sub AjouteChantier(ByVal f As Form, ByVal nom As String)
-        SBOTools.SBOapp.ActivateMenuItem("1282")
-        Host.Type(f, "tCodeCli", "C0001")
-        Host.Type(f, "tNomChan", nom)
-        Host.Type(f, "tAdr1Chan", "1 rue du Quai")
-        Host.Type(f, "tVille", "Lille")
-        f.Items.Item("1").Click()
-    End Sub
-
-    ' The user finds a site: find mode, OK, then picks its code in the formatted search.
-    Private Shared Sub TrouveChantier(ByVal f As Form, ByVal code As String)
-        SBOTools.SBOapp.ActivateMenuItem("1281")
-        Host.QueuePick(code)
-        f.Items.Item("1").Click()
-    End Sub
-
     <Fact>
     Public Sub Chantiers_created_from_a_wizard_fills_the_wizards_address()
         TestSession.Open()
