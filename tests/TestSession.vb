@@ -34,4 +34,15 @@ Public Module TestSession
         modLocaOne.InitMenu()
     End Sub
 
+    ' Outils › Annuler une opération: the newest operation listed is selected, the cancellation
+    ' confirmed with a comment, and its end message acknowledged.
+    Public Sub Annuler()
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Annuler")
+        Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ClickCell(oForm, "gSelection", "Numéro Opération", 0)
+        Host.Type(oForm, "tComment", "Erreur de saisie")
+        Host.QueueAnswer(1) : Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+    End Sub
+
 End Module

@@ -111,6 +111,19 @@ Public Class TransferJobsTests
     End Sub
 
     <Fact>
+    Public Sub Gel_is_cancelled_and_the_contract_goes_back_to_its_customer()
+        Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssGel", "Gel")
+        oForm.Items.Item("bSuivant").Click()
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+        TestSession.Annuler()
+        Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C001'"))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
     Public Sub Gel_is_refused_when_a_service_call_exists_on_the_contract()
         Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
         oCall.CustomerCode = "C001" : oCall.ContractID = ContractID

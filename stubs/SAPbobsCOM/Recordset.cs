@@ -49,7 +49,7 @@ namespace SAPbobsCOM
                     DateTime d;
                     if (v is string && ((string)v).Trim() == "") return DBNull.Value;
                     if (!TSql.TryDate(v, out d) && !DateTime.TryParse(Convert.ToString(v), out d)) throw new COMException("Invalid date value: " + v, -10);
-                    return d == NullDate || d == DateTime.MinValue ? (object)DBNull.Value : TSql.DateText(d);
+                    return d == NullDate || d == DateTime.MinValue ? (object)DBNull.Value : TSql.DateText(d.Date); // a date field keeps the day only
                 case 'I':
                     if (v is string && ((string)v).Trim() == "") return DBNull.Value;
                     if (v is DateTime) return (long)(((DateTime)v).Hour * 100 + ((DateTime)v).Minute); // a time field (st_Time) keeps HHmm
