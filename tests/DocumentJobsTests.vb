@@ -179,7 +179,11 @@ Public Class DocumentJobsTests
     <Fact>
     Public Sub Document_Word_of_the_contract_lists_the_templates_and_copies_the_chosen_one()
         NewContract("F")
-        Dim dir As String = TemplateFolders("Avenant.doc", "Avenant au contrat $[OCTR.ContractID]")
+        ' The company database holds the program's merge functions.
+        For Each batch As String In Text.RegularExpressions.Regex.Split(File.ReadAllText(modLocaOne.AppPath & "LocaOne.sql"), "^GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
+            If batch.Trim <> "" Then Sql(batch)
+        Next
+        Dim dir As String = TemplateFolders("Avenant.doc", "Avenant au contrat $[OCTR.ContractID] de $[OCTR.NBMOIS] mois, $[OCTR.Periodicite]")
         Dim sel As Form = OpenTemplateChoice()
         Dim m As Matrix = sel.Items.Item("Matrix").Specific
         Assert.Equal(1, m.RowCount)
@@ -189,6 +193,9 @@ Public Class DocumentJobsTests
         ' The copy is named after the amendment, the customer and the contract.
         Dim made() As String = Directory.GetFiles(Path.Combine(dir, "docs"), "Av_Contrat_CLOC1_Cnt1_*.doc")
         Assert.Equal(1, made.Length)
+        Using wd = WordprocessingDocument.Open(made(0), False)
+            Assert.Equal("Avenant au contrat 1 de 12 mois, Mensuelle", wd.MainDocumentPart.Document.Body.InnerText)
+        End Using
     End Sub
 
     <Fact>

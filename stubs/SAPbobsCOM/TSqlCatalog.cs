@@ -1,6 +1,6 @@
 // Stand-in of SQL Server's catalog and DDL on SQLite, for the company database of the DI API stand-in (CompanyDb) and
 // the generic database helpers (ObsaTix.ADOTools, through the ADODB stand-in): sys.tables/views/objects/columns/
-// databases answered from SQLite's own catalog, database qualifiers, IDENTITY, TRUNCATE, CREATE DATABASE and
+// databases answered from SQLite's own catalog, database qualifiers, IDENTITY, TRUNCATE, CREATE DATABASE, inline table-valued functions and
 // ALTER COLUMN. Applied to the T-SQL text before TSql.Translate (CompanyDb.Translate).
 using System;
 using System.Collections.Generic;
@@ -70,11 +70,53 @@ namespace SAPbobsCOM
             return tsql;
         }
 
+        // Inline table-valued functions (CREATE FUNCTION f (@p type, ...) RETURNS TABLE AS RETURN (SELECT ...)): the
+        // definition is kept in the table __functions; FROM/JOIN f(args) becomes the SELECT with the arguments put for
+        // the parameters.
+        private static readonly Regex CreateFunction = new Regex(@"^(?:\s*--[^\n]*\n)*\s*CREATE\s+FUNCTION\s+(?:\[?dbo\]?\.)?(" + Id + @")\s*\((.*?)\)\s*RETURNS\s+TABLE\s+AS\s+RETURN\s*\((.+)\)\s*;?\s*$", I | RegexOptions.Singleline);
+        private static readonly Regex FunctionCall = new Regex(@"\b(?:FROM|JOIN)\s+((?:\[?dbo\]?\.)?(\w+))\s*\(", I);
+
+        private static string Functions(DbConnection cn, string tsql)
+        {
+            var m = CreateFunction.Match(tsql);
+            if (m.Success)
+            {
+                var ps = new List<string>();
+                foreach (Match p in Regex.Matches(m.Groups[2].Value, @"@\w+")) ps.Add(p.Value);
+                return "CREATE TABLE IF NOT EXISTS __functions (name TEXT PRIMARY KEY COLLATE NOCASE, params TEXT, body TEXT); INSERT OR REPLACE INTO __functions VALUES ('" +
+                       Bare(m.Groups[1].Value).Replace("'", "''") + "', '" + string.Join(",", ps) + "', '" + m.Groups[3].Value.Replace("'", "''") + "')";
+            }
+            for (var c = FunctionCall.Match(tsql); c.Success; c = FunctionCall.Match(tsql, c.Index + 1))
+            {
+                string ps, body;
+                using (var q = cn.CreateCommand())
+                {
+                    q.CommandText = "SELECT params, body FROM __functions WHERE name = '" + c.Groups[2].Value.Replace("'", "''") + "' AND EXISTS (SELECT 1 FROM sqlite_master WHERE name = '__functions')";
+                    try { using (var r = q.ExecuteReader()) { if (!r.Read()) continue; ps = r.GetString(0); body = r.GetString(1); } }
+                    catch (DbException) { return tsql; } // no function defined
+                }
+                int open = c.Index + c.Length - 1, depth = 0, start = open + 1, end = open;
+                var args = new List<string>();
+                for (int i = open; i < tsql.Length; i++)
+                {
+                    if (tsql[i] == '(') depth++;
+                    else if (tsql[i] == ')') { if (--depth == 0) { args.Add(tsql.Substring(start, i - start).Trim()); end = i; break; } }
+                    else if (tsql[i] == ',' && depth == 1) { args.Add(tsql.Substring(start, i - start).Trim()); start = i + 1; }
+                }
+                var names = ps.Split(',');
+                for (int i = 0; i < names.Length && i < args.Count; i++)
+                    body = Regex.Replace(body, Regex.Escape(names[i]) + @"\b", args[i].Replace("$", "$$"), I);
+                tsql = tsql.Substring(0, c.Groups[1].Index) + "(" + body + ")" + tsql.Substring(end + 1);
+            }
+            return tsql;
+        }
+
         // ALTER COLUMN: SQLite keeps the rows as they are, so only the declared type in the table's CREATE text
         // changes (SQLite's documented writable_schema procedure, with schema_version bumped).
         public static string Rewrite(DbConnection cn, string tsql)
         {
-            var m = AlterColumn.Match(tsql ?? "");
+            tsql = Functions(cn, tsql ?? "");
+            var m = AlterColumn.Match(tsql);
             if (!m.Success) return Rewrite(tsql);
             string table = Bare(DbSchema.Replace(DbDotDot.Replace(m.Groups[1].Value, ""), "")), col = Bare(m.Groups[2].Value), type = MaxSize.Replace(m.Groups[3].Value, "(2147483647)");
             string sql; long version;
