@@ -66,6 +66,8 @@ namespace SAPbouiCOM
             if (it.Specific is EditText) ((EditText)it.Specific).Value = Value;
             else if (it.Specific is ComboBox) ((ComboBox)it.Specific).Select(Value, BoSearchKey.psk_ByValue);
             else throw new ArgumentException("Item " + ItemUID + " takes no typing");
+            // The user's edit of a field bound to a table puts an add-on form shown in OK mode in update mode.
+            if (Form.Host == null && Form.Mode == BoFormMode.fm_OK_MODE && ((Holder)it.Specific).DataBind.TableName != "") Form.Mode = BoFormMode.fm_UPDATE_MODE;
             Form.Edited = true;
             Leave(Form, ItemUID);
         }

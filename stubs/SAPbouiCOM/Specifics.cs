@@ -125,7 +125,10 @@ namespace SAPbouiCOM
                 var fms = Db.Select("CSHS", " WHERE [FormID] = @p0 AND [ItemID] = @p1 AND [ColID] = '-1'", new List<object> { Item.Form.TypeEx, Item.UniqueID });
                 if (fms.Rows.Count == 0) throw new InvalidOperationException("No choose-from-list nor formatted search on " + Item.UniqueID);
                 var q = Db.Select("OUQR", " WHERE [IntrnalKey] = @p0", new List<object> { fms.Rows[0]["QueryId"] });
-                var rows = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, Db.Text(q.Rows[0]["QString"]));
+                // The client puts the value of the form's field in place of each $[$item.0.0] first.
+                string sql = System.Text.RegularExpressions.Regex.Replace(Db.Text(q.Rows[0]["QString"]), @"\$\[\$([^.\]]+)\.0\.0\]",
+                    m => "'" + ((Holder)Item.Form.Items[m.Groups[1].Value].Specific).Raw.Replace("'", "''") + "'");
+                var rows = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, sql);
                 if (Host.Picks.Count == 0) return;
                 string key = Host.Picks.Dequeue();
                 foreach (System.Data.DataRow r in rows.Rows) if (Db.Text(r[0]) == key) { Raw = key; return; }
