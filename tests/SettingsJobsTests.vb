@@ -256,4 +256,68 @@ Public Class SettingsJobsTests
         Assert.Equal("Gare|1 rue du Quai", mes.DataSources.UserDataSources.Item("Nom").ValueEx & "|" & mes.DataSources.UserDataSources.Item("Adresse1").ValueEx)
     End Sub
 
+    ' Two sites of C0001; the card 501 of C0001 stands at "Port", and so does the card 502 of another customer.
+    Private Shared Function Chantiers() As Form
+        Sql("INSERT INTO OCRY (Code, Name) VALUES ('FR','France')",
+            "INSERT INTO [@IXVINOR_CHANTIERS] (Code, Name, U_Nom, U_Adr1, U_Adr2, U_Adr3, U_CP, U_Ville, U_Pays, U_CodeCli) VALUES ('1','1','Gare','1 rue du Quai','','','75001','Paris','FR','C0001'), ('2','2','Port','2 quai Sud','','','13002','Marseille','FR','C0001')",
+            "INSERT INTO OINS (insID, customer, itemCode, internalSN, instLction, street) VALUES (501,'C0001','GRUE','SN-501','Port','2 quai Sud'), (502,'C0002','GRUE','SN-502','Port','2 quai Sud')")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Chantiers")
+        Return SBOTools.SBOapp.Forms.ActiveForm
+    End Function
+
+    <Fact>
+    Public Sub Chantiers_finds_a_site_and_its_new_address_reaches_the_cards_there()
+        TestSession.Open()
+        Dim f As Form = Chantiers()
+        Assert.Equal(BoFormMode.fm_FIND_MODE, f.Mode)
+        Host.Type(f, "tNomChan", "or")
+        Host.QueuePick("2")
+        f.Items.Item("1").Click()
+        Assert.Equal(BoFormMode.fm_OK_MODE, f.Mode)
+        Assert.Equal("Port|2 quai Sud", CType(f.Items.Item("tNomChan").Specific, EditText).Value & "|" & CType(f.Items.Item("tAdr1Chan").Specific, EditText).Value)
+        Host.Type(f, "tAdr1Chan", "9 quai Nord")
+        Host.Type(f, "tVille", "Toulon")
+        Assert.Equal(BoFormMode.fm_UPDATE_MODE, f.Mode)
+        f.Items.Item("1").Click()
+        Assert.Equal("9 quai Nord|Toulon|13002|FR", Value("SELECT U_Adr1 || '|' || U_Ville || '|' || U_CP || '|' || U_Pays FROM [@IXVINOR_CHANTIERS] WHERE Code='2'"))
+        Assert.Equal("9 quai Nord|Toulon|13002|FR", Value("SELECT street || '|' || city || '|' || zip || '|' || country FROM OINS WHERE insID=501"))
+        Assert.Equal("2 quai Sud", Value("SELECT street FROM OINS WHERE insID=502"))
+    End Sub
+
+    <Fact>
+    Public Sub Chantiers_deletes_an_unused_site_and_refuses_to_delete_one_a_card_stands_at()
+        TestSession.Open()
+        Dim f As Form = Chantiers()
+        Host.QueuePick("2")
+        f.Items.Item("1").Click()
+        f.Items.Item("bDelete").Click()
+        Assert.Equal("Impossible de supprimer ce chantier car il est utilisé.", Host.Messages.Last())
+        SBOTools.SBOapp.ActivateMenuItem("1281")
+        Host.QueuePick("1")
+        f.Items.Item("1").Click()
+        Host.QueueAnswer(1)
+        f.Items.Item("bDelete").Click()
+        Assert.Equal("Le chantier Gare a été supprimé.", Host.Messages.Last())
+        Assert.Equal("2", Value("SELECT group_concat(Code) FROM [@IXVINOR_CHANTIERS]"))
+        Assert.Equal(BoFormMode.fm_FIND_MODE, f.Mode)
+    End Sub
+
+    <Fact>
+    Public Sub Chantiers_adds_a_site_from_its_menu_but_not_a_second_one_of_the_same_name()
+        TestSession.Open()
+        Dim f As Form = Chantiers()
+        SBOTools.SBOapp.ActivateMenuItem("1282")
+        Assert.Equal(BoFormMode.fm_ADD_MODE, f.Mode)
+        Host.Type(f, "tCodeCli", "C0001")
+        Host.Type(f, "tNomChan", "Gare")
+        f.Items.Item("1").Click()
+        Assert.Equal("Ce Chantier existe déja", Host.Messages.Last())
+        Host.Type(f, "tNomChan", "Dépôt")
+        Host.Type(f, "tVille", "Lyon")
+        f.Items.Item("1").Click()
+        Assert.Equal("3|Dépôt|Lyon|FR|C0001", Value("SELECT Code || '|' || U_Nom || '|' || U_Ville || '|' || U_Pays || '|' || U_CodeCli FROM [@IXVINOR_CHANTIERS] WHERE Code='3'"))
+        Assert.Equal(BoFormMode.fm_OK_MODE, f.Mode)
+        Assert.True(f.Items.Item("bDelete").Enabled)
+    End Sub
+
 End Class
