@@ -123,6 +123,19 @@ Public Class ServiceJobsTests
         Assert.Equal("2", Val("SELECT COUNT(*) FROM [@IXVINOR_ELEMENTSANNULE] WHERE U_IDOperation=(SELECT U_IdOperation FROM [@IXVINOR_DATAANNULATION])"))
     End Sub
 
+    <Fact>
+    Public Sub MiseEnService_LLD_from_a_delivery_note_is_cancelled()
+        Open()
+        Dim f As Form = StartMES()
+        FillMES(f, "1")
+        Terminer(f)
+        TestSession.Annuler()
+        Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
+        ' The contract ended, its model quotation closed, the delivery note free again, the card's site history gone.
+        Assert.Equal("T|C|N|Y", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=1) || '|' || (SELECT DocStatus FROM OQUT) || '|' || (SELECT U_IXVINOR_MES FROM ODLN WHERE DocEntry=1) || '|' || (SELECT U_Annule FROM [@IXVINOR_DATAANNULATION])"))
+        Assert.Equal("YY|", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS]) || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE]) || '|' || IFNULL(U_IXVINOR_HistoChantier, '') FROM OINS WHERE insID=10"))
+    End Sub
+
     ' Mise en service from its menu pMenu, on equipment card 20 (after the placeholder card; at
     ' pClient), activity 1, for customer C001, on site A with template pModele.
     Private Shared Function StartMESCard(ByVal pMenu As String, ByVal pClient As String, ByVal pModele As String) As Form
@@ -143,9 +156,8 @@ Public Class ServiceJobsTests
         Return f
     End Function
 
-    <Fact>
-    Public Sub MiseEnService_LLD_from_an_equipment_card()
-        Open()
+    ' Mise en service LLD of card 20, the model quotation as proposed.
+    Private Shared Sub MESCardLLD()
         Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMES", "C001", "LLD36")
         Host.Type(f, "tJourGen", "5")
         f.Items.Item("bSuivant").Click()
@@ -156,21 +168,42 @@ Public Class ServiceJobsTests
         Host.Type(f, "cModPay", "VIR")
         Host.Type(f, "cCdtPay", "1")
         Terminer(f)
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_LLD_from_an_equipment_card()
+        Open()
+        MESCardLLD()
         Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
         Assert.Equal("C001|L|20|SN9", Val("SELECT CstmrCode || '|' || U_TypeLoc || '|' || InsID || '|' || InternalSN FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
         Assert.Equal("1|1", Val("SELECT U_Nature || '|' || U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20"))
     End Sub
 
     <Fact>
-    Public Sub MiseEnService_one_off_rents_an_internal_card_to_the_customer()
+    Public Sub MiseEnService_LLD_from_an_equipment_card_is_cancelled()
         Open()
-        ' Three panes: the frequency, document type and series are on the last one.
+        MESCardLLD()
+        TestSession.Annuler()
+        Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
+        Assert.Equal("T|C|Y", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=1) || '|' || (SELECT DocStatus FROM OQUT) || '|' || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20)"))
+        Assert.Equal("C001|Client||", Val("SELECT customer || '|' || custmrName || '|' || IFNULL(instLction, '') || '|' || IFNULL(U_IXVINOR_HistoChantier, '') FROM OINS WHERE insID=20"))
+    End Sub
+
+    ' Mise en service LP of internal card 20. Three panes: the frequency, document type and series
+    ' are on the last one.
+    Private Shared Sub MESCardLP()
         Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMesP", "C0001", "LP3")
         f.Items.Item("bSuivant").Click()
         Host.Type(f, "cTypeDoc", "F")
         Host.Type(f, "cSouche", "10")
         Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
         Terminer(f)
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_one_off_rents_an_internal_card_to_the_customer()
+        Open()
+        MESCardLP()
         Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
         Assert.Equal("C001|C|LP3|20", Val("SELECT CstmrCode || '|' || U_TypeLoc || '|' || CntrcTmplt || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
         Assert.Equal(CDate(Today.AddMonths(3).AddDays(-1)), CDate(Val("SELECT EndDate FROM OCTR")))
@@ -178,8 +211,18 @@ Public Class ServiceJobsTests
     End Sub
 
     <Fact>
-    Public Sub MiseEnService_maintenance_from_a_warranty_contract()
+    Public Sub MiseEnService_one_off_is_cancelled_and_the_card_goes_back_inside()
         Open()
+        MESCardLP()
+        TestSession.Annuler()
+        Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
+        Assert.Equal("T|Y", Val("SELECT Status || '|' || (SELECT U_Annule FROM [@IXVINOR_DATAANNULATION]) FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("C0001|Client|", Val("SELECT customer || '|' || custmrName || '|' || IFNULL(instLction, '') FROM OINS WHERE insID=20"))
+    End Sub
+
+    ' Mise en service CE from warranty contract 7 of card 10, with template CE12 (12 months) and the
+    ' machine's maintenance item.
+    Private Shared Sub MESWarranty()
         Sql("UPDATE OITM SET U_IXVINOR_ArtMaint='ENT1' WHERE ItemCode='MACH1'")
         Sql("INSERT INTO OCTT (TmpltName, Duration, U_IXVINOR_FQte, U_IXVINOR_FUnite, U_IXVINOR_TypeDoc, U_IXVINOR_Souche) VALUES ('CE12', 12, '1', 'M', 'F', '10')")
         Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, StartDate, EndDate) VALUES (7, 'C001', 'Client Un', 'W', '20260101', '20271231')")
@@ -202,11 +245,28 @@ Public Class ServiceJobsTests
         Host.Type(f, "cModPay", "VIR")
         Host.Type(f, "cCdtPay", "1")
         Terminer(f)
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_maintenance_from_a_warranty_contract()
+        Open()
+        MESWarranty()
         Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
         ' A maintenance contract of the warranty's card, the warranty kept; its quotation bills the maintenance only.
         Assert.Equal("R|CE12|C001|10", Val("SELECT SrvcType || '|' || CntrcTmplt || '|' || CstmrCode || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=8"))
         Assert.Equal("A|10", Val("SELECT Status || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=7"))
         Assert.Equal("20", Val("SELECT DocTotal FROM OQUT WHERE U_IXVINOR_ContractID=8"))
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_maintenance_from_a_warranty_contract_is_cancelled()
+        Open()
+        MESWarranty()
+        TestSession.Annuler()
+        Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
+        ' The maintenance contract ended and its quotation closed; the warranty as it was.
+        Assert.Equal("T|C|A|10", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=8) || '|' || (SELECT DocStatus FROM OQUT) || '|' || Status || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=7"))
+        Assert.Equal("YY", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS]) || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE])"))
     End Sub
 
     <Fact>
