@@ -156,9 +156,9 @@ Public Class ServiceJobsTests
         Return f
     End Function
 
-    ' Mise en service LLD of card 20, the model quotation as proposed.
-    Private Shared Sub MESCardLLD()
-        Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMES", "C001", "LLD36")
+    ' Mise en service LLD (or from pMenu with pModele) of card 20, the model quotation as proposed.
+    Private Shared Sub MESCardLLD(Optional ByVal pMenu As String = "IXVINOR_LocaOne_AssMES", Optional ByVal pModele As String = "LLD36")
+        Dim f As Form = StartMESCard(pMenu, "C001", pModele)
         Host.Type(f, "tJourGen", "5")
         f.Items.Item("bSuivant").Click()
         f.Items.Item("bSuivant").Click()
@@ -220,11 +220,15 @@ Public Class ServiceJobsTests
         Assert.Equal("C0001|Client|", Val("SELECT customer || '|' || custmrName || '|' || IFNULL(instLction, '') FROM OINS WHERE insID=20"))
     End Sub
 
-    ' Mise en service CE from warranty contract 7 of card 10, with template CE12 (12 months) and the
-    ' machine's maintenance item.
-    Private Shared Sub MESWarranty()
+    ' The machine's maintenance item and maintenance template CE12 (12 months).
+    Private Shared Sub CE12()
         Sql("UPDATE OITM SET U_IXVINOR_ArtMaint='ENT1' WHERE ItemCode='MACH1'")
         Sql("INSERT INTO OCTT (TmpltName, Duration, U_IXVINOR_FQte, U_IXVINOR_FUnite, U_IXVINOR_TypeDoc, U_IXVINOR_Souche) VALUES ('CE12', 12, '1', 'M', 'F', '10')")
+    End Sub
+
+    ' Mise en service CE from warranty contract 7 of card 10, with template CE12.
+    Private Shared Sub MESWarranty()
+        CE12()
         Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, StartDate, EndDate) VALUES (7, 'C001', 'Client Un', 'W', '20260101', '20271231')")
         Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (7, 0, 10, 'MACH1', 'SN1')")
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ceMes")
@@ -267,6 +271,17 @@ Public Class ServiceJobsTests
         ' The maintenance contract ended and its quotation closed; the warranty as it was.
         Assert.Equal("T|C|A|10", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=8) || '|' || (SELECT DocStatus FROM OQUT) || '|' || Status || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=7"))
         Assert.Equal("YY", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS]) || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE])"))
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_maintenance_from_an_equipment_card_is_cancelled()
+        Open()
+        CE12()
+        MESCardLLD("IXVINOR_LocaOne_ceMes", "CE12")
+        TestSession.Annuler()
+        Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
+        Assert.Equal("R|T|C|40Y", Val("SELECT SrvcType || '|' || Status || '|' || (SELECT DocStatus FROM OQUT) || '|' || (SELECT U_Type || U_Annule FROM [@IXVINOR_DATAANNULATION]) FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("|", Val("SELECT IFNULL(instLction, '') || '|' || IFNULL(U_IXVINOR_HistoChantier, '') FROM OINS WHERE insID=20"))
     End Sub
 
     <Fact>
