@@ -137,11 +137,16 @@ Public Class ServiceJobsTests
     End Sub
 
     ' Mise en service from its menu pMenu, on equipment card 20 (after the placeholder card; at
-    ' pClient), activity 1, for customer C001, on site A with template pModele.
-    Private Shared Function StartMESCard(ByVal pMenu As String, ByVal pClient As String, ByVal pModele As String) As Form
+    ' pClient), activity 1, for customer C001, on site A with template pModele; for the rental
+    ' request pDemande if one is given.
+    Private Shared Function StartMESCard(ByVal pMenu As String, ByVal pClient As String, ByVal pModele As String, Optional ByVal pDemande As String = "") As Form
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, '" & pClient & "', 'Client', 'MACH1', 'Machine un', 'SN9')")
         SBOTools.SBOapp.ActivateMenuItem(pMenu)
         Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        If pDemande <> "" Then
+            f.Items.Item("cDemande").Click()
+            Host.ChooseFromList(f, "tDemande", pDemande)
+        End If
         CType(f.Items.Item("cTypeSelec").Specific, ComboBox).Select("E", BoSearchKey.psk_ByValue)
         Dim g As Grid = f.Items.Item("gSelection").Specific
         For i As Integer = 0 To g.DataTable.Rows.Count - 1
@@ -191,8 +196,8 @@ Public Class ServiceJobsTests
 
     ' Mise en service LP of internal card 20. Three panes: the frequency, document type and series
     ' are on the last one.
-    Private Shared Sub MESCardLP()
-        Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMesP", "C0001", "LP3")
+    Private Shared Sub MESCardLP(Optional ByVal pDemande As String = "")
+        Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMesP", "C0001", "LP3", pDemande)
         f.Items.Item("bSuivant").Click()
         Host.Type(f, "cTypeDoc", "F")
         Host.Type(f, "cSouche", "10")
@@ -218,6 +223,20 @@ Public Class ServiceJobsTests
         Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
         Assert.Equal("T|Y", Val("SELECT Status || '|' || (SELECT U_Annule FROM [@IXVINOR_DATAANNULATION]) FROM OCTR WHERE ContractID=1"))
         Assert.Equal("C0001|Client|", Val("SELECT customer || '|' || custmrName || '|' || IFNULL(instLction, '') FROM OINS WHERE insID=20"))
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_one_off_of_a_rental_request_is_cancelled_back_to_the_request()
+        Open()
+        DemandeLoc("Nacelle")
+        Dim demande As String = Val("SELECT Status || '|' || StartDate || '|' || EndDate || '|' || IFNULL(TermDate, '') FROM OCTR WHERE ContractID=1")
+        MESCardLP("1")
+        Assert.Equal("A|20", Val("SELECT Status || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
+        TestSession.Annuler()
+        Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
+        ' The request is a draft again with its own dates, its card back inside.
+        Assert.Equal(demande, Val("SELECT Status || '|' || StartDate || '|' || EndDate || '|' || IFNULL(TermDate, '') FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("C0001", Val("SELECT customer FROM OINS WHERE insID=20"))
     End Sub
 
     ' The machine's maintenance item and maintenance template CE12 (12 months).
