@@ -97,12 +97,17 @@ Public Class TransferJobsTests
         Assert.Equal(0, oSite.Add())
     End Sub
 
-    <Fact>
-    Public Sub Gel_freezes_the_contract_and_moves_it_with_its_cards_to_the_internal_customer()
+    ' The contract frozen through the Gel wizard.
+    Private Sub Gel()
         Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssGel", "Gel")
         oForm.Items.Item("bSuivant").Click()
         Host.QueueAnswer(1) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Gel_freezes_the_contract_and_moves_it_with_its_cards_to_the_internal_customer()
+        Gel()
         Assert.Equal("F", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal("CINT", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='CINT'"))
@@ -112,15 +117,24 @@ Public Class TransferJobsTests
 
     <Fact>
     Public Sub Gel_is_cancelled_and_the_contract_goes_back_to_its_customer()
-        Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssGel", "Gel")
-        oForm.Items.Item("bSuivant").Click()
-        Host.QueueAnswer(1) : Host.QueueAnswer(2)
-        oForm.Items.Item("bSuivant").Click()
+        Gel()
         TestSession.Annuler()
         Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C001'"))
         Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Gel_cancellation_is_refused_when_a_service_call_was_opened_on_the_contract_since()
+        Gel()
+        Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
+        oCall.CustomerCode = "CINT" : oCall.ContractID = ContractID
+        Assert.Equal(0, oCall.Add())
+        TestSession.Annuler()
+        Assert.Contains("Validation impossible, un appel de service existe sur ce contrat", Host.Messages)
+        Assert.Equal("F", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal("N", Scalar("SELECT U_Annule FROM [@IXVINOR_DataAnnulation]"))
     End Sub
 
     <Fact>
@@ -219,8 +233,8 @@ Public Class TransferJobsTests
         Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE2))
     End Sub
 
-    <Fact>
-    Public Sub Echange_swaps_the_replaced_and_the_replacing_card_on_the_contract()
+    ' Card SN1 of the contract replaced by a new card SN3, whose id is returned.
+    Private Function Echange() As Integer
         Dim FE3 As Integer = AddFE("SN3")
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssEch")
         Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
@@ -233,10 +247,26 @@ Public Class TransferJobsTests
         Host.ClickCell(oForm, "gSel2", "#", 0)
         Host.QueueAnswer(1) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()
+        Return FE3
+    End Function
+
+    <Fact>
+    Public Sub Echange_swaps_the_replaced_and_the_replacing_card_on_the_contract()
+        Dim FE3 As Integer = Echange()
         Assert.Equal(CLng(ContractID), Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE3))
         Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE InsID=" & FE1))
         Assert.Equal("CINT", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
         Assert.Equal(6L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & FE1))
+    End Sub
+
+    <Fact>
+    Public Sub Echange_is_cancelled_and_the_replaced_card_goes_back_on_the_contract()
+        Dim FE3 As Integer = Echange()
+        TestSession.Annuler()
+        Assert.Equal(CLng(ContractID), Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1))
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE InsID=" & FE3))
+        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & FE1))
     End Sub
 
     <Fact>
