@@ -150,13 +150,18 @@ Public Class TransferJobsTests
         Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
     End Sub
 
-    <Fact>
-    Public Sub Rupture_terminates_the_contract_and_closes_its_model_quotation()
+    ' Rupture LLD of the contract, ten days from today.
+    Private Sub Rupture()
         Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssRup", "Rupture")
         oForm.Items.Item("bSuivant").Click()
         Host.Type(oForm, "Date", Today.AddDays(10).ToString("ddMMyyyy"))
         Host.QueueAnswer(1) : Host.QueueAnswer(2) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Rupture_terminates_the_contract_and_closes_its_model_quotation()
+        Rupture()
         Assert.Equal("T", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(Today.AddDays(10), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & ContractID)))
         Assert.Equal("C", Scalar("SELECT DocStatus FROM OQUT WHERE DocNum=" & DocNum))
@@ -164,7 +169,19 @@ Public Class TransferJobsTests
     End Sub
 
     <Fact>
-    Public Sub Degel_moves_the_frozen_contract_to_the_new_customer_site_and_end_date()
+    Public Sub Rupture_is_cancelled_and_the_contract_runs_again_on_a_new_model_quotation()
+        Rupture()
+        TestSession.Annuler()
+        Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(Today.AddMonths(30), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & ContractID)))
+        Dim lDevis As Object = Scalar("SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='" & ContractID & "'")
+        Assert.NotEqual(DocNum, lDevis.ToString)
+        Assert.Equal("O", Scalar("SELECT DocStatus FROM OQUT WHERE DocNum=" & lDevis.ToString))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    ' The contract frozen under the internal customer, then unfrozen to C002's site for two years.
+    Private Sub Degel()
         SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET Status='F', CstmrCode='CINT'")
         SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OINS SET customer='CINT'")
         AddSite()
@@ -175,11 +192,27 @@ Public Class TransferJobsTests
         Host.Type(oForm, "DateFIN", Today.AddYears(2).ToString("ddMMyyyy"))
         Host.QueueAnswer(1) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Degel_moves_the_frozen_contract_to_the_new_customer_site_and_end_date()
+        Degel()
         Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(Today.AddYears(2), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & ContractID)))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C002'"))
         Assert.Equal(4L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Degel_is_cancelled_and_the_contract_is_frozen_again_under_the_internal_customer()
+        Degel()
+        TestSession.Annuler()
+        Assert.Equal("F", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal("CINT", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(Today.AddMonths(30), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & ContractID)))
+        Assert.Equal("CINT", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
     End Sub
 
     ' The transfer wizard in contract mode, the contract selected, up to its last pane where the
@@ -300,14 +333,28 @@ Public Class TransferJobsTests
         Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
     End Sub
 
-    <Fact>
-    Public Sub Rupture_CE_terminates_the_maintenance_contract()
+    ' Rupture CE of the contract made a maintenance contract.
+    Private Sub RuptureCE()
         SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET U_TypeLoc='E'")
         Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_ceRup", "Rupture")
         oForm.Items.Item("bSuivant").Click()
         Host.QueueAnswer(1) : Host.QueueAnswer(2) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Rupture_CE_terminates_the_maintenance_contract()
+        RuptureCE()
         Assert.Equal("T", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Rupture_CE_is_cancelled_and_the_maintenance_contract_is_active_again()
+        RuptureCE()
+        TestSession.Annuler()
+        Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(Today.AddMonths(30), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & ContractID)))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_DataAnnulation]"))
     End Sub
 
 End Class
