@@ -254,16 +254,43 @@ Public Class TransferJobsTests
     End Sub
 
     <Fact>
-    Public Sub Transfert_of_part_of_the_cards_splits_the_contract()
+    Public Sub Transfert_is_cancelled_and_the_contract_and_its_cards_go_back_to_their_customer()
+        FinishTransfer(TransferContract("IXVINOR_LocaOne_AssTrf"), 1, 2)
+        TestSession.Annuler()
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C001' AND COALESCE(instLction,'')=''"))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_DataAnnulation]"))
+    End Sub
+
+    ' The transfer of the first card only (SN1) of the contract.
+    Private Sub TransferFirstCard()
         Dim oForm As Form = TransferContract("IXVINOR_LocaOne_AssTrf")
         Host.ClickCell(oForm, "gSelFe", "FE", 0)
         FinishTransfer(oForm, 1, 1, 2)
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_of_part_of_the_cards_splits_the_contract()
+        TransferFirstCard()
         Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
         Assert.NotEqual(CObj(ContractID), CInt(lNewCS))
         Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lNewCS.ToString))
         Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(CLng(FE2), Scalar("SELECT InsID FROM CTR1 WHERE ContractID=" & ContractID))
         Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE2))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_of_part_of_the_cards_is_cancelled_and_the_split_contract_removed()
+        TransferFirstCard()
+        Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
+        TestSession.Annuler()
+        Assert.Equal(CLng(ContractID), Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1))
+        Assert.Equal(CLng(ContractID), Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE2))
+        Assert.Equal("T", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & lNewCS.ToString))
+        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
     End Sub
 
     ' Card SN1 of the contract replaced by a new card SN3, whose id is returned.
