@@ -354,6 +354,16 @@ Public Class TransferJobsTests
     End Sub
 
     <Fact>
+    Public Sub Transfert_CE_is_cancelled_and_the_maintenance_contract_goes_back_to_its_customer()
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET U_TypeLoc='E'")
+        FinishTransfer(TransferContract("IXVINOR_LocaOne_ceTrf"), 1, 2)
+        TestSession.Annuler()
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C001'"))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
     Public Sub Transfert_is_refused_on_a_site_the_new_customer_does_not_have()
         FinishTransfer(TransferContract("IXVINOR_LocaOne_AssTrf"), "Chantier inconnu", 1)
         Assert.Contains("Le chantier et/ou le client n'est pas renseigné. Validation Impossible", Host.Messages)

@@ -76,7 +76,7 @@ Imports LorriNo
                 ' Récupérer les ID de contrats
                 Rset2.DoQuery("SELECT ContractID FROM CTR1 WHERE InsID=" & Rset.Fields.Item("InsID").Value.ToString & " group by contractID")
                 While Not Rset2.EoF
-                    TransfertCS.Add(Rset2.Fields.Item("ContractID").Value, , , )
+                    If Not TransfertCS.Contains(Rset2.Fields.Item("ContractID").Value.ToString) Then TransfertCS.Add(Rset2.Fields.Item("ContractID").Value, Rset2.Fields.Item("ContractID").Value.ToString)
                     Rset2.MoveNext()
                 End While
                 Rset.MoveNext()
