@@ -337,9 +337,10 @@ Public Class TransferJobsTests
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C002'"))
     End Sub
 
-    <Fact>
-    Public Sub Transfert_garantie_moves_the_warranty_contract_and_its_card()
-        Dim FE3 As Integer = AddFE("SN3")
+    ' A warranty contract of C001 on a third card (pFE3), started a month ago for a year, transferred
+    ' from today on; returns its number.
+    Private Function TransferWarranty(ByRef pFE3 As Integer) As String
+        pFE3 = AddFE("SN3")
         Dim oCS As SAPbobsCOM.ServiceContracts = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
         oCS.CustomerCode = "C001" : oCS.ServiceType = SAPbobsCOM.BoServiceTypes.st_Warranty
         oCS.StartDate = Today.AddMonths(-1) : oCS.EndDate = Today.AddMonths(11)
@@ -349,6 +350,13 @@ Public Class TransferJobsTests
         Dim oForm As Form = TransferContract("IXVINOR_LocaOne_cgTrf")
         Host.Type(oForm, "tDateDeb", Today.ToString("ddMMyyyy"))
         FinishTransfer(oForm, 1, 2)
+        Return lGarantie
+    End Function
+
+    <Fact>
+    Public Sub Transfert_garantie_moves_the_warranty_contract_and_its_card()
+        Dim FE3 As Integer
+        Dim lGarantie As String = TransferWarranty(FE3)
         Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lGarantie))
         Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE3))
     End Sub
@@ -361,6 +369,17 @@ Public Class TransferJobsTests
         Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C001'"))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_garantie_is_cancelled_and_the_warranty_contract_gets_back_its_customer_and_dates()
+        Dim FE3 As Integer
+        Dim lGarantie As String = TransferWarranty(FE3)
+        TestSession.Annuler()
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lGarantie))
+        Assert.Equal(Today.AddMonths(-1), CDate(Scalar("SELECT StartDate FROM OCTR WHERE ContractID=" & lGarantie)))
+        Assert.Equal(Today.AddMonths(11), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & lGarantie)))
+        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE3))
     End Sub
 
     <Fact>

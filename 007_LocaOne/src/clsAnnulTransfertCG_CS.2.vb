@@ -39,9 +39,9 @@ Friend Class clsAnnulTransfertCG_CS
 
             If oCS.GetByKey(ContractID) Then
                 Dim DureeContrat As Integer
-                ' The contract keeps its length in days. For example, a contract running 30 days
-                ' gets EndDate = AncienneDate + 30 days.
-                DureeContrat = DateDiff(DateInterval.Day, oCS.StartDate, oCS.EndDate)
+                ' The base undo has put back the end date, so the length runs from AncienneDate to
+                ' it, and the contract gets its former dates back.
+                DureeContrat = DateDiff(DateInterval.Day, AncienneDate, oCS.EndDate)
 
                 oCS.StartDate = AncienneDate
                 oCS.EndDate = DateAdd(DateInterval.Day, DureeContrat, oCS.StartDate)
