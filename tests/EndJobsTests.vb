@@ -77,23 +77,54 @@ Public Class EndJobsTests
         Throw New Exception(pKey & " not listed in " & pGrid)
     End Sub
 
-    <Fact>
-    Public Sub Destruction_ParcSociete_terminates_the_card_at_the_internal_customer()
-        OpenCompany()
-        Dim lIns As Integer = Card("CINT", "SN-D1", "4")
-        Contract("CINT", "L", lIns)
+    ' The company-fleet destruction wizard destroys the card pIns, at agency AG1.
+    Private Shared Sub DestroyCompanyCard(ByVal pIns As Integer)
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssDest")
         Host.Type(oForm, "tClgCode", "1")
-        Pick(oForm, "gSelection", lIns)
+        Pick(oForm, "gSelection", pIns)
         oForm.Items.Item("bSuivant").Click()
         Host.Type(oForm, "Date", "2026-12-15")
         Host.Type(oForm, "cAgenceInt", "AG1")
         Host.QueueAnswer(1) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    <Fact>
+    Public Sub Destruction_ParcSociete_terminates_the_card_at_the_internal_customer()
+        OpenCompany()
+        Dim lIns As Integer = Card("CINT", "SN-D1", "4")
+        Contract("CINT", "L", lIns)
+        DestroyCompanyCard(lIns)
         Assert.Equal("T", Val("SELECT status FROM OINS WHERE insID=" & lIns))
         Assert.Equal("AG1", Val("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=" & lIns))
         Assert.Equal("8", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
         Assert.Equal("0", Val("SELECT COUNT(*) FROM CTR1 WHERE InsID=" & lIns))
+    End Sub
+
+    ' The card is active again, without its agency, and back on its contract.
+    <Fact>
+    Public Sub Destruction_ParcSociete_is_cancelled_and_the_card_back_on_its_contract()
+        OpenCompany()
+        Dim lIns As Integer = Card("CINT", "SN-D5", "4")
+        Dim lCtr As Integer = Contract("CINT", "L", lIns)
+        DestroyCompanyCard(lIns)
+        TestSession.Annuler()
+        Assert.Equal("A", Val("SELECT status FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("", Val("SELECT COALESCE(U_IXVINOR_AgenceInt,'') FROM OINS WHERE insID=" & lIns))
+        Assert.Equal(lCtr.ToString, Val("SELECT ContractID FROM CTR1 WHERE InsID=" & lIns))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+    End Sub
+
+    ' The extension wizard pMenu extends the whole contract pCtr to pDate, with the motive pMotif.
+    Private Shared Sub Prolong(ByVal pMenu As String, ByVal pCtr As Integer, ByVal pDate As String, Optional ByVal pMotif As String = "")
+        Dim oForm As Form = Wizard(pMenu)
+        Host.Type(oForm, "tClgCode", "1")
+        Pick(oForm, "gSelection", pCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", pDate)
+        If pMotif <> "" Then Host.Type(oForm, "cMotif", pMotif)
+        Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
     End Sub
 
     <Fact>
@@ -102,14 +133,7 @@ Public Class EndJobsTests
         Dim lIns As Integer = Card("C001", "SN-P1")
         Dim lCtr As Integer = Contract("C001", "L", lIns)
         ModelQuotation(lCtr)
-        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssProl")
-        Host.Type(oForm, "tClgCode", "1")
-        Pick(oForm, "gSelection", lCtr)
-        oForm.Items.Item("bSuivant").Click()
-        Host.Type(oForm, "Date", "2027-06-30")
-        Host.Type(oForm, "cMotif", "CHANT")
-        Host.QueueAnswer(1) : Host.QueueAnswer(2)
-        oForm.Items.Item("bSuivant").Click()
+        Prolong("IXVINOR_LocaOne_AssProl", lCtr, "2027-06-30", "CHANT")
         Assert.Equal("20270630", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
         Assert.Equal("-", Val("SELECT U_IXVINOR_SUIVIREN FROM OCTR WHERE ContractID=" & lCtr))
         Assert.Equal("CHANT", Val("SELECT U_IXVINOR_MotifPrl FROM OINS WHERE insID=" & lIns))
@@ -157,6 +181,18 @@ Public Class EndJobsTests
         Assert.Equal("20260101", CType(oUDF.Items.Item("U_IXVINOR_DebPer").Specific, EditText).Value)
     End Sub
 
+    ' Of the cards of contract pCtr, only pIns is extended, to 30/06/2027.
+    Private Shared Sub ProlongOneCard(ByVal pCtr As Integer, ByVal pIns As Integer)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssProl")
+        Host.Type(oForm, "tClgCode", "1")
+        Pick(oForm, "gSelection", pCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Pick(oForm, "gSelFE", pIns)
+        Host.Type(oForm, "Date", "2027-06-30")
+        Host.QueueAnswer(1) : Host.QueueAnswer(1) : Host.QueueAnswer(2)
+        oForm.Items.Item("bSuivant").Click()
+    End Sub
+
     ' Only the card left selected is extended: it moves to a contract split from the original one,
     ' and each contract gets its own copy of the model quotation.
     <Fact>
@@ -168,14 +204,7 @@ Public Class EndJobsTests
         Dim lIns2 As Integer = Card("C001", "SN-P3")
         Dim lCtr As Integer = Contract("C001", "L", lIns1, lIns2)
         ModelQuotation(lCtr)
-        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssProl")
-        Host.Type(oForm, "tClgCode", "1")
-        Pick(oForm, "gSelection", lCtr)
-        oForm.Items.Item("bSuivant").Click()
-        Pick(oForm, "gSelFE", lIns2)
-        Host.Type(oForm, "Date", "2027-06-30")
-        Host.QueueAnswer(1) : Host.QueueAnswer(1) : Host.QueueAnswer(2)
-        oForm.Items.Item("bSuivant").Click()
+        ProlongOneCard(lCtr, lIns2)
         Dim lNew As String = Val("SELECT ContractID FROM CTR1 WHERE InsID=" & lIns2)
         Assert.NotEqual(lCtr.ToString, lNew)
         Assert.Equal("20270630", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lNew))
@@ -191,22 +220,39 @@ Public Class EndJobsTests
         Assert.True(frmDevis.colFormsDevis.Cast(Of frmDevis).Reverse().Take(2).All(Function(d) d.Updated))
     End Sub
 
+
     <Fact>
     Public Sub Rachat_marks_the_financed_card_bought_back()
         OpenCompany()
         Dim lIns As Integer = Card("C001", "SN-R1", "1")
+        BuyBack(lIns, "SN-R1")
+        Assert.Equal("4", Val("SELECT U_STATUT_FIN FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("107", Val("SELECT U_Libelle3 FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=9 AND U_insID=" & lIns))
+    End Sub
+
+    ' The buy-back wizard buys back the financed card pIns (serial pSN) on the goods receipt 107.
+    Private Shared Sub BuyBack(ByVal pIns As Integer, ByVal pSN As String)
         Sql("INSERT INTO OPDN (DocEntry, DocNum, ObjType, DocDate, CardCode, CardName) VALUES (7, 107, 20, '20260301', 'F001', 'Financeur')")
-        Sql("INSERT INTO PDN1 (DocEntry, LineNum, ItemCode, Quantity, WhsCode, U_IXVINOR_SERIAL) VALUES (7, 0, 'ITM', 1, '01', 'SN-R1')")
+        Sql("INSERT INTO PDN1 (DocEntry, LineNum, ItemCode, Quantity, WhsCode, U_IXVINOR_SERIAL) VALUES (7, 0, 'ITM', 1, '01', '" & pSN & "')")
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssRach")
-        Pick(oForm, "gSelection", lIns)
+        Pick(oForm, "gSelection", pIns)
         oForm.Items.Item("bSuivant").Click()
         Dim oDocs As Grid = oForm.Items.Item("gSelDoc").Specific
         Assert.Equal(1, oDocs.Rows.Count)
         Host.ClickCell(oForm, "gSelDoc", oDocs.Columns.Item(2).UniqueID, 0)
         Host.QueueAnswer(1)
         oForm.Items.Item("bSuivant").Click()
-        Assert.Equal("4", Val("SELECT U_STATUT_FIN FROM OINS WHERE insID=" & lIns))
-        Assert.Equal("107", Val("SELECT U_Libelle3 FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=9 AND U_insID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub Rachat_is_cancelled_and_the_card_financed_again()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-R2", "1")
+        BuyBack(lIns, "SN-R2")
+        TestSession.Annuler()
+        Assert.Equal("1", Val("SELECT U_STATUT_FIN FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=9 AND U_insID=" & lIns))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation] WHERE U_Type='200'"))
     End Sub
 
     <Fact>
@@ -277,15 +323,31 @@ Public Class EndJobsTests
     Public Sub Destruction_ParcClient_terminates_the_card_of_the_customer()
         OpenCompany()
         Dim lIns As Integer = Card("C001", "SN-D2")
+        DestroyCustomerCard(lIns)
+        Assert.Equal("T", Val("SELECT status FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("C001", Val("SELECT customer FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("13", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+    End Sub
+
+    ' The customer-fleet destruction wizard destroys the card pIns.
+    Private Shared Sub DestroyCustomerCard(ByVal pIns As Integer)
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_pcDes")
-        Pick(oForm, "gSelection", lIns)
+        Pick(oForm, "gSelection", pIns)
         oForm.Items.Item("bSuivant").Click()
         Host.Type(oForm, "Date", "2026-12-15")
         Host.QueueAnswer(1) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()
-        Assert.Equal("T", Val("SELECT status FROM OINS WHERE insID=" & lIns))
-        Assert.Equal("C001", Val("SELECT customer FROM OINS WHERE insID=" & lIns))
-        Assert.Equal("13", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub Destruction_ParcClient_is_cancelled_and_the_card_active_again()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-D6")
+        DestroyCustomerCard(lIns)
+        TestSession.Annuler()
+        Assert.Equal("A", Val("SELECT status FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation] WHERE U_Type='190'"))
     End Sub
 
     <Fact>

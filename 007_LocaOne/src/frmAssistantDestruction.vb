@@ -266,6 +266,7 @@ Module frmAssistantDestruction
             ' traitement du passage au terminé du contrat de maintenance
             SBOTools.AddLog("Destruction_Validation_ParcClient : Traitement de la FE (passage au statut terminé)", 4)
             oCus.GetByKey(strInsID)
+            oAnul.SaveInfoFE(strInsID, oCus)
             strCardCode = oCus.CustomerCode
             ' In the client fleet the card keeps its customer and is only terminated. The customer
             ' code was read first for the history row and the document.
