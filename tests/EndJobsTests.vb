@@ -159,6 +159,32 @@ Public Class EndJobsTests
         Assert.Equal("10", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr))
     End Sub
 
+    <Fact>
+    Public Sub Prolongation_LLD_is_cancelled_and_the_contract_ends_as_before()
+        OpenCompany()
+        Dim lCtr As Integer = Contract("C001", "L", Card("C001", "SN-P6"))
+        ModelQuotation(lCtr)
+        Prolong("IXVINOR_LocaOne_AssProl", lCtr, "2027-06-30", "CHANT")
+        TestSession.Annuler()
+        Assert.Equal("20261231", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("20261231", Val("SELECT CONVERT(varchar(8), U_IXVINOR_FINCTR, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("20261231", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM CTR1 WHERE ContractID=" & lCtr))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation] WHERE U_Type='150'"))
+    End Sub
+
+    <Fact>
+    Public Sub Prolongation_CE_is_cancelled_and_the_contract_ends_as_before()
+        OpenCompany()
+        Dim lCtr As Integer = Contract("C001", "E", Card("C001", "SN-P7"))
+        ModelQuotation(lCtr)
+        Prolong("IXVINOR_LocaOne_cePrl", lCtr, "2027-03-31")
+        TestSession.Annuler()
+        Assert.Equal("20261231", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation] WHERE U_Type='160'"))
+    End Sub
+
     ' The one-off rental is extended, then its delivery note opens with the contract and its period.
     <Fact>
     Public Sub Prolongation_LP_offers_the_delivery_note_of_the_period()
@@ -219,7 +245,6 @@ Public Class EndJobsTests
         Next
         Assert.True(frmDevis.colFormsDevis.Cast(Of frmDevis).Reverse().Take(2).All(Function(d) d.Updated))
     End Sub
-
 
     <Fact>
     Public Sub Rachat_marks_the_financed_card_bought_back()
