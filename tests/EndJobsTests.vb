@@ -246,6 +246,24 @@ Public Class EndJobsTests
         Assert.True(frmDevis.colFormsDevis.Cast(Of frmDevis).Reverse().Take(2).All(Function(d) d.Updated))
     End Sub
 
+    ' The split contract is terminated and its card goes back to the original contract.
+    <Fact>
+    Public Sub Prolongation_of_some_cards_is_cancelled_and_the_split_contract_removed()
+        OpenCompany()
+        Sql("INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('23', 41, 'DM')")
+        Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_Souche='41' WHERE Code='1'")
+        Dim lIns2 As Integer = Card("C001", "SN-P9")
+        Dim lCtr As Integer = Contract("C001", "L", Card("C001", "SN-P8"), lIns2)
+        ModelQuotation(lCtr)
+        ProlongOneCard(lCtr, lIns2)
+        Dim lNew As String = Val("SELECT ContractID FROM CTR1 WHERE InsID=" & lIns2)
+        TestSession.Annuler()
+        Assert.Equal("T", Val("SELECT Status FROM OCTR WHERE ContractID=" & lNew))
+        Assert.Equal("2", Val("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & lCtr))
+        Assert.Equal("20261231", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM CTR1 WHERE InsID=" & lIns2 & " AND ContractID=" & lCtr))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation] WHERE U_Type='150'"))
+    End Sub
+
     <Fact>
     Public Sub Rachat_marks_the_financed_card_bought_back()
         OpenCompany()

@@ -344,6 +344,8 @@ namespace SAPbobsCOM
         /// <summary>A line without any of these values is left out when saving.</summary>
         internal abstract bool IsEmpty(Row r);
 
+        internal virtual int FirstLine { get { return 0; } }
+
         internal void Load(object key)
         {
             Rows = Row.Load(Owner.Co, Table, "[" + Parent + "] = @p0 ORDER BY [" + LineCol + "]", key);
@@ -360,7 +362,7 @@ namespace SAPbobsCOM
                 CompanyDb.Param(cmd, "@p0", key);
                 cmd.ExecuteNonQuery();
             }
-            int n = 0;
+            int n = FirstLine;
             foreach (var r in Rows)
             {
                 if (IsEmpty(r)) continue;

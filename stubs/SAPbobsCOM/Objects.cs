@@ -103,6 +103,8 @@ namespace SAPbobsCOM
             { "ItemCode", "ItemCode" }, { "ItemName", "ItemName" }, { "ItemGroup", "ItemGroup" }, { "InternalSerialNum", "InternalSN" }, { "ManufacturerSerialNum", "ManufSN" },
             { "StartDate", "StartDate" }, { "EndDate", "EndDate" }, { "TerminationDate", "TermDate" }, { "EquipmentCardNum", "InsID" } };
         internal override bool IsEmpty(Row r) { return r.Empty("ItemCode") && r.Empty("InternalSN") && r.Empty("ItemGroup") && r.Empty("InsID"); }
+        // The host numbers contract lines from 1: the add-on keeps only the first one with "Line>1".
+        internal override int FirstLine { get { return 1; } }
 
         public object ItemCode { get { return R.Str("ItemCode"); } set { R.Set("ItemCode", value); } }
         public object ItemName { get { return R.Str("ItemName"); } set { R.Set("ItemName", value); } }
