@@ -174,6 +174,21 @@ Public Class EndJobsTests
     End Sub
 
     <Fact>
+    Public Sub Prolongation_cancellation_is_refused_when_a_service_call_exists_on_the_contract()
+        OpenCompany()
+        Dim lCtr As Integer = Contract("C001", "L", Card("C001", "SN-P10"))
+        ModelQuotation(lCtr)
+        Prolong("IXVINOR_LocaOne_AssProl", lCtr, "2027-06-30")
+        Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
+        oCall.CustomerCode = "C001" : oCall.ContractID = lCtr
+        Assert.Equal(0, oCall.Add())
+        TestSession.Annuler()
+        Assert.Equal("ProlongationLD_Annulation : Validation impossible, il existe un appel de service sur ce contrat", Host.LastStatus)
+        Assert.Equal("20270630", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("N", Val("SELECT COALESCE(U_Annule,'N') FROM [@IXVINOR_DataAnnulation] WHERE U_Type='150'"))
+    End Sub
+
+    <Fact>
     Public Sub Prolongation_CE_is_cancelled_and_the_contract_ends_as_before()
         OpenCompany()
         Dim lCtr As Integer = Contract("C001", "E", Card("C001", "SN-P7"))
