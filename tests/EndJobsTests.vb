@@ -313,22 +313,52 @@ Public Class EndJobsTests
         Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation] WHERE U_Type='200'"))
     End Sub
 
+    ' The return of card pIns is asked for by card, for 20/12/2026.
+    Private Shared Sub RestitutionCarte(ByVal pIns As Integer)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssREST")
+        Host.Type(oForm, "tClgCode", "2")
+        Host.Type(oForm, "cTypeSelec", "E")
+        Pick(oForm, "gSelection", pIns)
+        Host.Type(oForm, "RestDate", "2026-12-20")
+        Host.Type(oForm, "RestInfos", "Fin de chantier")
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    ' The return of card pIns of contract pCtr is asked for by contract, for 20/12/2026.
+    Private Shared Sub RestitutionContrat(ByVal pCtr As Integer, ByVal pIns As Integer)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssREST")
+        Host.Type(oForm, "tClgCode", "2")
+        Pick(oForm, "gSelection", pCtr)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal(2, oForm.PaneLevel)
+        Pick(oForm, "gSelFe", pIns)
+        Host.Type(oForm, "RestDate", "2026-12-20")
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+    End Sub
+
     <Fact>
     Public Sub DemandeRestitution_by_card_marks_the_card_for_return()
         OpenCompany()
         Dim lIns As Integer = Card("C001", "SN-S1")
         Dim lCtr As Integer = Contract("C001", "L", lIns)
-        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssREST")
-        Host.Type(oForm, "tClgCode", "2")
-        Host.Type(oForm, "cTypeSelec", "E")
-        Pick(oForm, "gSelection", lIns)
-        Host.Type(oForm, "RestDate", "2026-12-20")
-        Host.Type(oForm, "RestInfos", "Fin de chantier")
-        Host.QueueAnswer(1)
-        oForm.Items.Item("bSuivant").Click()
+        RestitutionCarte(lIns)
         Assert.Equal("Y", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns))
         Assert.Equal("Fin de chantier", Val("SELECT U_IXVINOR_RestInfos FROM OINS WHERE insID=" & lIns))
         Assert.Equal(lCtr.ToString, Val("SELECT U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=12 AND U_insID=" & lIns))
+    End Sub
+
+    <Fact>
+    Public Sub DemandeRestitution_by_card_is_cancelled_and_the_card_is_no_longer_asked_back()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-S4")
+        Contract("C001", "L", lIns)
+        RestitutionCarte(lIns)
+        TestSession.Annuler()
+        Assert.Equal("N", Val("SELECT U_IXVINOR_DmdRestitu || COALESCE(U_IXVINOR_RestInfos,'') FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=12 AND U_insID=" & lIns))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation]"))
     End Sub
 
     ' By contract, the cards left unselected on the second pane are not asked back: a partial return.
@@ -338,35 +368,46 @@ Public Class EndJobsTests
         Dim lIns1 As Integer = Card("C001", "SN-S2")
         Dim lIns2 As Integer = Card("C001", "SN-S3")
         Dim lCtr As Integer = Contract("C001", "L", lIns1, lIns2)
-        Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssREST")
-        Host.Type(oForm, "tClgCode", "2")
-        Pick(oForm, "gSelection", lCtr)
-        oForm.Items.Item("bSuivant").Click()
-        Assert.Equal(2, oForm.PaneLevel)
-        Pick(oForm, "gSelFe", lIns2)
-        Host.Type(oForm, "RestDate", "2026-12-20")
-        Host.QueueAnswer(1)
-        oForm.Items.Item("bSuivant").Click()
+        RestitutionContrat(lCtr, lIns2)
         Assert.Equal("Y", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns2))
         Assert.Equal("N", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns1))
         Assert.Equal("Restitution partielle", Val("SELECT U_Libelle1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_Nature=12 AND U_ContractID=" & lCtr))
     End Sub
 
-    ' The one-off rental ends: its cards go back to the internal customer and agency, the contract is
-    ' terminated and the delivery note opens on the series of the one-off rentals.
     <Fact>
-    Public Sub FinContrat_returns_the_cards_and_terminates_the_contract()
+    Public Sub DemandeRestitution_by_contract_is_cancelled_and_its_events_are_marked_cancelled()
         OpenCompany()
+        Dim lIns1 As Integer = Card("C001", "SN-S5")
+        Dim lIns2 As Integer = Card("C001", "SN-S6")
+        Dim lCtr As Integer = Contract("C001", "L", lIns1, lIns2)
+        RestitutionContrat(lCtr, lIns2)
+        TestSession.Annuler()
+        Assert.Equal("N", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns2))
+        Assert.Equal("Y Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr & ") || ' ' || U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns2))
+    End Sub
+
+    ' The one-off rental of card pIns ends on 10/12/2026 at agency AG1, its delivery note asked for;
+    ' returns the contract id.
+    Private Shared Function FinContrat(ByVal pIns As Integer) As Integer
         Sql("INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('15', 61, 'BLLOCP')")
         Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_SoucheP='61', U_ArtLocP='ITM' WHERE Code='1'")
-        Dim lIns As Integer = Card("C001", "SN-F1")
-        Dim lCtr As Integer = Contract("C001", "P", lIns)
+        Dim lCtr As Integer = Contract("C001", "P", pIns)
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssFinC")
         Pick(oForm, "gSelection", lCtr)
         Host.Type(oForm, "Date", "2026-12-10")
         Host.Type(oForm, "cAgenceInt", "AG1")
         Host.QueueAnswer(1) : Host.QueueAnswer(1)
         oForm.Items.Item("bSuivant").Click()
+        Return lCtr
+    End Function
+
+    ' The one-off rental ends: its cards go back to the internal customer and agency, the contract is
+    ' terminated and the delivery note opens on the series of the one-off rentals.
+    <Fact>
+    Public Sub FinContrat_returns_the_cards_and_terminates_the_contract()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-F1")
+        Dim lCtr As Integer = FinContrat(lIns)
         Assert.Equal("CINT", Val("SELECT customer FROM OINS WHERE insID=" & lIns))
         Assert.Equal("AG1", Val("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=" & lIns))
         Assert.Equal("T", Val("SELECT Status FROM OCTR WHERE ContractID=" & lCtr))

@@ -64,13 +64,13 @@ Public Class SettingsJobsTests
         Assert.Equal("1:73 2:75 3:73", Value("SELECT group_concat(Code || ':' || U_Souche, ' ') FROM (SELECT * FROM [@IXVINOR_CONTRATSERVICE] ORDER BY Code)"))
     End Sub
 
-    <Fact>
-    Public Sub TransfertDepot_moves_the_cards_of_the_agency_and_writes_their_events()
-        TestSession.Open()
+    ' Card 501 of agency A1, on the active contract 40, is moved to agency A2 through the wizard; card 502
+    ' is at A2.
+    Private Shared Sub TransfertDepot()
         Sql("INSERT INTO [@IXVINOR_AGENCESINT] (Code, Name) VALUES ('A1','Nord'), ('A2','Sud')",
             "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, U_IXVINOR_AgenceInt) VALUES (501,'C0001','Client Un','GRUE','Grue','SN-501','A1'), (502,'C0001','Client Un','GRUE','Grue','SN-502','A2')",
-            "INSERT INTO OCTR (ContractID, CstmrCode, SrvcType, Status) VALUES (40,'C0001','R','A')",
-            "INSERT INTO CTR1 (ContractID, Line, InsID, InternalSN) VALUES (40,0,501,'SN-501')")
+            "INSERT INTO OCTR (ContractID, CstmrCode, SrvcType, Status, StartDate, EndDate) VALUES (40,'C0001','R','A','2026-01-01','2026-12-31')",
+            "INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (40,0,501,'GRUE','SN-501')")
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_deTrf")
         Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
         Assert.Equal("IXVINOR_FAssTRFDep", f.TypeEx)
@@ -82,10 +82,27 @@ Public Class SettingsJobsTests
         Host.Type(f, "cAgenceNew", "A2")
         Host.QueueAnswer(1) : Host.QueueAnswer(2) : Host.QueueAnswer(1)
         f.Items.Item("bSuivant").Click()
+    End Sub
+
+    <Fact>
+    Public Sub TransfertDepot_moves_the_cards_of_the_agency_and_writes_their_events()
+        TestSession.Open()
+        TransfertDepot()
         Assert.Equal("A2", Value("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=501"))
         Assert.Equal("14 A1 A2 Matériel en parc 40", Value("SELECT U_Nature || ' ' || U_Libelle1 || ' ' || U_Libelle2 || ' ' || U_Libelle3 || ' ' || U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=501"))
         Assert.Equal("14 " & Format(Today, "yyyy-MM-dd"), Value("SELECT U_Nature || ' ' || U_Date1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=40"))
         Assert.Equal("Transfert effectué.", Host.Messages.Last())
+    End Sub
+
+    <Fact>
+    Public Sub TransfertDepot_is_cancelled_and_the_card_goes_back_to_its_agency()
+        TestSession.Open()
+        TransfertDepot()
+        Sql("UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_GrpDelnk=110 WHERE Code='1'")
+        TestSession.Annuler()
+        Assert.Equal("A1 C0001", Value("SELECT U_IXVINOR_AgenceInt || ' ' || customer FROM OINS WHERE insID=501"))
+        Assert.Equal("Y Y", Value("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=40) || ' ' || U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=501"))
+        Assert.Equal("1", Value("SELECT COUNT(*) FROM CTR1 WHERE ContractID=40 AND InsID=501"))
     End Sub
 
     ' A model quotation (DocNum 9 in series 71, one line at 100 in VAT group C6) behind the active
