@@ -419,6 +419,31 @@ Public Class EndJobsTests
     End Sub
 
     <Fact>
+    Public Sub FinContrat_is_cancelled_and_the_card_goes_back_to_the_active_contract()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-F2")
+        Dim lCtr As Integer = FinContrat(lIns)
+        TestSession.Annuler()
+        Assert.Equal("C001 ", Val("SELECT customer || ' ' || COALESCE(U_IXVINOR_AgenceInt,'') FROM OINS WHERE insID=" & lIns))
+        Assert.Equal("A 20261231", Val("SELECT Status || ' ' || CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))
+        Assert.Equal("1", Val("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & lCtr))
+        Assert.Equal("Y Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr & ") || ' ' || U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns))
+    End Sub
+
+    ' The delivery note the user added from the end wizard is still open: the cancellation
+    ' prepares its return.
+    <Fact>
+    Public Sub FinContrat_cancellation_prepares_the_return_of_its_delivery_note()
+        OpenCompany()
+        FinContrat(Card("C001", "SN-F3"))
+        SBOTools.SBOapp.Forms.GetFormByTypeAndCount(140, 1).Items.Item("1").Click()
+        TestSession.Annuler()
+        Assert.Contains("L'assistant de fin de contrat avait généré le BL 1." & vbLf & "LocaOne a généré un bon de retour correspondant qu'il vous reste à valider apres l'avoir vérifié.", Host.Messages)
+        Dim oRetour As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(180, 1)
+        Assert.Equal("C001", CType(oRetour.Items.Item("4").Specific, EditText).Value)
+    End Sub
+
+    <Fact>
     Public Sub Destruction_ParcClient_terminates_the_card_of_the_customer()
         OpenCompany()
         Dim lIns As Integer = Card("C001", "SN-D2")
