@@ -122,6 +122,7 @@ Public Class TransferJobsTests
         Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM OINS WHERE customer='C001'"))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
         Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
     End Sub
 

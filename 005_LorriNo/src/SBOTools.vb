@@ -851,7 +851,8 @@ Public Class SBOTools
     End Function
 
     ''' <summary>
-    ''' Relie aux contrats la fiche équipement déliée par UnLinkCustomerEquipmentCard
+    ''' Relie aux contrats la fiche équipement déliée par UnLinkCustomerEquipmentCard, puis retire sa sauvegarde
+    ''' (les appelants ne retirent que celle d'une fiche reliée à la main) : un nouveau délinkage repart de zéro
     ''' </summary>
     Public Shared Function ReLinkCustomerEquipmentCard(ByVal pInsID As Object) As Boolean
         Dim lKey As String = CStr(pInsID)
@@ -859,6 +860,7 @@ Public Class SBOTools
         For Each lContract As structBackupLinkServiceContract In CType(colBackupLinkCustomerEquipmentCard.Item(lKey), structBackupLinkCustomerEquipmentCard).Contracts
             If Not ReLink(lContract) Then Return False
         Next
+        colBackupLinkCustomerEquipmentCard.Remove(lKey)
         AddLog("SBOTools.ReLinkCustomerEquipmentCard(" & lKey & ") Ok", 5)
         Return True
     End Function
