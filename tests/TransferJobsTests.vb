@@ -126,6 +126,32 @@ Public Class TransferJobsTests
         Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
     End Sub
 
+    ' The screen no longer lists the cancelled freeze; its type and contract filters narrow the list
+    ' to the break that followed.
+    <Fact>
+    Public Sub Annuler_lists_no_cancelled_operation_and_filters_by_type_and_contract()
+        Gel()
+        TestSession.Annuler()
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Annuler")
+        Assert.Equal(0, CType(SBOTools.SBOapp.Forms.ActiveForm.Items.Item("gSelection").Specific, Grid).Rows.Count)
+        Rupture()
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Annuler")
+        Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Dim oGrid As Grid = oForm.Items.Item("gSelection").Specific
+        Dim Rows As Func(Of String) = Function() String.Join(",", Enumerable.Range(0, oGrid.Rows.Count).Select(Function(i) oGrid.DataTable.GetValue("Type", i).ToString()))
+        Assert.Equal("130", Rows())
+        Host.Type(oForm, "cTypeOpe", "110")
+        Assert.Equal("", Rows())
+        Host.Type(oForm, "cTypeOpe", "130")
+        Assert.Equal("130", Rows())
+        Host.Type(oForm, "tContratId", "999")
+        oForm.Items.Item("bActualise").Click()
+        Assert.Equal("", Rows())
+        Host.Type(oForm, "tContratId", ContractID.ToString)
+        oForm.Items.Item("bActualise").Click()
+        Assert.Equal("130", Rows())
+    End Sub
+
     <Fact>
     Public Sub Gel_cancellation_is_refused_when_a_service_call_was_opened_on_the_contract_since()
         Gel()
