@@ -456,6 +456,16 @@ Public Class ServiceJobsTests
     End Sub
 
     <Fact>
+    Public Sub DemandeLocation_is_cancelled_and_the_request_is_closed()
+        Open()
+        DemandeLoc("Nacelle")
+        TestSession.Annuler()
+        Assert.Equal("T|Demande de location ponctuelle annulée", Val("SELECT Status || '|' || Remarks2 FROM OCTR WHERE ContractID=1"))
+        Assert.Equal(Today, CDate(Val("SELECT TermDate FROM OCTR WHERE ContractID=1")))
+        Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DATAANNULATION]"))
+    End Sub
+
+    <Fact>
     Public Sub DemandeLocation_is_not_saved_without_the_material_asked_for()
         Open()
         DemandeLoc("")
@@ -506,6 +516,16 @@ Public Class ServiceJobsTests
         Assert.Equal("C0001|A1", Val("SELECT customer || '|' || U_IXVINOR_AgenceInt FROM OINS WHERE insID=11"))
         Assert.Equal("A|C001", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=1) || '|' || (SELECT customer FROM OINS WHERE insID=10)"))
         Assert.Equal("A|12", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=2) || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=2)"))
+    End Sub
+
+    <Fact>
+    Public Sub Reintegration_of_a_card_is_cancelled_and_it_goes_back_to_its_contract()
+        Open()
+        Reintegration("FE", "FE", 1)
+        TestSession.Annuler()
+        Assert.Equal("C001|", Val("SELECT customer || '|' || IFNULL(U_IXVINOR_AgenceInt, '') FROM OINS WHERE insID=11"))
+        Assert.Equal("A|2", Val("SELECT Status || '|' || (SELECT COUNT(*) FROM CTR1 WHERE ContractID=2 AND InsID IN (11, 12)) FROM OCTR WHERE ContractID=2"))
+        Assert.Equal("Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=11) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION]"))
     End Sub
 
 End Class
