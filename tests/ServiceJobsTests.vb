@@ -519,6 +519,16 @@ Public Class ServiceJobsTests
     End Sub
 
     <Fact>
+    Public Sub Reintegration_of_a_contract_is_cancelled_and_its_cards_go_back_to_it()
+        Open()
+        Reintegration("CS", "Contrat", 0)
+        TestSession.Annuler()
+        Assert.Equal("C001|", Val("SELECT customer || '|' || IFNULL(U_IXVINOR_AgenceInt, '') FROM OINS WHERE insID=10"))
+        Assert.Equal("A|10", Val("SELECT Status || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=1) FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("Y|Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10) || '|' || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=1) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION]"))
+    End Sub
+
+    <Fact>
     Public Sub Reintegration_of_a_card_is_cancelled_and_it_goes_back_to_its_contract()
         Open()
         Reintegration("FE", "FE", 1)
