@@ -335,15 +335,14 @@ Public Class ServiceJobsTests
         Assert.Equal("0", Val("SELECT COUNT(*) FROM OCTR"))
     End Sub
 
-    <Fact>
-    Public Sub Renouvellement_makes_the_new_contract_and_marks_the_old_one_renewed()
-        Open()
+    ' Contract 1 of the Mise en service renewed on card 20 (second row after the placeholder
+    ' card); the new contract takes the old one's template, site, frequency and series, and starts
+    ' after its end.
+    Private Shared Sub Renouveler()
         Dim f As Form = StartMES()
         FillMES(f, "1")
         Terminer(f)
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN9')")
-        ' Contract 1 renewed on card 20 (second row after the placeholder card); the new contract
-        ' takes the old one's template, site, frequency and series, and starts after its end.
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRen")
         f = SBOTools.SBOapp.Forms.ActiveForm
         Host.Type(f, "tClgCode", "1")
@@ -359,7 +358,12 @@ Public Class ServiceJobsTests
         Host.Type(f, "cModPay", "VIR")
         Host.Type(f, "cCdtPay", "1")
         Terminer(f)
+    End Sub
 
+    <Fact>
+    Public Sub Renouvellement_makes_the_new_contract_and_marks_the_old_one_renewed()
+        Open()
+        Renouveler()
         Assert.Equal("Renouvellement effectuée.", Host.Messages.Last)
         Assert.Equal("A|LLD36|20|SN9", Val("SELECT Status || '|' || CntrcTmplt || '|' || InsID || '|' || InternalSN FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=2"))
         Assert.Equal(CDate(Today.AddMonths(36)), CDate(Val("SELECT StartDate FROM OCTR WHERE ContractID=2")))
@@ -370,8 +374,18 @@ Public Class ServiceJobsTests
     End Sub
 
     <Fact>
-    Public Sub Renouvellement_of_committed_equipment_closes_the_old_commitment()
+    Public Sub Renouvellement_is_cancelled_and_the_old_contract_is_no_longer_renewed()
         Open()
+        Renouveler()
+        TestSession.Annuler()
+        Assert.Equal("T|A||", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=2) || '|' || Status || '|' || IFNULL(U_IXVINOR_CTRREN, '') || '|' || IFNULL(U_IXVINOR_SUIVIREN, '') FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("C", Val("SELECT DocStatus FROM OQUT WHERE U_IXVINOR_ContractID=2"))
+        Assert.Equal("Y|Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=2) || '|' || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='240'"))
+    End Sub
+
+    ' Card 10 of contract 1 is committed for 48 months of 84; card 20 replaces it in a renewal
+    ' of committed equipment.
+    Private Shared Sub RenouvelerDeal()
         Dim f As Form = StartMES()
         FillMES(f, "1")
         Terminer(f)
@@ -398,13 +412,30 @@ Public Class ServiceJobsTests
         Host.Type(f, "cModPay", "VIR")
         Host.Type(f, "cCdtPay", "1")
         Terminer(f)
+    End Sub
 
+    <Fact>
+    Public Sub Renouvellement_of_committed_equipment_closes_the_old_commitment()
+        Open()
+        RenouvelerDeal()
         Assert.Equal("Renouvellement effectuée.", Host.Messages.Last)
         Assert.Equal("T|A|20", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=1) || '|' || (SELECT Status FROM OCTR WHERE ContractID=2) || '|' || (SELECT InsID FROM CTR1 WHERE ContractID=2)"))
         Assert.Equal(CDate(Today.AddMonths(36 + 84).AddDays(-1)), CDate(Val("SELECT EndDate FROM OCTR WHERE ContractID=2")))
         Assert.Equal("|2|20", Val("SELECT IFNULL(U_IXVINOR_DEAL, '') || '|' || U_IXVINOR_RemplPar || '|' || repByIns FROM OINS WHERE insID=10"))
         Assert.Equal("D48", Val("SELECT U_IXVINOR_DEAL FROM OINS WHERE insID=20"))
         Assert.Equal("5", Val("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10 AND U_Libelle3='Renouvellement DEAL D48'"))
+    End Sub
+
+    <Fact>
+    Public Sub Renouvellement_of_committed_equipment_is_cancelled_and_the_old_commitment_is_back()
+        Open()
+        RenouvelerDeal()
+        TestSession.Annuler()
+        ' Contract 1 active again until its end, with a new open copy of its closed model quotation.
+        Assert.Equal("A|" & Today.AddMonths(36).AddDays(-1).ToString("yyyy-MM-dd") & "|T", Val("SELECT Status || '|' || EndDate || '|' || (SELECT Status FROM OCTR WHERE ContractID=2) FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("O", Val("SELECT DocStatus FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='1')"))
+        Assert.Equal("D48|", Val("SELECT U_IXVINOR_DEAL || '|' || IFNULL(U_IXVINOR_RemplPar, '') FROM OINS WHERE insID=10"))
+        Assert.Equal("Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10 AND U_Nature=5) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='240'"))
     End Sub
 
     ' Demande de location from its menu: customer, site, short-term template (end date from its

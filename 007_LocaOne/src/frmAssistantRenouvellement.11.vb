@@ -436,14 +436,6 @@ Partial Module frmAssistantRenouvellement
                 End If
 
 
-                'Intégration d'une simulation de renouvellement
-
-                'Sauvegarder et récupérer la clé primaire de l'objet renouvellement
-                frmAssistantRenouvellement_NumOp = oAR.Save()
-
-                'Mettre à jour l'activité de renouvellement
-                UpdateActivity(pFormUID, frmAssistantRenouvellement_NumOp)
-
                 'Création des événements pour chaque équipement LocaOne et FE dans la table MG2S_LOCAONE_EVTFE
                 For intI As Integer = 0 To oGrid.Rows.SelectedRows.Count - 1
 
@@ -512,6 +504,15 @@ Partial Module frmAssistantRenouvellement
                 ' Must follow the insert directly, for the same reason as the equipment-card
                 ' events.
                 oAR.AddLastEvtCS()
+
+                'Intégration d'une simulation de renouvellement
+
+                ' Saved after the events, which the record must hold to cancel them.
+                'Sauvegarder et récupérer la clé primaire de l'objet renouvellement
+                frmAssistantRenouvellement_NumOp = oAR.Save()
+
+                'Mettre à jour l'activité de renouvellement
+                UpdateActivity(pFormUID, frmAssistantRenouvellement_NumOp)
 
                 SBOTools.AddLog("Renouvellement_ValidationFE : Création du contrat effectuée", SBOTools.enumAlertLevel.Trace)
 
