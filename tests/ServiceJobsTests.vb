@@ -454,6 +454,18 @@ Public Class ServiceJobsTests
         Return f
     End Function
 
+    ' Request 1 chosen again from the menu, the field pChamp changed, then updated, confirmed, no document.
+    Private Shared Sub ModifieDemande(ByVal pChamp As String, ByVal pValeur As String)
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssDLP")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ChooseFromList(f, "tDemandNum", "1")
+        Assert.Equal("Mettre à jour", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
+        Host.Type(f, pChamp, pValeur)
+        Host.QueueAnswer(1)
+        Host.QueueAnswer(2)
+        f.Items.Item("bSuivant").Click()
+    End Sub
+
     <Fact>
     Public Sub DemandeLocation_adds_updates_then_deletes_a_draft_request()
         Open()
@@ -465,19 +477,12 @@ Public Class ServiceJobsTests
         Assert.Equal("1|100|", Val("SELECT COUNT(*) || '|' || MAX(ItemGroup) || '|' || IFNULL(MAX(ItemCode), '') FROM CTR1 WHERE ContractID=1"))
 
         ' Chosen again, its remarks changed.
-        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssDLP")
-        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
-        Host.ChooseFromList(f, "tDemandNum", "1")
-        Assert.Equal("Mettre à jour", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
-        Host.Type(f, "tRemarques", "Très urgent")
-        Host.QueueAnswer(1)
-        Host.QueueAnswer(2)
-        f.Items.Item("bSuivant").Click()
+        ModifieDemande("tRemarques", "Très urgent")
         Assert.Equal("D|Très urgent", Val("SELECT Status || '|' || U_IXVINOR_DMDREM FROM OCTR WHERE ContractID=1"))
 
         ' Chosen again and deleted: the request is locked, ended at its end date.
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssDLP")
-        f = SBOTools.SBOapp.Forms.ActiveForm
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
         Host.ChooseFromList(f, "tDemandNum", "1")
         Host.QueueAnswer(1)
         f.Items.Item("bDelete").Click()
@@ -494,6 +499,17 @@ Public Class ServiceJobsTests
         Assert.Equal("T|Demande de location ponctuelle annulée", Val("SELECT Status || '|' || Remarks2 FROM OCTR WHERE ContractID=1"))
         Assert.Equal(Today, CDate(Val("SELECT TermDate FROM OCTR WHERE ContractID=1")))
         Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DATAANNULATION]"))
+    End Sub
+
+    <Fact>
+    Public Sub DemandeLocation_change_is_cancelled_and_the_request_gets_its_end_date_back()
+        Open()
+        DemandeLoc("Nacelle")
+        ModifieDemande("tDateFIN", Today.AddMonths(6).ToString("ddMMyyyy"))
+        Assert.Equal(Today.AddMonths(6), CDate(Val("SELECT EndDate FROM OCTR WHERE ContractID=1")))
+        TestSession.Annuler()
+        Dim fin As String = Today.AddMonths(3).AddDays(-1).ToString("yyyy-MM-dd")
+        Assert.Equal(fin & "|" & fin & "|" & fin & "|C001|N,Y", Val("SELECT EndDate || '|' || U_IXVINOR_FININIT || '|' || U_IXVINOR_FINCTR || '|' || CstmrCode || '|' || (SELECT GROUP_CONCAT(U_Annule) FROM [@IXVINOR_DATAANNULATION]) FROM OCTR WHERE ContractID=1"))
     End Sub
 
     <Fact>

@@ -88,7 +88,7 @@
                     oSCont.StartDate = AncienneInfos.Item("StartDate")
                     oSCont.EndDate = AncienneInfos.Item("EndDate")
 
-                    oSCont.UserFields.Fields.Item("U_IXVINOR_FININT").Value = AncienneInfos.Item("EndDate")
+                    oSCont.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = AncienneInfos.Item("EndDate")
                     oSCont.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = AncienneInfos.Item("EndDate")
 
                     For j = 0 To oSCont.Lines.Count - 1
