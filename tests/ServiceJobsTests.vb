@@ -336,20 +336,26 @@ Public Class ServiceJobsTests
     End Sub
 
     ' Contract 1 of the Mise en service renewed on card 20 (second row after the placeholder
-    ' card); the new contract takes the old one's template, site, frequency and series, and starts
-    ' after its end.
-    Private Shared Sub Renouveler()
+    ' card), or else on delivery note 1002 of that card; the new contract takes the old one's
+    ' template, site, frequency and series, and starts after its end.
+    Private Shared Sub Renouveler(Optional ByVal pParBL As Boolean = False)
         Dim f As Form = StartMES()
         FillMES(f, "1")
         Terminer(f)
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN9')")
+        If pParBL Then
+            Sql("INSERT INTO ODLN (DocEntry, DocNum, CardCode, CardName, CANCELED, BPChCode) VALUES (2, 1002, 'C001', 'Client Un', 'N', 'C001')")
+            Sql("INSERT INTO DLN1 (DocEntry, LineNum, ItemCode, Quantity) VALUES (2, 0, 'MACH1', 1)")
+            Sql("INSERT INTO OSRI (SysSerial, ItemCode, IntrSerial) VALUES (2, 'MACH1', 'SN9')")
+            Sql("INSERT INTO SRI1 (ItemCode, SysSerial, BaseType, BaseEntry) VALUES ('MACH1', 2, 15, 2)")
+        End If
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRen")
         f = SBOTools.SBOapp.Forms.ActiveForm
         Host.Type(f, "tClgCode", "1")
         Host.ClickCell(f, "gSelCTR", "Contrat", 0)
         f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cTypeSelec", "E")
-        Host.ClickCell(f, "gSelection", "N° de série", 1)
+        Host.Type(f, "cTypeSelec", If(pParBL, "L", "E"))
+        Host.ClickCell(f, "gSelection", If(pParBL, "N° BL", "N° de série"), If(pParBL, 0, 1))
         f.Items.Item("bSuivant").Click()
         f.Items.Item("bSuivant").Click()
         Host.Type(f, "cCommercia", "1")
@@ -381,6 +387,16 @@ Public Class ServiceJobsTests
         Assert.Equal("T|A||", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=2) || '|' || Status || '|' || IFNULL(U_IXVINOR_CTRREN, '') || '|' || IFNULL(U_IXVINOR_SUIVIREN, '') FROM OCTR WHERE ContractID=1"))
         Assert.Equal("C", Val("SELECT DocStatus FROM OQUT WHERE U_IXVINOR_ContractID=2"))
         Assert.Equal("Y|Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=2) || '|' || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='240'"))
+    End Sub
+
+    <Fact>
+    Public Sub Renouvellement_from_a_delivery_note_is_cancelled_and_the_note_is_free_again()
+        Open()
+        Renouveler(True)
+        TestSession.Annuler()
+        Assert.Equal("T|A||", Val("SELECT (SELECT Status FROM OCTR WHERE ContractID=2) || '|' || Status || '|' || IFNULL(U_IXVINOR_CTRREN, '') || '|' || IFNULL(U_IXVINOR_SUIVIREN, '') FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("O|N", Val("SELECT (SELECT U_IXVINOR_MES FROM ODLN WHERE DocEntry=1) || '|' || U_IXVINOR_MES FROM ODLN WHERE DocEntry=2"))
+        Assert.Equal("Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='230'"))
     End Sub
 
     ' Card 10 of contract 1 is committed for 48 months of 84; card 20 replaces it in a renewal
