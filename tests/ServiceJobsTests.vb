@@ -400,8 +400,8 @@ Public Class ServiceJobsTests
     End Sub
 
     ' Card 10 of contract 1 is committed for 48 months of 84; card 20 replaces it in a renewal
-    ' of committed equipment.
-    Private Shared Sub RenouvelerDeal()
+    ' of committed equipment, or else contract 5 of card 20 (from next month) is the renewal.
+    Private Shared Sub RenouvelerDeal(Optional ByVal pParContrat As Boolean = False)
         Dim f As Form = StartMES()
         FillMES(f, "1")
         Terminer(f)
@@ -409,13 +409,18 @@ Public Class ServiceJobsTests
         Sql("INSERT INTO [@IXVINOR_DEALFE] (Code, Name, U_DureeInitiale, U_DureeTotale) VALUES ('D48', 'Deal 48', 48, 84)")
         Sql("UPDATE OINS SET U_IXVINOR_DEAL='D48' WHERE insID=10")
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN9')")
+        If pParContrat Then
+            Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, CntrcTmplt, U_TypeLoc, StartDate, EndDate, Descriptio) VALUES (5, 'C001', 'Client Un', 'LLD36', 'L', '" & Today.AddMonths(1).ToString("yyyyMMdd") & "', '" & Today.AddYears(1).ToString("yyyyMMdd") & "', 'Autre')")
+            Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (5, 0, 20, 'MACH1', 'SN9')")
+            Sql("INSERT INTO [@IXVINOR_CONTRATSERVICE] (Code, Name, U_NumDevis, U_FrequQte, U_FrequUnite, U_TypeDoc, U_JourGen, U_Souche) SELECT '5', '5', U_NumDevis, U_FrequQte, U_FrequUnite, U_TypeDoc, U_JourGen, U_Souche FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='1'")
+        End If
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRenDEAL")
         f = SBOTools.SBOapp.Forms.ActiveForm
         Host.Type(f, "tClgCode", "1")
         Host.ClickCell(f, "gSelCTR", "Contrat", 0)
         f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cTypeSelec", "E")
-        Host.ClickCell(f, "gSelection", "N° de série", 1)
+        Host.Type(f, "cTypeSelec", If(pParContrat, "C", "E"))
+        Host.ClickCell(f, "gSelection", If(pParContrat, "N° Contrat", "N° de série"), If(pParContrat, 0, 1))
         f.Items.Item("bSuivant").Click()
         ' Pane 3: the old card that the new one replaces, chosen in the row's combo.
         CType(f.Items.Item("gSelFE").Specific, Grid).DataTable.SetValue("Ancien équipement", 0, "10")
@@ -452,6 +457,15 @@ Public Class ServiceJobsTests
         Assert.Equal("O", Val("SELECT DocStatus FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='1')"))
         Assert.Equal("D48|", Val("SELECT U_IXVINOR_DEAL || '|' || IFNULL(U_IXVINOR_RemplPar, '') FROM OINS WHERE insID=10"))
         Assert.Equal("Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10 AND U_Nature=5) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='240'"))
+    End Sub
+
+    <Fact>
+    Public Sub Renouvellement_of_committed_equipment_from_a_contract_is_cancelled_and_that_contract_is_back()
+        Open()
+        RenouvelerDeal(True)
+        TestSession.Annuler()
+        Assert.Equal("A||A|" & Today.AddYears(1).ToString("yyyy-MM-dd") & "|Autre|20", Val("SELECT Status || '|' || IFNULL(U_IXVINOR_CTRREN, '') || '|' || (SELECT Status || '|' || EndDate || '|' || Descriptio FROM OCTR WHERE ContractID=5) || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=5) FROM OCTR WHERE ContractID=1"))
+        Assert.Equal("Y|Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=5) || '|' || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='245'"))
     End Sub
 
     ' Demande de location from its menu: customer, site, short-term template (end date from its

@@ -292,12 +292,6 @@ Partial Module frmAssistantRenouvellement
                     End If
                 End If
 
-                ' Save returns the operation number, which is used by UpdateActivity.
-                ' eClass.NumOperation is later handed to frmSelectionModeleContrat.
-                frmAssistantRenouvellement_NumOp = eClass.Save
-
-                Call UpdateActivity(pFormUID, frmAssistantRenouvellement_NumOp)
-
                 'We add the last event in table IXVINOR_LOCAONE_EVTFE
                 For iLigne As Int32 = 0 To oMatrix2.Rows.Count - 1
                     AddLog("Renouvellement_ValidationCS : Création d'un enregistrement dans IXVINOR_LOCAONE_EVTFE pour " & oMatrix2.DataTable.GetValue(0, iLigne).ToString, 4)
@@ -355,6 +349,13 @@ Partial Module frmAssistantRenouvellement
                 oRS.DoQuery(sQuery)
 
                 eClass.AddLastEvtCS()
+
+                ' Saved after the events, which the record must hold to cancel them.
+                ' Save returns the operation number, which is used by UpdateActivity.
+                ' eClass.NumOperation is later handed to frmSelectionModeleContrat.
+                frmAssistantRenouvellement_NumOp = eClass.Save
+
+                Call UpdateActivity(pFormUID, frmAssistantRenouvellement_NumOp)
 
                 AddLog("Renouvellement_ValidationCS : Modification du contrat effectuée", 5)
                 AddLog("Renouvellement_ValidationCS : Modification de la date du contrat", 4)
