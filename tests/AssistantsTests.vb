@@ -130,7 +130,7 @@ Public Class AssistantsTests
         f.Items.Item("bSuivant").Enabled = True
         CType(f.Items.Item("numserie").Specific, SAPbouiCOM.EditText).Value = "zz"
         frmAssistantGelContrat.frmAssistantGelContrat_bFiltre_Click(f.UniqueID, Nothing)
-        Assert.Equal("", Contrats(f))
+        Assert.True(CType(f.Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.IsEmpty)
         Assert.False(f.Items.Item("bSuivant").Enabled)
     End Sub
 

@@ -214,6 +214,7 @@ namespace SAPbouiCOM
         {
             T = SAPbobsCOM.CompanyDb.Query(SAPbobsCOM.CompanyDb.Connection, Query);
             empty = T.Rows.Count == 0;
+            if (empty) T.Rows.Add(T.NewRow()); // the client keeps one empty row: Rows.Count = 1, IsEmpty = True
         }
 
         /// <summary>True when the last query gave no row.</summary>
