@@ -133,7 +133,7 @@ Public Class TransferJobsTests
         Gel()
         TestSession.Annuler()
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Annuler")
-        Assert.Equal(0, CType(SBOTools.SBOapp.Forms.ActiveForm.Items.Item("gSelection").Specific, Grid).Rows.Count)
+        Assert.True(CType(SBOTools.SBOapp.Forms.ActiveForm.Items.Item("gSelection").Specific, Grid).DataTable.IsEmpty)
         Rupture()
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_Annuler")
         Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
@@ -414,6 +414,90 @@ Public Class TransferJobsTests
         FinishTransfer(TransferContract("IXVINOR_LocaOne_AssTrf"), "Chantier inconnu", 1)
         Assert.Contains("Le chantier et/ou le client n'est pas renseigné. Validation Impossible", Host.Messages)
         Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+    End Sub
+
+    ' The transfer wizard in card mode: card SN1 chosen, the empty card pane skipped, moved to
+    ' customer C002's site.
+    Private Sub TransferCard()
+        FinishTransfer(CardPane3("IXVINOR_LocaOne_AssTrf", "SN1"), 1, 2)
+    End Sub
+
+    Private Function CardPane3(ByVal pMenu As String, ByVal pSN As String) As Form
+        AddSite()
+        SBOTools.SBOapp.ActivateMenuItem(pMenu)
+        Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(oForm, "tClgCode", Activity("Transfert"))
+        Host.Type(oForm, "numserie", pSN)
+        oForm.Items.Item("bfiltrer").Click()
+        Host.ClickCell(oForm, "gSelection", "FE", 0)
+        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal(3, oForm.PaneLevel)
+        Return oForm
+    End Function
+
+    <Fact>
+    Public Sub Transfert_of_a_card_moves_it_alone_on_a_contract_split_from_its_own()
+        TransferCard()
+        Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
+        Assert.NotEqual(CObj(ContractID), CInt(lNewCS))
+        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lNewCS.ToString))
+        Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
+        Assert.Equal(CLng(FE2), Scalar("SELECT InsID FROM CTR1 WHERE ContractID=" & ContractID))
+        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE2))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_of_the_only_card_of_a_contract_moves_the_contract_with_it()
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "DELETE FROM CTR1 WHERE InsID=" & FE2)
+        TransferCard()
+        Assert.Equal(CLng(ContractID), Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1))
+        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+        Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM OCTR"))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_of_a_card_is_cancelled_and_the_card_goes_back_to_its_contract()
+        TransferCard()
+        Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
+        TestSession.Annuler()
+        Assert.Equal(CLng(ContractID), Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1))
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM CTR1 WHERE ContractID=" & ContractID))
+        Assert.Equal("T", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & lNewCS.ToString))
+        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & FE1))
+        Assert.Equal("Y", Scalar("SELECT U_Annule FROM [@IXVINOR_DataAnnulation]"))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_of_a_card_is_not_cancelled_once_a_service_call_exists_on_the_card()
+        TransferCard()
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "INSERT INTO OSCL (callID, customer, insID, status) VALUES (1, 'C002', " & FE1 & ", -3)")
+        TestSession.Annuler()
+        Assert.Contains(Host.StatusMessages, Function(m) m.Text = "TransfertLD_FE_Annulation : Validation impossible, un appel de service existe sur cette FE")
+        Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
+    End Sub
+
+    <Fact>
+    Public Sub Transfert_garantie_of_a_card_is_cancelled_and_the_warranty_gets_its_customer_and_dates_back()
+        Dim FE3 As Integer = AddFE("SN3")
+        Dim oCS As SAPbobsCOM.ServiceContracts = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+        oCS.CustomerCode = "C001" : oCS.ServiceType = SAPbobsCOM.BoServiceTypes.st_Warranty
+        oCS.StartDate = Today.AddMonths(-1) : oCS.EndDate = Today.AddMonths(11)
+        oCS.Lines.ItemCode = "LOC1" : oCS.Lines.InternalSerialNum = "SN3"
+        Assert.Equal(0, oCS.Add())
+        Dim lGarantie As String = SBOTools.SBOcomp.GetNewObjectKey()
+        Dim oForm As Form = CardPane3("IXVINOR_LocaOne_cgTrf", "SN3")
+        Host.Type(oForm, "tDateDeb", Today.ToString("ddMMyyyy"))
+        FinishTransfer(oForm, 1)
+        Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE3))
+        Assert.Equal(Today, CDate(Scalar("SELECT StartDate FROM OCTR WHERE ContractID=" & lGarantie)))
+        TestSession.Annuler()
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lGarantie))
+        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE3))
+        Assert.Equal(Today.AddMonths(-1), CDate(Scalar("SELECT StartDate FROM OCTR WHERE ContractID=" & lGarantie)))
+        Assert.Equal(Today.AddMonths(11), CDate(Scalar("SELECT EndDate FROM OCTR WHERE ContractID=" & lGarantie)))
+        Assert.Equal(CLng(FE3), Scalar("SELECT InsID FROM CTR1 WHERE ContractID=" & lGarantie))
     End Sub
 
     ' Rupture CE of the contract made a maintenance contract.
