@@ -290,16 +290,33 @@ Public Class EndJobsTests
 
     ' The buy-back wizard buys back the financed card pIns (serial pSN) on the goods receipt 107.
     Private Shared Sub BuyBack(ByVal pIns As Integer, ByVal pSN As String)
+        Dim oForm As Form = BuyBackDocuments(pIns, pSN)
+        Host.ClickCell(oForm, "gSelDoc", CType(oForm.Items.Item("gSelDoc").Specific, Grid).Columns.Item(2).UniqueID, 0)
+        Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+    End Sub
+
+    ' The wizard at the pane that lists the documents of the card.
+    Private Shared Function BuyBackDocuments(ByVal pIns As Integer, ByVal pSN As String) As Form
         Sql("INSERT INTO OPDN (DocEntry, DocNum, ObjType, DocDate, CardCode, CardName) VALUES (7, 107, 20, '20260301', 'F001', 'Financeur')")
         Sql("INSERT INTO PDN1 (DocEntry, LineNum, ItemCode, Quantity, WhsCode, U_IXVINOR_SERIAL) VALUES (7, 0, 'ITM', 1, '01', '" & pSN & "')")
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssRach")
         Pick(oForm, "gSelection", pIns)
         oForm.Items.Item("bSuivant").Click()
-        Dim oDocs As Grid = oForm.Items.Item("gSelDoc").Specific
-        Assert.Equal(1, oDocs.Rows.Count)
-        Host.ClickCell(oForm, "gSelDoc", oDocs.Columns.Item(2).UniqueID, 0)
-        Host.QueueAnswer(1)
-        oForm.Items.Item("bSuivant").Click()
+        Assert.Equal(1, CType(oForm.Items.Item("gSelDoc").Specific, Grid).Rows.Count)
+        Return oForm
+    End Function
+
+    ' The link of a delivery note ("BL") listed opens the goods receipt it names.
+    <Fact>
+    Public Sub Rachat_opens_the_goods_receipt_of_a_listed_delivery_note()
+        OpenCompany()
+        Dim oForm As Form = BuyBackDocuments(Card("C001", "SN-R3", "1"), "SN-R3")
+        Host.PressLink(oForm, "gSelDoc", CType(oForm.Items.Item("gSelDoc").Specific, Grid).Columns.Item(2).UniqueID, 0)
+        Dim oDoc As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("143", oDoc.TypeEx)
+        Assert.Equal("107", CType(oDoc.Items.Item("8").Specific, EditText).Value)
+        Assert.Equal("F001", CType(oDoc.Items.Item("4").Specific, EditText).Value)
     End Sub
 
     <Fact>

@@ -213,6 +213,29 @@ Public Class SettingsJobsTests
         Assert.Equal("149 " & CInt(BoFormMode.fm_ADD_MODE) & " 71 C0001 1 Contrat grue", n.TypeEx & " " & CInt(n.Mode) & " " & CType(n.Items.Item("88").Specific, ComboBox).Value & " " & CType(n.Items.Item("4").Specific, EditText).Value & " " & CType(n.Items.Item("85").Specific, ComboBox).Value & " " & CType(n.Items.Item("14").Specific, EditText).Value)
     End Sub
 
+    ' Prévisualiser: the periods of the contract as the periodic generation would make them, in
+    ' the generation screen whose buttons can't generate.
+    <Fact>
+    Public Sub ContratService_preview_lists_the_periods_of_the_contract()
+        TestSession.Open()
+        DevisModeles()
+        Sql("UPDATE OCTR SET StartDate='2026-01-01', EndDate='2026-03-31', U_IXVINOR_TermEchu='N' WHERE ContractID=40",
+            "UPDATE [@IXVINOR_CONTRATSERVICE] SET U_FrequQte=1, U_FrequUnite='M', U_JourGen=5, U_TypeDoc='F' WHERE Code='40'")
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ContratService")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        SBOTools.SBOapp.ActivateMenuItem("6913")
+        f.Select()
+        SBOTools.SBOapp.ActivateMenuItem("1281")
+        Host.Type(f, "10", "40")
+        f.Items.Item("1").Click()
+        f.Items.Item("IXVINOR_Vtes").Click()
+        f.Items.Item("IXVINOR_BPrev").Click()
+        Dim g As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Assert.Equal("IXVINOR_GenDoc", g.TypeEx)
+        Assert.False(g.Items.Item("bGenerer").Enabled)
+        Assert.Equal(3, CType(g.Items.Item("Matrix").Specific, Matrix).RowCount)
+    End Sub
+
     <Fact>
     Public Sub FicheEquipement_and_FicheClient_show_the_framework_contract_button_by_whether_the_contract_file_exists()
         TestSession.Open()

@@ -90,6 +90,7 @@ namespace SAPbouiCOM
                 Item it = f.Items.Add(i[0], (BoFormItemTypes)int.Parse(i[1]));
                 object s = it.Specific;
                 if (i[0] == "10000329") ((ComboBox)s).ValidValues.Add("16", "Retour client");
+                if (i[0] == "107" && d.Type == "60126") { ((ComboBox)s).ValidValues.Add("R", "Régulier"); ((ComboBox)s).ValidValues.Add("W", "Garantie"); }
                 // The contact combo holds the contacts of the business partner the form shows.
                 if (i[0] == "85" || i[0] == "7" && d.Type == "60126") ((ComboBox)s).Source = () => Contacts(f, d.Type == "60126" ? "2" : "4");
                 // A field whose column the company database lacks holds its value on the form only.
@@ -135,7 +136,14 @@ namespace SAPbouiCOM
             f.DataSources = main.DataSources;
             foreach (SD.DataColumn c in Db.Select(main.Host.Table, " WHERE 1=0", new List<object>()).Columns)
                 if (c.ColumnName.StartsWith("U_"))
-                    ((Holder)f.Items.Add(c.ColumnName, BoFormItemTypes.it_EDIT).Specific).DataBind.SetBound(true, main.Host.Table, c.ColumnName);
+                {
+                    // A field with valid values is a combo of them.
+                    var vv = Db.Select("UFD1", " WHERE [TableID] = @p0 AND [FieldID] = (SELECT [FieldID] FROM [CUFD] WHERE [TableID] = @p0 AND [AliasID] = @p1) ORDER BY [IndexID]",
+                        new List<object> { main.Host.Table, c.ColumnName.Substring(2) });
+                    var s = f.Items.Add(c.ColumnName, vv.Rows.Count > 0 ? BoFormItemTypes.it_COMBO_BOX : BoFormItemTypes.it_EDIT).Specific;
+                    foreach (SD.DataRow r in vv.Rows) ((ComboBox)s).ValidValues.Add(Db.Text(r["FldValue"]), Db.Text(r["Descr"]));
+                    ((Holder)s).DataBind.SetBound(true, main.Host.Table, c.ColumnName);
+                }
             app.RaiseItemPair(f, BoEventTypes.et_FORM_LOAD, "");
         }
 
