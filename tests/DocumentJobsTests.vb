@@ -148,21 +148,6 @@ Public Class DocumentJobsTests
         Assert.False(SBOTools.GetValCheckBox(f2.UniqueID, "cLivr"))
     End Sub
 
-    ' The folders of the Word templates and of the documents made (Params), with one template whose
-    ' text holds the marks that the merge fills.
-    Private Shared Function TemplateFolders(ByVal pTemplate As String, ByVal pText As String) As String
-        Dim dir As String = Path.Combine(SAPbobsCOM.CompanyDb.DataDir, "word")
-        Directory.CreateDirectory(Path.Combine(dir, "modeles"))
-        Directory.CreateDirectory(Path.Combine(dir, "docs"))
-        Sql("UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_DossCont='" & Path.Combine(dir, "modeles") & "', U_DossAven='" & Path.Combine(dir, "modeles") & "', U_DossAve2='" & Path.Combine(dir, "docs") & "' WHERE Code='1'")
-        If pTemplate <> "" Then
-            Using wd = WordprocessingDocument.Create(Path.Combine(dir, "modeles", pTemplate), DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
-                wd.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text(pText)))))
-            End Using
-        End If
-        Return dir
-    End Function
-
     ' The contract form's Word button opens the choice of the amendment templates of the folder.
     Private Shared Function OpenTemplateChoice() As Form
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ContratService")
@@ -179,11 +164,8 @@ Public Class DocumentJobsTests
     <Fact>
     Public Sub Document_Word_of_the_contract_lists_the_templates_and_copies_the_chosen_one()
         NewContract("F")
-        ' The company database holds the program's merge functions.
-        For Each batch As String In Text.RegularExpressions.Regex.Split(File.ReadAllText(modLocaOne.AppPath & "LocaOne.sql"), "^GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
-            If batch.Trim <> "" Then Sql(batch)
-        Next
-        Dim dir As String = TemplateFolders("Avenant.doc", "Avenant au contrat $[OCTR.ContractID] de $[OCTR.NBMOIS] mois, $[OCTR.Periodicite]")
+        TestSession.MergeFunctions()
+        Dim dir As String = TestSession.TemplateFolders("Avenant.doc", "Avenant au contrat $[OCTR.ContractID] de $[OCTR.NBMOIS] mois, $[OCTR.Periodicite]")
         Dim sel As Form = OpenTemplateChoice()
         Dim m As Matrix = sel.Items.Item("Matrix").Specific
         Assert.Equal(1, m.RowCount)
@@ -201,7 +183,7 @@ Public Class DocumentJobsTests
     <Fact>
     Public Sub Document_Word_with_an_empty_template_folder_lists_nothing_and_Ok_refuses()
         NewContract("F")
-        TemplateFolders("", "")
+        TestSession.TemplateFolders("", "")
         Dim sel As Form = OpenTemplateChoice()
         Assert.Equal(0, CType(sel.Items.Item("Matrix").Specific, Matrix).RowCount)
         sel.Items.Item("bOk").Click()
@@ -211,7 +193,7 @@ Public Class DocumentJobsTests
     <Fact>
     Public Sub Framework_contract_already_made_is_shown_instead_of_made_again()
         NewContract("F")
-        Dim dir As String = TemplateFolders("Cadre.doc", "Contrat cadre")
+        Dim dir As String = TestSession.TemplateFolders("Cadre.doc", "Contrat cadre")
         Sql("UPDATE OCRD SET U_IXVINOR_ContratC='" & Path.Combine(dir, "modeles", "Cadre.doc") & "' WHERE CardCode='CLOC1'")
         frmSelectionModeleContrat.ResetParam()
         frmSelectionModeleContrat.CardCode = "CLOC1"
@@ -224,7 +206,7 @@ Public Class DocumentJobsTests
     <Fact>
     Public Sub Document_Word_of_a_request_fills_the_template_and_attaches_it_to_the_contract()
         NewContract("F")
-        Dim dir As String = TemplateFolders("Demande.doc", "Demande de $[OCRD.CardName] : contrat $[OCTR.ContractID], $[OCTR.Periodicite], $[OITM.ItemName]")
+        Dim dir As String = TestSession.TemplateFolders("Demande.doc", "Demande de $[OCRD.CardName] : contrat $[OCTR.ContractID], $[OCTR.Periodicite], $[OITM.ItemName]")
         frmSelectionModeleContrat.ResetParam()
         frmSelectionModeleContrat.CardCode = "CLOC1"
         frmSelectionModeleContrat.ContractID = 1
@@ -245,7 +227,7 @@ Public Class DocumentJobsTests
     <Fact>
     Public Sub Document_Word_of_an_exchange_names_the_replaced_and_the_new_equipment()
         NewContract("F")
-        Dim dir As String = TemplateFolders("Echange.doc", "Echange de $[OINS1.internalSN] par $[OINS2.internalSN] au contrat $[OCTR.ContractID]")
+        Dim dir As String = TestSession.TemplateFolders("Echange.doc", "Echange de $[OINS1.internalSN] par $[OINS2.internalSN] au contrat $[OCTR.ContractID]")
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (501, 'CLOC1', 'Client', 'LOC1', 'Location mensuelle', 'SN-OLD'), (502, 'CLOC1', 'Client', 'LOC1', 'Location mensuelle', 'SN-NEW')")
         Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (1, 0, 502, 'LOC1', 'SN-NEW')")
         frmSelectionModeleContrat.ResetParam()

@@ -1,3 +1,6 @@
+Imports System.IO
+Imports DocumentFormat.OpenXml.Packaging
+Imports W = DocumentFormat.OpenXml.Wordprocessing
 Imports LorriNo
 Imports SAPbouiCOM
 Imports LocaOne
@@ -44,5 +47,27 @@ Public Module TestSession
         Host.QueueAnswer(1) : Host.QueueAnswer(1)
         oForm.Items.Item("bSuivant").Click()
     End Sub
+
+    ' The company database holds the program's merge functions (LocaOne.sql, one batch per GO).
+    Public Sub MergeFunctions()
+        For Each batch As String In Text.RegularExpressions.Regex.Split(File.ReadAllText(modLocaOne.AppPath & "LocaOne.sql"), "^GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
+            If batch.Trim <> "" Then SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, batch)
+        Next
+    End Sub
+
+    ' The folders of the Word templates and of the documents made (Params), with one template whose
+    ' text holds the marks that the merge fills.
+    Public Function TemplateFolders(ByVal pTemplate As String, ByVal pText As String) As String
+        Dim dir As String = Path.Combine(SAPbobsCOM.CompanyDb.DataDir, "word")
+        Directory.CreateDirectory(Path.Combine(dir, "modeles"))
+        Directory.CreateDirectory(Path.Combine(dir, "docs"))
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_DossCont='" & Path.Combine(dir, "modeles") & "', U_DossAven='" & Path.Combine(dir, "modeles") & "', U_DossAve2='" & Path.Combine(dir, "docs") & "' WHERE Code='1'")
+        If pTemplate <> "" Then
+            Using wd = WordprocessingDocument.Create(Path.Combine(dir, "modeles", pTemplate), DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+                wd.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Run(New W.Text(pText)))))
+            End Using
+        End If
+        Return dir
+    End Function
 
 End Module

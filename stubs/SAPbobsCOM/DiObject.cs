@@ -110,7 +110,7 @@ namespace SAPbobsCOM
             using (var cmd = co.Cn.CreateCommand())
             {
                 var cols = Columns.Where(c => !keys.Contains(c, StringComparer.OrdinalIgnoreCase)).ToList();
-                cmd.CommandText = "UPDATE [" + Table + "] SET " + string.Join(", ", cols.Select((c, i) => "[" + c + "] = @p" + i)) +
+                cmd.CommandText = "UPDATE [" + Table + "] SET " + (cols.Count == 0 ? "[" + keys[0] + "] = [" + keys[0] + "]" : string.Join(", ", cols.Select((c, i) => "[" + c + "] = @p" + i))) + // a header of its key alone
                     " WHERE " + string.Join(" AND ", keys.Select((k, i) => "[" + k + "] = @k" + i));
                 for (int i = 0; i < cols.Count; i++) CompanyDb.Param(cmd, "@p" + i, values[cols[i]]);
                 for (int i = 0; i < keys.Length; i++) CompanyDb.Param(cmd, "@k" + i, values[keys[i]]);
