@@ -220,6 +220,9 @@ Public Class EndJobsTests
         Dim oUDF As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(-140, oBL.TypeCount)
         Assert.Equal(lCtr.ToString, CType(oUDF.Items.Item("U_IXVINOR_ContractID").Specific, EditText).Value)
         Assert.Equal("20260101", CType(oUDF.Items.Item("U_IXVINOR_DebPer").Specific, EditText).Value)
+        Dim m As Matrix = oBL.Items.Item("38").Specific
+        Dim Cell As Func(Of String, Integer, String) = Function(c, r) CType(m.Columns.Item(c).Cells.Item(r).Specific, EditText).Value
+        Assert.Equal("ITM SN-P5 / - Nacelle n°SN-P5", Cell("1", 1) & " " & Cell("U_IXVINOR_SERIAL", 1) & " / " & Cell("1", 2) & " " & Cell("3", 2))
     End Sub
 
     ' Of the cards of contract pCtr, only pIns is extended, to 30/06/2027.
@@ -433,6 +436,10 @@ Public Class EndJobsTests
         Dim oBL As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(140, 1)
         Assert.Equal("61", CType(oBL.Items.Item("88").Specific, ComboBox).Selected.Value)
         Assert.Equal(lCtr.ToString, CType(SBOTools.SBOapp.Forms.GetFormByTypeAndCount(-140, oBL.TypeCount).Items.Item("U_IXVINOR_ContractID").Specific, EditText).Value)
+        ' Per card, its rental item and serial, then a "-" line whose text the program types in.
+        Dim m As Matrix = oBL.Items.Item("38").Specific
+        Dim Cell As Func(Of String, Integer, String) = Function(c, r) CType(m.Columns.Item(c).Cells.Item(r).Specific, EditText).Value
+        Assert.Equal("ITM SN-F1 / - Nacelle n°SN-F1", Cell("1", 1) & " " & Cell("U_IXVINOR_SERIAL", 1) & " / " & Cell("1", 2) & " " & Cell("3", 2))
     End Sub
 
     <Fact>
