@@ -498,6 +498,33 @@ Public Class EndJobsTests
         Assert.Equal("Y", Val("SELECT U_Annule FROM [@IXVINOR_DataAnnulation] WHERE U_Type='190'"))
     End Sub
 
+    ' The destruction's document, attached to the card beside the file it had; the cancellation
+    ' takes that document off and keeps the former file.
+    <Fact>
+    Public Sub Destruction_document_is_attached_to_the_card_then_removed_by_the_cancellation()
+        OpenCompany()
+        TestSession.MergeFunctions()
+        Dim dir As String = TestSession.TemplateFolders("Destruction.doc", "Destruction de $[OINS.internalSN]")
+        Dim lIns As Integer = Card("C001", "SN-D7")
+        Dim oAtc As SAPbobsCOM.Attachments2 = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
+        oAtc.Lines.FileName = "Destruction" : oAtc.Lines.FileExtension = "doc" : oAtc.Lines.SourcePath = IO.Path.Combine(dir, "modeles")
+        Assert.Equal(0, oAtc.Add())
+        Sql("UPDATE OINS SET AtcEntry=" & SBOTools.SBOcomp.GetNewObjectKey() & " WHERE insID=" & lIns)
+        Dim oForm As Form = Wizard("IXVINOR_LocaOne_pcDes")
+        Pick(oForm, "gSelection", lIns)
+        oForm.Items.Item("bSuivant").Click()
+        Host.Type(oForm, "Date", "2026-12-15")
+        Host.QueueAnswer(1) : Host.QueueAnswer(1)
+        oForm.Items.Item("bSuivant").Click()
+        Dim sel As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ClickCell(sel, "Matrix", "Fichier", 1)
+        sel.Items.Item("bOk").Click()
+        Dim lFiles As String = "SELECT group_concat(FileName) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OINS WHERE insID=" & lIns & ")"
+        Assert.StartsWith("Destruction,Av_Destruction_", Val(lFiles))
+        TestSession.Annuler()
+        Assert.Equal("Destruction", Val(lFiles))
+    End Sub
+
     <Fact>
     Public Sub Destruction_is_refused_for_a_frozen_contract()
         OpenCompany()

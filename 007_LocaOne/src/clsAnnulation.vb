@@ -371,12 +371,12 @@ Imports ObsaTix.Objets
                                 Dim j As Integer = 0
                                 For i = 0 To pjLineModele.Count - 1
                                     pjLineModele.SetCurrentLine(i)
-                                    If pjLineModele.FileName = oRs.Fields.Item("U_FileName").Value Then
+                                    If Not pjLineModele.FileName = oRs.Fields.Item("U_FileName").Value Then
                                         If j <> 0 Then pjLineFE.Add()
                                         j += 1
                                         pjLineFE.FileName = pjLineModele.FileName
                                         pjLineFE.FileExtension = pjLineModele.FileExtension
-                                        pjLineFE.SourcePath = SBOcomp.AttachMentPath & pjLineFE.FileName & "." & pjLineFE.FileExtension
+                                        pjLineFE.SourcePath = SBOcomp.AttachMentPath
                                         Try
                                             Dim tempPJModele As New StreamWriter(SBOcomp.AttachMentPath & pjLineFE.FileName & "." & pjLineFE.FileExtension, True)
                                             tempPJModele.Close()

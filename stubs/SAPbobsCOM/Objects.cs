@@ -505,7 +505,8 @@ namespace SAPbobsCOM
                 var name = r.Str("FileName") + (r.Empty("FileExt") ? "" : "." + r.Str("FileExt"));
                 var target = Path.Combine(dir, name);
                 if (File.Exists(target) && r.Str("Override") != "Y") throw new COMException("The file " + name + " already exists in the attachments folder", -10);
-                File.Copy(Path.Combine(r.Str("srcPath"), name), target, true);
+                // a source already in the attachments folder stays where it is
+                if (Path.GetFullPath(Path.Combine(r.Str("srcPath"), name)) != Path.GetFullPath(target)) File.Copy(Path.Combine(r.Str("srcPath"), name), target, true);
                 r["trgtPath"] = dir.TrimEnd('/', '\\');
                 r.Set("Date", DateTime.Today);
             }
