@@ -80,6 +80,17 @@ Public Class ServiceJobsTests
     ' day, manager; the file is complete; the model quotation as proposed, with its salesperson
     ' (unless left out), delivery address and department, payment method and terms.
     Private Shared Sub FillMES(ByVal f As Form, ByVal pCommercial As String)
+        ToQuotation(f)
+        If pCommercial <> "" Then Host.Type(f, "cCommercia", pCommercial)
+        Host.Type(f, "cAdrLiv", "LIV")
+        Host.Type(f, "tDepLiv", "69")
+        Host.Type(f, "cModPay", "VIR")
+        Host.Type(f, "cCdtPay", "1")
+        Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
+    End Sub
+
+    ' Panes 2 and 3 up to the model quotation's pane.
+    Private Shared Sub ToQuotation(ByVal f As Form)
         f.Items.Item("bSuivant").Click()
         Host.Type(f, "tNom", "Site A")
         Host.Type(f, "cModeleCon", "LLD36")
@@ -87,12 +98,6 @@ Public Class ServiceJobsTests
         Host.Type(f, "cOwner", "0")
         f.Items.Item("bSuivant").Click()
         f.Items.Item("bSuivant").Click()
-        If pCommercial <> "" Then Host.Type(f, "cCommercia", pCommercial)
-        Host.Type(f, "cAdrLiv", "LIV")
-        Host.Type(f, "tDepLiv", "69")
-        Host.Type(f, "cModPay", "VIR")
-        Host.Type(f, "cCdtPay", "1")
-        Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
     End Sub
 
     ' Terminer on the last pane, confirmed; no amendment, no direct debit authorisation printed.
@@ -121,6 +126,23 @@ Public Class ServiceJobsTests
         Assert.Equal("O", Val("SELECT U_IXVINOR_MES FROM ODLN WHERE DocEntry=1"))
         Assert.Equal("1|1", Val("SELECT (SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=1) || '|' || (SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10)"))
         Assert.Equal("2", Val("SELECT COUNT(*) FROM [@IXVINOR_ELEMENTSANNULE] WHERE U_IDOperation=(SELECT U_IdOperation FROM [@IXVINOR_DATAANNULATION])"))
+    End Sub
+
+    <Fact>
+    Public Sub MiseEnService_proposes_the_customer_s_own_salesperson_address_terms_and_market()
+        Open()
+        ' Other salespersons, addresses, terms and markets listed before or between the customer's own.
+        Sql("INSERT INTO OSLP (SlpCode, SlpName) VALUES (2, 'Alice'), (3, 'Bruno')")
+        Sql("INSERT INTO CRD1 (CardCode, Address, AdresType, City) VALUES ('C001', 'AUTRE', 'S', 'Paris')")
+        Sql("INSERT INTO OCTG (GroupNum, PymntGroup) VALUES (2, 'Cl 60 jours')")
+        Sql("INSERT INTO [@MARCHE] (Code, Name) VALUES ('M1', 'Public'), ('M2', 'Prive')")
+        Sql("UPDATE OCRD SET U_IXVINOR_CntModPay='VIR', U_IXVINOR_CntCdtPay='1' WHERE CardCode='C001'")
+        Sql("UPDATE ODLN SET U_Marche='M2' WHERE DocEntry=1")
+        Dim f As Form = StartMES()
+        ToQuotation(f)
+        Host.Type(f, "tDepLiv", "69")
+        Terminer(f)
+        Assert.Equal("1|LIV|VIR|1|M2", Val("SELECT SlpCode || '|' || ShipToCode || '|' || PeyMethod || '|' || GroupNum || '|' || U_MARCHE FROM OQUT"))
     End Sub
 
     <Fact>
@@ -327,6 +349,8 @@ Public Class ServiceJobsTests
     <Fact>
     Public Sub MiseEnService_does_not_end_without_the_salesperson_of_the_quotation()
         Open()
+        ' A customer without a salesperson of its own: none is proposed.
+        Sql("UPDATE OCRD SET SlpCode=-1 WHERE CardCode='C001'")
         Dim f As Form = StartMES()
         FillMES(f, "")
         Host.QueueAnswer(1)

@@ -67,7 +67,7 @@ Partial Module frmAssistantMiseEnService
             ' If that lookup fails, the current choice is kept.
             If frmAssistantMiseEnService_TypeDocSource = "L" Then
                 Try
-                    oCombo.SelectExclusive(SBOTools.GetSelect("Select U_Marche from ODLN where DocEntry = '" & StrClean(frmAssistantMiseEnService_Key) & "'"), BoSearchKey.psk_Index)
+                    oCombo.SelectExclusive(SBOTools.GetSelect("Select U_Marche from ODLN where DocEntry = '" & StrClean(frmAssistantMiseEnService_Key) & "'"), BoSearchKey.psk_ByValue)
                 Catch ex As Exception
 
                 End Try
@@ -77,7 +77,7 @@ Partial Module frmAssistantMiseEnService
             If oRS.EoF = False Then
                 Try
 
-                    oComboClient.Select(oRS.Fields.Item("SlpCode").Value.ToString, BoSearchKey.psk_Index)
+                    oComboClient.Select(oRS.Fields.Item("SlpCode").Value.ToString, BoSearchKey.psk_ByValue)
                     Dim blnValue As Boolean
                     ' A customer group name starting with "8 -" shows the label and the second
                     ' pair of payment combos. If this step throws, their visibility is left as it
@@ -101,7 +101,7 @@ Partial Module frmAssistantMiseEnService
             If oRS.EoF = False Then
                 iListeTarif = CInt(GetStr(oRS.Fields.Item("ListNum").Value, False))
                 Try
-                    oComboADRLiv.Select(oRS.Fields.Item("ShipToDef").Value.ToString, BoSearchKey.psk_Index)
+                    oComboADRLiv.Select(oRS.Fields.Item("ShipToDef").Value.ToString, BoSearchKey.psk_ByValue)
                 Catch ex As Exception
 
                 End Try
@@ -126,7 +126,7 @@ Partial Module frmAssistantMiseEnService
             If oRS.EoF = False Then
                 Try
 
-                    oComboCPM1.Select(oRS.Fields.Item(1).Value.ToString, BoSearchKey.psk_Index)
+                    oComboCPM1.Select(oRS.Fields.Item(1).Value.ToString, BoSearchKey.psk_ByValue)
                 Catch ex As Exception
 
                 End Try
@@ -148,7 +148,7 @@ Partial Module frmAssistantMiseEnService
             If oRS.EoF = False Then
                 Try
 
-                    oComboMPM1.Select(oRS.Fields.Item(1).Value.ToString, BoSearchKey.psk_Index)
+                    oComboMPM1.Select(oRS.Fields.Item(1).Value.ToString, BoSearchKey.psk_ByValue)
                 Catch ex As Exception
 
                 End Try
