@@ -271,7 +271,7 @@ Public Class ServiceJobsTests
     Private Shared Sub MESWarranty()
         CE12()
         Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, StartDate, EndDate) VALUES (7, 'C001', 'Client Un', 'W', '20260101', '20271231')")
-        Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (7, 0, 10, 'MACH1', 'SN1')")
+        Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN, ItemGroup) VALUES (7, 0, 10, 'MACH1', 'SN1', 101)")
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_ceMes")
         Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
         CType(f.Items.Item("cTypeSelec").Specific, ComboBox).Select("G", BoSearchKey.psk_ByValue)
@@ -299,7 +299,7 @@ Public Class ServiceJobsTests
         Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
         ' A maintenance contract of the warranty's card, the warranty kept; its quotation bills the maintenance only.
         Assert.Equal("R|CE12|C001|10", Val("SELECT SrvcType || '|' || CntrcTmplt || '|' || CstmrCode || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=8"))
-        Assert.Equal("A|10", Val("SELECT Status || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=7"))
+        Assert.Equal("A|10|S|101", Val("SELECT Status || '|' || InsID || '|' || CntrcType || '|' || ItemGroup FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID WHERE OCTR.ContractID=7"))
         Assert.Equal("20", Val("SELECT DocTotal FROM OQUT WHERE U_IXVINOR_ContractID=8"))
     End Sub
 

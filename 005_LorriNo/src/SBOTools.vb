@@ -737,6 +737,7 @@ Public Class SBOTools
     Public Structure structBackupLinkServiceContract_Line
         Public ItemCode As String
         Public InternalSerialNum As String
+        Public ItemGroup As Object
         Public StartDate As Date
         Public EndDate As Date
         Public TerminationDate As Date
@@ -767,7 +768,7 @@ Public Class SBOTools
         For i As Integer = 0 To lSC.Lines.Count - 1
             lSC.Lines.SetCurrentLine(i)
             If lSC.Lines.InternalSerialNum = "" Then Continue For
-            pBackup.ContractLines.Add(New structBackupLinkServiceContract_Line With {.ItemCode = lSC.Lines.ItemCode, .InternalSerialNum = lSC.Lines.InternalSerialNum, .StartDate = lSC.Lines.StartDate, .EndDate = lSC.Lines.EndDate, .TerminationDate = lSC.Lines.TerminationDate})
+            pBackup.ContractLines.Add(New structBackupLinkServiceContract_Line With {.ItemCode = lSC.Lines.ItemCode, .InternalSerialNum = lSC.Lines.InternalSerialNum, .ItemGroup = lSC.Lines.ItemGroup, .StartDate = lSC.Lines.StartDate, .EndDate = lSC.Lines.EndDate, .TerminationDate = lSC.Lines.TerminationDate})
         Next
         lSC.ContractType = SAPbobsCOM.BoContractTypes.ct_ItemGroup
         For i As Integer = 0 To lSC.Lines.Count - 1
@@ -793,6 +794,7 @@ Public Class SBOTools
             If lSC.Lines.InternalSerialNum <> "" Then lSC.Lines.Add()
             lSC.Lines.ItemCode = lLine.ItemCode
             lSC.Lines.InternalSerialNum = lLine.InternalSerialNum
+            lSC.Lines.ItemGroup = lLine.ItemGroup
             lSC.Lines.StartDate = lLine.StartDate
             lSC.Lines.EndDate = If(lLine.EndDate <= lSC.EndDate, lLine.EndDate, lSC.EndDate)
             lSC.Lines.TerminationDate = If(lLine.TerminationDate <= lSC.TerminationDate, lLine.TerminationDate, lSC.TerminationDate)
