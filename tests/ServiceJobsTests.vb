@@ -100,11 +100,12 @@ Public Class ServiceJobsTests
         f.Items.Item("bSuivant").Click()
     End Sub
 
-    ' Terminer on the last pane, confirmed; no amendment, no direct debit authorisation printed.
-    Private Shared Sub Terminer(ByVal f As Form)
+    ' Terminer on the last pane, confirmed; no amendment (or contract), no direct debit
+    ' authorisation printed, unless answered 1 (Oui).
+    Private Shared Sub Terminer(ByVal f As Form, Optional ByVal pAvenant As Integer = 2, Optional ByVal pPrelevement As Integer = 2)
         Host.QueueAnswer(1)
-        Host.QueueAnswer(2)
-        Host.QueueAnswer(2)
+        Host.QueueAnswer(pAvenant)
+        Host.QueueAnswer(pPrelevement)
         f.Items.Item("bSuivant").Click()
     End Sub
 
@@ -158,6 +159,21 @@ Public Class ServiceJobsTests
         Assert.Equal("YY|", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS]) || (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE]) || '|' || IFNULL(U_IXVINOR_HistoChantier, '') FROM OINS WHERE insID=10"))
     End Sub
 
+    ' The amendment then the direct debit authorisation, both asked for at the end of a
+    ' long-term rental from a delivery note: the authorisation's selection follows the
+    ' amendment's; both filled and attached to the contract.
+    <Fact>
+    Public Sub MiseEnService_LLD_amendment_then_direct_debit_authorisation_are_both_attached()
+        Open()
+        Dim dir As String = Modele("Av.doc", "Document du contrat $[OCTR.ContractID] : $[OINS.internalSN]")
+        Dim f As Form = StartMES()
+        FillMES(f, "1")
+        Terminer(f, 1, 1)
+        Assert.Equal("Document du contrat 1 : SN1", ChoisirModele(dir, "Av_MiseEnServ_C001_Cnt1_FE10_"))
+        Assert.Equal("Document du contrat 1 : SN1", ChoisirModele(dir, "AutorisPrelev_C001_"))
+        Assert.Equal("Av_MiseEnServ|AutorisPrelev", Val("SELECT group_concat(substr(FileName, 1, 13), '|') FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=1)"))
+    End Sub
+
     ' Mise en service from its menu pMenu, on equipment card 20 (after the placeholder card; at
     ' pClient), activity 1, for customer C001, on site A with template pModele; for the rental
     ' request pDemande if one is given.
@@ -184,7 +200,7 @@ Public Class ServiceJobsTests
     End Function
 
     ' Mise en service LLD (or from pMenu with pModele) of card 20, the model quotation as proposed.
-    Private Shared Sub MESCardLLD(Optional ByVal pMenu As String = "IXVINOR_LocaOne_AssMES", Optional ByVal pModele As String = "LLD36")
+    Private Shared Sub MESCardLLD(Optional ByVal pMenu As String = "IXVINOR_LocaOne_AssMES", Optional ByVal pModele As String = "LLD36", Optional ByVal pPrelevement As Integer = 2)
         Dim f As Form = StartMESCard(pMenu, "C001", pModele)
         Host.Type(f, "tJourGen", "5")
         f.Items.Item("bSuivant").Click()
@@ -194,7 +210,7 @@ Public Class ServiceJobsTests
         Host.Type(f, "tDepLiv", "69")
         Host.Type(f, "cModPay", "VIR")
         Host.Type(f, "cCdtPay", "1")
-        Terminer(f)
+        Terminer(f, 2, pPrelevement)
     End Sub
 
     <Fact>
@@ -218,13 +234,55 @@ Public Class ServiceJobsTests
 
     ' Mise en service LP of internal card 20. Three panes: the frequency, document type and series
     ' are on the last one.
-    Private Shared Sub MESCardLP(Optional ByVal pDemande As String = "")
+    Private Shared Sub MESCardLP(Optional ByVal pDemande As String = "", Optional ByVal pContrat As Integer = 2)
         Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMesP", "C0001", "LP3", pDemande)
         f.Items.Item("bSuivant").Click()
         Host.Type(f, "cTypeDoc", "F")
         Host.Type(f, "cSouche", "10")
         Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
-        Terminer(f)
+        Terminer(f, pContrat)
+    End Sub
+
+    ' The merge functions and the template folders, with template pModele holding pTexte.
+    Private Shared Function Modele(ByVal pModele As String, ByVal pTexte As String) As String
+        TestSession.MergeFunctions()
+        Return TestSession.TemplateFolders(pModele, pTexte)
+    End Function
+
+    ' At the end of the wizard, in the selection form that opened, its one template chosen; the
+    ' text of the document made, named pPrefixe….
+    Private Shared Function ChoisirModele(ByVal pDir As String, ByVal pPrefixe As String) As String
+        Dim sel As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ClickCell(sel, "Matrix", "Fichier", 1)
+        sel.Items.Item("bOk").Click()
+        Dim made() As String = IO.Directory.GetFiles(IO.Path.Combine(pDir, "docs"), pPrefixe & "*.doc")
+        Using wd = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(made(0), False)
+            Return wd.MainDocumentPart.Document.Body.InnerText
+        End Using
+    End Function
+
+    ' The one-off's contract, asked for at its end: the template chosen is filled with the contract,
+    ' its customer and card, and attached to the contract.
+    <Fact>
+    Public Sub MiseEnService_one_off_contract_document_is_filled_and_attached_to_the_contract()
+        Open()
+        Dim dir As String = Modele("LP.doc", "Contrat $[OCTR.ContractID] de $[OCRD.CardName] : $[OINS.internalSN]")
+        MESCardLP(pContrat:=1)
+        Assert.Equal("Contrat 1 de Client Un : SN9", ChoisirModele(dir, "ContratLP_C001_Cnt1_FE20_"))
+        Assert.Equal("ContratLP_C001_Cnt1_FE20_", Val("SELECT substr(FileName, 1, 25) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=1)"))
+    End Sub
+
+    ' The direct debit authorisation alone, asked for at the end of a long-term rental: filled
+    ' with the contract and its customer, attached to the contract and named on the customer.
+    <Fact>
+    Public Sub MiseEnService_direct_debit_authorisation_is_filled_attached_and_named_on_the_customer()
+        Open()
+        Dim dir As String = Modele("AP.doc", "Autorisation $[OCRD.CardName] contrat $[OCTR.ContractID]")
+        MESCardLLD(pPrelevement:=1)
+        Assert.Equal("Autorisation Client Un contrat 1", ChoisirModele(dir, "AutorisPrelev_C001_"))
+        Dim fichier As String = Val("SELECT FileName FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=1)")
+        Assert.StartsWith("AutorisPrelev_C001_", fichier)
+        Assert.EndsWith(fichier & ".doc", Val("SELECT U_IXVINOR_AuthPrel FROM OCRD WHERE CardCode='C001'"))
     End Sub
 
     <Fact>
