@@ -326,7 +326,7 @@ Public Class ServiceJobsTests
     End Sub
 
     ' Mise en service CE from warranty contract 7 of card 10, with template CE12.
-    Private Shared Sub MESWarranty()
+    Private Shared Sub MESWarranty(Optional ByVal pContrat As Integer = 2)
         CE12()
         Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, SrvcType, StartDate, EndDate) VALUES (7, 'C001', 'Client Un', 'W', '20260101', '20271231')")
         Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN, ItemGroup) VALUES (7, 0, 10, 'MACH1', 'SN1', 101)")
@@ -347,7 +347,18 @@ Public Class ServiceJobsTests
         Host.Type(f, "tDepLiv", "69")
         Host.Type(f, "cModPay", "VIR")
         Host.Type(f, "cCdtPay", "1")
-        Terminer(f)
+        Terminer(f, pContrat)
+    End Sub
+
+    ' The maintenance contract's document, asked for at its end: filled with the new contract and
+    ' the warranty's card, attached to the new contract.
+    <Fact>
+    Public Sub MiseEnService_maintenance_contract_document_is_filled_and_attached_to_the_contract()
+        Open()
+        Dim dir As String = Modele("CE.doc", "Contrat $[OCTR.ContractID] : $[OINS.internalSN]")
+        MESWarranty(1)
+        Assert.Equal("Contrat 8 : SN1", ChoisirModele(dir, "ContratEnt_C001_Cnt8_FE10_"))
+        Assert.Equal("ContratEnt_C001_Cnt8_FE10_", Val("SELECT substr(FileName, 1, 26) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=8)"))
     End Sub
 
     <Fact>
