@@ -262,14 +262,18 @@ Public Class ServiceJobsTests
     End Function
 
     ' The one-off's contract, asked for at its end: the template chosen is filled with the contract,
-    ' its customer and card, and attached to the contract.
+    ' its customer and card, and attached to the contract; the cancellation takes it off.
     <Fact>
-    Public Sub MiseEnService_one_off_contract_document_is_filled_and_attached_to_the_contract()
+    Public Sub MiseEnService_one_off_contract_document_is_filled_attached_and_taken_off_by_the_cancellation()
         Open()
         Dim dir As String = Modele("LP.doc", "Contrat $[OCTR.ContractID] de $[OCRD.CardName] : $[OINS.internalSN]")
         MESCardLP(pContrat:=1)
         Assert.Equal("Contrat 1 de Client Un : SN9", ChoisirModele(dir, "ContratLP_C001_Cnt1_FE20_"))
         Assert.Equal("ContratLP_C001_Cnt1_FE20_", Val("SELECT substr(FileName, 1, 25) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=1)"))
+        ' Its cancellation takes the document off: the contract keeps the placeholder of an emptied list.
+        TestSession.Annuler()
+        Assert.Equal("Annulation de l'opération effectuée avec succés.", Host.Messages.Last)
+        Assert.Equal("annulationCS1", Val("SELECT group_concat(FileName) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=1)"))
     End Sub
 
     ' The direct debit authorisation alone, asked for at the end of a long-term rental: filled

@@ -13,6 +13,9 @@ Public Module TestSession
     Public Sub Connect()
         SAPbobsCOM.CompanyDb.DataDir = IO.Path.Combine(IO.Path.GetTempPath(), "locaone-job-" & Guid.NewGuid.ToString("N"))
         SAPbobsCOM.CompanyDb.Reset()
+        ' The program writes its placeholders to c:\ (a Windows drive): here the folder c: of the current directory.
+        Directory.CreateDirectory(Path.Combine(SAPbobsCOM.CompanyDb.DataDir, "c:"))
+        Environment.CurrentDirectory = SAPbobsCOM.CompanyDb.DataDir
         Host.Reset()
         SBOTools.LogInDB = False
         ' What the program keeps for the life of its process starts empty, as in a new process.

@@ -488,11 +488,14 @@ namespace SAPbobsCOM
             foreach (var r in lines.Rows)
             {
                 if (lines.IsEmpty(r) || !r.Empty("trgtPath")) continue;
-                var src = Path.Combine(r.Str("srcPath"), r.Str("FileName") + (r.Empty("FileExt") ? "" : "." + r.Str("FileExt")));
+                var src = Source(r, r.Str("FileName") + (r.Empty("FileExt") ? "" : "." + r.Str("FileExt")));
                 if (!File.Exists(src)) return "File not found: " + src;
             }
             return null;
         }
+
+        // the source file of a line; the host takes a Windows path ("c:\dir\") too
+        private static string Source(Row r, string name) { return Path.Combine(r.Str("srcPath").Replace('\\', '/'), name); }
 
         // copies each new line's file into the attachments folder, then saves the lines
         internal override void SaveLines()
@@ -506,7 +509,7 @@ namespace SAPbobsCOM
                 var target = Path.Combine(dir, name);
                 if (File.Exists(target) && r.Str("Override") != "Y") throw new COMException("The file " + name + " already exists in the attachments folder", -10);
                 // a source already in the attachments folder stays where it is
-                if (Path.GetFullPath(Path.Combine(r.Str("srcPath"), name)) != Path.GetFullPath(target)) File.Copy(Path.Combine(r.Str("srcPath"), name), target, true);
+                if (Path.GetFullPath(Source(r, name)) != Path.GetFullPath(target)) File.Copy(Source(r, name), target, true);
                 r["trgtPath"] = dir.TrimEnd('/', '\\');
                 r.Set("Date", DateTime.Today);
             }
