@@ -467,7 +467,11 @@ Public Class TransferJobsTests
 
     <Fact>
     Public Sub Transfert_of_a_card_moves_it_alone_on_a_contract_split_from_its_own()
-        TransferCard()
+        ' The market of the card and its contract, shown by the wizard, stays with the card.
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "INSERT INTO [@MARCHE] (Code, Name) VALUES ('M1', 'Public'), ('M2', 'Privé'); UPDATE OINS SET U_Marche='M2'; UPDATE OQUT SET U_MARCHE='M2'")
+        ' The unchanged market is confirmed.
+        FinishTransfer(CardPane3("IXVINOR_LocaOne_AssTrf", "SN1"), 1, 1, 2)
+        Assert.Equal("M2", Scalar("SELECT U_Marche FROM OINS WHERE insID=" & FE1))
         Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
         Assert.NotEqual(CObj(ContractID), CInt(lNewCS))
         Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lNewCS.ToString))

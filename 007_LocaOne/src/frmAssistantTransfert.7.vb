@@ -35,10 +35,9 @@ Partial Module frmAssistantTransfert
                     Dim StrFranchise As String = oCusEqTest.UserFields.Fields.Item("U_IXVINOR_Agence").Value.ToString.Trim
                     If StrFranchise <> "" Then
                         Try
-                            ' With psk_Index the stored branch value is read as a position in the
-                            ' combo list, not as a list value. If it does not resolve, the
-                            ' exception is swallowed and the previous selection stays.
-                            myCombo.Select(StrFranchise, SAPbouiCOM.BoSearchKey.psk_Index)
+                            ' The stored branch is one of the combo's values. If it is not in the
+                            ' list, the exception is swallowed and the previous selection stays.
+                            myCombo.Select(StrFranchise, SAPbouiCOM.BoSearchKey.psk_ByValue)
                         Catch
                         End Try
                     End If
@@ -47,7 +46,7 @@ Partial Module frmAssistantTransfert
                     Dim Marche As String = oCusEqTest.UserFields.Fields.Item("U_MARCHE").Value.ToString.Trim
                     If Marche <> "" Then
                         Try
-                            CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(Marche, SAPbouiCOM.BoSearchKey.psk_Index)
+                            CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(Marche, SAPbouiCOM.BoSearchKey.psk_ByValue)
                         Catch
                         End Try
                     End If
@@ -103,14 +102,14 @@ Partial Module frmAssistantTransfert
                         Dim StrFranchise As String = oCusEqTest.UserFields.Fields.Item("U_IXVINOR_Agence").Value.ToString.Trim
                         If StrFranchise <> "" Then
                             Try
-                                myCombo.Select(StrFranchise, SAPbouiCOM.BoSearchKey.psk_Index)
+                                myCombo.Select(StrFranchise, SAPbouiCOM.BoSearchKey.psk_ByValue)
                             Catch
                             End Try
                         End If
                         Dim Marche As String = oCusEqTest.UserFields.Fields.Item("U_MARCHE").Value.ToString.Trim
                         If Marche <> "" Then
                             Try
-                                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(Marche, SAPbouiCOM.BoSearchKey.psk_Index)
+                                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(Marche, SAPbouiCOM.BoSearchKey.psk_ByValue)
                             Catch
                             End Try
                         End If
