@@ -37,19 +37,14 @@ Partial Module frmAssistantRenouvellement
 
         Try
             oItems = SBOforms.Item(pFormUID).Items
+            sType = TypeSelection(pFormUID, pReinit)
             ' Nothing is listed until a source is chosen.
-            If CType(oItems.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected Is Nothing Then Exit Sub
-            sType = CType(oItems.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value
-            If pReinit Then
-                CType(oItems.Item("tFiltre").Specific, SAPbouiCOM.EditText).Value = ""
-                CType(oItems.Item("lNomFiltre").Specific, SAPbouiCOM.StaticText).Caption = IIf(sType = "L", "N° de BL", "N° de série")
-            End If
+            If sType = "" Then Exit Sub
             sFiltre = SBOTools.GetValEditText(pFormUID, "tFiltre")
 
             Select Case sType
                 Case "L"
-                    frmAssistantRenouvellement_ReqSql = FiltreCles("SELECT ODLN.DocEntry AS '#', ODLN.DocNum AS 'N° BL', ODLN.DocDate AS 'Date', ODLN.CardCode AS 'Code Client', ODLN.CardName AS 'Nom Client', ODLN.NumAtCard AS 'Référence' " &
-                        "FROM ODLN WHERE ODLN.CANCELED='N' AND ISNULL(ODLN.U_IXVINOR_MES,'N')<>'O' AND ODLN.DocEntry IN (SELECT SRI1.BaseEntry FROM SRI1 WHERE SRI1.BaseType=15)", "ODLN.DocEntry", "SELECT DocEntry, DocNum FROM ODLN", sFiltre)
+                    frmAssistantRenouvellement_ReqSql = ReqBLNonMisEnService(sFiltre)
                 Case "C"
                     frmAssistantRenouvellement_ReqSql = FiltreCles("SELECT OCTR.ContractID AS '#', OCTR.ContractID AS 'N° Contrat', OCTR.CstmrCode AS 'Code Client', OCTR.CstmrName AS 'Nom Client', OCTR.Descriptio AS 'Description', OCTR.StartDate AS 'Du', OCTR.EndDate AS 'Au' " &
                         "FROM OCTR WHERE OCTR.SrvcType='R' AND OCTR.Status='A' AND OCTR.CntrcType='S' AND OCTR.ContractID<>" & CInt(Val(SBOTools.GetValDataSource(pFormUID, "NumContrat", True))).ToString, "OCTR.ContractID", "SELECT ContractID, InternalSN FROM CTR1", sFiltre)

@@ -42,6 +42,30 @@ Partial Module modLocaOne
     End Function
 
     ''' <summary>
+    ''' The source chosen in cTypeSelec of a wizard's selection pane ("" when none); with pReinit (a
+    ''' new source) its filter tFiltre is cleared and named in lNomFiltre.
+    ''' </summary>
+    Public Function TypeSelection(ByVal pFormUID As String, ByVal pReinit As Boolean) As String
+        Dim oItems As SAPbouiCOM.Items = SBOforms.Item(pFormUID).Items
+        If CType(oItems.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected Is Nothing Then Return ""
+        Dim sType As String = CType(oItems.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value
+        If pReinit Then
+            CType(oItems.Item("tFiltre").Specific, SAPbouiCOM.EditText).Value = ""
+            CType(oItems.Item("lNomFiltre").Specific, SAPbouiCOM.StaticText).Caption = IIf(sType = "L", "N° de BL", "N° de série")
+        End If
+        Return sType
+    End Function
+
+    ''' <summary>
+    ''' The delivery notes not yet put in service whose BL number contains pFiltre: column 0 the
+    ''' key, column 1 the number, the customer in column 3.
+    ''' </summary>
+    Public Function ReqBLNonMisEnService(ByVal pFiltre As String) As String
+        Return FiltreCles("SELECT ODLN.DocEntry AS '#', ODLN.DocNum AS 'N° BL', ODLN.DocDate AS 'Date', ODLN.CardCode AS 'Code Client', ODLN.CardName AS 'Nom Client', ODLN.NumAtCard AS 'Référence' " &
+            "FROM ODLN WHERE ODLN.CANCELED='N' AND ISNULL(ODLN.U_IXVINOR_MES,'N')<>'O' AND ODLN.DocEntry IN (SELECT SRI1.BaseEntry FROM SRI1 WHERE SRI1.BaseType=15)", "ODLN.DocEntry", "SELECT DocEntry, DocNum FROM ODLN", pFiltre)
+    End Function
+
+    ''' <summary>
     ''' Keeps in a list query only the rows whose key is among those of pReqCles whose text (its
     ''' second column) contains pTexte (or equals it, with pEgal), case ignored. The text chosen by
     ''' the user never enters the SQL: the matching keys are found here and added as whole numbers.
