@@ -179,9 +179,7 @@ Public Class EndJobsTests
         Dim lCtr As Integer = Contract("C001", "L", Card("C001", "SN-P10"))
         ModelQuotation(lCtr)
         Prolong("IXVINOR_LocaOne_AssProl", lCtr, "2027-06-30")
-        Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
-        oCall.CustomerCode = "C001" : oCall.ContractID = lCtr
-        Assert.Equal(0, oCall.Add())
+        TestSession.ServiceCall("C001", lCtr)
         TestSession.Annuler()
         Assert.Equal("ProlongationLD_Annulation : Validation impossible, il existe un appel de service sur ce contrat", Host.LastStatus)
         Assert.Equal("20270630", Val("SELECT CONVERT(varchar(8), EndDate, 112) FROM OCTR WHERE ContractID=" & lCtr))

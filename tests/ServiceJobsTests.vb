@@ -81,12 +81,18 @@ Public Class ServiceJobsTests
     ' (unless left out), delivery address and department, payment method and terms.
     Private Shared Sub FillMES(ByVal f As Form, ByVal pCommercial As String)
         ToQuotation(f)
+        Quotation(f, pCommercial)
+        Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
+    End Sub
+
+    ' The model quotation's pane: salesperson pCommercial (none when ""), delivery address,
+    ' department, payment method and terms.
+    Private Shared Sub Quotation(ByVal f As Form, ByVal pCommercial As String)
         If pCommercial <> "" Then Host.Type(f, "cCommercia", pCommercial)
         Host.Type(f, "cAdrLiv", "LIV")
         Host.Type(f, "tDepLiv", "69")
         Host.Type(f, "cModPay", "VIR")
         Host.Type(f, "cCdtPay", "1")
-        Assert.Equal("Terminer", CType(f.Items.Item("bSuivant").Specific, Button).Caption)
     End Sub
 
     ' Panes 2 and 3 up to the model quotation's pane.
@@ -205,11 +211,7 @@ Public Class ServiceJobsTests
         Host.Type(f, "tJourGen", "5")
         f.Items.Item("bSuivant").Click()
         f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cCommercia", "1")
-        Host.Type(f, "cAdrLiv", "LIV")
-        Host.Type(f, "tDepLiv", "69")
-        Host.Type(f, "cModPay", "VIR")
-        Host.Type(f, "cCdtPay", "1")
+        Quotation(f, "1")
         Terminer(f, 2, pPrelevement)
     End Sub
 
@@ -346,11 +348,7 @@ Public Class ServiceJobsTests
         Host.Type(f, "cOwner", "0")
         f.Items.Item("bSuivant").Click()
         f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cCommercia", "1")
-        Host.Type(f, "cAdrLiv", "LIV")
-        Host.Type(f, "tDepLiv", "69")
-        Host.Type(f, "cModPay", "VIR")
-        Host.Type(f, "cCdtPay", "1")
+        Quotation(f, "1")
         Terminer(f, pContrat)
     End Sub
 
@@ -446,20 +444,9 @@ Public Class ServiceJobsTests
             Sql("INSERT INTO OSRI (SysSerial, ItemCode, IntrSerial) VALUES (2, 'MACH1', 'SN9')")
             Sql("INSERT INTO SRI1 (ItemCode, SysSerial, BaseType, BaseEntry) VALUES ('MACH1', 2, 15, 2)")
         End If
-        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRen")
-        f = SBOTools.SBOapp.Forms.ActiveForm
-        Host.Type(f, "tClgCode", "1")
-        Host.ClickCell(f, "gSelCTR", "Contrat", 0)
+        f = StartRenewal("IXVINOR_LocaOne_AssRen", If(pParBL, "L", "E"), If(pParBL, "N° BL", "N° de série"), If(pParBL, 0, 1))
         f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cTypeSelec", If(pParBL, "L", "E"))
-        Host.ClickCell(f, "gSelection", If(pParBL, "N° BL", "N° de série"), If(pParBL, 0, 1))
-        f.Items.Item("bSuivant").Click()
-        f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cCommercia", "1")
-        Host.Type(f, "cAdrLiv", "LIV")
-        Host.Type(f, "tDepLiv", "69")
-        Host.Type(f, "cModPay", "VIR")
-        Host.Type(f, "cCdtPay", "1")
+        Quotation(f, "1")
         Terminer(f)
     End Sub
 
@@ -496,6 +483,20 @@ Public Class ServiceJobsTests
         Assert.Equal("Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='230'"))
     End Sub
 
+    ' The renewal wizard of pMenu, activity 1, contract 1 chosen, then the renewing element (type
+    ' pType) in row pRow of the selection, shown by its column pCol.
+    Private Shared Function StartRenewal(ByVal pMenu As String, ByVal pType As String, ByVal pCol As String, ByVal pRow As Integer) As Form
+        SBOTools.SBOapp.ActivateMenuItem(pMenu)
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.Type(f, "tClgCode", "1")
+        Host.ClickCell(f, "gSelCTR", "Contrat", 0)
+        f.Items.Item("bSuivant").Click()
+        Host.Type(f, "cTypeSelec", pType)
+        Host.ClickCell(f, "gSelection", pCol, pRow)
+        f.Items.Item("bSuivant").Click()
+        Return f
+    End Function
+
     ' Card 10 of contract 1 is committed for 48 months of 84; card 20 replaces it in a renewal
     ' of committed equipment, or else contract 5 of card 20 (from next month) is the renewal.
     Private Shared Sub RenouvelerDeal(Optional ByVal pParContrat As Boolean = False)
@@ -511,24 +512,13 @@ Public Class ServiceJobsTests
             Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (5, 0, 20, 'MACH1', 'SN9')")
             Sql("INSERT INTO [@IXVINOR_CONTRATSERVICE] (Code, Name, U_NumDevis, U_FrequQte, U_FrequUnite, U_TypeDoc, U_JourGen, U_Souche) SELECT '5', '5', U_NumDevis, U_FrequQte, U_FrequUnite, U_TypeDoc, U_JourGen, U_Souche FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='1'")
         End If
-        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRenDEAL")
-        f = SBOTools.SBOapp.Forms.ActiveForm
-        Host.Type(f, "tClgCode", "1")
-        Host.ClickCell(f, "gSelCTR", "Contrat", 0)
-        f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cTypeSelec", If(pParContrat, "C", "E"))
-        Host.ClickCell(f, "gSelection", If(pParContrat, "N° Contrat", "N° de série"), If(pParContrat, 0, 1))
-        f.Items.Item("bSuivant").Click()
+        f = StartRenewal("IXVINOR_LocaOne_AssRenDEAL", If(pParContrat, "C", "E"), If(pParContrat, "N° Contrat", "N° de série"), If(pParContrat, 0, 1))
         ' Pane 3: the old card that the new one replaces, chosen in the row's combo.
         CType(f.Items.Item("gSelFE").Specific, Grid).DataTable.SetValue("Ancien équipement", 0, "10")
         f.Items.Item("bSuivant").Click()
         Assert.Equal("84", f.DataSources.UserDataSources.Item("Duree").Value)
         f.Items.Item("bSuivant").Click()
-        Host.Type(f, "cCommercia", "1")
-        Host.Type(f, "cAdrLiv", "LIV")
-        Host.Type(f, "tDepLiv", "69")
-        Host.Type(f, "cModPay", "VIR")
-        Host.Type(f, "cCdtPay", "1")
+        Quotation(f, "1")
         Terminer(f)
     End Sub
 

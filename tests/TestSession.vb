@@ -40,6 +40,13 @@ Public Module TestSession
         modLocaOne.InitMenu()
     End Sub
 
+    ' A service call of the customer on the contract, as the user opens one.
+    Public Sub ServiceCall(ByVal pCustomer As String, ByVal pContractID As Integer)
+        Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
+        oCall.CustomerCode = pCustomer : oCall.ContractID = pContractID
+        If oCall.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription())
+    End Sub
+
     ' Outils › Annuler une opération: the newest operation listed is selected, the cancellation
     ' confirmed with a comment, and its end message acknowledged.
     Public Sub Annuler()

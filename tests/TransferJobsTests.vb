@@ -185,9 +185,7 @@ Public Class TransferJobsTests
     <Fact>
     Public Sub Gel_cancellation_is_refused_when_a_service_call_was_opened_on_the_contract_since()
         Gel()
-        Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
-        oCall.CustomerCode = "CINT" : oCall.ContractID = ContractID
-        Assert.Equal(0, oCall.Add())
+        TestSession.ServiceCall("CINT", ContractID)
         TestSession.Annuler()
         Assert.Contains("Validation impossible, un appel de service existe sur ce contrat", Host.Messages)
         Assert.Equal("F", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
@@ -196,9 +194,7 @@ Public Class TransferJobsTests
 
     <Fact>
     Public Sub Gel_is_refused_when_a_service_call_exists_on_the_contract()
-        Dim oCall As SAPbobsCOM.ServiceCalls = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceCalls)
-        oCall.CustomerCode = "C001" : oCall.ContractID = ContractID
-        Assert.Equal(0, oCall.Add())
+        TestSession.ServiceCall("C001", ContractID)
         Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssGel", "Gel")
         oForm.Items.Item("bSuivant").Click()
         Host.QueueAnswer(1)
@@ -331,10 +327,15 @@ Public Class TransferJobsTests
     <Fact>
     Public Sub Transfert_of_part_of_the_cards_splits_the_contract()
         TransferFirstCard()
+        FirstCardSplitOff()
+        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
+    End Sub
+
+    ' Card SN1 stands alone on a new contract of C002; SN2 stays on the contract, with C001.
+    Private Sub FirstCardSplitOff()
         Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
         Assert.NotEqual(CObj(ContractID), CInt(lNewCS))
         Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lNewCS.ToString))
-        Assert.Equal("C001", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & ContractID))
         Assert.Equal(CLng(FE2), Scalar("SELECT InsID FROM CTR1 WHERE ContractID=" & ContractID))
         Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE2))
     End Sub
@@ -472,12 +473,8 @@ Public Class TransferJobsTests
         ' The unchanged market is confirmed.
         FinishTransfer(CardPane3("IXVINOR_LocaOne_AssTrf", "SN1"), 1, 1, 2)
         Assert.Equal("M2", Scalar("SELECT U_Marche FROM OINS WHERE insID=" & FE1))
-        Dim lNewCS As Object = Scalar("SELECT ContractID FROM CTR1 WHERE InsID=" & FE1)
-        Assert.NotEqual(CObj(ContractID), CInt(lNewCS))
-        Assert.Equal("C002", Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=" & lNewCS.ToString))
+        FirstCardSplitOff()
         Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE1))
-        Assert.Equal(CLng(FE2), Scalar("SELECT InsID FROM CTR1 WHERE ContractID=" & ContractID))
-        Assert.Equal("C001", Scalar("SELECT customer FROM OINS WHERE insID=" & FE2))
     End Sub
 
     <Fact>
