@@ -65,12 +65,13 @@ Public Class EndJobsTests
         Return SBOTools.SBOapp.Forms.ActiveForm
     End Function
 
-    ' Selects the grid row holding pKey in its first column.
-    Private Shared Sub Pick(ByVal pForm As Form, ByVal pGrid As String, ByVal pKey As Integer)
+    ' Selects the grid row holding pKey in its first column, by a click in the row (by its header
+    ' where the wizard leaves the selection to the client).
+    Private Shared Sub Pick(ByVal pForm As Form, ByVal pGrid As String, ByVal pKey As Integer, Optional ByVal pHeader As Boolean = False)
         Dim oGrid As Grid = pForm.Items.Item(pGrid).Specific
         For i As Integer = 0 To oGrid.Rows.Count - 1
             If CInt(oGrid.DataTable.GetValue(0, i)) = pKey Then
-                Host.ClickCell(pForm, pGrid, oGrid.Columns.Item(1).UniqueID, i)
+                Host.ClickCell(pForm, pGrid, If(pHeader, "RowsHeader", oGrid.Columns.Item(1).UniqueID), i)
                 Exit Sub
             End If
         Next
@@ -229,7 +230,7 @@ Public Class EndJobsTests
         Host.Type(oForm, "tClgCode", "1")
         Pick(oForm, "gSelection", pCtr)
         oForm.Items.Item("bSuivant").Click()
-        Pick(oForm, "gSelFE", pIns)
+        Pick(oForm, "gSelFE", pIns, True)
         Host.Type(oForm, "Date", "2027-06-30")
         Host.QueueAnswer(1) : Host.QueueAnswer(1) : Host.QueueAnswer(2)
         oForm.Items.Item("bSuivant").Click()

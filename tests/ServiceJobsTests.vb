@@ -181,10 +181,10 @@ Public Class ServiceJobsTests
     End Sub
 
     ' Mise en service from its menu pMenu, on equipment card 20 (after the placeholder card; at
-    ' pClient), activity 1, for customer C001, on site A with template pModele; for the rental
-    ' request pDemande if one is given.
-    Private Shared Function StartMESCard(ByVal pMenu As String, ByVal pClient As String, ByVal pModele As String, Optional ByVal pDemande As String = "") As Form
-        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, '" & pClient & "', 'Client', 'MACH1', 'Machine un', 'SN9')")
+    ' pClient), and card 21 Ctrl+clicked if pDeuxCartes, activity 1, for customer C001, on site A
+    ' with template pModele; for the rental request pDemande if one is given.
+    Private Shared Function StartMESCard(ByVal pMenu As String, ByVal pClient As String, ByVal pModele As String, Optional ByVal pDemande As String = "", Optional ByVal pDeuxCartes As Boolean = False) As Form
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, '" & pClient & "', 'Client', 'MACH1', 'Machine un', 'SN9')" & If(pDeuxCartes, ", (21, '" & pClient & "', 'Client', 'MACH1', 'Machine un', 'SN8')", ""))
         SBOTools.SBOapp.ActivateMenuItem(pMenu)
         Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
         If pDemande <> "" Then
@@ -193,8 +193,9 @@ Public Class ServiceJobsTests
         End If
         CType(f.Items.Item("cTypeSelec").Specific, ComboBox).Select("E", BoSearchKey.psk_ByValue)
         Dim g As Grid = f.Items.Item("gSelection").Specific
+        Dim lTouche As BoModifiersEnum = BoModifiersEnum.mt_None
         For i As Integer = 0 To g.DataTable.Rows.Count - 1
-            If CStr(g.DataTable.GetValue(0, i)) = "20" Then Host.ClickCell(f, "gSelection", "N° de série", i)
+            If CInt(g.DataTable.GetValue(0, i)) >= 20 Then Host.ClickCell(f, "gSelection", "N° de série", i, lTouche) : lTouche = BoModifiersEnum.mt_CTRL
         Next
         Host.Type(f, "tClgCode", "1")
         f.Items.Item("bSuivant").Click()
@@ -205,9 +206,9 @@ Public Class ServiceJobsTests
         Return f
     End Function
 
-    ' Mise en service LLD (or from pMenu with pModele) of card 20, the model quotation as proposed.
-    Private Shared Sub MESCardLLD(Optional ByVal pMenu As String = "IXVINOR_LocaOne_AssMES", Optional ByVal pModele As String = "LLD36", Optional ByVal pPrelevement As Integer = 2)
-        Dim f As Form = StartMESCard(pMenu, "C001", pModele)
+    ' Mise en service LLD (or from pMenu with pModele) of card 20 (and 21), the model quotation as proposed.
+    Private Shared Sub MESCardLLD(Optional ByVal pMenu As String = "IXVINOR_LocaOne_AssMES", Optional ByVal pModele As String = "LLD36", Optional ByVal pPrelevement As Integer = 2, Optional ByVal pDeuxCartes As Boolean = False)
+        Dim f As Form = StartMESCard(pMenu, "C001", pModele, pDeuxCartes:=pDeuxCartes)
         Host.Type(f, "tJourGen", "5")
         f.Items.Item("bSuivant").Click()
         f.Items.Item("bSuivant").Click()
@@ -218,9 +219,9 @@ Public Class ServiceJobsTests
     <Fact>
     Public Sub MiseEnService_LLD_from_an_equipment_card()
         Open()
-        MESCardLLD()
+        MESCardLLD(pDeuxCartes:=True)
         Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
-        Assert.Equal("C001|L|20|SN9", Val("SELECT CstmrCode || '|' || U_TypeLoc || '|' || InsID || '|' || InternalSN FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
+        Assert.Equal("C001|L|20|SN9,C001|L|21|SN8", Val("SELECT group_concat(CstmrCode || '|' || U_TypeLoc || '|' || InsID || '|' || InternalSN) FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
         Assert.Equal("1|1", Val("SELECT U_Nature || '|' || U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=20"))
     End Sub
 
@@ -234,10 +235,10 @@ Public Class ServiceJobsTests
         Assert.Equal("C001|Client||", Val("SELECT customer || '|' || custmrName || '|' || IFNULL(instLction, '') || '|' || IFNULL(U_IXVINOR_HistoChantier, '') FROM OINS WHERE insID=20"))
     End Sub
 
-    ' Mise en service LP of internal card 20. Three panes: the frequency, document type and series
-    ' are on the last one.
-    Private Shared Sub MESCardLP(Optional ByVal pDemande As String = "", Optional ByVal pContrat As Integer = 2)
-        Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMesP", "C0001", "LP3", pDemande)
+    ' Mise en service LP of internal card 20 (and 21). Three panes: the frequency, document type and
+    ' series are on the last one.
+    Private Shared Sub MESCardLP(Optional ByVal pDemande As String = "", Optional ByVal pContrat As Integer = 2, Optional ByVal pDeuxCartes As Boolean = False)
+        Dim f As Form = StartMESCard("IXVINOR_LocaOne_AssMesP", "C0001", "LP3", pDemande, pDeuxCartes)
         f.Items.Item("bSuivant").Click()
         Host.Type(f, "cTypeDoc", "F")
         Host.Type(f, "cSouche", "10")
@@ -294,11 +295,11 @@ Public Class ServiceJobsTests
     <Fact>
     Public Sub MiseEnService_one_off_rents_an_internal_card_to_the_customer()
         Open()
-        MESCardLP()
+        MESCardLP(pDeuxCartes:=True)
         Assert.Equal("Mise en service effectuée.", Host.Messages.Last)
-        Assert.Equal("C001|C|LP3|20", Val("SELECT CstmrCode || '|' || U_TypeLoc || '|' || CntrcTmplt || '|' || InsID FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
+        Assert.Equal("C001|C|LP3|20,C001|C|LP3|21", Val("SELECT group_concat(CstmrCode || '|' || U_TypeLoc || '|' || CntrcTmplt || '|' || InsID) FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID"))
         Assert.Equal(CDate(Today.AddMonths(3).AddDays(-1)), CDate(Val("SELECT EndDate FROM OCTR")))
-        Assert.Equal("C001|Client Un|Site A", Val("SELECT customer || '|' || custmrName || '|' || instLction FROM OINS WHERE insID=20"))
+        Assert.Equal("C001|Client Un|Site A,C001|Client Un|Site A", Val("SELECT group_concat(customer || '|' || custmrName || '|' || instLction) FROM OINS WHERE insID>=20"))
     End Sub
 
     <Fact>

@@ -64,11 +64,11 @@ Public Class SettingsJobsTests
         Assert.Equal("1:73 2:75 3:73", Value("SELECT group_concat(Code || ':' || U_Souche, ' ') FROM (SELECT * FROM [@IXVINOR_CONTRATSERVICE] ORDER BY Code)"))
     End Sub
 
-    ' Card 501 of agency A1, on the active contract 40, is moved to agency A2 through the wizard; card 502
-    ' is at A2.
+    ' Cards 501, on the active contract 40, and 503 of agency A1 are moved to agency A2 through the
+    ' wizard, chosen by their row headers (Ctrl for the second); card 502 is at A2.
     Private Shared Sub TransfertDepot()
         Sql("INSERT INTO [@IXVINOR_AGENCESINT] (Code, Name) VALUES ('A1','Nord'), ('A2','Sud')",
-            "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, U_IXVINOR_AgenceInt) VALUES (501,'C0001','Client Un','GRUE','Grue','SN-501','A1'), (502,'C0001','Client Un','GRUE','Grue','SN-502','A2')",
+            "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, U_IXVINOR_AgenceInt) VALUES (501,'C0001','Client Un','GRUE','Grue','SN-501','A1'), (502,'C0001','Client Un','GRUE','Grue','SN-502','A2'), (503,'C0001','Client Un','GRUE','Grue','SN-503','A1')",
             "INSERT INTO OCTR (ContractID, CstmrCode, SrvcType, Status, StartDate, EndDate) VALUES (40,'C0001','R','A','2026-01-01','2026-12-31')",
             "INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (40,0,501,'GRUE','SN-501')")
         SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_deTrf")
@@ -77,8 +77,9 @@ Public Class SettingsJobsTests
         Host.Type(f, "cAgenceAct", "A1")
         f.Items.Item("bfiltrer").Click()
         Dim g As Grid = f.Items.Item("gSelection").Specific
-        Assert.Equal(1, g.Rows.Count)
-        Host.ClickCell(f, "gSelection", "FE", 0)
+        Assert.Equal(2, g.Rows.Count)
+        Host.ClickCell(f, "gSelection", "RowsHeader", 0)
+        Host.ClickCell(f, "gSelection", "RowsHeader", 1, BoModifiersEnum.mt_CTRL)
         Host.Type(f, "cAgenceNew", "A2")
         Host.QueueAnswer(1) : Host.QueueAnswer(2) : Host.QueueAnswer(1)
         f.Items.Item("bSuivant").Click()
@@ -88,7 +89,7 @@ Public Class SettingsJobsTests
     Public Sub TransfertDepot_moves_the_cards_of_the_agency_and_writes_their_events()
         TestSession.Open()
         TransfertDepot()
-        Assert.Equal("A2", Value("SELECT U_IXVINOR_AgenceInt FROM OINS WHERE insID=501"))
+        Assert.Equal("A2 A2", Value("SELECT group_concat(U_IXVINOR_AgenceInt, ' ') FROM OINS WHERE insID IN (501, 503)"))
         Assert.Equal("14 A1 A2 Matériel en parc 40", Value("SELECT U_Nature || ' ' || U_Libelle1 || ' ' || U_Libelle2 || ' ' || U_Libelle3 || ' ' || U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=501"))
         Assert.Equal("14 " & Format(Today, "yyyy-MM-dd"), Value("SELECT U_Nature || ' ' || U_Date1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=40"))
         Assert.Equal("Transfert effectué.", Host.Messages.Last())

@@ -269,10 +269,10 @@ namespace SAPbouiCOM
         {
             if (!Enabled && !(Specific is Grid)) return;
             Form.ActiveItemUID = UniqueID; Form.ActiveCol = colUID; Form.ActiveRow = row;
-            // A click on a grid row selects it; the client then raises et_ITEM_PRESSED after the
-            // click on a grid cell or title.
+            // A click on a grid row's header selects it; the client then raises et_ITEM_PRESSED
+            // after the click on a grid cell or title.
             var g = type == BoEventTypes.et_CLICK ? Specific as Grid : null;
-            if (Form.App.RaiseItemPair(Form, type, UniqueID, colUID, row, modifiers, between: g == null ? (Action)null : () => g.Clicked(row, modifiers)) && g != null)
+            if (Form.App.RaiseItemPair(Form, type, UniqueID, colUID, row, modifiers, between: g == null ? (Action)null : () => g.Clicked(colUID, row, modifiers)) && g != null)
                 Form.App.RaiseItemPair(Form, BoEventTypes.et_ITEM_PRESSED, UniqueID, colUID, row, modifiers);
         }
     }

@@ -332,12 +332,15 @@ namespace SAPbouiCOM
 
         public void AutoResizeColumns() { }
 
-        /// <summary>The client's selection on a click on a row (not a title): in single mode, or
-        /// without Ctrl, only that row; Ctrl+click in auto mode adds it.</summary>
-        internal void Clicked(int row, int modifiers)
+        /// <summary>The client's selection on a click on a row's header (a cell click leaves the
+        /// selection to the add-on): in single mode, or without Ctrl, only that row; Ctrl+click in
+        /// auto mode adds or removes it.</summary>
+        internal void Clicked(string colUID, int row, int modifiers)
         {
-            if (row < 0 || row >= Rows.Count || SelectionMode == BoMatrixSelect.ms_None) return;
-            if (SelectionMode == BoMatrixSelect.ms_Single || (modifiers & (int)BoModifiersEnum.mt_CTRL) == 0) Rows.SelectedRows.Clear();
+            if (colUID != "RowsHeader" || row < 0 || row >= Rows.Count || SelectionMode == BoMatrixSelect.ms_None) return;
+            bool ctrl = SelectionMode != BoMatrixSelect.ms_Single && (modifiers & (int)BoModifiersEnum.mt_CTRL) != 0;
+            if (ctrl && Rows.IsSelected(row)) { Rows.SelectedRows.Remove(row); return; }
+            if (!ctrl) Rows.SelectedRows.Clear();
             Rows.SelectedRows.Add(row);
         }
     }
