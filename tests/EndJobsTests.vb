@@ -219,6 +219,7 @@ Public Class EndJobsTests
         Dim oUDF As Form = SBOTools.SBOapp.Forms.GetFormByTypeAndCount(-140, oBL.TypeCount)
         Assert.Equal(lCtr.ToString, CType(oUDF.Items.Item("U_IXVINOR_ContractID").Specific, EditText).Value)
         Assert.Equal("20260101", CType(oUDF.Items.Item("U_IXVINOR_DebPer").Specific, EditText).Value)
+        Assert.Equal("20270131", CType(oUDF.Items.Item("U_IXVINOR_FinPer").Specific, EditText).Value)
         Dim m As Matrix = oBL.Items.Item("38").Specific
         Dim Cell As Func(Of String, Integer, String) = Function(c, r) CType(m.Columns.Item(c).Cells.Item(r).Specific, EditText).Value
         Assert.Equal("ITM SN-P5 / - Nacelle n°SN-P5", Cell("1", 1) & " " & Cell("U_IXVINOR_SERIAL", 1) & " / " & Cell("1", 2) & " " & Cell("3", 2))

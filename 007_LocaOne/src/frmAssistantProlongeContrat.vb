@@ -830,8 +830,9 @@ Module frmAssistantProlongeContrat
                         CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_ContractID").Specific, SAPbouiCOM.EditText).Value = rs.Fields.Item("ContractID").Value.ToString
                         CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_DebPer").Specific, SAPbouiCOM.EditText).Value = Format(rs.Fields.Item("StartDate").Value, "yyyyMMdd")
                         ' The period start and end come from OCTR, read after the update, and are
-                        ' written as yyyyMMdd.
-                        CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_FinPer").Specific, SAPbouiCOM.EditText).Value = Format(rs.Fields.Item("TermDate").Value, "yyyyMMdd")
+                        ' written as yyyyMMdd. The end is the EndDate the extension has just
+                        ' written.
+                        CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_FinPer").Specific, SAPbouiCOM.EditText).Value = Format(rs.Fields.Item("EndDate").Value, "yyyyMMdd")
 
                         '**selection serie avec prefix de la table params 
                         rs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_SoucheP").Value.ToString()))
