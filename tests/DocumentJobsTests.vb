@@ -77,7 +77,7 @@ Public Class DocumentJobsTests
     <InlineData("V1", "C", "ORDR", 71, 3)>
     <InlineData("V2", "L", "ODLN", 72, 3)>
     <InlineData("V3", "F", "OINV", 73, 3)>
-    <InlineData("V4", "F", "OINV", 73, 2)>
+    <InlineData("V4", "F", "OINV", 73, 3)>
     <InlineData("V5", "F", "OINV", 73, 3)>
     Public Sub Generer_makes_one_document_per_period_from_the_model_quotation(ByVal pMoteur As String, ByVal pTypeDoc As String, ByVal pTable As String, ByVal pSouche As Integer, ByVal pNb As Integer)
         NewContract(pTypeDoc)
@@ -90,8 +90,6 @@ Public Class DocumentJobsTests
         Dim doc As SAPbobsCOM.Recordset = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         doc.DoQuery("SELECT DocDate, U_IXVINOR_DebPer, U_IXVINOR_FinPer, DocTotal FROM " & pTable & " ORDER BY U_IXVINOR_DebPer DESC")
         doc.MoveNext()
-        ' V4 counts its periods on from the last period issued, 1 Jan 1980 when there is none.
-        If pMoteur = "V4" Then Return
         Assert.Equal(#2/5/2026#, doc.Fields.Item(0).Value)
         Assert.Equal(#2/1/2026#, doc.Fields.Item(1).Value)
         Assert.Equal(#2/28/2026#, doc.Fields.Item(2).Value)
@@ -99,6 +97,16 @@ Public Class DocumentJobsTests
         Assert.Equal("Traitements terminés.", Host.Messages.Last)
         ' The host's document printing is opened for what was made.
         Assert.Equal("2058", SBOTools.SBOapp.Forms.ActiveForm.TypeEx)
+    End Sub
+
+    ' V4 counts from the contract's start when nothing was issued, and reaches its last period.
+    <Fact>
+    Public Sub Generer_V4_issues_every_period_to_the_contract_end_and_marks_the_last()
+        NewContract("F")
+        Sql("UPDATE OCTR SET EndDate='2026-02-28', U_IXVINOR_FINCTR='2026-01-31' WHERE ContractID=1")
+        OpenScreen("20260101", "20260228", "V4", "cFact").Items.Item("bGenerer").Click()
+        Assert.Equal("2026-01-01/2026-01-31 2026-02-01/2026-02-28", Val("SELECT GROUP_CONCAT(U_IXVINOR_DebPer || '/' || U_IXVINOR_FinPer, ' ') FROM (SELECT * FROM OINV ORDER BY U_IXVINOR_DebPer)"))
+        Assert.Equal("FO", Val("SELECT U_IXVINOR_SUIVIREN FROM OCTR WHERE ContractID=1"))
     End Sub
 
     <Fact>

@@ -106,10 +106,11 @@ Partial Module frmGenereDocs
         DateCompteur = pStartDate
         DateFin = NextPeriode(DateCompteur, pFrequUnite, pFrequQte).AddDays(-1)
         ' When the first period from the contract start ends no later than one period after
-        ' DateAu, it is stepped over, so the loop starts at the second period.
+        ' DateAu, the count goes on from the day after the last period issued, or starts from the
+        ' contract start when none was issued (Contrat_LoadDocs then gives 01/01/1980).
         If DateFin <= NextPeriode(DateAu, pFrequUnite, pFrequQte) Then
             If isDocLoaded = False Then TBDocs = Contrat_LoadDocs(pContractID, oDocType, CType(SBOforms.Item(pFormUID).Items.Item("oPreenr").Specific, SAPbouiCOM.OptionBtn).Selected, DateFin)
-            DateCompteur = DateFin.AddDays(1)
+            DateCompteur = If(DateFin = #1/1/1980#, pStartDate, DateFin.AddDays(1))
             DateFin = NextPeriode(DateCompteur, pFrequUnite, pFrequQte).AddDays(-1)
         End If
 
