@@ -1,6 +1,7 @@
 Imports System.IO
 Imports DocumentFormat.OpenXml.Packaging
 Imports W = DocumentFormat.OpenXml.Wordprocessing
+Imports Word = Microsoft.Office.Interop.Word
 Imports Xunit
 Imports LorriNo
 Imports SAPbouiCOM
@@ -198,17 +199,25 @@ Public Class DocumentJobsTests
         Assert.Equal("Veuillez selectionner un modèle puis valider", Host.Messages.Last)
     End Sub
 
+    ' The customer card's button fills the chosen template with the customer in Word; once made,
+    ' the button shows that document instead of making it again.
     <Fact>
-    Public Sub Framework_contract_already_made_is_shown_instead_of_made_again()
+    Public Sub Framework_contract_is_made_from_the_customer_card_then_shown_instead_of_made_again()
         NewContract("F")
-        Dim dir As String = TestSession.TemplateFolders("Cadre.doc", "Contrat cadre")
-        Sql("UPDATE OCRD SET U_IXVINOR_ContratC='" & Path.Combine(dir, "modeles", "Cadre.doc") & "' WHERE CardCode='CLOC1'")
-        frmSelectionModeleContrat.ResetParam()
-        frmSelectionModeleContrat.CardCode = "CLOC1"
-        frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Contrat
-        Assert.Null(frmSelectionModeleContrat.frmSelectionModeleContrat_Load())
+        Dim dir As String = TestSession.TemplateFolders("Cadre.doc", "Contrat cadre de $[OCRD.CardName]")
+        SBOTools.SBOapp.ActivateMenuItem("2561")
+        Dim bp As Form = SBOTools.SBOapp.Forms.ActiveForm
+        SBOTools.SBOapp.ActivateMenuItem("1281")
+        Host.Type(bp, "5", "CLOC1")
+        bp.Items.Item("1").Click()
+        bp.Items.Item("IXVINOR_CtCd").Click()
+        Dim sel As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ClickCell(sel, "Matrix", "Fichier", 1)
+        sel.Items.Item("bOk").Click()
+        Assert.Equal("Contrat cadre de Client" & vbCr, Word.ApplicationClass.Running.Last().ActiveDocument.Range().Text)
+        bp.Items.Item("IXVINOR_CtCd").Click()
         Assert.Equal("Chargement du document...", Host.LastStatus)
-        Assert.Equal(0, Directory.GetFiles(Path.Combine(dir, "docs")).Length)
+        Assert.Equal(1, Directory.GetFiles(Path.Combine(dir, "docs")).Length)
     End Sub
 
     <Fact>

@@ -1028,18 +1028,18 @@ Module frmSelectionModeleContrat
             End If
             ' The formatted monthly amounts of both periods are compared. When they are equal, one
             ' period covers the whole contract: "50,00 € H.T." on both sides with NBMOIS 36 gives
-            ' "du 1er au 36ème mois", and the second row is blanked. 1ER, 2ND and OCTR exist only
-            ' when IdFe or ContractID is non-zero; with both at 0 this line throws and the Catch
-            ' ends the merge. "And" evaluates both sides, so 1ER and 2ND are read even when OCTR
-            ' has no rows.
-            If aDSdata.Tables("1ER").Rows(0).Item("Mens").ToString = aDSdata.Tables("2ND").Rows(0).Item("Mens").ToString And aDSdata.Tables("OCTR").Rows.Count > 0 Then
+            ' "du 1er au 36ème mois", and the second row is blanked. 1ER, 2ND, their BRUT tables and
+            ' OCTR exist only when IdFe or ContractID is non-zero (a customer's framework contract
+            ' has neither), so both comparisons are skipped without them. "And" evaluates both
+            ' sides, so 1ER and 2ND are read even when OCTR has no rows.
+            If aDSdata.Tables.Contains("OCTR") AndAlso (aDSdata.Tables("1ER").Rows(0).Item("Mens").ToString = aDSdata.Tables("2ND").Rows(0).Item("Mens").ToString And aDSdata.Tables("OCTR").Rows.Count > 0) Then
                 aDSdata.Tables("1ER").Rows(0).Item("Periode") = "du 1er au " & aDSdata.Tables("OCTR").Rows(0).Item("NBMOIS").ToString & "ème mois"
                 aDSdata.Tables("2ND").Rows(0).Item("Periode") = ""
                 aDSdata.Tables("2ND").Rows(0).Item("Mens") = ""
                 aDSdata.Tables("2ND").Rows(0).Item("Total") = ""
             End If
 
-            If aDSdata.Tables("1ERBRUT").Rows(0).Item("Mens").ToString = aDSdata.Tables("2NDBRUT").Rows(0).Item("Mens").ToString And aDSdata.Tables("OCTR").Rows.Count > 0 Then
+            If aDSdata.Tables.Contains("OCTR") AndAlso (aDSdata.Tables("1ERBRUT").Rows(0).Item("Mens").ToString = aDSdata.Tables("2NDBRUT").Rows(0).Item("Mens").ToString And aDSdata.Tables("OCTR").Rows.Count > 0) Then
                 aDSdata.Tables("1ERBRUT").Rows(0).Item("Periode") = "du 1er au " & aDSdata.Tables("OCTR").Rows(0).Item("NBMOIS").ToString & "ème mois"
                 aDSdata.Tables("2NDBRUT").Rows(0).Item("Periode") = ""
                 aDSdata.Tables("2NDBRUT").Rows(0).Item("Mens") = ""
@@ -1048,9 +1048,10 @@ Module frmSelectionModeleContrat
 
 
             'Info complémentaires
-            If aDSdata.Tables("CRD1D").Rows.Count = 0 OrElse GetStr(aDSdata.Tables("CRD1D").Rows(0).Item("U_CONTACT"), False) = "" Then
+            If Not aDSdata.Tables.Contains("CRD1D") OrElse aDSdata.Tables("CRD1D").Rows.Count = 0 OrElse GetStr(aDSdata.Tables("CRD1D").Rows(0).Item("U_CONTACT"), False) = "" Then
                 ' Builds a one-row INFOS table as a literal select. CONTACT comes from U_CONTACT
-                ' on the quote's ship-to address, falling back to the customer's contact person.
+                ' on the quote's ship-to address, falling back to the customer's contact person
+                ' (always without a card or a contract, where CRD1D is not loaded).
                 ' With no OCRD row the column is absent. Single quotes are doubled so the value
                 ' stays inside the SQL literal.
                 mySqlCmd = "Select 1 as code"
@@ -1061,7 +1062,7 @@ Module frmSelectionModeleContrat
                 mySqlCmd = "Select 1 as code, '" & aDSdata.Tables("CRD1D").Rows(0).Item("U_CONTACT").ToString.Replace("'", "''") & "' AS CONTACT"
             End If
 
-            If aDSdata.Tables("OCTR").Rows.Count <> 0 Then
+            If aDSdata.Tables.Contains("OCTR") AndAlso aDSdata.Tables("OCTR").Rows.Count <> 0 Then
                 ' A contract whose end date has passed gives 'fin de contrat', otherwise 'perte du
                 ' chantier'. NBFE counts the contract's CTR1 lines, and count(*) without GROUP BY
                 ' always returns one row.

@@ -18,6 +18,7 @@ namespace Microsoft.Office.Interop.Word
     public interface Application
     {
         Documents Documents { get; }
+        Document ActiveDocument { get; }
         Selection Selection { get; }
         bool Visible { get; set; }
         string ActivePrinter { get; set; }
@@ -29,7 +30,10 @@ namespace Microsoft.Office.Interop.Word
     {
         internal Document Active;
 
-        public ApplicationClass() { Documents = new Documents(this); }
+        // The Word instances started and not quit, as the person sees them on the screen.
+        public static readonly List<ApplicationClass> Running = new List<ApplicationClass>();
+
+        public ApplicationClass() { Documents = new Documents(this); Running.Add(this); }
 
         public Documents Documents { get; private set; }
         public bool Visible { get; set; }
@@ -37,12 +41,14 @@ namespace Microsoft.Office.Interop.Word
         public bool PrintPreview { get; set; }
 
         // The selection of the active document (the last one opened or added).
-        public Selection Selection
+        public Selection Selection { get { return ActiveDocument.Selection; } }
+
+        public Document ActiveDocument
         {
             get
             {
                 if (Active == null) throw new COMException("This command is not available because no document is open.");
-                return Active.Selection;
+                return Active;
             }
         }
 
@@ -50,6 +56,7 @@ namespace Microsoft.Office.Interop.Word
         public void Quit()
         {
             foreach (Document d in Documents.List.ToArray()) d.Close();
+            Running.Remove(this);
         }
     }
 
