@@ -345,13 +345,20 @@ Public Class EndJobsTests
         oForm.Items.Item("bSuivant").Click()
     End Sub
 
-    ' The return of card pIns of contract pCtr is asked for by contract, for 20/12/2026.
-    Private Shared Sub RestitutionContrat(ByVal pCtr As Integer, ByVal pIns As Integer)
+    ' The return of card pIns of contract pCtr is asked for by contract, for 20/12/2026; with
+    ' pNoneFirst, Terminer is pressed first with every card unselected (Ctrl+click).
+    Private Shared Sub RestitutionContrat(ByVal pCtr As Integer, ByVal pIns As Integer, Optional ByVal pNoneFirst As Boolean = False)
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssREST")
         Host.Type(oForm, "tClgCode", "2")
         Pick(oForm, "gSelection", pCtr)
         oForm.Items.Item("bSuivant").Click()
         Assert.Equal(2, oForm.PaneLevel)
+        If pNoneFirst Then
+            For i As Integer = 0 To CType(oForm.Items.Item("gSelFe").Specific, Grid).Rows.Count - 1
+                Host.ClickCell(oForm, "gSelFe", "Code Article", i, BoModifiersEnum.mt_CTRL)
+            Next
+            oForm.Items.Item("bSuivant").Click()
+        End If
         Pick(oForm, "gSelFe", pIns)
         Host.Type(oForm, "RestDate", "2026-12-20")
         Host.QueueAnswer(1)
@@ -382,13 +389,16 @@ Public Class EndJobsTests
     End Sub
 
     ' By contract, the cards left unselected on the second pane are not asked back: a partial return.
+    ' With none selected, Terminer is refused and writes nothing.
     <Fact>
     Public Sub DemandeRestitution_by_contract_asks_back_the_selected_cards()
         OpenCompany()
         Dim lIns1 As Integer = Card("C001", "SN-S2")
         Dim lIns2 As Integer = Card("C001", "SN-S3")
         Dim lCtr As Integer = Contract("C001", "L", lIns1, lIns2)
-        RestitutionContrat(lCtr, lIns2)
+        RestitutionContrat(lCtr, lIns2, True)
+        Assert.Contains("Veuillez sélectionner au moins une fiche équipement à restituter", Host.Messages)
+        Assert.Equal("1 1", Val("SELECT (SELECT COUNT(*) FROM [@IXVINOR_LOCAONE_EVTCS]) || ' ' || COUNT(*) FROM [@IXVINOR_DataAnnulation]"))
         Assert.Equal("Y", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns2))
         Assert.Equal("N", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns1))
         Assert.Equal("Restitution partielle", Val("SELECT U_Libelle1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_Nature=12 AND U_ContractID=" & lCtr))

@@ -167,10 +167,6 @@ Partial Module frmAssistantDemandeRestitution
         ' first cell is not empty and it holds more than one row. Otherwise the wizard goes
         ' straight to the confirmation and validation.
         If SBOforms.Item(pFormUID).PaneLevel < 2 AndAlso Not Grid_Fe.DataTable.GetValue(0, 0).ToString = "" AndAlso Not Grid_Fe.DataTable.Rows.Count = 1 Then
-            If Grid_Fe.Rows.SelectedRows.Count = 0 And SBOforms.Item(pFormUID).PaneLevel = 2 Then
-                SBOapp.MessageBox("Veuillez sélectionner au moins une fiche équipement à restituter", 1, "Ok", "", "")
-                Exit Sub
-            End If
             ' When the level reaches 2, the equipment pane is shown and Suivant becomes
             ' "Terminer", so the next click goes to confirmation.
             SBOforms.Item(pFormUID).PaneLevel = SBOforms.Item(pFormUID).PaneLevel + 1
@@ -178,6 +174,10 @@ Partial Module frmAssistantDemandeRestitution
                 CType(SBOforms.Item(pFormUID).Items.Item("bSuivant").Specific, SAPbouiCOM.Button).Caption = "Terminer"
             End If
         Else
+            If Grid_Fe.Rows.SelectedRows.Count = 0 And SBOforms.Item(pFormUID).PaneLevel = 2 Then
+                SBOapp.MessageBox("Veuillez sélectionner au moins une fiche équipement à restituter", 1, "Ok", "", "")
+                Exit Sub
+            End If
             If CType(CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected, SAPbouiCOM.ValidValue).Value = "E" Then
                 titre_msg = "Confirmez-vous la demande de restitution du numero de série "
                 Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
