@@ -299,27 +299,36 @@ Public Class EndJobsTests
         oForm.Items.Item("bSuivant").Click()
     End Sub
 
-    ' The wizard at the pane that lists the documents of the card.
-    Private Shared Function BuyBackDocuments(ByVal pIns As Integer, ByVal pSN As String) As Form
+    ' The wizard at the pane that lists the documents of the card; with pInvoice, the supplier
+    ' invoice 108 of the serial is listed too.
+    Private Shared Function BuyBackDocuments(ByVal pIns As Integer, ByVal pSN As String, Optional ByVal pInvoice As Boolean = False) As Form
         Sql("INSERT INTO OPDN (DocEntry, DocNum, ObjType, DocDate, CardCode, CardName) VALUES (7, 107, 20, '20260301', 'F001', 'Financeur')")
         Sql("INSERT INTO PDN1 (DocEntry, LineNum, ItemCode, Quantity, WhsCode, U_IXVINOR_SERIAL) VALUES (7, 0, 'ITM', 1, '01', '" & pSN & "')")
+        If pInvoice Then
+            Sql("INSERT INTO OPCH (DocEntry, DocNum, ObjType, DocDate, CardCode, CardName) VALUES (8, 108, 18, '20260302', 'F001', 'Financeur')")
+            Sql("INSERT INTO PCH1 (DocEntry, LineNum, ItemCode, Quantity, WhsCode, U_IXVINOR_SERIAL) VALUES (8, 0, 'ITM', 1, '01', '" & pSN & "')")
+        End If
         Dim oForm As Form = Wizard("IXVINOR_LocaOne_AssRach")
         Pick(oForm, "gSelection", pIns)
         oForm.Items.Item("bSuivant").Click()
-        Assert.Equal(1, CType(oForm.Items.Item("gSelDoc").Specific, Grid).Rows.Count)
+        Assert.Equal(If(pInvoice, 2, 1), CType(oForm.Items.Item("gSelDoc").Specific, Grid).Rows.Count)
         Return oForm
     End Function
 
-    ' The link of a delivery note ("BL") listed opens the goods receipt it names.
+    ' The link of a delivery note ("BL") listed opens the goods receipt it names, that of a
+    ' supplier invoice ("FA") the invoice.
     <Fact>
-    Public Sub Rachat_opens_the_goods_receipt_of_a_listed_delivery_note()
+    Public Sub Rachat_opens_the_goods_receipt_or_supplier_invoice_of_a_listed_document()
         OpenCompany()
-        Dim oForm As Form = BuyBackDocuments(Card("C001", "SN-R3", "1"), "SN-R3")
-        Host.PressLink(oForm, "gSelDoc", CType(oForm.Items.Item("gSelDoc").Specific, Grid).Columns.Item(2).UniqueID, 0)
-        Dim oDoc As Form = SBOTools.SBOapp.Forms.ActiveForm
-        Assert.Equal("143", oDoc.TypeEx)
-        Assert.Equal("107", CType(oDoc.Items.Item("8").Specific, EditText).Value)
-        Assert.Equal("F001", CType(oDoc.Items.Item("4").Specific, EditText).Value)
+        Dim oForm As Form = BuyBackDocuments(Card("C001", "SN-R3", "1"), "SN-R3", True)
+        Dim oGrid As Grid = oForm.Items.Item("gSelDoc").Specific
+        For i As Integer = 0 To 1
+            Host.PressLink(oForm, "gSelDoc", "#", i)
+            Dim oDoc As Form = SBOTools.SBOapp.Forms.ActiveForm
+            Dim lFA As Boolean = CStr(oGrid.DataTable.GetValue(1, i)) = "FA"
+            Assert.Equal(If(lFA, "141 108", "143 107"), oDoc.TypeEx & " " & CType(oDoc.Items.Item("8").Specific, EditText).Value)
+            Assert.Equal("F001", CType(oDoc.Items.Item("4").Specific, EditText).Value)
+        Next
     End Sub
 
     <Fact>

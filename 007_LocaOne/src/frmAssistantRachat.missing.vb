@@ -72,6 +72,10 @@ Partial Module frmAssistantRachat
                 " UNION SELECT SRI1.BaseEntry, CASE SRI1.BaseType WHEN 20 THEN 'BL' ELSE 'FA' END, SRI1.BaseNum, SRI1.CardName, SRI1.CardCode, SRI1.DocDate, SRI1.ItemCode, SRI1.WhsCode, OINS.internalSN " &
                 "FROM SRI1 INNER JOIN OSRI ON OSRI.SysSerial=SRI1.SysSerial AND OSRI.ItemCode=SRI1.ItemCode INNER JOIN OINS ON OINS.internalSN=OSRI.IntrSerial AND OINS.itemCode=OSRI.ItemCode WHERE SRI1.BaseType IN (18,20) AND OINS.insID=" & _InsID
             DirectCast(SBOforms.Item(pFormUID).Items.Item("gSelDoc").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(frmAssistantRachat_CurSqlDocuments)
+            ' The arrow of the # column opens the supplier invoice of an "FA" row; a "BL" row's is
+            ' taken by frmAssistantRachat_LoadDocumentPage (an EditTextColumn; reached late-bound).
+            Dim oColonne As Object = DirectCast(SBOforms.Item(pFormUID).Items.Item("gSelDoc").Specific, SAPbouiCOM.Grid).Columns.Item("#")
+            oColonne.LinkedObjectType = "18"
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("LocaOne : frmAssistantRachat_gSelDoc_LoadDoc : " + ex.Message + " (Stacktrace=" + ex.StackTrace + ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try

@@ -1,6 +1,6 @@
 // Stand-in of the SAP Business One UI API (SAPbouiCOM): the client's own forms that the add-on
 // opens through the client's menus (3585 service contract, 3591 equipment card, 2561 business partner, 2049 quotation,
-// 2050 sales order, 2051 delivery, 2053 invoice, 2306 goods receipt (a supplier's delivery note), 2058 document printing, 6913 the user-fields
+// 2050 sales order, 2051 delivery, 2053 invoice, 2306 goods receipt (a supplier's delivery note), 2308 supplier invoice (by a link arrow), 2058 document printing, 6913 the user-fields
 // window "-<type>") with the items the add-on reads, bound to a DB data source on the record's
 // table. The record menus (1281 find, 1282 add, 1288-1291 next/previous/first/last) and button "1"
 // (find, add, update, OK) load and save the record on the company database and raise FormDataEvent;
@@ -45,6 +45,7 @@ namespace SAPbouiCOM
             { "2051", new Def { Type = "140", Table = "ODLN", Lines = "DLN1", Key = "DocEntry", ObjectType = "15", KeyXml = "DocumentParams", Items = DocItems.Concat(new[] { new[] { "10000329", "113", "" } }).ToArray() } },
             { "2053", new Def { Type = "133", Table = "OINV", Lines = "INV1", Key = "DocEntry", ObjectType = "13", KeyXml = "DocumentParams", Items = DocItems } },
             { "2306", new Def { Type = "143", Table = "OPDN", Lines = "PDN1", Key = "DocEntry", ObjectType = "20", KeyXml = "DocumentParams", Items = DocItems } },
+            { "2308", new Def { Type = "141", Table = "OPCH", Lines = "PCH1", Key = "DocEntry", ObjectType = "18", KeyXml = "DocumentParams", Items = DocItems } },
             { "2058", new Def { Type = "2058", Items = new[] {
                 new[] { "1", "4", "" }, new[] { "2", "4", "" }, new[] { "3", "113", "" }, new[] { "25", "113", "" }, new[] { "7", "16", "" }, new[] { "9", "16", "" } } } }
         };
