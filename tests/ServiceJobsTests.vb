@@ -540,9 +540,10 @@ Public Class ServiceJobsTests
         Open()
         RenouvelerDeal()
         TestSession.Annuler()
-        ' Contract 1 active again until its end, with a new open copy of its closed model quotation.
+        ' Contract 1 active again until its end, with a new open copy of its closed model quotation
+        ' (its payment method and terms kept).
         Assert.Equal("A|" & Today.AddMonths(36).AddDays(-1).ToString("yyyy-MM-dd") & "|T", Val("SELECT Status || '|' || EndDate || '|' || (SELECT Status FROM OCTR WHERE ContractID=2) FROM OCTR WHERE ContractID=1"))
-        Assert.Equal("O", Val("SELECT DocStatus FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='1')"))
+        Assert.Equal("O|VIR|1", Val("SELECT DocStatus || '|' || PeyMethod || '|' || GroupNum FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='1')"))
         Assert.Equal("D48|", Val("SELECT U_IXVINOR_DEAL || '|' || IFNULL(U_IXVINOR_RemplPar, '') FROM OINS WHERE insID=10"))
         Assert.Equal("Y|Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=10 AND U_Nature=5) || '|' || U_Annule FROM [@IXVINOR_DATAANNULATION] WHERE U_Type='240'"))
     End Sub

@@ -930,6 +930,19 @@ Public Class SBOTools
         lCopy.NumAtCard = lSource.NumAtCard
         lCopy.SalesPersonCode = lSource.SalesPersonCode
         lCopy.JournalMemo = lSource.JournalMemo
+        lCopy.PaymentMethod = lSource.PaymentMethod
+        lCopy.PaymentGroupCode = lSource.PaymentGroupCode
+        lCopy.TransportationCode = lSource.TransportationCode
+        lCopy.Project = lSource.Project
+        lCopy.Indicator = lSource.Indicator
+        ' The partner's own addresses, tax number and channel stay only with the same partner.
+        If lCopy.CardCode = lSource.CardCode Then
+            lCopy.PayToCode = lSource.PayToCode
+            lCopy.Address = lSource.Address
+            lCopy.FederalTaxID = lSource.FederalTaxID
+            lCopy.BPChannelCode = lSource.BPChannelCode
+            lCopy.BPChannelContact = lSource.BPChannelContact
+        End If
         If pUserFields Then CopyUserFields(lSource.UserFields.Fields, lCopy.UserFields.Fields)
         For i As Integer = 0 To lSource.Lines.Count - 1
             lSource.Lines.SetCurrentLine(i)
