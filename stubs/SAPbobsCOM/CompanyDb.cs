@@ -97,6 +97,11 @@ namespace SAPbobsCOM
                     {
                         cmd.CommandText = "SELECT count(*) FROM sqlite_master WHERE type='table' AND name='OADM'";
                         if (Convert.ToInt64(cmd.ExecuteScalar()) == 0) CreateSchema(cn);
+                        // the session's user is a user of the company, as on the host: one not met yet is added (no superuser)
+                        cmd.CommandText = "INSERT INTO OUSR (INTERNAL_K, USER_CODE, U_NAME) SELECT (SELECT MAX(USERID) + 1 FROM OUSR), @user, @user " +
+                            "WHERE NOT EXISTS (SELECT 1 FROM OUSR WHERE USER_CODE = @user)";
+                        Param(cmd, "@user", UserName);
+                        cmd.ExecuteNonQuery();
                     }
                 }
                 return cn;
