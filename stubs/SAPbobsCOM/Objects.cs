@@ -327,8 +327,8 @@ namespace SAPbobsCOM
             {
                 if (lines.IsEmpty(r)) continue;
                 if (r.Empty("Quantity")) r["Quantity"] = 1.0;
-                if (r.Empty("LineTotal")) r["LineTotal"] = Math.Round(r.Dbl("Quantity") * r.Dbl("PriceBefDi") * (1 - r.Dbl("DiscPrcnt") / 100), 2);
-                if (r.Empty("Price")) r["Price"] = r.Dbl("Quantity") == 0 ? 0 : r.Dbl("LineTotal") / r.Dbl("Quantity");
+                r["Price"] = r.Dbl("PriceBefDi") * (1 - r.Dbl("DiscPrcnt") / 100);
+                r["LineTotal"] = Math.Round(r.Dbl("Quantity") * r.Dbl("Price"), 2);
                 if (r.Empty("LineStatus")) r["LineStatus"] = "O";
                 total += r.Dbl("LineTotal");
             }
