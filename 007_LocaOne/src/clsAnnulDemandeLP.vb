@@ -106,7 +106,7 @@
             Else
                 Mode = "suppression"
 
-                ' Date.MinValue clears the termination date so the contract can be active again.
+                ' Date.MinValue clears the termination date so the request stands again as a draft.
                 oSCont.TerminationDate = Date.MinValue
                 oSCont.Status = SAPbobsCOM.BoSvcContractStatus.bsc_Active
 

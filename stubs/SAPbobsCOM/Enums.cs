@@ -32,7 +32,7 @@ namespace SAPbobsCOM
     public enum BoSvcContractStatus
     {
         scs_Approved = 1, scs_Frozen = 2, scs_Terminated = 3, scs_Draft = 4,
-        scs_Open = 1, bcs_Active = 1, bsc_Active = 1, bsc_OK = 4, csOpen = 1, scs_OnHold = 2, bsc_Locked = 2, bsc_Canceled = 3,
+        scs_Open = 1, bcs_Active = 1, bsc_Active = 4, bsc_OK = 4, csOpen = 1, scs_OnHold = 2, bsc_Locked = 2, bsc_Canceled = 3,
     }
 
     /// <summary>OINS.Status: A active, R returned, T terminated, L loaned, I in repair lab.</summary>
