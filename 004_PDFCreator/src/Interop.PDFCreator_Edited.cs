@@ -245,8 +245,31 @@ namespace PDFCreator
         #region Methods
         public void Dispose()
         {
-            this.Finalize();
+            this.ReleaseSinks();
             GC.SuppressFinalize(this);
+        }
+        private void ReleaseSinks()
+        {
+            Monitor.Enter(this);
+            try
+            {
+                if (this.m_ConnectionPoint != null)
+                {
+                    int num = this.m_aEventSinkHelpers.Count;
+                    for (int i = 0; i < num; i++)
+                    {
+                        __clsPDFCreator_SinkHelper each = (__clsPDFCreator_SinkHelper)this.m_aEventSinkHelpers[i];
+                        this.m_ConnectionPoint.Unadvise(each.m_dwCookie);
+                    }
+                    Marshal.ReleaseComObject(this.m_ConnectionPoint);
+                    this.m_ConnectionPoint = null;
+                    this.m_aEventSinkHelpers = null;
+                }
+            }
+            finally
+            {
+                Monitor.Exit(this);
+            }
         }
         #endregion
         #endregion
