@@ -158,7 +158,20 @@ namespace PDFCreator {
         }
         
         public void Dispose() {
-            Finalize();
+            lock(this) {
+                if ((m_ConnectionPoint != null)) {
+                    int i = 0;
+                    int count = m_aEventSinkHelpers.Count;
+                    while ((i < count)) {
+                        __clsPDFCreator_SinkHelper helper = ((__clsPDFCreator_SinkHelper)(m_aEventSinkHelpers[i]));
+                        m_ConnectionPoint.Unadvise(helper.m_dwCookie);
+                        i = (i + 1);
+                    }
+                    Marshal.ReleaseComObject(m_ConnectionPoint);
+                    m_ConnectionPoint = null;
+                    m_aEventSinkHelpers = null;
+                }
+            }
             System.GC.SuppressFinalize(this);
         }
     }

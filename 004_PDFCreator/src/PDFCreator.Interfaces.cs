@@ -228,20 +228,6 @@ namespace PDFCreator {
             add { add_eError(value); }
             remove { remove_eError(value); }
         }
-
-        // Called by Dispose: unadvises every sink still connected and releases the connection point.
-        public void Finalize() {
-            lock(this) {
-                if ((m_ConnectionPoint != null)) {
-                    foreach (__clsPDFCreator_SinkHelper helper in m_aEventSinkHelpers) {
-                        m_ConnectionPoint.Unadvise(helper.m_dwCookie);
-                    }
-                    Marshal.ReleaseComObject(m_ConnectionPoint);
-                    m_ConnectionPoint = null;
-                    m_aEventSinkHelpers = null;
-                }
-            }
-        }
     }
 }
 
