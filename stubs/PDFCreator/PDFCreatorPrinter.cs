@@ -1,5 +1,5 @@
 // Stand-in of the PDFCreator virtual printer program (the COM server behind clsPDFCreator), for
-// PDFTools (001_DrameVan): `New clsPDFCreator` creates this class (the CoClass of the interface).
+// PDFTools (DrameVan): `New clsPDFCreator` creates this class (the CoClass of the interface).
 // It keeps the printer's state (options, default printer, error) and works off its print queue:
 // the files in <spool>/PDFCreator/ (<spool> = env PRINT_SPOOL_DIR, else <temp>/print-spool), where
 // the Word stand-in's PrintOut and cPrintFile put the jobs. Each job, and each cConvertFile, is
