@@ -121,7 +121,7 @@ Public Class SBOTools
     ''' <summary>Ecrire le journal dans la table @IXVINOR_LOG en plus du fichier</summary>
     Public Shared LogInDB As Boolean = False
     ''' <summary>Niveau maximum écrit : 1 erreurs, 3 étapes principales, 4 à 6 détail</summary>
-    Public Shared LogLevel As LogLevels = 3
+    Public Shared LogLevel As LogLevels = LogLevels.Information
 
     Private Shared LogCounter As Integer = 0
 
