@@ -338,7 +338,7 @@ namespace SAPbobsCOM
         // the next number of the document's series (NNM1), else of the table
         private int NextDocNum()
         {
-            var objType = ((int)(Head.Empty("ObjType") ? (int)type : Head.Int("ObjType"))).ToString();
+            var objType = (Head.Empty("ObjType") ? (int)type : Head.Int("ObjType")).ToString();
             var series = Head.Empty("Series")
                 ? Row.Load(Co, "NNM1", "ObjectCode = @p0 ORDER BY Series", objType)
                 : Row.Load(Co, "NNM1", "Series = @p0", Head["Series"]);
