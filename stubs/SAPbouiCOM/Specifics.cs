@@ -12,15 +12,15 @@ namespace SAPbouiCOM
         {
             switch (it.ItemType)
             {
-                case 4: return new Button();
-                case 16: case 118: return new EditText(it);
-                case 99: return new Folder(it);
-                case 113: return new ComboBox(it);
-                case 116: return new LinkedButton();
-                case 121: return new CheckBox(it);
-                case 122: return new OptionBtn(it);
-                case 127: return new Matrix(it);
-                case 128: return new Grid(it);
+                case (int)BoFormItemTypes.it_BUTTON: return new Button();
+                case (int)BoFormItemTypes.it_EDIT: case 118: return new EditText(it);
+                case (int)BoFormItemTypes.it_FOLDER: return new Folder(it);
+                case (int)BoFormItemTypes.it_COMBO_BOX: return new ComboBox(it);
+                case (int)BoFormItemTypes.it_LINKED_BUTTON: return new LinkedButton();
+                case (int)BoFormItemTypes.it_CHECK_BOX: return new CheckBox(it);
+                case (int)BoFormItemTypes.it_OPTION_BUTTON: return new OptionBtn(it);
+                case (int)BoFormItemTypes.it_MATRIX: return new Matrix(it);
+                case (int)BoFormItemTypes.it_GRID: return new Grid(it);
                 default: return new StaticText();
             }
         }
@@ -574,8 +574,8 @@ namespace SAPbouiCOM
             {
                 Holder h;
                 var it = column.Matrix.Item;
-                if (column.Type == 121) h = new CheckBox(it);
-                else if (column.Type == 113) { var cb = new ComboBox(it); cb.ValidValues.List.AddRange(column.ValidValues.List); h = cb; }
+                if (column.Type == (int)BoFormItemTypes.it_CHECK_BOX) h = new CheckBox(it);
+                else if (column.Type == (int)BoFormItemTypes.it_COMBO_BOX) { var cb = new ComboBox(it); cb.ValidValues.List.AddRange(column.ValidValues.List); h = cb; }
                 else h = new EditText(it);
                 var m = column.Matrix; var col = column.UniqueID; int r = row;
                 h.CellGet = () => m.Cell(r, col);
