@@ -52,12 +52,12 @@ namespace SAPbouiCOM
             if (fx.HasAttribute("width")) f.Width = Int(fx, "width", 0);
             if (fx.HasAttribute("height")) f.Height = Int(fx, "height", 0);
             if (fx.HasAttribute("pane")) f.PaneLevel = Int(fx, "pane", 0);
-            if (fx.HasAttribute("mode")) f.Mode = (BoFormMode)Int(fx, "mode", 1);
+            if (fx.HasAttribute("mode")) f.Mode = (BoFormMode)Int(fx, "mode", (int)BoFormMode.fm_OK_MODE);
 
             foreach (XmlElement d in fx.SelectNodes("datasources/dbdatasources/action[@type='add']/datasource"))
                 f.DataSources.DBDataSources.Add(d.GetAttribute("tablename"));
             foreach (XmlElement d in fx.SelectNodes("datasources/userdatasources/action[@type='add']/datasource"))
-                f.DataSources.UserDataSources.Add(d.GetAttribute("uid"), (BoDataType)Int(d, "type", 9));
+                f.DataSources.UserDataSources.Add(d.GetAttribute("uid"), (BoDataType)Int(d, "type", (int)BoDataType.dt_SHORT_TEXT));
             foreach (XmlElement d in fx.SelectNodes("datasources/DataTables/DataTable"))
             {
                 DataTable t = f.DataSources.DataTables.Add(d.GetAttribute("Uid"));
@@ -74,7 +74,7 @@ namespace SAPbouiCOM
                 {
                     string uid = ix.GetAttribute("uid");
                     Item it = f.Items.Find(uid);
-                    if (type == "add" && it == null) it = f.Items.Add(uid, (BoFormItemTypes)Int(ix, "type", 8));
+                    if (type == "add" && it == null) it = f.Items.Add(uid, (BoFormItemTypes)Int(ix, "type", (int)BoFormItemTypes.it_STATIC));
                     else if (it == null) throw new ArgumentException("Item - Invalid item \"" + uid + "\" to " + type);
                     if (type == "remove") { f.Items.List.Remove(it); continue; }
                     ItemAttributes(it, ix);
@@ -91,7 +91,7 @@ namespace SAPbouiCOM
                 {
                     Condition cd = conds.Add();
                     cd.Alias = k.GetAttribute("alias");
-                    cd.Operation = (BoConditionOperation)Int(k, "operation", 1);
+                    cd.Operation = (BoConditionOperation)Int(k, "operation", (int)BoConditionOperation.co_EQUAL);
                     cd.CondVal = k.GetAttribute("cond_value");
                     cd.Relationship = (BoConditionRelationship)Int(k, "relationship", 0);
                     cd.BracketOpenNum = Int(k, "bracket_open_num", 0);
@@ -163,7 +163,7 @@ namespace SAPbouiCOM
                 if (sx.HasAttribute("SelectionMode")) m.SelectionMode = (BoMatrixSelect)Int(sx, "SelectionMode", 0);
                 foreach (XmlElement cx in sx.SelectNodes("columns/action[@type='add']/column"))
                 {
-                    Column c = m.Columns.Add(cx.GetAttribute("uid"), (BoFormItemTypes)Int(cx, "type", 16));
+                    Column c = m.Columns.Add(cx.GetAttribute("uid"), (BoFormItemTypes)Int(cx, "type", (int)BoFormItemTypes.it_EDIT));
                     c.Visible = cx.GetAttribute("visible") != "0";
                     c.Width = Int(cx, "width", 0);
                     c.ChooseFromListUID = cx.GetAttribute("ChooseFromListUID");
