@@ -151,8 +151,7 @@ namespace SAPbouiCOM
         internal void InsertRecord(int RecordNumber)
         {
             foreach (SD.DataColumn c in Rows.Columns) { c.AllowDBNull = true; c.ReadOnly = false; }
-            var r = Rows.NewRow();
-            Rows.Rows.InsertAt(r, RecordNumber);
+            Rows.Rows.InsertAt(Rows.NewRow(), RecordNumber);
         }
 
         internal void Clear() { Rows.Rows.Clear(); Offset = 0; }
