@@ -180,6 +180,7 @@ Public Class PDFTools
     '
     '*************************************************************************************************
     Public Shared Function Word2PDF_Direct(ByVal pSourceFile As String, ByVal pDestinationFile As String) As Boolean
+        Dim tPrinterSaved As Boolean = False
         Try
             ' Début par la méthode français de PDF Creator !
 
@@ -214,6 +215,7 @@ Public Class PDFTools
 
             'Selecting PDFCreator as your standard printer
             _DefaultPrinter = oPDFCreator.cDefaultPrinter
+            tPrinterSaved = True
             oPDFCreator.cDefaultPrinter = "PDFCreator"
 
             oPDFCreator.cPrintFile(pSourceFile)
@@ -247,6 +249,12 @@ Public Class PDFTools
             LastErrorCode = 1
             LastErrorDescription = ex.Message
             LastErrorSource = ex.StackTrace
+            If tPrinterSaved Then
+                Try
+                    oPDFCreator.cDefaultPrinter = _DefaultPrinter
+                Catch
+                End Try
+            End If
             Return False
         End Try
     End Function
