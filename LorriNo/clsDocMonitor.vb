@@ -163,7 +163,7 @@ Public Class clsDocMonitor
             UDF.Name = "Series"
             UDF.Description = "Souche"
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
-            UDF.Size = 250
+            UDF.EditSize = 250
 
             Rep = UDF.Add()
             If Rep <> 0 Then Throw New Exception("Impossible de créer le champ 'Series' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
@@ -177,7 +177,7 @@ Public Class clsDocMonitor
             UDF.Name = "DocNum"
             UDF.Description = "Numero"
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
-            UDF.Size = 250
+            UDF.EditSize = 250
 
             Rep = UDF.Add()
             If Rep <> 0 Then Throw New Exception("Impossible de créer le champ 'DocNum' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
@@ -191,7 +191,7 @@ Public Class clsDocMonitor
             UDF.Name = "FirstSeen"
             UDF.Description = "FirstSeen"
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
-            UDF.Size = 250
+            UDF.EditSize = 250
 
             Rep = UDF.Add()
             If Rep <> 0 Then Throw New Exception("Impossible de créer le champ 'FirstSeen' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
@@ -204,7 +204,7 @@ Public Class clsDocMonitor
             UDF.Name = "LastSeen"
             UDF.Description = "LastSeen"
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
-            UDF.Size = 250
+            UDF.EditSize = 250
 
             Rep = UDF.Add()
             If Rep <> 0 Then Throw New Exception("Impossible de créer le champ 'LastSeen' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
@@ -238,7 +238,7 @@ Public Class clsDocMonitor
         'génération de l'ordre
         lSQL = "begin tran" & vbCrLf & _
                         "declare @NextCode as varchar(8) ;" & vbCrLf & _
-                        "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_DocOuverts] updlock ; " & vbCrLf & _
+                        "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_DocOuverts] WITH (UPDLOCK, HOLDLOCK) ; " & vbCrLf & _
                         "select @NextCode=stuff('00000000',9-len(@NextCode),len(@NextCode),@NextCode) ; " & vbCrLf & _
                         "insert into [@IXVINOR_DocOuverts] (Code,Name, U_AppName, U_HostName,U_ProcessID, U_LoginWin, U_LoginSBO, U_Series, U_DocNum, U_FirstSeen, U_LastSeen) " & _
                         "VALUES (@NextCode, @NextCode, '" & StrClean(pAppName) & "', '" & StrClean(System.Environment.MachineName) & "', '" & System.Diagnostics.Process.GetCurrentProcess.Id.ToString & "', '" & StrClean(System.Environment.UserName) & "', '" & StrClean(SBOcomp.UserName) & "', '" & pSeries.ToString & "', '" & pDocNum.ToString & "', '" & StrClean(Format(System.DateTime.Now, "yyyy-MM-dd HH:mm:ss")) & "', '" & StrClean(Format(System.DateTime.Now, "yyyy-MM-dd HH:mm:ss")) & "' ) ;" & vbCrLf & _
@@ -397,6 +397,7 @@ Public Class clsDocMonitor
 
                 lRSet.MoveNext()
             End While
+            lRSet.Close()
         Else
             Dim lRSet As SAPbobsCOM.Recordset
             lRSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -552,21 +553,29 @@ Public Class clsDocMonitor
 
             ' Only the first matching row is described, even when several sessions hold the
             ' document.
-            If lRSet.EOF Then
-                Return ""
-            Else
-                Return "Ce document est déjà ouvert par '" + lRSet.Fields("U_LoginWin").Value + "' dans " + lRSet.Fields("U_AppName").Value + " avec le login '" + lRSet.Fields("U_LoginSBO").Value + "' sur le poste '" + lRSet.Fields("U_HostName").Value + "'"
-            End If
+            Try
+                If lRSet.EOF Then
+                    Return ""
+                Else
+                    Return "Ce document est déjà ouvert par '" + lRSet.Fields("U_LoginWin").Value + "' dans " + lRSet.Fields("U_AppName").Value + " avec le login '" + lRSet.Fields("U_LoginSBO").Value + "' sur le poste '" + lRSet.Fields("U_HostName").Value + "'"
+                End If
+            Finally
+                lRSet.Close()
+            End Try
         Else
             '----------- DI --------------
             Dim lRSet As SAPbobsCOM.Recordset
             lRSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             lRSet.DoQuery(lSQL)
-            If lRSet.EoF Then
-                Return ""
-            Else
-                Return "Ce document est déjà ouvert par '" + lRSet.Fields.Item("U_LoginWin").Value + "' dans " + lRSet.Fields.Item("U_AppName").Value + " avec le login '" + lRSet.Fields.Item("U_LoginSBO").Value + "' sur le poste '" + lRSet.Fields.Item("U_HostName").Value + "'"
-            End If
+            Try
+                If lRSet.EoF Then
+                    Return ""
+                Else
+                    Return "Ce document est déjà ouvert par '" + lRSet.Fields.Item("U_LoginWin").Value + "' dans " + lRSet.Fields.Item("U_AppName").Value + " avec le login '" + lRSet.Fields.Item("U_LoginSBO").Value + "' sur le poste '" + lRSet.Fields.Item("U_HostName").Value + "'"
+                End If
+            Finally
+                Runtime.InteropServices.Marshal.ReleaseComObject(lRSet)
+            End Try
         End If
     End Function
 
