@@ -25,9 +25,9 @@ Partial Module frmGenereDocs
             If OnAGenereDesFactures Then
                 SerieDoc.Select("13 --", SAPbouiCOM.BoSearchKey.psk_Index)
                 If ColSouchesFactures.Count > 0 Then
-                    ' psk_Index selects by position in the combo, not by displayed value. The
+                    ' psk_ByValue selects the entry whose value is the series code. The
                     ' message then reads the chosen series back through Selected.Value.
-                    txtSerieToPrint.Select(ColSouchesFactures.Item(0).ToString, SAPbouiCOM.BoSearchKey.psk_Index)
+                    txtSerieToPrint.Select(ColSouchesFactures.Item(0).ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
                     'Construction du message avrtissant la création de factures sur plusieurs souches 
                     'par rapport à la souche que l'utilisateur avait sélectionnée au départ 
                     If ColSouchesFactures.Count > 1 Then
@@ -52,7 +52,7 @@ Partial Module frmGenereDocs
             ElseIf OnAGenereDesBL Then
                 SerieDoc.Select("15 --", SAPbouiCOM.BoSearchKey.psk_Index)
                 If ColSouchesBL.Count > 0 Then
-                    txtSerieToPrint.Select(ColSouchesBL.Item(0).ToString, SAPbouiCOM.BoSearchKey.psk_Index)
+                    txtSerieToPrint.Select(ColSouchesBL.Item(0).ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
                     'Construction du message avrtissant la création de BL sur plusieurs souches 
                     'par rapport à la souche que l'utilisateur avait sélectionnée au départ 
                     If ColSouchesBL.Count > 1 Then
@@ -70,7 +70,7 @@ Partial Module frmGenereDocs
             ElseIf OnAGenereDesBC Then
                 SerieDoc.Select("23 --", SAPbouiCOM.BoSearchKey.psk_Index)
                 If ColSouchesBC.Count > 0 Then
-                    txtSerieToPrint.Select(ColSouchesBC.Item(0).ToString, SAPbouiCOM.BoSearchKey.psk_Index)
+                    txtSerieToPrint.Select(ColSouchesBC.Item(0).ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
                     'Construction du message avrtissant la création de BC sur plusieurs souches 
                     'par rapport à la souche que l'utilisateur avait sélectionnée au départ 
                     If ColSouchesBC.Count > 1 Then
