@@ -94,6 +94,7 @@ Friend Class clsAnnulDegelLD : Inherits clsAnnulation : Implements System.Runtim
         rs2 = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         sFE = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
         sCS = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+        Try
         sCSID = Me.ContractID
 
         ' chargement de la liste des FE
@@ -243,6 +244,7 @@ Friend Class clsAnnulDegelLD : Inherits clsAnnulation : Implements System.Runtim
 
                     If Not oDev.Update() = 0 OrElse Not UpdateQuotationLineChantierByDocNum(rs.Fields.Item("U_NUMDEVIS").Value) Then
                         SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, SBOTools.eMsgType.Information, False, "Opération annulée")
+                        Runtime.InteropServices.Marshal.ReleaseComObject(oDev)
                         Throw New ExceptionAnnulation("DegelContrat_Annulation : Impossible de modifier le devis modèle avec les anciennes valeurs", False)
                     End If
                 End If
@@ -250,6 +252,7 @@ Friend Class clsAnnulDegelLD : Inherits clsAnnulation : Implements System.Runtim
                 SBOTools.AddLog("DegelContrat_Annulation : Nouveau devis créer : Suppression du devis modèle (UI)", SBOTools.eMsgType.RecordInfo)
                 frmDevis.CloseDevis(rs.Fields.Item("U_NUMDEVIS").Value)
             End If
+            Runtime.InteropServices.Marshal.ReleaseComObject(oDev)
             ' rs2 is used here so that the row rs is positioned on is not replaced. AncienDevis
             ' goes through StrClean before it is put into the SQL text.
             rs2.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & ObsaTix.Objets.StrClean(Me.AncienDevis) & " WHERE Code=" & rs.Fields.Item("Code").Value.ToString)
@@ -275,6 +278,12 @@ Friend Class clsAnnulDegelLD : Inherits clsAnnulation : Implements System.Runtim
 
         SBOTools.AddLog("DegelContrat_Annulation : dégel annulé", SBOTools.eMsgType.RecordInfo)
 
+        Finally
+            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
+            Runtime.InteropServices.Marshal.ReleaseComObject(sFE)
+            Runtime.InteropServices.Marshal.ReleaseComObject(sCS)
+        End Try
     End Sub
     Public Overrides Function ToString() As String
         Return "Degel du contrat longue durée n°" & Me.ContractID
