@@ -36,6 +36,8 @@
         Dim i, j As Integer
         Dim Mode As String
 
+        Try
+
         ' The contract is closed with today's termination date rather than removed.
         If Me.isNewContractID Then 'Si c'est un nouveau contrat on le supprime
 
@@ -118,6 +120,11 @@
             End If
 
         End If
+
+        Finally
+            Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            Runtime.InteropServices.Marshal.ReleaseComObject(oSCont)
+        End Try
 
         'On supprime le ou les PJ
         RemovePJ()
