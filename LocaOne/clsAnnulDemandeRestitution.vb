@@ -55,7 +55,11 @@ Imports LorriNo
                     Mat.UserFields.Fields.Item("U_IXVINOR_DmdRestitu").Value = "N"
                     Mat.UserFields.Fields.Item("U_IXVINOR_RestDate").Value = ""
                     Mat.UserFields.Fields.Item("U_IXVINOR_RestInfos").Value = ""
-                    Mat.Update()
+                    If Mat.Update() <> 0 Then
+                        Dim sErr As String = SBOcomp.GetLastErrorDescription()
+                        Runtime.InteropServices.Marshal.ReleaseComObject(Mat)
+                        Throw New Exception(sErr)
+                    End If
                 End If
                 ' Released on every pass, whether the card was found or not.
                 Runtime.InteropServices.Marshal.ReleaseComObject(Mat)
