@@ -33,7 +33,7 @@ Imports LorriNo
     End Sub
 
     ''' <summary>
-    ''' Keys are read in the order they were written, and reading stops at the first missing one. A
+    ''' Keys are read in the order they were written; a missing AncienSuiviRen is skipped, and reading stops at any other missing one. A
     ''' stream that lacks only AncienSuiviRen keeps the other four values and gets an empty string
     ''' for it.
     ''' </summary>
@@ -43,7 +43,11 @@ Imports LorriNo
             ContractID = info.GetString("ContractID")
             DateDeFin = info.GetDateTime("DateDeFin")
             NewContractID = info.GetString("NewContractID")
-            AncienSuiviRen = info.GetString("AncienSuiviRen")
+            Try
+                AncienSuiviRen = info.GetString("AncienSuiviRen")
+            Catch
+                AncienSuiviRen = ""
+            End Try
             AncienDevis = info.GetString("AncienDevis")
         Catch e As Exception
             AncienSuiviRen = ""
@@ -149,6 +153,7 @@ Imports LorriNo
 
             errCode = oCTR.Update
             If errCode <> 0 Then
+                SBOcomp.GetLastError(lastPO, strError)
                 SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, enIXVINORTracelog.Deploiement, False, "Opération annulée")
                 Throw New ExceptionAnnulation("ProlongationCE_Annulation : Impossible d'annuler la prolongation du contrat de service de location ! Err#" & lastPO.ToString & ":" & strError, False)
             Else
