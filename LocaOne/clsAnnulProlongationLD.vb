@@ -152,6 +152,7 @@ Imports LorriNo
 
             errCode = oCTR.Update
             If errCode <> 0 Then
+                SBOcomp.GetLastError(lastPO, strError)
                 SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, enIXVINORTracelog.Deploiement, False, "Opération annulée")
                 Throw New ExceptionAnnulation("ProlongationLD_Annulation : Impossible d'annuler la prolongation du contrat de service de location ! Err#" & lastPO.ToString & ":" & strError, False)
             Else
@@ -181,8 +182,8 @@ Imports LorriNo
                 SBOTools.AddLog("ProlongationLD_Annulation : Modification de l'extention du CS", enIXVINORTracelog.Deploiement + 1)
                 oRS.DoQuery("select * from [@IXVINOR_CONTRATSERVICE] where code='" & Replace(FE, "'", "''") & "'")
                 If Not oRS.EoF Then
-                    ' Frequency is restored unless both values are Nothing.
-                    If Not (U_FrequUnite Is Nothing And U_FrequQte Is Nothing) Then
+                    ' Frequency is restored only when both values are set.
+                    If Not (U_FrequUnite Is Nothing Or U_FrequQte Is Nothing) Then
                         ' When no old quotation was copied, the contract's current quotation is
                         ' opened for update before its frequency changes.
                         If AncienDevis Is Nothing Then
