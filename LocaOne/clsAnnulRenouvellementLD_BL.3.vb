@@ -27,8 +27,12 @@ Friend Class clsAnnulRenouvellementLD_BL
         MyBase.New(info, context)
         ' Chaque propriété doit est désérialiser distinctement, par convention ordre de déclaration
         Try
-            ' Only BaseContractID is read back, under the same key that GetObjectData writes.
+            ' BaseContractID and AncienSuiviRen are read back, under the same keys that GetObjectData writes.
             Me.BaseContractID = info.GetString("BaseContractID")
+            Try
+                Me.AncienSuiviRen = info.GetString("AncienSuiviRen")
+            Catch exSuivi As System.Runtime.Serialization.SerializationException
+            End Try
         Catch ex As Exception
             Throw New Exception("Impossible de désérialiser l'objet")
         End Try
@@ -39,6 +43,7 @@ Friend Class clsAnnulRenouvellementLD_BL
         MyBase.GetObjectData(info, context)
         Try
             info.AddValue("BaseContractID", Me.BaseContractID)
+            info.AddValue("AncienSuiviRen", Me.AncienSuiviRen)
         Catch ex As Exception
             Throw New Exception("Impossible de sérialiser l'objet")
         End Try
