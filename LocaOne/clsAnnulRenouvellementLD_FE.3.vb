@@ -24,8 +24,11 @@ Friend Class clsAnnulRenouvellementLD_FE
         MyBase.New(info, context)
         ' Chaque propriété doit est désérialiser distinctement, par convention ordre de déclaration
         Try
-            ' Only BaseContractID is read back, under the same key that GetObjectData writes.
+            ' BaseContractID and AncienSuiviRen are read back under the same keys that GetObjectData writes.
             Me.BaseContractID = info.GetString("BaseContractID")
+            For Each entry As System.Runtime.Serialization.SerializationEntry In info
+                If entry.Name = "AncienSuiviRen" Then Me.AncienSuiviRen = CStr(entry.Value)
+            Next
         Catch ex As Exception
             Throw New Exception("Impossible de désérialiser l'objet")
         End Try
@@ -39,6 +42,7 @@ Friend Class clsAnnulRenouvellementLD_FE
 
         Try
             info.AddValue("BaseContractID", Me.BaseContractID)
+            info.AddValue("AncienSuiviRen", Me.AncienSuiviRen)
         Catch ex As Exception
             Throw New Exception("Impossible de sérialiser l'objet")
         End Try
