@@ -17,21 +17,24 @@ Option Explicit On
             LorriNo.SBOTools.StartTransaction()
 
             RestaureFEetCS("Annulation Transfert Dépot")
+            MarkAsUndone()
 
 
             LorriNo.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
 			' Runs after the commit, so a failure here leaves the restored records in place.
 			RemovePJ()
-			MarkAsUndone()
 
 			LorriNo.SBOTools.AddLog("Annulation Transfert Dépot : Fin", LorriNo.SBOTools.LogLevel.Success)
 
         Catch ex As Exception
-            ' The transaction is already committed if RemovePJ or MarkAsUndone fails, so rollback
-            ' runs only while one is still open.
-            If LorriNo.SBOTools.InTransaction Then LorriNo.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-            Throw New ExceptionAnnulation(ex.Message, False)
+            ' The transaction is already committed if RemovePJ fails, so rollback
+            ' runs only while one is still open; otherwise the operation is cancelled.
+            If LorriNo.SBOTools.InTransaction Then
+                LorriNo.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                Throw New ExceptionAnnulation(ex.Message, False)
+            End If
+            Throw New ExceptionAnnulation(ex.Message, True)
         End Try
 
     End Sub
