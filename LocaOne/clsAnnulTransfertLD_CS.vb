@@ -48,6 +48,7 @@ Imports LorriNo.SBOTools
 
         ' The undo is refused while a service call exists on the contract.
         If checkServicesCallsOnCS(ContractID.ToString) Then
+            SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, enSBO_PriorityMsgType.enPRTY_LOG_ERR, False, "Opération annulée")
             Throw New ExceptionAnnulation(LogDebutFin & " : Validation impossible, un appel de service existe sur ce contrat", False)
         End If
 
@@ -286,12 +287,13 @@ Imports LorriNo.SBOTools
                     colQuot.Add(rs2.Fields.Item(0).Value.ToString)
                 End If
                 ' The clone of the old quotation becomes the original contract's quotation.
-                Dim CloneDocNum As String = SBOTools.DuplicateClosedQuotations(CInt(AncienDevis), GetSoucheDevisModele("U_Souche"), True)
+                rs2.DoQuery("Select DocEntry from OQUT where DocNum='" & Replace(AncienDevis, "'", "''") & "'")
+                Dim CloneDocNum As String = SBOTools.DuplicateClosedQuotations(CInt(rs2.Fields.Item(0).Value.ToString), GetSoucheDevisModele("U_Souche"), True)
                 If CloneDocNum = "" Then
                     SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, enSBO_PriorityMsgType.enPRTY_LOG_ERR, False, "Opération annulée")
                     Throw New ExceptionAnnulation(LogDebutFin & " : Impossible de modifier le devis modèle avec les anciennes valeurs (" & SBOTools.LastErrorString & ")", False)
                 End If
-                rs2.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS='" & CloneDocNum & "' WHERE Code=" & ContractID)
+                rs2.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=(select DocNum from OQUT where DocEntry='" & CloneDocNum & "') WHERE Code=" & ContractID)
             End If
         End If
         ' Runs inside the transaction, before the commit.
