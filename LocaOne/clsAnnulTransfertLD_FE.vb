@@ -156,6 +156,7 @@ Friend Class clsAnnulTransfertLD_FE
                     End If
                     LorriNo.SBOTools.AddLog(DelinkMessage & " : InsID=" & InsID.ToString & ", ContractID=" & IC.ToString & " : Mise à jour réussie.", 5)
                 Else
+                    LorriNo.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3)
                     Throw New ExceptionAnnulation(DelinkMessage & " : Erreur lors de la modification du contrat : contrat " & IC.ToString & " inaccessible.", False)
                 End If
                 ' These contracts are relinked once the equipment card has been restored.
