@@ -55,26 +55,28 @@ Friend Class clsAnnulRachat
 
 #Region "Fonction d'annulation"
     ''' <summary>
-    ''' Only RestaureFEetCS runs inside the transaction. RemovePJ and MarkAsUndone run after the
-    ''' commit, so if they fail the restored data stays committed. The catch rolls back only while a
+    ''' RestaureFEetCS and MarkAsUndone run inside the transaction. RemovePJ runs after the
+    ''' commit, so if it fails the restored data stays committed. The catch rolls back only while a
     ''' transaction is still open.
     ''' </summary>
     Public Overrides Sub DoAnnulation()
+        Dim bCommitted As Boolean = False
         Try
             SBOTools.AddLog("Annulation Rachat : Début", 3)
             SBOTools.StartTransaction()
             RestaureFEetCS("Annulation Rachat")
-            SBOTools.EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
-            RemovePJ()
             Me.MarkAsUndone()
+            SBOTools.EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+            bCommitted = True
+            RemovePJ()
             SBOTools.AddLog("Annulation Rachat : Fin", 4)
         Catch ex As Exception
             If SBOTools.InTransaction Then
                 SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
             End If
-            ' The original exception is reduced to its message. False is passed here, while the
-            ' post-commit failures in the other classes pass True.
-            Throw New ExceptionAnnulation(ex.Message, False)
+            ' The original exception is reduced to its message. The flag is True only when the
+            ' failure happens after the commit, as in the other classes.
+            Throw New ExceptionAnnulation(ex.Message, bCommitted)
         End Try
     End Sub
 #End Region
@@ -150,6 +152,7 @@ Friend Class clsAnnulReintegrationLD_CS
         SBOTools.AddLog("ReintegrationLD_CS_Annulation : Début", 3)
 
         SBOTools.StartTransaction()
+        Try
         Dim ListIns As Collection
         Dim sKeyCS As String
         Dim j As Integer
@@ -213,9 +216,15 @@ Friend Class clsAnnulReintegrationLD_CS
             End If
         Next
 
-        ' Here it is called inside the transaction, before the commit, unlike in the buyback undo.
+        ' Here it is called inside the transaction, before the commit, as in the buyback undo.
         Me.MarkAsUndone()
         SBOTools.EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+        Catch ex As Exception
+            If SBOTools.InTransaction Then
+                SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+            End If
+            Throw
+        End Try
         Me.RemovePJ()
 
         SBOTools.AddLog("ReintegrationLD_CS_Annulation : Correction des appels de service", 4)
@@ -311,6 +320,7 @@ Friend Class clsAnnulReintegrationLD_FE
         SBOTools.AddLog("ReintegrationLD_FE_Annulation : Début", 3)
 
         SBOTools.StartTransaction()
+        Try
         'Reinitialiser le lieu d'instalaltion
         SBOTools.AddLog("ReintegrationLD_FE_Annulation : Phase 1 annulation des réintégrations partielle", 3)
         Dim sKeyCS As String
@@ -408,6 +418,12 @@ Friend Class clsAnnulReintegrationLD_FE
 
         Me.MarkAsUndone()
         SBOTools.EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+        Catch ex As Exception
+            If SBOTools.InTransaction Then
+                SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+            End If
+            Throw
+        End Try
         Me.RemovePJ()
 
         SBOTools.AddLog("ReintegrationLD_FE_Annulation : Correction des appels de service", 4)
