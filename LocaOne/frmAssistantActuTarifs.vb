@@ -311,6 +311,7 @@ Module frmAssistantActuTarifs
         Progress.Value = 0
         ProgressStop = False
 
+        Try
         If bTrans Then LorriNo.SBOTools.StartTransaction()
         Do While Not rsetContrats.EoF
             oDocOfr = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
@@ -459,6 +460,11 @@ Module frmAssistantActuTarifs
             oDocOfr = Nothing
             rsetContrats.MoveNext()
         Loop
+        Catch ex As Exception
+            Msg = Msg & "Contrat " & NumCont & ", Devis " & NumDev & " : " & ex.Message & vbCrLf
+            If Not oDocOfr Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oDocOfr)
+            oDocOfr = Nothing
+        End Try
         Try
             Progress.Stop()
         Catch ex As Exception
