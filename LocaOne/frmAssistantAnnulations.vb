@@ -300,6 +300,7 @@ Public Module frmAssistantAnnulations
 
         Try
             CType(oFrm.Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(strReq)
+            oFrm.Items.Item("bSuivant").Enabled = False
 
             Dim qSBObob As SAPbobsCOM.SBObob
             Dim qRs As SAPbobsCOM.Recordset
