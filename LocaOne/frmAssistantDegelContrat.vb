@@ -427,11 +427,11 @@ Partial Module frmAssistantDegelContrat
             If SBOApp.MessageBox("Voulez-vous générer le document ""Avenant de Dégel de Contrat""?", 1, "Oui", "Non", "") = 1 Then
                 ' Column 1 of the selection query is the customer code, and column 0 is the
                 ' contract ID.
-                frmSelectionModeleContrat.CardCode = oGrid.DataTable.GetValue(1, sel.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmSelectionModeleContrat.CardCode = oGrid.DataTable.GetValue(1, oGrid.GetDataTableRowIndex(sel.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                 frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                 frmSelectionModeleContrat.PrefixDoc = "Av_Degel"
                 frmSelectionModeleContrat.TitreEcrans = "Sélection du modèle d'avenant"
-                frmSelectionModeleContrat.ContractID = oGrid.DataTable.GetValue(0, sel.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmSelectionModeleContrat.ContractID = oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(sel.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                 frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
             End If
 
@@ -916,6 +916,7 @@ Partial Module frmAssistantDegelContrat
             SBOTools.AddLog("DegelContrat_Validation : Affectation des FE au nouveau Client", 4)
             For Each insID As Integer In FesLiees
                 frmAssistantDeGelContrat_UpdateFE(insID, cardCode, pFormUID, infosFE)
+                If Not SBOTools.InTransaction Then Exit Sub
                 ' This is called right after each UpdateFE so the cancellation object picks up the
                 ' event row that call has just inserted.
                 annulationDeGel.AddLastEvtFE()
@@ -926,6 +927,7 @@ Partial Module frmAssistantDegelContrat
                 'Verification que la FE n'appartien pas au CS qui est dégelé
                 If Not FesLiees.Contains(insID) Then
                     frmAssistantDeGelContrat_UpdateFE(insID, cardCode, pFormUID, infosFE)
+                    If Not SBOTools.InTransaction Then Exit Sub
                     annulationDeGel.AddLastEvtFE()
                 End If
             Next
@@ -989,7 +991,7 @@ Partial Module frmAssistantDegelContrat
                 devis = CType(oRs.Fields.Item("U_NUMDEVIS").Value, String)
                 annulationDeGel.AncienDevis = devis
                 oRs2.DoQuery("select Address2, U_IXVINOR_Chantier,CardCode,DocDate, U_MARCHE from OQUT where DocNum='" & devis & "'")
-                If Not oRs.EoF Then
+                If Not oRs2.EoF Then
                     infosDevis.Add("Address2", oRs2.Fields.Item(0).Value.ToString)
                     infosDevis.Add("U_IXVINOR_Chantier", oRs2.Fields.Item(1).Value.ToString)
                     infosDevis.Add("CardCode", oRs2.Fields.Item(2).Value.ToString)
@@ -1094,7 +1096,7 @@ Partial Module frmAssistantDegelContrat
                 frmSelectionModeleContrat.Operation = annulationDeGel.NumOperation
                 frmSelectionModeleContrat.insID = Nothing
                 frmSelectionModeleContrat.TitreEcrans = "Sélection du modèle d'avenant"
-                frmSelectionModeleContrat.ContractID = oGrid.DataTable.GetValue(0, sel.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmSelectionModeleContrat.ContractID = oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(sel.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                 Call frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
 
             End If
