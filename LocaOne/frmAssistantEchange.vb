@@ -338,7 +338,7 @@ Module frmAssistantEchange
             End If
 
             ' Trouve la ligne de l'appareil de location retiré
-            sSQL = "SELECT Line FROM CTR1 WHERE ContractID=" & oServContr.ContactCode.ToString & " AND insID=" & FicheEquipementATremplacer.ToString
+            sSQL = "SELECT Line FROM CTR1 WHERE ContractID=" & oServContr.ContractID.ToString & " AND insID=" & FicheEquipementATremplacer.ToString
             oRecordSet.DoQuery(sSQL)
             If oRecordSet.EoF Then
                 SetStatusBarMessage("LocaOne : Impossible de mettre à jour le contrat de location de la fiche équipement à remplacer : ligne introuvable.", SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -363,9 +363,12 @@ Module frmAssistantEchange
             sSQL &= "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL &= "'" & StrClean(My.Computer.Name) & "'"
             sSQL &= " FROM [@IXVINOR_LOCAONE_EVTFE]"
+            iRes = oFetoReplace.Update()
+            If iRes <> 0 Then
+                SetStatusBarMessage("LocaOne : frmAssistantEchange_Validation : " & "La mise à jour de la fiche équipement à remplacer a échouée :" & " " & SBOcomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                Exit Sub
+            End If
             oRecordSet.DoQuery(sSQL)
-
-            oFetoReplace.Update()
 
             ' repositionne le contrat de garantie sur la nouvelle fiche à remplacer
             oServContr_E.CustomerCode = frmAssistantEchange_ClientInt
@@ -389,9 +392,12 @@ Module frmAssistantEchange
             sSQL &= "'" & StrClean(SBOcomp.UserName) & "',"
             sSQL &= "'" & StrClean(My.Computer.Name) & "'"
             sSQL &= " FROM [@IXVINOR_LOCAONE_EVTFE]"
+            iRes = oFeReplace.Update()
+            If iRes <> 0 Then
+                SetStatusBarMessage("LocaOne : frmAssistantEchange_Validation : " & "La mise à jour de la fiche équipement de remplacement a échouée :" & " " & SBOcomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Short, True)
+                Exit Sub
+            End If
             oRecordSet.DoQuery(sSQL)
-
-            oFeReplace.Update()
 
             ' Repositionne  la nouvelle fiche équipement sur le contrat de gar
             oServContr_G.CustomerCode = ClientLocationRemplacee
