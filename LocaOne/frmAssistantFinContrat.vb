@@ -287,7 +287,7 @@ Module frmAssistantFinContrat
             End While
             '
             '2) Récupération des CS des FE associées au contrat (des clients internes y compris)
-            RecSet.DoQuery("SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & IdContrat & ")")
+            RecSet.DoQuery("SELECT DISTINCT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & IdContrat & ")")
             ' Pour chacun des CS trouvés
             While RecSet.EoF = False
                 ' Ajout du CS à Col_CS. Il sera traité en fin de commande.
