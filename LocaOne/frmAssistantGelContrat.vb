@@ -355,7 +355,7 @@ Module frmAssistantGelContrat
                 SBORecordSet.MoveNext()
             Loop
             ' Récupération des fiches d'equipement autres, liés au contrat de services autres, liés à la fiche de location
-            SBORecordSet.DoQuery("SELECT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContractID_AssGel & ") AND ContractID<>" & ContractID_AssGel & ")")
+            SBORecordSet.DoQuery("SELECT DISTINCT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContractID_AssGel & ") AND ContractID<>" & ContractID_AssGel & ")")
             Do Until SBORecordSet.EoF = True
                 CollFEAutCS.Add(SBORecordSet.Fields.Item("InsID").Value)
                 SBORecordSet.MoveNext()
@@ -408,6 +408,7 @@ Module frmAssistantGelContrat
             AddLog("Gel_Validation : Traitement des FE (affectation au client interne)", LogLevel.Debugg)
             For Each CustomerEquipementID As Integer In CollFE
                 frmAssistantGelContrat_UpdateFE(CustomerEquipementID)
+                If Not SBOTools.InTransaction Then Exit Sub
                 ' Called once per card processed, right after that card's event row is inserted.
                 cLD.AddLastEvtFE()
             Next
@@ -418,6 +419,7 @@ Module frmAssistantGelContrat
                 ' single event here.
                 If Not CollFE.Contains(CustomerEquipementID) Then
                     frmAssistantGelContrat_UpdateFE(CustomerEquipementID)
+                    If Not SBOTools.InTransaction Then Exit Sub
                     cLD.AddLastEvtFE()
                 End If
             Next
