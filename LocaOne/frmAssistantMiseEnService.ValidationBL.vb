@@ -694,6 +694,7 @@ Partial Module frmAssistantMiseEnService
                 Else
 
                     ' Only the "L" selection type is handled by this validation.
+                    EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, BasicLib.Constants.TRACE.LOG_WARNING, False, "Opération annulée")
                     SBOapp.MessageBox("Désolé, la mise en service depuis une Fiche d'Equipement n'est actuellement pas gérée.", , "Ok")
 
                 End If
