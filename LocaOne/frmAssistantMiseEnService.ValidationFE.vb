@@ -214,6 +214,7 @@ Partial Module frmAssistantMiseEnService
                 ' updated. An empty one means a new contract is built from the template and added.
                 If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("NumDemande").ValueEx <> "" Then
                     If RentContractDoc.GetByKey(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("NumDemande").ValueEx) = False Then
+                        SBOcomp.GetLastError(errCode, errMsg)
                         SBOTools.SetStatusBarMessage("LocaOne : Impossible d'acceder au contrat de service préenregistré ! Err#" & errCode.ToString & ":" & errMsg, , True)
                         ' Annulation des transactions effectuées
                         SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True)
