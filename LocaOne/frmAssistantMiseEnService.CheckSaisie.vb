@@ -41,9 +41,9 @@ Partial Module frmAssistantMiseEnService
                         Return ChampsObligatoires(i).Substring(ChampsObligatoires(i).IndexOf(":") + 1)
                     Else
                         ' The day is checked only when cTermEchu is "N", and it must be a whole
-                        ' number no greater than 31.
+                        ' number from 1 to 31.
                         If sName.Equals("tJourGen") AndAlso SBOTools.GetValComboBox(pformUid, "cTermEchu") = "N" Then
-                            If Not Integer.TryParse(DirectCast(oItem.Specific, SAPbouiCOM.EditText).Value, a) OrElse a > 31 Then
+                            If Not Integer.TryParse(DirectCast(oItem.Specific, SAPbouiCOM.EditText).Value, a) OrElse a < 1 OrElse a > 31 Then
                                 Return ChampsObligatoires(i).Substring(ChampsObligatoires(i).IndexOf(":") + 1) & "(Err)"
                             End If
                         End If
