@@ -64,9 +64,10 @@ Partial Module frmAssistantMiseEnService
                                 oRs.MoveNext()
                             End While
                             SBOapp.MessageBox(sMessage & vbCrLf, 1, "Ok", "", "")
-                            ' Leaving here skips the bank details, the serial number search and
-                            ' enabling "Suivant". Key, TypeDocSource and CardCode keep the values
-                            ' already set above.
+                            ' Leaving here skips the bank details and the serial number search,
+                            ' and "Suivant" is disabled. Key, TypeDocSource and CardCode keep the
+                            ' values already set above.
+                            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
                             Exit Sub
                         End If
                     Case "G"
