@@ -105,12 +105,13 @@ Partial Module frmAssistantMiseEnService
                         Else
                             lBasePrice = lRecordSet.Fields.Item(0).Value
                         End If
+                        Runtime.InteropServices.Marshal.ReleaseComObject(lRecordSet)
 
                         SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "PrixLoc", pEvent.Row, SBOTools.SBOStr(lBasePrice))
                         ' The discount is the percentage of the base price that the customer's
                         ' price takes off. For example, a base of 200 and a customer price of 150
                         ' give (200 - 150) * 100 / 200 = 25.
-                        SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseLoc", pEvent.Row, SBOTools.SBOStr((lBasePrice - LPriceClient) * 100 / lBasePrice))
+                        SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseLoc", pEvent.Row, SBOTools.SBOStr(If(lBasePrice = 0, 0.0, (lBasePrice - LPriceClient) * 100 / lBasePrice)))
 
                         ' The cell is written last, in its own Try, so a failure here leaves the
                         ' price and discount already set and does not reach the outer handler.
@@ -139,9 +140,10 @@ Partial Module frmAssistantMiseEnService
                         Else
                             lBasePrice = lRecordSet.Fields.Item(0).Value
                         End If
+                        Runtime.InteropServices.Marshal.ReleaseComObject(lRecordSet)
 
                         SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "PrixEnt", pEvent.Row, SBOTools.SBOStr(lBasePrice))
-                        SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseEnt", pEvent.Row, SBOTools.SBOStr((lBasePrice - LPriceClient) * 100 / lBasePrice))
+                        SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseEnt", pEvent.Row, SBOTools.SBOStr(If(lBasePrice = 0, 0.0, (lBasePrice - LPriceClient) * 100 / lBasePrice)))
 
                         Try
                             oFIMatrix.Value = CType(sFIChoose.SelectedObjects, SAPbouiCOM.IDataTable).GetValue(0, 0).ToString
@@ -167,9 +169,10 @@ Partial Module frmAssistantMiseEnService
                         Else
                             lBasePrice = lRecordSet.Fields.Item(0).Value
                         End If
+                        Runtime.InteropServices.Marshal.ReleaseComObject(lRecordSet)
 
                         SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "PrixRac", pEvent.Row, SBOTools.SBOStr(lBasePrice))
-                        SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseRac", pEvent.Row, SBOTools.SBOStr((lBasePrice - LPriceClient) * 100 / lBasePrice))
+                        SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseRac", pEvent.Row, SBOTools.SBOStr(If(lBasePrice = 0, 0.0, (lBasePrice - LPriceClient) * 100 / lBasePrice)))
 
                         Try
                             oFIMatrix.Value = CType(sFIChoose.SelectedObjects, SAPbouiCOM.IDataTable).GetValue(0, 0).ToString
@@ -203,7 +206,7 @@ Partial Module frmAssistantMiseEnService
             Dim lNom = CType(lRSet.Fields.Item(0).Value, String).ToString
             ' Keeps only the text after the first colon and skips one more character. For example,
             ' "Ref: Dupont" becomes "Dupont". A colon in the first position is left as it is.
-            If lNom.IndexOf(":") > 0 Then lNom = lNom.Substring(lNom.IndexOf(":") + 2)
+            If lNom.IndexOf(":") > 0 Then lNom = lNom.Substring(Math.Min(lNom.IndexOf(":") + 2, lNom.Length))
 
             CType(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("ModeleCon"), SAPbouiCOM.IUserDataSource).Value = CType(lRSet.Fields.Item(2).Value, String).ToString
             CType(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("DateMES"), SAPbouiCOM.IUserDataSource).Value = lRSet.Fields.Item(3).Value
@@ -237,6 +240,7 @@ Partial Module frmAssistantMiseEnService
             ' chargement des rib clients
             LoadCustomerRIB(pFormUID, "cRIB", "")
         End If
+        Runtime.InteropServices.Marshal.ReleaseComObject(lRSet)
 
         ' Runs in both branches so the bank account combo and the selection lists match the fields
         ' just set or cleared.
