@@ -19,7 +19,7 @@ Partial Module frmAssistantMiseEnService
 
             Dim oFormOrigine As SAPbouiCOM.Form
             Dim oItemsOrigine As SAPbouiCOM.Items
-            Dim oFormDest As SAPbouiCOM.Form
+            Dim oFormDest As SAPbouiCOM.Form = Nothing
             Dim oItemsDest As SAPbouiCOM.Items
 
             Try
@@ -59,6 +59,7 @@ Partial Module frmAssistantMiseEnService
                 oItemsDest.Item("bGenerer").Enabled = False
             Catch ex As Exception
                 LorriNo.SBOTools.StatusBarSetText("LocaOne : frmAssistantMiseEnService_bPrevisu_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                If oFormDest IsNot Nothing Then oFormDest.Freeze(False)
                 ' If the target form cannot be filled, the contract is not processed at all.
                 Exit Sub
             End Try
@@ -105,7 +106,7 @@ Partial Module frmAssistantMiseEnService
     Public Sub frmAssistantMiseEnService_LoadModeles(ByVal pFormUID As String)
         Dim myReq As String
         Dim myLocalForm As SAPbouiCOM.ComboBox
-        Dim oRecordSet As SAPbobsCOM.Recordset
+        Dim oRecordSet As SAPbobsCOM.Recordset = Nothing
 
         Try
             Select Case SBOforms.Item(pFormUID).TypeEx
@@ -140,12 +141,14 @@ Partial Module frmAssistantMiseEnService
             End While
         Catch ex As Exception
             LorriNo.SBOTools.StatusBarSetText("LocaOne : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        Finally
+            If oRecordSet IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
         End Try
     End Sub
 
     Public Sub frmAssistantMiseEnService_LoadUsers(ByVal pFormUID As String)
         Dim myReq As String
-        Dim oRecordSet As SAPbobsCOM.Recordset
+        Dim oRecordSet As SAPbobsCOM.Recordset = Nothing
         Dim myLocalForm As SAPbouiCOM.ComboBox
 
         Try
@@ -168,6 +171,8 @@ Partial Module frmAssistantMiseEnService
             End While
         Catch ex As Exception
             LorriNo.SBOTools.StatusBarSetText("LocaOne : frmAssistantMiseEnService_LoadUsers : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        Finally
+            If oRecordSet IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
         End Try
     End Sub
 
@@ -176,7 +181,7 @@ Partial Module frmAssistantMiseEnService
     ''' tInfos. Returns True on success. Returns False if nothing is linked or the query fails.
     ''' </summary>
     Public Function frmAssistantMiseEnService_FindFE(ByVal pFormUID As String)
-        Dim myRecordset As SAPbobsCOM.Recordset
+        Dim myRecordset As SAPbobsCOM.Recordset = Nothing
         Dim myGrid As SAPbouiCOM.Grid
         Dim myCurrentItem As String = ""
         Dim myInsId As String
@@ -252,6 +257,8 @@ Partial Module frmAssistantMiseEnService
         Catch ex As Exception
             LorriNo.SBOTools.SetStatusBarMessage("LocaOne : frmAssistantMiseEnService_FindFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Return False
+        Finally
+            If myRecordset IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(myRecordset)
         End Try
     End Function
 
