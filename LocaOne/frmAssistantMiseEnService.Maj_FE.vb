@@ -198,6 +198,7 @@ Partial Module frmAssistantMiseEnService
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             Return False
         End If
         ' The first pass receives the undo object, so it records the card for undo and prepends
@@ -208,6 +209,7 @@ Partial Module frmAssistantMiseEnService
         If oFEWork.Update() <> 0 Then
             SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
             SBOTools.LastErrorSource = "ModifFEetGarantie"
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             Return False
         End If
 
@@ -215,6 +217,7 @@ Partial Module frmAssistantMiseEnService
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             Return False
         End If
         ' Second pass on the reloaded card with no undo object, so nothing is added to the undo
@@ -223,6 +226,7 @@ Partial Module frmAssistantMiseEnService
             If oFEWork.Update() <> 0 Then
                 SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
                 SBOTools.LastErrorSource = "ModifFEetGarantie"
+                SBOTools.ReLinkCustomerEquipmentCard(pinsID)
                 Return False
             End If
         End If
