@@ -48,6 +48,8 @@ Partial Module frmAssistantMiseEnService
             ' Errors go to the status bar and are not rethrown, so the caller carries on as if the
             ' address was filled.
             SBOTools.SetStatusBarMessage("LocaOne : frmAssistantMiseEnService_RenseigneAdresse : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
+        Finally
+            If rset IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rset)
         End Try
     End Sub
 
@@ -71,6 +73,7 @@ Partial Module frmAssistantMiseEnService
         Else
             Dim duree As SAPbobsCOM.Recordset
             duree = DirectCast(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+            Try
             duree.DoQuery("SELECT Duration FROM OCTT WHERE TmpltName='" & Objets.StrClean(combo.Selected.Value) & "'")
             ' Only the first row's Duration is used if several templates share this name.
             If Not duree.EoF Then
@@ -90,6 +93,9 @@ Partial Module frmAssistantMiseEnService
                 form.PaneLevel = 2
                 Return False
             End If
+            Finally
+                Runtime.InteropServices.Marshal.ReleaseComObject(duree)
+            End Try
         End If
         Return True
     End Function
