@@ -337,8 +337,13 @@ Module frmAssistantRachat
 
                 'Message de fin
                 AddLog("Rachat_Validation : Fermeture de l'assistant", 4)
-                ' The form is closed before Save and the commit. Any later failure is reported
+                ' The form is closed after Save and the commit. Any earlier failure is reported
                 ' only in the status bar.
+                'Ajout standardisation annulation
+                _IdObj.Save()
+
+                EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+
                 _FormAssistant.Close()
 
                 SBOTools.SetStatusBarMessage("LocaOne : Rachat effectué.", BoMessageTime.bmt_Short, False)
@@ -347,12 +352,12 @@ Module frmAssistantRachat
                 AddLog("Rachat_Validation : Validation impossible : Aucun document sélectionner", 3)
                 SBOapp.MessageBox("Veuillez sélectionner un document.")
                 _Items.Item("bSuivant").Enabled = False
+
+                'Ajout standardisation annulation
+                _IdObj.Save()
+
+                EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
             End If
-
-            'Ajout standardisation annulation
-            _IdObj.Save()
-
-            EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("LocaOne : frmAssistantRachat_Validation : " + ex.Message + " (Stacktrace=" + ex.StackTrace + ")", BoMessageTime.bmt_Short, True)
