@@ -606,6 +606,7 @@ Partial Module frmAssistantRenouvellement
                     ' open so the user can retry.
                     form.Close()
                 Else
+                    SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                     SBOapp.MessageBox("Désolé, le renouvellement depuis une Fiche d'Equipement n'est actuellement pas gérée.")
                 End If
             Catch ex As Exception
