@@ -187,7 +187,7 @@ Partial Module frmAssistantRenouvellement
                         Price = oRecordSetItem.Fields.Item(0).Value
                     End If
                     oMatrix.Columns.Item("PrixLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr(Price)
-                    oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr((Price - PrixUnitLoc) * 100 / Price)
+                    oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr(If(Price = 0, 0.0, (Price - PrixUnitLoc) * 100 / Price))
                 Else
                     ' An empty article code gives a price and discount of 0 without any lookup.
                     oMatrix.Columns.Item("PrixLoc").Cells.Item(oMatrix.RowCount).Specific.value = "0"
@@ -209,7 +209,7 @@ Partial Module frmAssistantRenouvellement
                         Price = oRecordSetItem.Fields.Item(0).Value
                     End If
                     oMatrix.Columns.Item("PrixEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr(Price)
-                    oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr((Price - PrixUnitEnt) * 100 / Price)
+                    oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr(If(Price = 0, 0.0, (Price - PrixUnitEnt) * 100 / Price))
                 Else
                     oMatrix.Columns.Item("PrixEnt").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = "0"
@@ -230,7 +230,7 @@ Partial Module frmAssistantRenouvellement
                         Price = oRecordSetItem.Fields.Item(0).Value
                     End If
                     oMatrix.Columns.Item("PrixRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr(Price)
-                    oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr((Price - PrixUnitRac) * 100 / Price)
+                    oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOStr(If(Price = 0, 0.0, (Price - PrixUnitRac) * 100 / Price))
                 Else
                     oMatrix.Columns.Item("PrixRac").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = "0"
