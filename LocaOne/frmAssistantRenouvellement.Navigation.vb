@@ -167,7 +167,7 @@ Partial Module frmAssistantRenouvellement
         Dim sSoucheModel As String
 
         sSoucheModel = cbSouche.Selected.Value.Trim
-        If SBOcontratTemplates.GetByKey(cbModel.Selected.Value) Then
+        If cbModel.Selected IsNot Nothing AndAlso SBOcontratTemplates.GetByKey(cbModel.Selected.Value) Then
             sSouche = SBOcontratTemplates.UserFields.Fields.Item("U_IXVINOR_Souche").Value.ToString().Trim
 
             If Not sSouche.Equals(sSoucheModel) Then
