@@ -116,11 +116,12 @@ Partial Module frmAssistantRenouvellement
                     oCFLEvento = pEvent
                     oEdit = SBOforms.Item(pFormUID).Items.Item(pEvent.ItemUID).Specific
 
-                    ' The bound value is cleared and the button enabled before the selection is
-                    ' read. A cancelled pick leaves the field empty and the button disabled.
+                    ' The button is enabled, and the bound value is cleared before a selection is
+                    ' read. A cancelled pick keeps the field, and the button stays enabled only if
+                    ' the field holds a value.
                     SBOforms.Item(pFormUID).Items.Item("bCreerCh").Enabled = True
-                    SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(oEdit.DataBind.Alias).Value = ""
                     If Not oCFLEvento.SelectedObjects Is Nothing Then
+                        SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(oEdit.DataBind.Alias).Value = ""
 
                         If pEvent.ItemUID = "tCardCode" Then
                             ' In the customer list, column 0 is the code and column 1 is the name.
@@ -138,7 +139,7 @@ Partial Module frmAssistantRenouvellement
                             End If
                         End If
                     Else
-                        SBOforms.Item(pFormUID).Items.Item("bCreerCh").Enabled = False
+                        SBOforms.Item(pFormUID).Items.Item("bCreerCh").Enabled = (SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(oEdit.DataBind.Alias).Value <> "")
                     End If
                 ElseIf SBOforms.Item(pFormUID).Items.Item(pEvent.ItemUID).Type = BoFormItemTypes.it_MATRIX Then
                     oCFLEvento = pEvent
