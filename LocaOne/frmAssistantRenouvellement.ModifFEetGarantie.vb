@@ -58,7 +58,8 @@ Partial Module frmAssistantRenouvellement
 
         'Modifier tous les contrats de service lies
         If SvB1.GetByKey(pinsID) = False Then
-            ' From here on, any False return exits without reaching ReLinkCustomerEquipmentCard.
+            ' From here on, any False return relinks the card with ReLinkCustomerEquipmentCard first.
+            ReLinkCustomerEquipmentCard(pinsID)
             LastErrorNum = -1
             LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             LastErrorSource = "ModifFEetGarantie"
@@ -72,17 +73,20 @@ Partial Module frmAssistantRenouvellement
                 Else
                     SBOcomp.GetLastError(LastErrorNum, LastErrorString)
                     LastErrorSource = "ModifFEetGarantie"
+                    ReLinkCustomerEquipmentCard(pinsID)
                     Return False
                 End If
             Else
                 SBOcomp.GetLastError(LastErrorNum, LastErrorString)
                 LastErrorSource = "ModifFEetGarantie"
+                ReLinkCustomerEquipmentCard(pinsID)
                 Return False
             End If
         End If
 
         Dim i As Integer
         Dim j As Integer
+        Dim bRetour As Boolean = True
 
 
         ' The loop variable is an Integer, so each collected ContractID is converted on the way
@@ -96,9 +100,12 @@ Partial Module frmAssistantRenouvellement
             'FA-618
             Ctr.CustomerCode = frmAssistantRenouvellement_CardCode
 
-            ' A failed contract or card update is only shown in the status bar. The loop goes on
-            ' and the function still returns True.
+            ' A failed contract or card update is shown in the status bar. The loop goes on
+            ' and the function then returns False.
             If Ctr.Update <> 0 Then
+                bRetour = False
+                SBOcomp.GetLastError(LastErrorNum, LastErrorString)
+                LastErrorSource = "ModifFEetGarantie"
                 SetStatusBarMessage("LocaOne : ModifFEetGarantie : Impossible de modifier le contrat " & i.ToString & " : " & SBOcomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Long, True)
             End If
 
@@ -114,6 +121,9 @@ Partial Module frmAssistantRenouvellement
                 SvB1.CustomerCode = frmAssistantRenouvellement_CardCode
 
                 If SvB1.Update <> 0 Then
+                    bRetour = False
+                    SBOcomp.GetLastError(LastErrorNum, LastErrorString)
+                    LastErrorSource = "ModifFEetGarantie"
                     SetStatusBarMessage("LocaOne : ModifFEetGarantie : Impossible de modifier le partenaire de la fiche équipement " & j.ToString & " : " & SBOcomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Long, True)
                 End If
 
@@ -125,7 +135,7 @@ Partial Module frmAssistantRenouvellement
             Return False
         End If
 
-        Return True
+        Return bRetour
 
     End Function
 
