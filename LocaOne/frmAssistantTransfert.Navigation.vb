@@ -69,7 +69,7 @@ Partial Module frmAssistantTransfert
 
                 ' A partial selection in gSelFe lists the chosen serial numbers with the contract
                 ' numbers. When every row is selected, only the contracts are named.
-                If oSelectedRowsClt.Count <> oGridClt.Rows.Count Then
+                If oSelectedRowsClt.Count > 0 AndAlso oSelectedRowsClt.Count <> oGridClt.Rows.Count Then
                     strMsgDeb = strMsgDeb.Substring(0, strMsgDeb.Length - 2) & " (équipements "
                     nbrLines = oSelectedRowsClt.Count
                     i = 0
