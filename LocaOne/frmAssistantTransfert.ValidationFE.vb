@@ -319,7 +319,7 @@ Partial Module frmAssistantTransfert
 
                                         'On crée le nouveau
                                         StrSelect = "INSERT INTO [@IXVINOR_CONTRATSERVICE] ([Code] ,[Name] ,[U_NumDevis] ,[U_FrequQte] ,[U_FrequUnite] ,[U_TypeDoc] ,[U_JourGen] ,[U_Souche]) VALUES ("
-                                        StrSelect &= "'" & SBOcomp.GetNewObjectKey.ToString & "','" & SBOcomp.GetNewObjectKey.ToString & "'," & oRecordSet.Fields.Item("U_NumDevis").Value.ToString
+                                        StrSelect &= "'" & SBOcomp.GetNewObjectKey.ToString & "','" & SBOcomp.GetNewObjectKey.ToString & "','" & StrClean(oRecordSet.Fields.Item("U_NumDevis").Value.ToString) & "'"
                                         StrSelect &= "," & oRecordSet.Fields.Item("U_FrequQte").Value.ToString & ",'" & oRecordSet.Fields.Item("U_FrequUnite").Value.ToString & "','" & oRecordSet.Fields.Item("U_TypeDoc").Value.ToString
                                         StrSelect &= "'," & oRecordSet.Fields.Item("U_JourGen").Value.ToString & ",'" & oRecordSet.Fields.Item("U_Souche").Value.ToString & "')"
                                         SBOTools.AddLog("frmAssistantTransfert_DoValidationFE : InsID=" & LaFE.ToString & ", ContractID=" & LeContractID.ToString & " : " & StrSelect, LogLevel.Detail)
@@ -472,7 +472,7 @@ Partial Module frmAssistantTransfert
                     oRecordSet_Bis.DoQuery("select Address2, U_IXVINOR_Chantier,CardCode, ShipToCode, U_DEP_LIV, U_MARCHE from OQUT where DocNum='" & StrClean(RefDevis.ToString) & "'")
 
                     Dim infosDevis As New Hashtable
-                    If Not oRecordSet.EoF Then
+                    If Not oRecordSet_Bis.EoF Then
                         infosDevis.Add("Address2", oRecordSet_Bis.Fields.Item(0).Value.ToString)
                         infosDevis.Add("U_IXVINOR_Chantier", oRecordSet_Bis.Fields.Item(1).Value.ToString)
                         infosDevis.Add("CardCode", oRecordSet_Bis.Fields.Item(2).Value.ToString)
