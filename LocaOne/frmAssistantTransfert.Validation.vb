@@ -14,7 +14,7 @@ Partial Module frmAssistantTransfert
         SBOTools.AddLog("frmAssistantTransfert_Validation", BoLogLevel.ll_Info)
         'Controle de la cohérence du chantier et du client lors du passage de CS en FE
 
-        Dim oRecordset As SAPbobsCOM.Recordset
+        Dim oRecordset As SAPbobsCOM.Recordset = Nothing
         Dim oGrid As SAPbouiCOM.Grid
 
         ' Forms of type MG2S_FAssTRFW skip the site, customer and market checks and go straight to
@@ -29,6 +29,7 @@ Partial Module frmAssistantTransfert
 
 
                 'Controle sur le remplacement du marché
+                Try
                 oRecordset = SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 oGrid = SBOApp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
 
@@ -62,6 +63,9 @@ Partial Module frmAssistantTransfert
                         End If
                     End If
                 End If
+                Finally
+                    If oRecordset IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
+                End Try
             End If
         End If
 
@@ -114,7 +118,7 @@ Partial Module frmAssistantTransfert
         Dim nomChantier As String = ""
         Dim CardCode As String = ""
         Dim strSQL As String
-        Dim oRecordset As SAPbobsCOM.Recordset
+        Dim oRecordset As SAPbobsCOM.Recordset = Nothing
         Try
             oRecordset = SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If NumDevis IsNot Nothing Then
@@ -191,6 +195,8 @@ Partial Module frmAssistantTransfert
         Catch ex As Exception
             ' Errors are shown, not rethrown. Fields set before the failure keep their new values.
             SBOTools.SetStatusBarMessage("LocaOne : frmAssistantTransfert_RenseigneAdresse : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If oRecordset IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
         End Try
     End Sub
 
