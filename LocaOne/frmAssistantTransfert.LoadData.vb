@@ -17,9 +17,11 @@ Partial Module frmAssistantTransfert
         ' changes.
         Dim strCodeFe As String = oGrid.DataTable.GetValue(0, rowNum)
         Dim strReq As String
+        Dim oCusEqTest As SAPbobsCOM.CustomerEquipmentCards = Nothing
+        Dim oRs As SAPbobsCOM.Recordset = Nothing
         Try
-            Dim oCusEqTest As SAPbobsCOM.CustomerEquipmentCards = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
-            Dim oRs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            oCusEqTest = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
+            oRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim myCombo As SAPbouiCOM.ComboBox = SBOforms.Item(pFormUID).Items.Item("cAgence").Specific
 
             If oCusEqTest.GetByKey(strCodeFe) Then
@@ -65,6 +67,9 @@ Partial Module frmAssistantTransfert
             ' Errors are only reported in the status bar, so fields written before the failure
             ' stay filled.
             LorriNo.SBOTools.SetStatusBarMessage("LocaOne : frmAssistantTransfert_LoadDataFromFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If oRs IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            If oCusEqTest IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oCusEqTest)
         End Try
     End Sub
 
@@ -78,10 +83,13 @@ Partial Module frmAssistantTransfert
         Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
         Dim strCodeDocEntry As String = oGrid.DataTable.GetValue(0, rowNum)
         Dim strReq As String
+        Dim oCusEqTest As SAPbobsCOM.CustomerEquipmentCards = Nothing
+        Dim oCs As SAPbobsCOM.ServiceContracts = Nothing
+        Dim oRs As SAPbobsCOM.Recordset = Nothing
         Try
-            Dim oCusEqTest As SAPbobsCOM.CustomerEquipmentCards = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
-            Dim oCs As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
-            Dim oRs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            oCusEqTest = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
+            oCs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+            oRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim myCombo As SAPbouiCOM.ComboBox = SBOforms.Item(pFormUID).Items.Item("cAgence").Specific
 
             If oCs.GetByKey(strCodeDocEntry) Then
@@ -127,6 +135,10 @@ Partial Module frmAssistantTransfert
 
         Catch ex As Exception
             LorriNo.SBOTools.SetStatusBarMessage("LocaOne : frmAssistantTransfert_LoadDataFromCS : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If oRs IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            If oCs IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oCs)
+            If oCusEqTest IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oCusEqTest)
         End Try
     End Sub
 
