@@ -184,6 +184,10 @@ Partial Module frmContratDeService
                     " <item uid=""IXVINOR_BPrev"" type=""4"" left=""460"" tab_order=""0"" width=""160"" top=""" & SBOforms.Item(pFormUID).Items.Item("53").Top.ToString & """ height=""" & SBOforms.Item(pFormUID).Items.Item("53").Height.ToString & """ visible=""1"" enabled=""1"" from_pane=""0"" to_pane=""0"" disp_desc=""0"" right_just=""0"" description="""" linkto="""" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1"">" & _
                     "  <AutoManagedAttribute />" & _
                     "  <specific caption=""Prévisualiser périodes"" />" & _
+                    "  </item>" & _
+                    " <item uid=""IXVINOR_Avt"" type=""4"" left=""200"" tab_order=""0"" width=""160"" top=""" & SBOforms.Item(pFormUID).Items.Item("53").Top.ToString & """ height=""" & SBOforms.Item(pFormUID).Items.Item("53").Height.ToString & """ visible=""1"" enabled=""1"" from_pane=""0"" to_pane=""0"" disp_desc=""0"" right_just=""0"" description="""" linkto="""" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1"">" & _
+                    "  <AutoManagedAttribute />" & _
+                    "  <specific caption=""Générer un document Word"" />" & _
                     "  </item>"
 
             ' The closing part is shared by all the item updates above.
@@ -221,6 +225,8 @@ Partial Module frmContratDeService
         CType(vForm.Items.Item("IXVINOR_TNDoc").Specific, EditText).Value = ""
         CType(vForm.Items.Item("IXVINOR_TDoc").Specific, ComboBox).Select("F", BoSearchKey.psk_ByValue)
         CType(vForm.Items.Item("IXVINOR_TSou").Specific, ComboBox).Select("0", BoSearchKey.psk_ByValue)
+        CType(vForm.Items.Item("IXVINOR_AltT").Specific, EditText).Value = ""
+        CType(vForm.Items.Item("IXVINOR_AltD").Specific, EditText).Value = ""
 
         ' A new contract returns to pane 4.
         SBOforms.Item(pFormUID).PaneLevel = 4
@@ -554,7 +560,11 @@ Partial Module frmContratDeService
 
             ' The quotation number is held in a user data source, not in the DB source, so it is
             ' copied by hand from U_NumDevis of row 0.
-            SBOTools.SetValDataSource(pFormUID, "IXVINOR_TNDoc", vForm.DataSources.DBDataSources.Item("@IXVINOR_CONTRATSERVICE").GetValue("U_NumDevis", 0), True)
+            If vForm.DataSources.DBDataSources.Item("@IXVINOR_CONTRATSERVICE").Size > 0 Then
+                SBOTools.SetValDataSource(pFormUID, "IXVINOR_TNDoc", vForm.DataSources.DBDataSources.Item("@IXVINOR_CONTRATSERVICE").GetValue("U_NumDevis", 0), True)
+            Else
+                SBOTools.SetValDataSource(pFormUID, "IXVINOR_TNDoc", "", True)
+            End If
 
             ' pConserveSelect = True rebuilds the series list for the stored document type but
             ' leaves the selection alone. The series just loaded from U_Souche is then not reset
@@ -640,10 +650,10 @@ Partial Module frmContratDeService
                 ' text is shown.
                 If ReturnValue Then
                     SBOTools.StatusBarSetText("LocaOne : " & SBOcomp.GetLastErrorDescription)
+                Else
+                    SBOTools.StatusBarSetText("Enregistrement réussi", CType(20, BoMessageTime), BoStatusBarMessageType.smt_Success)
+                    vForm.Mode = BoFormMode.fm_OK_MODE
                 End If
-
-                SBOTools.StatusBarSetText("Enregistrement réussi", CType(20, BoMessageTime), BoStatusBarMessageType.smt_Success)
-                vForm.Mode = BoFormMode.fm_OK_MODE
 
             End If
 
