@@ -122,6 +122,7 @@ Public Class frmDevis
 
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("Ouverture du devis " & DocEntry & " : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            Throw
         End Try
     End Sub
 
@@ -139,10 +140,12 @@ Public Class frmDevis
             If BusinessObjectInfo.FormTypeEx = "149" AndAlso _
                 BusinessObjectInfo.FormUID = FormUID AndAlso _
                 xmlDoc.SelectSingleNode("//DocumentParams//DocEntry").InnerText = DocEntry AndAlso _
-                BusinessObjectInfo.EventType = BoEventTypes.et_FORM_DATA_UPDATE Then
+                BusinessObjectInfo.EventType = BoEventTypes.et_FORM_DATA_UPDATE AndAlso _
+                Not BusinessObjectInfo.BeforeAction AndAlso _
+                BusinessObjectInfo.ActionSuccess Then
 
-                ' All four tests must hold: form type 149, the same form UID, the same DocEntry,
-                ' and an update event. Saving any other form or document leaves the flag false.
+                ' All tests must hold: form type 149, the same form UID, the same DocEntry,
+                ' and a successful after-action update event. Saving any other form or document leaves the flag false.
                 _Updated = True
             End If
 

@@ -115,7 +115,7 @@ Module frmSelectionModeleContrat
                         ' the selector open for another try.
                         If Not ListeOfFrmDevisToUpdate Is Nothing Then
                             For Each UnDevis As frmDevis In ListeOfFrmDevisToUpdate
-                                If Not UnDevis.Updated Then
+                                If Not UnDevis Is Nothing AndAlso Not UnDevis.Updated Then
                                     SBOapp.MessageBox("Vous devez d'abord modifier les devis modèles avant de lancer la génération des avenants.", , "Ok")
                                     Exit Sub
                                 End If

@@ -197,7 +197,7 @@ namespace SAPbouiCOM
         {
             bool bubble = true;
             if (FormDataEvent == null || !Passes(type, f.TypeEx)) return true;
-            var e = new BusinessObjectInfo { FormUID = f.UniqueID, FormTypeEx = f.TypeEx, EventType = type, BeforeAction = before, ObjectKey = objectKey };
+            var e = new BusinessObjectInfo { FormUID = f.UniqueID, FormTypeEx = f.TypeEx, EventType = type, BeforeAction = before, ActionSuccess = !before, ObjectKey = objectKey };
             FormDataEvent(ref e, ref bubble);
             return bubble;
         }
@@ -229,6 +229,8 @@ namespace SAPbouiCOM
         public string FormTypeEx { get; internal set; }
         public BoEventTypes EventType { get; internal set; }
         public bool BeforeAction { get; internal set; }
+        /// <summary>After the action: it succeeded (the stand-in raises the after event only then).</summary>
+        public bool ActionSuccess { get; internal set; }
         public string ObjectKey { get; internal set; }
     }
 
