@@ -13,13 +13,15 @@ Partial Module frmGenereDocs
     ''' nothing is thrown to the caller.
     ''' </summary>
     Function GenereDoc(ByRef TbContrats As SAPbobsCOM.Recordset, ByVal DateNext As Date, Optional ByVal DocPreEnregistre As Boolean = False) As String
+        Dim oSOrder As SAPbobsCOM.Documents = Nothing
+        Dim oTempSOrder As SAPbobsCOM.Documents = Nothing
+        Dim TempRs As SAPbobsCOM.Recordset = Nothing
         Try
             LorriNo.SBOTools.AddLog("GenereDoc(" & TbContrats.Fields.Item("Code").Value.ToString & "," & DateNext.ToString & "," & DocPreEnregistre.ToString & ")", 4)
             Dim DtfinPeriode As Date
             Dim ObjTypeDoc As SAPbobsCOM.BoObjectTypes
-            Dim oSOrder As SAPbobsCOM.Documents = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations), SAPbobsCOM.Documents)
-            Dim oTempSOrder As SAPbobsCOM.Documents
-            Dim TempRs As SAPbobsCOM.Recordset = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+            oSOrder = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations), SAPbobsCOM.Documents)
+            TempRs = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             Dim SqlQuery As String
             Dim TypeDocument As SAPbobsCOM.BoObjectTypes
             '+++++++++++++++++++++++++++++++++++++++++++++++++++++
@@ -91,7 +93,7 @@ Partial Module frmGenereDocs
                         ' For invoices only, DocDate must fall in a month and year that has a
                         ' rate-1 row for the series' end-string currency. If there are no such
                         ' rows, no check is made. The exception ends up as the returned message.
-                        TempRs.DoQuery("SELECT RateDate FROM ORTT INNER JOIN NNM1 ON ORTT.Currency=NNM1.EndStr WHERE ORTT.Rate=1 AND NNM1.Series=" & ObsaTix.Objets.StrClean(CStr(TbContrats.Fields.Item("U_Souche").Value)))
+                        TempRs.DoQuery("SELECT RateDate FROM ORTT INNER JOIN NNM1 ON ORTT.Currency=NNM1.EndStr WHERE ORTT.Rate=1 AND NNM1.Series=" & CInt(ObsaTix.Objets.xVal(TbContrats.Fields.Item("U_Souche").Value)).ToString)
                         If TempRs.EoF = False Then
                             Dim EtatOk As Boolean = False
                             While TempRs.EoF = False
@@ -164,9 +166,11 @@ Partial Module frmGenereDocs
             For Each Prop In oType.GetInterface("IDocument_Lines").GetProperties
                 If Prop.CanWrite = False Then
                     Try
-                        If Not oXmlDoc.SelectSingleNode("/BOM/BO/Document_Lines/row").SelectSingleNode("//" & Prop.Name) Is Nothing Then
-                            oXmlDoc.SelectSingleNode("/BOM/BO/Document_Lines/row").RemoveChild(oXmlDoc.SelectSingleNode("//" & Prop.Name))
-                        End If
+                        For Each LineRow As XmlNode In oXmlDoc.SelectNodes("/BOM/BO/Document_Lines/row")
+                            If Not LineRow.SelectSingleNode(Prop.Name) Is Nothing Then
+                                LineRow.RemoveChild(LineRow.SelectSingleNode(Prop.Name))
+                            End If
+                        Next
                     Catch ex As Exception
                         LorriNo.SBOTools.AddLog("LocaOne : Exception lors de la suppression de la propriété " & Prop.Name & " de la branche /BOM/BO/Document_Lines/row du XML du document : " & ex.Message & ex.StackTrace, 1)
                     End Try
@@ -196,7 +200,7 @@ Partial Module frmGenereDocs
 
             With oTempSOrder
                 CType(.Browser, SAPbobsCOM.IDataBrowser).ReadXml(oXmlDoc.OuterXml, 0)
-                .Series = CType(TbContrats.Fields.Item("U_Souche").Value, Int32)
+                If TbContrats.Fields.Item("U_Souche").Value.ToString <> "" Then .Series = CType(TbContrats.Fields.Item("U_Souche").Value, Int32)
                 ' A draft only becomes the intended document type through DocObjectCode.
                 If DocPreEnregistre = True Then .DocObjectCode = TypeDocument
                 .DocDate = DocDate
@@ -229,6 +233,7 @@ Partial Module frmGenereDocs
                         If DtfinPeriode = TbContrats.Fields.Item("endDate").Value Then
                             Dim TempRs1 As SAPbobsCOM.Recordset = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
                             TempRs1.DoQuery("UPDATE OCTR SET U_IXVINOR_SUIVIREN='FO' WHERE ContractID=" & TbContrats.Fields.Item("ContractID").Value.ToString)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(TempRs1)
                         End If
                     End If
                     Return "Ok"
@@ -239,6 +244,10 @@ Partial Module frmGenereDocs
         Catch ex As Exception
             LorriNo.SBOTools.StatusBarSetText("LocaOne : GenereDoc : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", CType(5, SAPbouiCOM.BoMessageTime), SAPbouiCOM.BoStatusBarMessageType.smt_Error)
             Return ex.Message
+        Finally
+            If Not TempRs Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(TempRs)
+            If Not oTempSOrder Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oTempSOrder)
+            If Not oSOrder Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oSOrder)
         End Try
 
     End Function
