@@ -268,7 +268,7 @@ Partial Module frmGenereDocs
 
                             ctrl += 1
                             txtValeur = CType(oMatrix.Columns.Item(3).Cells.Item(oMatrix.RowCount).Specific, SAPbouiCOM.EditText)
-                            txtValeur.Value = GenereDoc(TbContrats, LastProdDateNMoinsUn, CType(SBOforms.Item(pFormUID).Items.Item("oPreenr").Specific, SAPbouiCOM.OptionBtn).Selected)
+                            txtValeur.Value = GenereDoc(TbContrats, debFromautlPerDay, CType(SBOforms.Item(pFormUID).Items.Item("oPreenr").Specific, SAPbouiCOM.OptionBtn).Selected)
                         End If
                     End If
                 End If
@@ -407,6 +407,8 @@ Partial Module frmGenereDocs
             LastProdDateNMoinsUn = finFromcurrPerDay.AddDays(1)
         End While
 
+        Runtime.InteropServices.Marshal.ReleaseComObject(TbTmp)
+        TbTmp = Nothing
     End Sub
 #End Region
 End Module
