@@ -53,7 +53,7 @@ Partial Module frmGenereDocs
             vDd = DateAdd(DateInterval.Day, 1, oTb.Fields.Item(0).Value)
         End If
         vDebContrat = pStartDate
-        vSQL = "SELECT MAX(U_Date1) FROM [@IXVINOR_LocaOne_EvtCS] WHERE U_ContractID='" & Replace(pContractID.ToString, "'", "''") & "' AND U_Nature=4 AND U_Annule<>'N'"
+        vSQL = "SELECT MAX(U_Date1) FROM [@IXVINOR_LocaOne_EvtCS] WHERE U_ContractID='" & Replace(pContractID.ToString, "'", "''") & "' AND U_Nature=4 AND U_Annule='N'"
         oTb.DoQuery(vSQL)
         ' A later date from a nature 4 event that is not cancelled moves the start of the
         ' uncovered range forward past the billed periods.
@@ -187,7 +187,7 @@ Partial Module frmGenereDocs
                     If pPrevisu = False AndAlso Not TbContrats Is Nothing Then 'Mode génération
                         iCol += 1
                         oEditText = oMatrix.Columns.Item(3).Cells.Item(oMatrix.RowCount).Specific
-                        oEditText.Value = GenereDoc(TbContrats, vDd, CType(SBOforms.Item(pFormUID).Items.Item("oPreenr").Specific, OptionBtn).Selected)
+                        oEditText.Value = GenereDoc(TbContrats, vDeSR, CType(SBOforms.Item(pFormUID).Items.Item("oPreenr").Specific, OptionBtn).Selected)
                     End If
                 End If
             End If
