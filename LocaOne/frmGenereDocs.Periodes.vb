@@ -103,7 +103,7 @@ Partial Module frmGenereDocs
             If rs.Fields.Item(0).Value > CDate("01/01/1980") Then
                 ' date de mise en service trouvée
                 rsPeriode.DoQuery("SELECT MAX(U_Date1) FROM [@IXVINOR_LocaOne_EvtCS] WHERE U_ContractID=" & SqlEntier(pContractID) & " AND U_Nature=4 AND U_Annule<>'Y'")
-                If rs.EoF = True OrElse rs.Fields.Item(0).Value < CDate("01/01/1980") Then
+                If rsPeriode.EoF = True OrElse rsPeriode.Fields.Item(0).Value < CDate("01/01/1980") Then
                     ' date de fin pas trouvée
                     dateMES = CDate("31/12/2099")
                 Else
