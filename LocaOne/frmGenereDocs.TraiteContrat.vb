@@ -95,7 +95,7 @@ Partial Module frmGenereDocs
         If strDate1 <> "" Then DateGen = DStr2Date(strDate1)
 
         ' Dates before 1900 are treated as unset throughout this routine.
-        If DateFact < #01/01/1900# Then DateFact = DateGen.AddMonths(-1)
+        If DateFact < #01/01/1900# AndAlso strDate1 <> "" Then DateFact = DateGen.AddMonths(-1)
 
         If GetValEditText(pFormUID, "DateAu").Trim <> "" Then
             DateNextDoc = DStr2Date(GetValEditText(pFormUID, "DateAu"))
@@ -236,11 +236,11 @@ Partial Module frmGenereDocs
         ' reported when its date is within DateDu to DateFact1.
         If AlerteTxt <> "" Then
             If AlerteDate <= #01/01/1900# AndAlso AlerteInTime Then
-                AlerteMsg += "Alerte sur le contrat " + TbContrats.Fields.Item("Code").Value + " : " + AlerteTxt + vbCrLf
+                AlerteMsg += "Alerte sur le contrat " + If(TbContrats Is Nothing, pContractID, TbContrats.Fields.Item("Code").Value) + " : " + AlerteTxt + vbCrLf
             End If
 
             If AlerteDate >= DateDu AndAlso AlerteDate <= DateFact1 Then
-                AlerteMsg += "Alerte sur le contrat " + TbContrats.Fields.Item("Code").Value + " pour le " + AlerteDate.ToShortDateString + " : " + AlerteTxt + vbCrLf
+                AlerteMsg += "Alerte sur le contrat " + If(TbContrats Is Nothing, pContractID, TbContrats.Fields.Item("Code").Value) + " pour le " + AlerteDate.ToShortDateString + " : " + AlerteTxt + vbCrLf
             End If
         End If
 
