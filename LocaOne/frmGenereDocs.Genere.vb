@@ -19,8 +19,8 @@ Partial Module frmGenereDocs
     ''' </summary>
     Public Sub Genere(ByVal pFormUID As String, Optional ByVal pPrevisu As Boolean = False)
 
-        Dim rs As SAPbobsCOM.Recordset
-        Dim rs2 As SAPbobsCOM.Recordset
+        Dim rs As SAPbobsCOM.Recordset = Nothing
+        Dim rs2 As SAPbobsCOM.Recordset = Nothing
         Dim ProgBar As SAPbouiCOM.ProgressBar = Nothing
         Dim strQuery As String
         Dim oMatrix As SAPbouiCOM.Matrix
@@ -161,7 +161,7 @@ Partial Module frmGenereDocs
                     Dim iGrp As Integer
                     If Integer.TryParse(sGrp.Trim(), iGrp) Then sGroupes &= If(sGroupes = "", "", ",") & iGrp.ToString()
                 Next
-                strQuery += " And CstmrCode in (Select CardCode from OCRD where GroupCode in (" + sGroupes + "))"
+                strQuery += " And CstmrCode in (Select CardCode from OCRD where GroupCode in (" + If(sGroupes = "", "NULL", sGroupes) + "))"
             End If
 
             If Not SBOTools.GetValDataSource(pFormUID, "CarClients", True) = "" Then
@@ -373,6 +373,9 @@ Partial Module frmGenereDocs
             SBOTools.StatusBarSetText("LocaOne : Genere : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
             ' Releases any freeze left on the form, so it stays usable after an error.
             SBOforms.Item(pFormUID).Freeze(False)
+        Finally
+            If Not rs Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            If Not rs2 Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
         End Try
     End Sub
 
