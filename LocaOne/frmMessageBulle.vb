@@ -46,8 +46,9 @@ Public Class frmMessageBulle
             Me.TopMost = True
             ' Corners are rounded with a 25 by 25 pixel ellipse.
             Dim r As Long = GDI32Wrappers.CreateRoundRectRgn(0, 0, Me.Width, Me.Height, 25, 25)
-            User32Wrappers.SetWindowRgn(Me.Handle, New IntPtr(r), True)
-            GDI32Wrappers.DeleteObject(New IntPtr(r))
+            If User32Wrappers.SetWindowRgn(Me.Handle, New IntPtr(r), True) = 0 Then
+                GDI32Wrappers.DeleteObject(New IntPtr(r))
+            End If
             Me.Timer1.Enabled = True
             AlreadyLoaded = True
         End If
