@@ -80,13 +80,11 @@ Module frmParametres
                     Dim mEdit As SAPbouiCOM.EditText = CType(SBOforms.Item(pFormUID).Items.Item(pEvent.ItemUID).Specific, SAPbouiCOM.EditText)
 
                     ' SelectedObjects is Nothing when the list is closed without a choice. In that
-                    ' case the bound field is cleared.
-                    If Not IsNothing(oCFLEvento.SelectedObjects) Then
+                    ' case the bound field keeps its value.
+                    If Not pEvent.BeforeAction AndAlso Not IsNothing(oCFLEvento.SelectedObjects) Then
                         ' Only the first column of the first selected row is kept, and it is
                         ' written to row 0 of the data source rather than to the edit itself.
                         SBOforms.Item(pFormUID).DataSources.DBDataSources.Item(mEdit.DataBind.TableName).SetValue(mEdit.DataBind.Alias, 0, oCFLEvento.SelectedObjects.GetValue(0, 0).ToString)
-                    Else
-                        SBOforms.Item(pFormUID).DataSources.DBDataSources.Item(mEdit.DataBind.TableName).SetValue(mEdit.DataBind.Alias, 0, "")
                     End If
 
                 End If
@@ -206,6 +204,8 @@ Module frmParametres
                 sMode = "UPDATE"
             Else
                 sMode = "ADD"
+                Params.Code = "1"
+                Params.Name = "1"
             End If
 
             ' Values come from the current row (Form.Offset) of the form's data source, which is
@@ -238,7 +238,7 @@ Module frmParametres
             End If
 
         Catch ex As Exception
-            SBOTools.StatusBarSetText("LocaOne : " & ex.Message, CType(5, SAPbouiCOM.BoMessageTime), SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+            SBOTools.StatusBarSetText("LocaOne : " & ex.Message, CType(5, SAPbouiCOM.BoMessageTime), SAPbouiCOM.BoStatusBarMessageType.smt_Error)
         End Try
     End Sub
 
@@ -274,7 +274,9 @@ Module frmParametres
                 Params = SBOcomp.UserTables.Item("IXVINOR_LOCAONE_PARAMS")
                 Params.Code = "1"
                 Params.Name = "1"
-                Params.Add()
+                If Params.Add() <> 0 Then
+                    SBOTools.StatusBarSetText("LocaOne : " & SBOcomp.GetLastErrorDescription, CType(5, SAPbouiCOM.BoMessageTime), SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                End If
                 Form.DataSources.DBDataSources.Item("@IXVINOR_LOCAONE_PARAMS").Query(oConditions)
             End If
 
