@@ -160,11 +160,15 @@ Module frmRemplaceSouche
             oProg = SBOapp.StatusBar.CreateProgressBar("Mise à jour des contrats de service en cours...", oRsData.RecordCount, False)
             oProg.Value = 0
             While Not oRsData.EoF
-                oUTable.GetByKey(oRsData.Fields.Item("Code").Value)
+                If Not oUTable.GetByKey(oRsData.Fields.Item("Code").Value) Then
+                    Throw New Exception(SBOcomp.GetLastErrorDescription())
+                End If
                 ' The target value is read from the combo again for every contract, so all
                 ' contracts get the series shown when the loop reads it.
                 oUTable.UserFields.Fields.Item("U_Souche").Value = oCFin.Selected.Value.ToString
-                oUTable.Update()
+                If oUTable.Update() <> 0 Then
+                    Throw New Exception(SBOcomp.GetLastErrorDescription())
+                End If
                 ' This check keeps the bar value from going past its maximum.
                 If oProg.Value < oProg.Maximum Then oProg.Value = oProg.Value + 1
                 oRsData.MoveNext()
@@ -244,7 +248,7 @@ Module frmRemplaceSouche
             ' columns can still give several rows for one series. Comparing with the previous
             ' value adds only the first row of each series to the combo.
             If sVarTmp <> sSerieLast Then
-                oCIni.ValidValues.Add(oRsData.Fields.Item("U_Souche").Value.ToString, oRsData.Fields.Item("SeriesName").Value.ToString & " (" & CType(CInt(oRsData.Fields.Item("ObjectCode").Value), SAPbobsCOM.BoObjectTypes).ToString & ")")
+                oCIni.ValidValues.Add(oRsData.Fields.Item("U_Souche").Value.ToString, oRsData.Fields.Item("SeriesName").Value.ToString & " (" & CType(CInt(Val(oRsData.Fields.Item("ObjectCode").Value.ToString)), SAPbobsCOM.BoObjectTypes).ToString & ")")
             End If
             sSerieLast = sVarTmp
             oRsData.MoveNext()
