@@ -35,7 +35,7 @@ Module frmSelectionModeleContrat
     Public TitreEcrans As String
     ''' <summary>
     ''' 0 means no contract. DoFusion and DoFusionEch may fill it from the equipment's contract, and
-    ''' the value then stays until ResetParam.
+    ''' the value then stays until ResetParam, except in bOK_Click's per-equipment loop.
     ''' </summary>
     Public ContractID As Integer
     Public Operation As String
@@ -292,8 +292,9 @@ Module frmSelectionModeleContrat
                     If insID.Length > 1 Then
                         ' The loop stops early once DoFusion has found a "<FOREACH:" tag and set
                         ' MultiRowsDoc. That single document already covers every entry of insID,
-                        ' so no per-equipment documents follow. MultiRowsDoc is cleared after the
-                        ' loop, so the next run starts per equipment again.
+                        ' so no per-equipment documents follow. MultiRowsDoc is cleared before and
+                        ' after the loop, so each run starts per equipment.
+                        MultiRowsDoc = False
                         While iNdx < insID.Length AndAlso MultiRowsDoc = False
                             If Not insID(iNdx) = 0 Then
                                 ' The letter follows the position in insID, not the number of
@@ -318,7 +319,9 @@ Module frmSelectionModeleContrat
                                     ForceLectureInfosCS = False
                                 Else
 
+                                    Dim ContractIDAvant As Integer = ContractID
                                     DoFusion(SBOTools.GetValDataSource(pFormUID, "NomFic", True), insID(iNdx))
+                                    ContractID = ContractIDAvant
                                     ForceLectureInfosCS = False
                                 End If
 
@@ -451,7 +454,7 @@ Module frmSelectionModeleContrat
                     ' The name holds only the prefix, the customer and a timestamp. File.Copy does
                     ' not overwrite, so a second document for the same customer with the same
                     ' timestamp text makes it throw into the Catch.
-                    FileName = PrefixDoc & "_" & CardCode & "_" & Format(Now, "yyyyMMddhhmm")
+                    FileName = PrefixDoc & "_" & CardCode & "_" & Format(Now, "yyyyMMddHHmm")
                     DocPath = DossMod & "\" & FileName & ".doc"
 
                 Case EnumTypeModele.Avenant
@@ -464,7 +467,7 @@ Module frmSelectionModeleContrat
                     ' PrefixDoc "Av_TrfDepot", CardCode "C001", ContractID 12 and IdFe 345 give
                     ' "Av_TrfDepot_C001_Cnt12_FE345_" followed by the timestamp, before
                     ' CleanNomChamp.
-                    FileName = FileName & "_" & Format(Now, "yyyyMMddhhmm")
+                    FileName = FileName & "_" & Format(Now, "yyyyMMddHHmm")
                     FileName = Objets.CleanNomChamp(FileName)
 
                     DocPath = DocPath & "\" & FileName & ".doc"
@@ -884,6 +887,7 @@ Module frmSelectionModeleContrat
                                          " from qut1 inner join oqut on oqut.docentry=qut1.docentry group by qut1.docentry, docnum) oqutbrut on oqutbrut.docnum=t0.U_numdevis" & _
                                          " where t0.code  =" & ContractID.ToString
                 ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
+                If Not aDSdata.Tables.Contains("ECHBRUT") Then ADOda.Fill(aDSdata, "ECHBRUT")
 
                 mySQLcmdCNC = "SELECT CAST(SUM(LineTotal) AS Numeric(19,2)) AS Total, CAST(SUM(LineTotal/Quantity) AS Numeric(19,2)) AS Mens " & _
                                                              "FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry " & _
@@ -1201,9 +1205,8 @@ Module frmSelectionModeleContrat
                         rsetBp.DoQuery("select * from octr left join ctr1 on octr.ContractID=ctr1.ContractID where ctr1.InsID=" & IdFe.ToString & " AND SrvcType='R'")
                         If Not rsetBp.EoF Then
                             ' ContractID is a module field, so the contract found here stays set
-                            ' after DoFusion returns. In bOK_Click's loop, the next equipment then
-                            ' skips the CorrespondanceInsIDContractID branch, and its file name
-                            ' carries "_Cnt" with this id. ResetParam is what puts it back to 0.
+                            ' after DoFusion returns. bOK_Click's loop puts the previous value
+                            ' back after each equipment; otherwise ResetParam puts it back to 0.
                             ContractID = Integer.Parse(rsetBp.Fields.Item("ContractID").Value.ToString)
                         End If
                     End If
@@ -1419,7 +1422,7 @@ Module frmSelectionModeleContrat
                     DossMod = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_DossAve2").Value.ToString & "\"
                     FileName = PrefixDoc & "_" & CardCode
                     If ContractID <> 0 Then FileName = FileName & "_Cnt" & ContractID.ToString
-                    FileName = FileName & "_" & Format(Now, "yyyyMMddhhmm")
+                    FileName = FileName & "_" & Format(Now, "yyyyMMddHHmm")
                     FileName = Objets.CleanNomChamp(FileName)
                     DocPath = DocPath & "\" & FileName & ".doc"
 
@@ -1505,13 +1508,16 @@ Module frmSelectionModeleContrat
 
 
                 'Chargement des données de EVT CS
-                ADOda.SelectCommand = New OleDb.OleDbCommand("select * from ctr1 where ctr1.contractid=" & ContractID.ToString, ADOcnSBO)
+                ADOda.SelectCommand = New OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2" & _
+                                                             " from [@IXVINOR_LOCAONE_EVTCS]" & _
+                                                             " where U_ContractID=" & ContractID.ToString & " order by cast(code as int) desc", ADOcnSBO)
                 If Not aDSdata.Tables.Contains("EVTCS") Then ADOda.Fill(aDSdata, "EVTCS")
 
                 'Fusion du dernier(s) événement(s) fe
                 ADOda.SelectCommand = New OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2" & _
                                                              " from [@IXVINOR_LOCAONE_EVTFE]" & _
                                                              " where U_InsID IN (select InsID from ctr1 where contractid=" & ContractID.ToString & ") order by cast(code as int) desc", ADOcnSBO)
+                If Not aDSdata.Tables.Contains("EVTFE") Then ADOda.Fill(aDSdata, "EVTFE")
 
             End If
 
@@ -1665,7 +1671,7 @@ Module frmSelectionModeleContrat
             ' Needs insID with at least two entries; Nothing or a shorter array throws into the
             ' Catch before any file is copied.
             FileName = FileName & "_FE" & insID(0).ToString & "-" & insID(1).ToString
-            FileName = FileName & "_" & Format(Now, "yyyyMMddhhmm")
+            FileName = FileName & "_" & Format(Now, "yyyyMMddHHmm")
             FileName = Objets.CleanNomChamp(FileName)
 
             DocPath = DocPath & "\" & FileName & ".doc"
@@ -1751,7 +1757,7 @@ Module frmSelectionModeleContrat
             ADOda.Fill(aDSdata, "DATE")
             'fusion de lechéancier mensuel
             mySQLcmdCNC = "select (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) " & _
-                "AS NBECH,  CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECH, CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECHTTC, CAST((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE as Numeric(19,2)) " & _
+                "AS NBECH,  CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECH, CAST((OQUT.DocTotal) as Numeric(19,2)) AS MNTECHTTC, CAST((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE as Numeric(19,2)) " & _
                 "AS MENS,CAST((OQUT.DocTotal-OQUT.VatSum) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, " & _
                 "CAST((OQUT.DocTotal) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC" & _
                                          " from [@IXVINOR_ContratService] t0" & _
@@ -1833,9 +1839,8 @@ Module frmSelectionModeleContrat
             ADOda.SelectCommand = New OleDb.OleDbCommand(mySQLcmdCNC, ADOcnSBO)
             ADOda.Fill(aDSdata, "2NDBRUT")
 
-            ' Reads OCTR's first row without checking the count, so OCTR must hold a row whenever
-            ' the two amounts match.
-            If aDSdata.Tables("1ER").Rows(0).Item("Mens").ToString = aDSdata.Tables("2ND").Rows(0).Item("Mens").ToString Then
+            ' OCTR's first row is read only when OCTR holds a row.
+            If aDSdata.Tables("1ER").Rows(0).Item("Mens").ToString = aDSdata.Tables("2ND").Rows(0).Item("Mens").ToString And aDSdata.Tables("OCTR").Rows.Count > 0 Then
                 aDSdata.Tables("1ER").Rows(0).Item("Periode") = "du 1er au " & aDSdata.Tables("OCTR").Rows(0).Item("NBMOIS").ToString & "ème mois"
                 aDSdata.Tables("2ND").Rows(0).Item("Periode") = ""
                 aDSdata.Tables("2ND").Rows(0).Item("Mens") = ""
@@ -1951,6 +1956,9 @@ Module frmSelectionModeleContrat
                             rs = oContract.Update
                             If rs <> 0 Then
                                 GenereMsgBox("le contrat n°" & oContract.ContractID.ToString, DossMod & "\" & FileName & "." & FileExt)
+                            Else
+                                ' Ajout de la Pieces Jointes sur SBO Annulation On supprime la Piece Jointes
+                                clsAnnulation.AddPieceJointes(Operation, ContractID.ToString, clsAnnulation.enTypeElement.ContratDeService, FileName)
                             End If
                         Else
                             GenereMsgBox("le contrat n°" & oContract.ContractID.ToString, DossMod & "\" & FileName & "." & FileExt)
