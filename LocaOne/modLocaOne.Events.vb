@@ -269,6 +269,7 @@ Partial Module modLocaOne
         Filtre = Nothing
         FiltresEv = New SAPbouiCOM.EventFiltersClass
         LeFichier = New StreamReader(pFileName)
+        Try
 
         While Not LeFichier.EndOfStream
 
@@ -300,7 +301,9 @@ Partial Module modLocaOne
         ' Replaces the application's filters, so only the event types and forms listed in the file
         ' reach this add-on.
         SboApp.SetFilter(FiltresEv)
-        LeFichier.Close()
+        Finally
+            LeFichier.Close()
+        End Try
 
     End Sub
 
