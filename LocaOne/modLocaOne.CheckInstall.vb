@@ -953,9 +953,10 @@ Partial Module modLocaOne
         ' created; fields added below start empty or at their defaults on that row.
         ' Liste_Chantier_Devis reads U_Souche from this table with no WHERE clause, so it relies
         ' on there being exactly one row.
-        SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").Code = "1"
-        SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").Name = "1"
-        SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").Add()
+        Dim _ut As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params")
+        _ut.Code = "1"
+        _ut.Name = "1"
+        _ut.Add()
       End If
 
       'Numero de la souche des devis modeles
@@ -2718,7 +2719,7 @@ Partial Module modLocaOne
       ' for any other series the IF yields no result set. If that table held several rows,
       ' @LaSouche would take its value from only one of them.
       If SBOTools.CheckFormatedSearch("IXVINOR_LocaOne", "Liste_Chantier_Devis", Qry, _
-      "139", "U_IXVINOR_Chantier", "-1", Nothing, False) <> 0 _
+      "149", "U_IXVINOR_Chantier", "-1", Nothing, False) <> 0 _
         Then
         Fatal("Impossible de créer ou modifier la requête 'Liste_Chantier_Devis'")
       End If
