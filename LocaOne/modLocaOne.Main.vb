@@ -295,8 +295,9 @@ Partial Module modLocaOne
             Dim oTmpRr As SAPbobsCOM.Recordset
 
             ' Positions the parameters table on row "1" before its U_GrpDelnk field is read.
-            CType(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params"), SAPbobsCOM.IUserTable).GetByKey("1")
-            SBOTools.oItemGroupsDeLink = CType(CType(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params"), SAPbobsCOM.IUserTable).UserFields.Fields.Item("U_GrpDelnk").Value, Integer)
+            Dim oParams As SAPbobsCOM.IUserTable = CType(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params"), SAPbobsCOM.IUserTable)
+            oParams.GetByKey("1")
+            SBOTools.oItemGroupsDeLink = CType(oParams.UserFields.Fields.Item("U_GrpDelnk").Value, Integer)
 
             fSplash.SetInfos("LocaOne initialisé.")
 
@@ -423,8 +424,9 @@ Partial Module modLocaOne
     Public Function GetSoucheDevisModele(Optional ByVal Champs As String = "U_Souche") As Integer
         ' Reads row "1" of the parameters table and returns the column named by Champs. There is
         ' no Try, so a missing field or a non-integer value is raised to the caller.
-        CType(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params"), SAPbobsCOM.IUserTable).GetByKey("1")
-        Return CInt(CType(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params"), SAPbobsCOM.IUserTable).UserFields.Fields.Item(Champs).Value)
+        Dim oParams As SAPbobsCOM.IUserTable = CType(SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params"), SAPbobsCOM.IUserTable)
+        oParams.GetByKey("1")
+        Return CInt(oParams.UserFields.Fields.Item(Champs).Value)
     End Function
 
 End Module
