@@ -159,12 +159,14 @@ Partial Module modLocaOne
                 For i = 1 To ColFeConservees.Count
                     AddLog("ScindeContrat : contrat : " & ContractID & " : Scindage du contrat : FE conservée : " & ColFeConservees(i).ToString, 4)
                     oRs.DoQuery("Select ItemCode, InternalSN from OINS where InsId='" & ColFeConservees(i).ToString.Replace("'", "''") & "'")
-                    ServiceContractor.Lines.ItemCode = oRs.Fields.Item(0).Value.ToString
-                    ServiceContractor.Lines.InternalSerialNum = oRs.Fields.Item(1).Value.ToString
-                    ' The same rule applies to the kept cards. These are written over the line
-                    ' left by the SQL at 78–79.
-                    If ColFeConservees.Count > ServiceContractor.Lines.Count Then
-                        ServiceContractor.Lines.Add()
+                    If Not oRs.EoF Then
+                        ServiceContractor.Lines.ItemCode = oRs.Fields.Item(0).Value.ToString
+                        ServiceContractor.Lines.InternalSerialNum = oRs.Fields.Item(1).Value.ToString
+                        ' The same rule applies to the kept cards. These are written over the line
+                        ' left by the SQL at 78–79.
+                        If ColFeConservees.Count > ServiceContractor.Lines.Count Then
+                            ServiceContractor.Lines.Add()
+                        End If
                     End If
                 Next
 
