@@ -43,9 +43,9 @@ Partial Module modLocaOne
         ' The WHERE clause makes this idempotent: the block is prepended only when the history
         ' does not already begin with the same text, so a second call for the same contract adds
         ' nothing. When the contract has no lines, str is empty, LEFT(...,0) equals '' and no row
-        ' is updated. The prefix is read from a VARCHAR(255) cast, so at most 255 characters are
+        ' is updated. The prefix is read from an NVARCHAR(MAX) cast, so the whole block is
         ' compared.
-        strsql = "UPDATE OCTR SET U_IXVINOR_HISTO=CAST('" + StrClean(str) + "' AS NVARCHAR(MAX))+COALESCE(CAST(U_IXVINOR_HISTO AS NVARCHAR(MAX)),'') WHERE ContractID=" + pContractID.ToString + " AND LEFT(COALESCE(CAST(U_IXVINOR_HISTO AS VARCHAR(255)),'')," + str.Length.ToString + ")<>'" + StrClean(str) + "'"
+        strsql = "UPDATE OCTR SET U_IXVINOR_HISTO=CAST('" + StrClean(str) + "' AS NVARCHAR(MAX))+COALESCE(CAST(U_IXVINOR_HISTO AS NVARCHAR(MAX)),'') WHERE ContractID=" + pContractID.ToString + " AND LEFT(COALESCE(CAST(U_IXVINOR_HISTO AS NVARCHAR(MAX)),'')," + str.Length.ToString + ")<>'" + StrClean(str) + "'"
         oRs.DoQuery(strsql)
     End Sub
 
