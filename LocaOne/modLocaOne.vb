@@ -67,6 +67,7 @@ Partial Module modLocaOne
     ''' </summary>
     Public Function GetInfosFE(ByVal pInsID As Integer) As String
         Dim oRS As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         ' The identifier is an Integer, so only a number can be concatenated into the query.
         oRS.DoQuery("SELECT * FROM OINS WHERE insID=" & pInsID.ToString)
 
@@ -75,6 +76,9 @@ Partial Module modLocaOne
         Return "Client : " + oRS.Fields.Item("customer").Value + " - " + oRS.Fields.Item("custmrName").Value + vbNewLine + _
                 "N° de Série : " + oRS.Fields.Item("internalSN").Value + vbNewLine + _
                 "Chantier : " + oRS.Fields.Item("instLction").Value
+        Finally
+            Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+        End Try
     End Function
 
     ''' <summary>
@@ -83,6 +87,7 @@ Partial Module modLocaOne
     ''' </summary>
     Public Function GetInfosContrat(ByVal pContractID As Integer) As String
         Dim oRS As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         oRS.DoQuery("select cstmrcode, cstmrName, descriptio, contractid from octr where contractid=" & pContractID.ToString)
 
         ' A missing contract gives a message instead of an error, so callers always get
@@ -115,6 +120,9 @@ Partial Module modLocaOne
         Else
             Return vStr & "Aucun"
         End If
+        Finally
+            Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+        End Try
     End Function
 
     #End Region
