@@ -202,9 +202,9 @@ Partial Module frmAssistantRenouvellement
                 Case "t"
                     If CType(myChamps.Specific, SAPbouiCOM.EditText).Value.Trim = "" Then Return myChampsObligatoire(i).Substring(myChampsObligatoire(i).IndexOf(":") + 1)
                     ' The day is validated only when cTermEchu is "N", and then it must be an
-                    ' integer no greater than 31.
+                    ' integer from 1 to 31.
                     If myChampsDisplayName.Equals("tJourGen") AndAlso SBOTools.GetValComboBox(pformUid, "cTermEchu") = "N" Then
-                        If Not Integer.TryParse(CType(myChamps.Specific, SAPbouiCOM.EditText).Value, j) OrElse j > 31 Then Return myChampsObligatoire(i).Substring(myChampsObligatoire(i).IndexOf(":") + 1) & "(Err)"
+                        If Not Integer.TryParse(CType(myChamps.Specific, SAPbouiCOM.EditText).Value, j) OrElse j < 1 OrElse j > 31 Then Return myChampsObligatoire(i).Substring(myChampsObligatoire(i).IndexOf(":") + 1) & "(Err)"
                     End If
                     If myChampsDisplayName.Equals("tFrequQte") Then
                         ' The frequency must be an integer other than 0 and no greater than 12.
