@@ -291,7 +291,8 @@ Partial Module frmAssistantRenouvellement
                             End While
                             SBOapp.MessageBox(Zestring & vbNewLine, , "Ok")
                             ' A refused delivery note leaves Key and TypeDocSource holding it. The
-                            ' Next button keeps its previous state.
+                            ' Next button is disabled.
+                            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
                             Exit Sub
                         End If
                     Case "C"
