@@ -217,7 +217,7 @@ Partial Module frmAssistantMiseEnService
                         dPrix = oRS2.Fields.Item(0).Value
                     End If
                     oMatrix.Columns.Item("PrixLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(dPrix)
-                    oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(((dPrix - dFrais) * 100) / dPrix)
+                    oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(If(dPrix = 0, 0.0, ((dPrix - dFrais) * 100) / dPrix))
                     oMatrix.Columns.Item("DesArtLoc").Cells.Item(oMatrix.RowCount).Specific.Value = SBOTools.GetSelect("SELECT ItemName FROM OITM WHERE ItemCode='" & StrClean(sItemCode) & "'")
                 Else
                     oMatrix.Columns.Item("PrixLoc").Cells.Item(oMatrix.RowCount).Specific.value = "0"
@@ -248,7 +248,7 @@ Partial Module frmAssistantMiseEnService
                         dPrix = oRS2.Fields.Item(0).Value
                     End If
                     oMatrix.Columns.Item("PrixEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(dPrix)
-                    oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(((dPrix - dFrais) * 100) / dPrix)
+                    oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(If(dPrix = 0, 0.0, ((dPrix - dFrais) * 100) / dPrix))
                     oMatrix.Columns.Item("DesArtEnt").Cells.Item(oMatrix.RowCount).Specific.Value = SBOTools.GetSelect("SELECT ItemName FROM OITM WHERE ItemCode='" & StrClean(sItemCode) & "'")
                 Else
                     oMatrix.Columns.Item("PrixEnt").Cells.Item(oMatrix.RowCount).Specific.value = "0"
@@ -272,7 +272,7 @@ Partial Module frmAssistantMiseEnService
                         dPrix = oRS2.Fields.Item(0).Value
                     End If
                     oMatrix.Columns.Item("PrixRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(dPrix)
-                    oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(((dPrix - dFrais) * 100) / dPrix)
+                    oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(If(dPrix = 0, 0.0, ((dPrix - dFrais) * 100) / dPrix))
                 Else
                     oMatrix.Columns.Item("PrixRac").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = "0"
