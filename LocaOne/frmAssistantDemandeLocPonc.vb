@@ -337,7 +337,7 @@ Module frmAssistantDemandeLocPonc
                                 ' Substring(11) gives "Dupont". If there is no colon, or it is at
                                 ' index 0, the name stays empty.
                                 If Remarques.IndexOf(":") > 0 Then
-                                    sDMDMat = Remarques.Substring(Remarques.IndexOf(":") + 2)
+                                    sDMDMat = Remarques.Substring(Math.Min(Remarques.IndexOf(":") + 2, Remarques.Length))
                                 End If
 
                                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("ModeleCon").Value = oRSOcrd.Fields.Item(2).Value.ToString
