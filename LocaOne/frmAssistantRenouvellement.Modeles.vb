@@ -15,6 +15,7 @@ Partial Module frmAssistantRenouvellement
             SBOapp.MessageBox("La prévisualisation est impossible car celle-ci manque d'information (" & frmAssistantRenouvellement_CheckSaisie(pFormUID) & ")", 1, "Ok", "", "")
             Exit Sub
         End If
+        Dim oForm As SAPbouiCOM.Form = Nothing
         Try
             Dim oFormSrc As SAPbouiCOM.Form = SBOforms.Item(pFormUID)
             Dim oItemsSrc As SAPbouiCOM.Items = oFormSrc.Items
@@ -22,7 +23,7 @@ Partial Module frmAssistantRenouvellement
 
             ' The document generation form opens in preview mode. Both generate buttons are
             ' disabled below so this form cannot create documents.
-            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(frmGenereDocs.GenereDocs_Load(True))
+            oForm = SBOforms.Item(frmGenereDocs.GenereDocs_Load(True))
             Dim oItems As SAPbouiCOM.Items = oForm.Items
             oForm.Freeze(True)
 
@@ -81,6 +82,7 @@ Partial Module frmAssistantRenouvellement
                                                          Nothing)
         Catch ex As Exception
             SBOTools.StatusBarSetText("LocaOne : frmAssistantRenouvellement_bPrevisu_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+            If oForm IsNot Nothing Then oForm.Freeze(False)
         End Try
     End Sub
 #End Region
@@ -122,6 +124,7 @@ Partial Module frmAssistantRenouvellement
                 cbox.ValidValues.Add(rsRecord.Fields.Item("TmpltName").Value.ToString, rsRecord.Fields.Item("TmpltName").Value.ToString)
                 rsRecord.MoveNext()
             Loop
+            Runtime.InteropServices.Marshal.ReleaseComObject(rsRecord)
 
         Catch ex As Exception
             SBOTools.StatusBarSetText("LocaOne : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
@@ -147,6 +150,7 @@ Partial Module frmAssistantRenouvellement
                 cbox.ValidValues.Add(rsRecord.Fields.Item("INTERNAL_K").Value.ToString, rsRecord.Fields.Item("U_NAME").Value.ToString)
                 rsRecord.MoveNext()
             Loop
+            Runtime.InteropServices.Marshal.ReleaseComObject(rsRecord)
 
         Catch ex As Exception
             SBOTools.StatusBarSetText("LocaOne : frmAssistantRenouvellement_LoadUsers : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
@@ -163,8 +167,9 @@ Partial Module frmAssistantRenouvellement
         Dim retour As String = ""
         Dim strSLsLivr As String = ""
         Dim strInsId As String
+        Dim rsRecord As SAPbobsCOM.Recordset = Nothing
         Try
-            Dim rsRecord As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsRecord = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim oGrid As SAPbouiCOM.Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
 
             ' The list is rebuilt on every call, so it only ever reflects the current grid
@@ -235,6 +240,8 @@ Partial Module frmAssistantRenouvellement
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("LocaOne : frmAssistantRenouvellement_FindFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
             Return False
+        Finally
+            If rsRecord IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rsRecord)
         End Try
     End Function
 #End Region
