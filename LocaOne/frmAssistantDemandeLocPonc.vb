@@ -504,6 +504,8 @@ Module frmAssistantDemandeLocPonc
             End If
         Catch ex As Exception
             SetStatusBarMessage("LocaOne : frmAssistantDemandeLocPonc_RenseigneAdresse : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
+        Finally
+            If oRSChant IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRSChant)
         End Try
 
     End Sub
