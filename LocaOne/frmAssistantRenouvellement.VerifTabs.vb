@@ -53,6 +53,7 @@ Partial Module frmAssistantRenouvellement
 
         Dim oRset As SAPbobsCOM.Recordset
         oRset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         oRset.DoQuery("SELECT Duration FROM OCTT WHERE TmpltName='" & StrClean(oCombo.Selected.Value) & "'")
         ' If the selected template is not found in OCTT, the contract template is treated as
         ' invalid.
@@ -82,6 +83,9 @@ Partial Module frmAssistantRenouvellement
             oform.PaneLevel = 4
             Return False
         End If
+        Finally
+            Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+        End Try
 
         Return True
 
