@@ -408,6 +408,22 @@ Public Class ServiceJobsTests
         Assert.False(f.Items.Item("bSuivant").Enabled)
     End Sub
 
+    ' Delivery note 1002, whose machine is in an active contract, chosen after delivery note 1001.
+    <Fact>
+    Public Sub MiseEnService_refuses_a_delivery_note_already_in_an_active_contract_chosen_after_a_valid_one()
+        Open()
+        Sql("INSERT INTO ODLN (DocEntry, DocNum, CardCode, CardName, CANCELED, BPChCode) VALUES (2, 1002, 'C001', 'Client Un', 'N', 'C001')")
+        Sql("INSERT INTO OSRI (SysSerial, ItemCode, IntrSerial) VALUES (2, 'MACH1', 'SN2')")
+        Sql("INSERT INTO SRI1 (ItemCode, SysSerial, BaseType, BaseEntry) VALUES ('MACH1', 2, 15, 2)")
+        Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, Status, SrvcType, Descriptio) VALUES (5, 'C001', 'Client Un', 'A', 'R', 'Ancien')")
+        Sql("INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN) VALUES (5, 0, 'MACH1', 'SN2')")
+        Dim f As Form = StartMES()
+        Assert.True(f.Items.Item("bSuivant").Enabled)
+        Host.ClickCell(f, "gSelection", "N° BL", 1)
+        Assert.Contains("MACH1 - SN2 : Contrat 5", Host.Messages.Last)
+        Assert.False(f.Items.Item("bSuivant").Enabled)
+    End Sub
+
     <Fact>
     Public Sub MiseEnService_is_refused_without_the_delink_group()
         Open()
