@@ -447,6 +447,18 @@ Public Class ServiceJobsTests
         Assert.Equal("0", Val("SELECT COUNT(*) FROM OCTR"))
     End Sub
 
+    <Fact>
+    Public Sub MiseEnService_does_not_end_with_a_generation_day_of_0()
+        Open()
+        Dim f As Form = StartMES()
+        FillMES(f, "1")
+        Host.Type(f, "tJourGen", "0")
+        Host.QueueAnswer(1)
+        f.Items.Item("bSuivant").Click()
+        Assert.Equal("Veuillez renseigner une information correcte dans le champ Jour de génération", Host.Messages.Last)
+        Assert.Equal("0", Val("SELECT COUNT(*) FROM OCTR"))
+    End Sub
+
     ' Contract 1 of the Mise en service renewed on card 20 (second row after the placeholder
     ' card), or else on delivery note 1002 of that card; the new contract takes the old one's
     ' template, site, frequency and series, and starts after its end.
