@@ -73,8 +73,8 @@ Partial Module frmGenereDocs
 
         DateDocDuStr = SBOTools.GetValEditText(pFormUID, "DateDocDu")
         If DateDocDuStr <> "" Then DateDocDu = SBOTools.DStr2Date(DateDocDuStr)
-        ' A blank DateDu starts the range one month before the document start date.
-        If DateDu < #1/1/1900# Then
+        ' A blank DateDu starts the range one month before the document start date, if given.
+        If DateDu < #1/1/1900# AndAlso DateDocDuStr <> "" Then
             DateDu = DateDocDu.AddMonths(-1)
         End If
 
