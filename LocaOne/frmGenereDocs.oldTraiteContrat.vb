@@ -298,5 +298,6 @@ Partial Module frmGenereDocs
             ' vDd advances whether or not a row was added, so the loop always moves towards vDf.
             vDd = vDfSR.AddDays(1)
         Loop
+        Runtime.InteropServices.Marshal.ReleaseComObject(oTb)
     End Sub
 End Module
