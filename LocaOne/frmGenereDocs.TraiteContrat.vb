@@ -45,11 +45,8 @@ Partial Module frmGenereDocs
 
         Dim oMatrix As SAPbouiCOM.Matrix
         Dim sTypeDoc As String
-        Dim oRst As Recordset
         Dim oTblDoc As String
         Dim strDate1 As String, strDate2 As String
-
-        oRst = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
         tmpBoolTST = GetValDataSource(pFormUID, "cVerif", True)
         ' An empty or "N" cVerif value counts as unchecked.
