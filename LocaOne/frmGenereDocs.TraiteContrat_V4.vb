@@ -33,9 +33,6 @@ Partial Module frmGenereDocs
         Dim iVerif As Integer
         Dim bVerif As Boolean
 
-        Dim TbTmp As SAPbobsCOM.Recordset
-        TbTmp = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-
         verif = SBOTools.GetValDataSource(pFormUID, "cVerif", True)
         ' Any value of cVerif other than blank or "N" turns on verification mode, and the 1
         ' becomes True in bVerif.
