@@ -100,6 +100,15 @@ Public Class DocumentJobsTests
         Assert.Equal("2058", SBOTools.SBOapp.Forms.ActiveForm.TypeEx)
     End Sub
 
+    ' A contract with no series of its own gets its documents in the default series.
+    <Fact>
+    Public Sub Generer_puts_a_contract_without_series_in_the_default_series()
+        NewContract("F")
+        Sql("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_Souche='' WHERE Code='1'")
+        OpenScreen("20260101", "20260131", "V5", "cFact").Items.Item("bGenerer").Click()
+        Assert.Equal("73", Val("SELECT GROUP_CONCAT(Series) FROM OINV"))
+    End Sub
+
     ' V4 counts from the contract's start when nothing was issued, and reaches its last period.
     <Fact>
     Public Sub Generer_V4_issues_every_period_to_the_contract_end_and_marks_the_last()
