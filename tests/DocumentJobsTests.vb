@@ -137,6 +137,17 @@ Public Class DocumentJobsTests
         Assert.Equal("FO", Val("SELECT U_IXVINOR_SUIVIREN FROM OCTR WHERE ContractID=1"))
     End Sub
 
+    ' With neither a period start nor a document start, the periods run from the contract's start.
+    <Theory>
+    <InlineData("V4")>
+    <InlineData("V5")>
+    Public Sub Previsu_without_start_dates_lists_the_periods_from_the_contract_start(ByVal pMoteur As String)
+        NewContract("F")
+        Dim f As Form = OpenScreen("", "20260331", pMoteur, "cFact")
+        f.Items.Item("Previsu").Click()
+        Assert.Equal(3, CType(f.Items.Item("Matrix").Specific, Matrix).RowCount)
+    End Sub
+
     <Fact>
     Public Sub A_period_already_issued_or_frozen_is_not_listed_again()
         NewContract("F")
