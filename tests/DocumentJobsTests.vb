@@ -162,6 +162,16 @@ Public Class DocumentJobsTests
         Assert.Equal(#3/1/2026#.ToShortDateString, CType(m.Columns.Item("mcDate").Cells.Item(1).Specific, EditText).Value)
     End Sub
 
+    ' A contract frozen with no end of the freeze yet has no period to bill.
+    <Fact>
+    Public Sub A_contract_frozen_without_an_end_lists_no_period()
+        NewContract("F")
+        Sql("INSERT INTO [@IXVINOR_LOCAONE_EVTCS] (Code, Name, U_ContractID, U_Nature, U_Date1, U_Annule) VALUES ('1', '1', 1, 3, '2026-02-01', 'N')")
+        Dim f As Form = OpenScreen("20260101", "20260331", "V5", "cFact")
+        f.Items.Item("Previsu").Click()
+        Assert.Equal(0, CType(f.Items.Item("Matrix").Specific, Matrix).RowCount)
+    End Sub
+
     <Fact>
     Public Sub Generer_refuses_without_an_end_date_and_the_screen_restores_the_last_filters()
         NewContract("F")
