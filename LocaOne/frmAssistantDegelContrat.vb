@@ -836,7 +836,7 @@ Partial Module frmAssistantDegelContrat
 
 
             'Récupération des Fes des autres contrats de ces FEs actives du contrat
-            oRs.DoQuery("SELECT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContractID_AssDegel & ") AND ContractID<>" & ContractID_AssDegel & ")")
+            oRs.DoQuery("SELECT DISTINCT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContractID_AssDegel & ") AND ContractID<>" & ContractID_AssDegel & ")")
             While Not (oRs.EoF)
                 FesContratsLies.Add(oRs.Fields.Item("InsID").Value)
                 oRs.MoveNext()
