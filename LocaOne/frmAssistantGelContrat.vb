@@ -495,7 +495,7 @@ Module frmAssistantGelContrat
                 AddLog("Gel_Validation : Edition du document", LogLevel.Debugg)
                 ' Customer code read from the grid's column 1. This is the contract's customer as
                 ' listed before the freeze.
-                frmSelectionModeleContrat.CardCode = grdSelection.DataTable.GetValue(1, oSelectedCtrt.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmSelectionModeleContrat.CardCode = grdSelection.DataTable.GetValue(1, grdSelection.GetDataTableRowIndex(oSelectedCtrt.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                 frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                 frmSelectionModeleContrat.PrefixDoc = "Av_Gel"
                 frmSelectionModeleContrat.TitreEcrans = "Sélection du modèle d'avenant"
@@ -517,7 +517,7 @@ Module frmAssistantGelContrat
                 Next
 
                 frmSelectionModeleContrat.Operation = cLD.NumOperation
-                frmSelectionModeleContrat.ContractID = grdSelection.DataTable.GetValue(0, oSelectedCtrt.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmSelectionModeleContrat.ContractID = grdSelection.DataTable.GetValue(0, grdSelection.GetDataTableRowIndex(oSelectedCtrt.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                 frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
             Else
                 AddLog("Gel_Validation : Pas d'édition du document", LogLevel.Notify)
