@@ -459,10 +459,10 @@ Module frmAssistantFinContrat
             If SBOapp.MessageBox("Voulez vous créer le bon de livraison ?", 1, "Oui", "Non") = 1 Then
                 LorriNo.SBOTools.AddLog("FinContrat_Validation : Edition du document ", 4)
                 SBOapp.Menus.Item("2051").Activate()
-                CType(SBOforms.ActiveForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value = CType(Grid.DataTable.GetValue(1, SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)), Object).ToString
+                CType(SBOforms.ActiveForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value = CType(Grid.DataTable.GetValue(1, Grid.GetDataTableRowIndex(SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))), Object).ToString
                 ' This query runs after the commit, so the TermDate read below is the termination
                 ' date just written.
-                RecSet.DoQuery("select * from [OCTR] where contractId=" & CType(Grid.DataTable.GetValue(0, SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)), Object).ToString)
+                RecSet.DoQuery("select * from [OCTR] where contractId=" & CType(Grid.DataTable.GetValue(0, Grid.GetDataTableRowIndex(SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))), Object).ToString)
                 Try
                     ' The -140 form is the user-defined fields window of the document. If it is
                     ' not open, this call throws; the catch opens it with menu 6913 and selects
