@@ -1128,7 +1128,7 @@ Module frmAssistantEchange
                 frmSelectionModeleContrat.ResetParam()
                 frmSelectionModeleContrat.ListeOfFrmDevisToUpdate = ListeOfFrmDevisToUpdate
                 ' Column 5 of gSel1 is 'Code Client', the customer of the replaced card.
-                frmSelectionModeleContrat.CardCode = oGrid1.DataTable.GetValue(5, oGrid1.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmSelectionModeleContrat.CardCode = oGrid1.DataTable.GetValue(5, oGrid1.GetDataTableRowIndex(oGrid1.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                 frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                 frmSelectionModeleContrat.PrefixDoc = "Av_Ech"
                 frmSelectionModeleContrat.Operation = oClsAnnulEchangeLD.NumOperation
@@ -1136,8 +1136,8 @@ Module frmAssistantEchange
                 ' New Integer(2) gives three slots, 0 to 2. Only the two insIDs are set, and slot
                 ' 2 stays 0.
                 frmSelectionModeleContrat.insID = New Integer(2) {}
-                frmSelectionModeleContrat.insID(0) = oGrid1.DataTable.GetValue(0, oGrid1.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
-                frmSelectionModeleContrat.insID(1) = oGrid2.DataTable.GetValue(0, oGrid2.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmSelectionModeleContrat.insID(0) = oGrid1.DataTable.GetValue(0, oGrid1.GetDataTableRowIndex(oGrid1.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                frmSelectionModeleContrat.insID(1) = oGrid2.DataTable.GetValue(0, oGrid2.GetDataTableRowIndex(oGrid2.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                 frmSelectionModeleContrat.ContractID = 0
 
                 Call frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
