@@ -425,9 +425,9 @@ Public Class EndJobsTests
         Assert.Equal("Y Y", Val("SELECT (SELECT U_Annule FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr & ") || ' ' || U_Annule FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_insID=" & lIns2))
     End Sub
 
-    ' The one-off rental of card pIns ends on 10/12/2026 at agency AG1, its delivery note asked for;
+    ' The one-off rental of the cards pIns ends on 10/12/2026 at agency AG1, its delivery note asked for;
     ' returns the contract id.
-    Private Shared Function FinContrat(ByVal pIns As Integer) As Integer
+    Private Shared Function FinContrat(ByVal ParamArray pIns() As Integer) As Integer
         Sql("INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('15', 61, 'BLLOCP')")
         Sql("UPDATE [@IXVINOR_LocaOne_Params] SET U_SoucheP='61', U_ArtLocP='ITM' WHERE Code='1'")
         Dim lCtr As Integer = Contract("C001", "P", pIns)
@@ -459,6 +459,14 @@ Public Class EndJobsTests
         Dim m As Matrix = oBL.Items.Item("38").Specific
         Dim Cell As Func(Of String, Integer, String) = Function(c, r) CType(m.Columns.Item(c).Cells.Item(r).Specific, EditText).Value
         Assert.Equal("ITM SN-F1 / - Nacelle n°SN-F1", Cell("1", 1) & " " & Cell("U_IXVINOR_SERIAL", 1) & " / " & Cell("1", 2) & " " & Cell("3", 2))
+    End Sub
+
+    ' A contract of two cards is ended once: one contract event.
+    <Fact>
+    Public Sub FinContrat_of_a_contract_with_two_cards_ends_it_once()
+        OpenCompany()
+        Dim lCtr As Integer = FinContrat(Card("C001", "SN-F4"), Card("C001", "SN-F5"))
+        Assert.Equal("T 1", Val("SELECT Status || ' ' || (SELECT COUNT(*) FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & lCtr & ") FROM OCTR WHERE ContractID=" & lCtr))
     End Sub
 
     <Fact>
