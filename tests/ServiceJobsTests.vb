@@ -493,6 +493,17 @@ Public Class ServiceJobsTests
     End Sub
 
     <Fact>
+    Public Sub Renouvellement_keeps_the_chosen_customer_when_its_list_is_closed_without_a_choice()
+        Open()
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_AssRen")
+        Dim f As Form = SBOTools.SBOapp.Forms.ActiveForm
+        Host.ChooseFromList(f, "tCardCode", "C001")
+        Host.ChooseFromList(f, "tCardCode", Nothing)
+        Assert.Equal("C001", f.DataSources.UserDataSources.Item("Client").Value)
+        Assert.True(f.Items.Item("bCreerCh").Enabled)
+    End Sub
+
+    <Fact>
     Public Sub Renouvellement_is_cancelled_and_the_old_contract_is_no_longer_renewed()
         Open()
         Renouveler()
