@@ -258,7 +258,7 @@ Partial Module frmAssistantMiseEnService
         Dim sSoucheModele As String
         Dim sSouche As String = oComboSouche.Selected.Value.Trim()
 
-        If oModele.GetByKey(oComboModele.Selected.Value) Then
+        If oComboModele.Selected IsNot Nothing AndAlso oModele.GetByKey(oComboModele.Selected.Value) Then
             sSoucheModele = oModele.UserFields.Fields.Item("U_IXVINOR_Souche").Value.ToString().Trim()
             If Not sSoucheModele.Equals(sSouche) Then
                 ' Answering "Non" (button 2) puts the template's series back in place of the one
