@@ -231,8 +231,9 @@ Partial Module frmAssistantMiseEnService
             End If
         End If
 
-        ' A contract that fails to update is only reported in the status bar; the loop goes on and
-        ' the function can still return True.
+        ' A contract that fails to update is reported in the status bar; the loop goes on and
+        ' the function then returns False.
+        Dim bRetour As Boolean = True
         For Each iCSID In c_Ctr
             oCSWork.GetByKey(iCSID)
 
@@ -240,6 +241,9 @@ Partial Module frmAssistantMiseEnService
 
             oCSWork.CustomerCode = frmAssistantMiseEnService_CardCode
             If oCSWork.Update() <> 0 Then
+                bRetour = False
+                SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+                SBOTools.LastErrorSource = "ModifFEetGarantie"
                 SBOTools.SetStatusBarMessage("LocaOne : ModifFEetGarantie : Impossible de modifier le contrat " & iCSID.ToString & " : " & SBOcomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Short, True)
             End If
         Next iCSID
@@ -253,6 +257,9 @@ Partial Module frmAssistantMiseEnService
                     If Not (oFEWork.CustomerCode = frmAssistantMiseEnService_CardCode) Then
                         oFEWork.CustomerCode = frmAssistantMiseEnService_CardCode
                         If oFEWork.Update <> 0 Then
+                            bRetour = False
+                            SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+                            SBOTools.LastErrorSource = "ModifFEetGarantie"
                             SBOTools.SetStatusBarMessage("LocaOne : ModifFEetGarantie : Impossible de modifier le partenaire de la fiche équipement " & iFEDestID.ToString & " : " & SBOcomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         End If
                     End If
@@ -262,7 +269,7 @@ Partial Module frmAssistantMiseEnService
 
         If Not SBOTools.ReLinkCustomerEquipmentCard(pinsID) Then Return False
 
-        Return True
+        Return bRetour
     End Function
     'END ITS0947 - 01/06/2012
 
