@@ -142,8 +142,9 @@ Partial Module frmAssistantRenouvellement
     Public Sub frmAssistantRenouvellement_RenseigneAdresse(ByVal NumDevis As String, ByVal pformUID As String, Optional ByVal codeChantier As String = Nothing)
         Dim codeChantier_old As String = ""
         Dim invalidNom As String = ""
+        Dim oRs As SAPbobsCOM.Recordset = Nothing
         Try
-            Dim oRs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            oRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim strsql As String
             ' A quote number takes precedence. codeChantier is ignored whenever NumDevis is given.
             If NumDevis IsNot Nothing Then
@@ -217,6 +218,8 @@ Partial Module frmAssistantRenouvellement
             ' Any exception is only reported in the status bar, and the form Update above is
             ' skipped.
             SetStatusBarMessage("LocaOne : frmAssistantRenouvellement_RenseigneAdresse : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
+        Finally
+            If oRs IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
         End Try
     End Sub
 
