@@ -521,8 +521,8 @@ Partial Module frmAssistantDegelContrat
         Dim NomAdresse As String = ""
         Dim CodeClient As String = ""
         Dim reqStr As String
+        Dim Re1 As SAPbobsCOM.Recordset = Nothing
         Try
-            Dim Re1 As SAPbobsCOM.Recordset
             Re1 = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If Not (NumDevis Is Nothing) Then
                 reqStr = "select cardCode, U_IXVINOR_Chantier from OQUT where Docnum='" & NumDevis & "'"
@@ -592,6 +592,8 @@ Partial Module frmAssistantDegelContrat
             End If
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("LocaOne : frmAssistantDegelContrat_RenseigneAdresse : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If Re1 IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(Re1)
         End Try
 
 
