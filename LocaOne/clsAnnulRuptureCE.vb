@@ -99,7 +99,10 @@ Friend Class clsAnnulRuptureCE
         ReactiveCS(TT, SAPbobsCOM.BoSvcContractStatus.bcs_Active, Nothing)
 
         'mise à jour du contrat de service
-        If CS.GetByKey(CInt(TT)) = False Then Throw New ExceptionAnnulation("RuptureCE_Annulation : Impossible d'accéder au contrat de service numéro " & TT.ToString, False)
+        If CS.GetByKey(CInt(TT)) = False Then
+            SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, LogLevel.Minimum, False, "Opération annulée")
+            Throw New ExceptionAnnulation("RuptureCE_Annulation : Impossible d'accéder au contrat de service numéro " & TT.ToString, False)
+        End If
 
         CS.EndDate = DateDeFinDuContrat
         CS.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = DateDeFinDuContrat
