@@ -344,6 +344,7 @@ Imports LorriNo
 
             SBOTools.AddLog(strSource & " : transfert annulé", SAPbobsCOM.BoMessageTime.bmt_Short)
         Else
+            SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True)
             Throw New ExceptionAnnulation(strSource & " : Validation impossible, un appel de service existe sur ce contrat", False)
         End If
 
