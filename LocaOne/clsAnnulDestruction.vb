@@ -1,8 +1,8 @@
 Imports LorriNo
 
 ''' <summary>
-''' Undoes an equipment destruction. RestaureFEetCS restores inside one transaction, then the
-''' attachments are removed and the operation is marked undone.
+''' Undoes an equipment destruction. RestaureFEetCS restores and the operation is marked undone
+''' inside one transaction, then the attachments are removed.
 ''' </summary>
 <System.Serializable()> Friend Class clsAnnulDestruction
     Inherits clsAnnulation
@@ -24,14 +24,13 @@ Imports LorriNo
             SBOTools.StartTransaction()
 
             RestaureFEetCS("Annulation Destruction")
+            MarkAsUndone()
 
-            ' The commit comes before RemovePJ and MarkAsUndone, so a failure in those cannot roll
-            ' back the restore.
+            ' The commit comes before RemovePJ, so a failure there cannot roll back the restore.
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
             'On supprime le ou les PJ
             RemovePJ()
-            MarkAsUndone()
 
             SBOTools.AddLog("Annulation Destruction : Fin", 4)
 
