@@ -66,13 +66,13 @@ Imports LorriNo
             Next
 
 
-            ' The commit comes before RemovePJ and MarkAsUndone, so the card updates are already
-            ' saved when those run.
+            MarkAsUndone()
+            ' The commit comes before RemovePJ, so the card updates are already saved when it
+            ' runs.
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
             'On supprime le ou les PJ
             RemovePJ()
-            MarkAsUndone()
 
             SBOTools.AddLog("Annulation Demande Restitution : Fin", 4)
 
