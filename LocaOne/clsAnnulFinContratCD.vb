@@ -117,9 +117,9 @@ Class clsAnnulFinContratCD
     End Sub
 
     ''' <summary>
-    ''' Step order: read the dates, run the transactional restore and relink, commit, then remove
-    ''' attachments, mark as undone and handle the delivery note. A failure after the commit cannot
-    ''' undo the committed changes.
+    ''' Step order: read the dates, run the transactional restore and relink, mark as undone,
+    ''' commit, then remove attachments and handle the delivery note. A failure after the commit
+    ''' cannot undo the committed changes.
     ''' </summary>
     Public Overrides Sub DoAnnulation()
 
@@ -152,6 +152,9 @@ Class clsAnnulFinContratCD
             '*******************************************************************************************
             RelinkFEs()
 
+            'Marquer le processus terminé comme annulé
+            MarkAsUndone()
+
             '###TRANSACTIONNEL ON###
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
@@ -160,9 +163,6 @@ Class clsAnnulFinContratCD
             'SUPPRESSION DES PJ
             '*******************************************************************************************
             RemovePJ()
-
-            'Marquer le processus terminé comme annulé
-            MarkAsUndone()
 
             '*******************************************************************************************
             'ANNULATION DU BL + VENTILATION F
