@@ -219,6 +219,26 @@ Public Class DocumentJobsTests
         End Using
     End Sub
 
+    ' Given no contract, each card's amendment goes to that card's own contract.
+    <Fact>
+    Public Sub Document_Word_of_several_cards_is_attached_to_the_contract_of_each_card()
+        NewContract("F")
+        TestSession.MergeFunctions()
+        TestSession.TemplateFolders("Restitution.doc", "Restitution de $[OINS.internalSN]")
+        Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, SrvcType) VALUES (2, 'CLOC1', 'Client', '2026-01-01', '2026-12-31', 'A', 'R')")
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, internalSN) VALUES (501, 'CLOC1', 'Client', 'LOC1', 'SN1'), (502, 'CLOC1', 'Client', 'LOC1', 'SN2')")
+        Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (1, 0, 501, 'LOC1', 'SN1'), (2, 0, 502, 'LOC1', 'SN2')")
+        frmSelectionModeleContrat.ResetParam()
+        frmSelectionModeleContrat.CardCode = "CLOC1"
+        frmSelectionModeleContrat.insID = New Integer() {501, 502}
+        frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
+        frmSelectionModeleContrat.PrefixDoc = "Av_restitutionContrat"
+        Dim sel As Form = SBOTools.SBOapp.Forms.Item(frmSelectionModeleContrat.frmSelectionModeleContrat_Load())
+        Host.ClickCell(sel, "Matrix", "Fichier", 1)
+        sel.Items.Item("bOk").Click()
+        Assert.Equal("Av_restitutionContrat_CLOC1_FE502", Val("SELECT substr(FileName, 1, 33) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=2)"))
+    End Sub
+
     <Fact>
     Public Sub Document_Word_with_an_empty_template_folder_lists_nothing_and_Ok_refuses()
         NewContract("F")
