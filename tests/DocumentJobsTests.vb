@@ -239,6 +239,34 @@ Public Class DocumentJobsTests
         Assert.Equal("Av_restitutionContrat_CLOC1_FE502", Val("SELECT substr(FileName, 1, 33) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=2)"))
     End Sub
 
+    ' A template that lists the cards makes one document for them all, also after one made for a
+    ' single card.
+    <Fact>
+    Public Sub Document_Word_listing_the_cards_is_made_for_several_cards_after_one_for_a_single_card()
+        NewContract("F")
+        TestSession.MergeFunctions()
+        Dim dir As String = TestSession.TemplateFolders("Liste.doc", "<FOREACH:CTR1>$[CTR1.InternalSN] <NEXT:CTR1>")
+        Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, internalSN) VALUES (501, 'CLOC1', 'Client', 'LOC1', 'SN1'), (502, 'CLOC1', 'Client', 'LOC1', 'SN2')")
+        Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (1, 0, 501, 'LOC1', 'SN1'), (1, 1, 502, 'LOC1', 'SN2')")
+        Dim Generer = Sub(pPrefix As String, pIns() As Integer)
+                          frmSelectionModeleContrat.ResetParam()
+                          frmSelectionModeleContrat.CardCode = "CLOC1"
+                          frmSelectionModeleContrat.insID = pIns
+                          frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
+                          frmSelectionModeleContrat.PrefixDoc = pPrefix
+                          Dim sel As Form = SBOTools.SBOapp.Forms.Item(frmSelectionModeleContrat.frmSelectionModeleContrat_Load())
+                          Host.ClickCell(sel, "Matrix", "Fichier", 1)
+                          sel.Items.Item("bOk").Click()
+                      End Sub
+        Generer("Av_Gel", New Integer() {501})
+        Generer("Av_Degel", New Integer() {501, 502})
+        Dim made() As String = Directory.GetFiles(Path.Combine(dir, "docs"), "Av_Degel_*.doc")
+        Assert.Equal(1, made.Length)
+        Using wd = WordprocessingDocument.Open(made(0), False)
+            Assert.Equal("SN1 SN2 ", wd.MainDocumentPart.Document.Body.InnerText)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Document_Word_with_an_empty_template_folder_lists_nothing_and_Ok_refuses()
         NewContract("F")
