@@ -219,6 +219,18 @@ Public Class DocumentJobsTests
         End Using
     End Sub
 
+    ' The amendment of the cards pIns of customer CLOC1, made from the first template of the folder.
+    Private Shared Sub MergeCards(ByVal pPrefix As String, ByVal ParamArray pIns() As Integer)
+        frmSelectionModeleContrat.ResetParam()
+        frmSelectionModeleContrat.CardCode = "CLOC1"
+        frmSelectionModeleContrat.insID = pIns
+        frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
+        frmSelectionModeleContrat.PrefixDoc = pPrefix
+        Dim sel As Form = SBOTools.SBOapp.Forms.Item(frmSelectionModeleContrat.frmSelectionModeleContrat_Load())
+        Host.ClickCell(sel, "Matrix", "Fichier", 1)
+        sel.Items.Item("bOk").Click()
+    End Sub
+
     ' Given no contract, each card's amendment goes to that card's own contract.
     <Fact>
     Public Sub Document_Word_of_several_cards_is_attached_to_the_contract_of_each_card()
@@ -228,14 +240,7 @@ Public Class DocumentJobsTests
         Sql("INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, SrvcType) VALUES (2, 'CLOC1', 'Client', '2026-01-01', '2026-12-31', 'A', 'R')")
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, internalSN) VALUES (501, 'CLOC1', 'Client', 'LOC1', 'SN1'), (502, 'CLOC1', 'Client', 'LOC1', 'SN2')")
         Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (1, 0, 501, 'LOC1', 'SN1'), (2, 0, 502, 'LOC1', 'SN2')")
-        frmSelectionModeleContrat.ResetParam()
-        frmSelectionModeleContrat.CardCode = "CLOC1"
-        frmSelectionModeleContrat.insID = New Integer() {501, 502}
-        frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
-        frmSelectionModeleContrat.PrefixDoc = "Av_restitutionContrat"
-        Dim sel As Form = SBOTools.SBOapp.Forms.Item(frmSelectionModeleContrat.frmSelectionModeleContrat_Load())
-        Host.ClickCell(sel, "Matrix", "Fichier", 1)
-        sel.Items.Item("bOk").Click()
+        MergeCards("Av_restitutionContrat", 501, 502)
         Assert.Equal("Av_restitutionContrat_CLOC1_FE502", Val("SELECT substr(FileName, 1, 33) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=2)"))
     End Sub
 
@@ -248,18 +253,8 @@ Public Class DocumentJobsTests
         Dim dir As String = TestSession.TemplateFolders("Liste.doc", "<FOREACH:CTR1>$[CTR1.InternalSN] <NEXT:CTR1>")
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, internalSN) VALUES (501, 'CLOC1', 'Client', 'LOC1', 'SN1'), (502, 'CLOC1', 'Client', 'LOC1', 'SN2')")
         Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (1, 0, 501, 'LOC1', 'SN1'), (1, 1, 502, 'LOC1', 'SN2')")
-        Dim Generer = Sub(pPrefix As String, pIns() As Integer)
-                          frmSelectionModeleContrat.ResetParam()
-                          frmSelectionModeleContrat.CardCode = "CLOC1"
-                          frmSelectionModeleContrat.insID = pIns
-                          frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
-                          frmSelectionModeleContrat.PrefixDoc = pPrefix
-                          Dim sel As Form = SBOTools.SBOapp.Forms.Item(frmSelectionModeleContrat.frmSelectionModeleContrat_Load())
-                          Host.ClickCell(sel, "Matrix", "Fichier", 1)
-                          sel.Items.Item("bOk").Click()
-                      End Sub
-        Generer("Av_Gel", New Integer() {501})
-        Generer("Av_Degel", New Integer() {501, 502})
+        MergeCards("Av_Gel", 501)
+        MergeCards("Av_Degel", 501, 502)
         Dim made() As String = Directory.GetFiles(Path.Combine(dir, "docs"), "Av_Degel_*.doc")
         Assert.Equal(1, made.Length)
         Using wd = WordprocessingDocument.Open(made(0), False)
@@ -325,14 +320,7 @@ Public Class DocumentJobsTests
         Dim dir As String = TestSession.TemplateFolders("Echange.doc", "Echange de $[OINS1.internalSN] par $[OINS2.internalSN] au contrat $[OCTR.ContractID]")
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (501, 'CLOC1', 'Client', 'LOC1', 'Location mensuelle', 'SN-OLD'), (502, 'CLOC1', 'Client', 'LOC1', 'Location mensuelle', 'SN-NEW')")
         Sql("INSERT INTO CTR1 (ContractID, Line, InsID, ItemCode, InternalSN) VALUES (1, 0, 502, 'LOC1', 'SN-NEW')")
-        frmSelectionModeleContrat.ResetParam()
-        frmSelectionModeleContrat.CardCode = "CLOC1"
-        frmSelectionModeleContrat.insID = New Integer() {501, 502}
-        frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
-        frmSelectionModeleContrat.PrefixDoc = "Av_Ech"
-        Dim sel As Form = SBOTools.SBOapp.Forms.Item(frmSelectionModeleContrat.frmSelectionModeleContrat_Load())
-        Host.ClickCell(sel, "Matrix", "Fichier", 1)
-        sel.Items.Item("bOk").Click()
+        MergeCards("Av_Ech", 501, 502)
         Dim made() As String = Directory.GetFiles(Path.Combine(dir, "docs"), "Av_Ech_CLOC1*.doc")
         Assert.Equal(1, made.Length)
         Using wd = WordprocessingDocument.Open(made(0), False)
