@@ -20,7 +20,6 @@ Partial Module frmGenereDocs
     Public Sub Genere(ByVal pFormUID As String, Optional ByVal pPrevisu As Boolean = False)
 
         Dim rs As SAPbobsCOM.Recordset = Nothing
-        Dim rs2 As SAPbobsCOM.Recordset = Nothing
         Dim ProgBar As SAPbouiCOM.ProgressBar = Nothing
         Dim strQuery As String
         Dim oMatrix As SAPbouiCOM.Matrix
@@ -63,7 +62,6 @@ Partial Module frmGenereDocs
             oMatrix.Clear()
 
             rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs2 = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             ' Only contracts with a U_NumDevis, a service type other than 'W' and status 'A' or
             ' 'T' are candidates. The LEFT JOIN keeps contracts that have no custom row.
@@ -375,7 +373,6 @@ Partial Module frmGenereDocs
             SBOforms.Item(pFormUID).Freeze(False)
         Finally
             If Not rs Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            If Not rs2 Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(rs2)
         End Try
     End Sub
 
