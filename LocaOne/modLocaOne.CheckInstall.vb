@@ -953,10 +953,10 @@ Partial Module modLocaOne
         ' created; fields added below start empty or at their defaults on that row.
         ' Liste_Chantier_Devis reads U_Souche from this table with no WHERE clause, so it relies
         ' on there being exactly one row.
-        Dim _ut As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params")
-        _ut.Code = "1"
-        _ut.Name = "1"
-        _ut.Add()
+        Dim oParams As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params")
+        oParams.Code = "1"
+        oParams.Name = "1"
+        oParams.Add()
       End If
 
       'Numero de la souche des devis modeles
