@@ -39,7 +39,7 @@ Partial Module frmAssistantMiseEnService
             Select Case SBOforms.Item(pFormUID).TypeEx
                 Case "IXVINOR_FAssMES"
                     oDevis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
-                Case "IXVINOR_FAssMES"
+                Case "IXVINOR_FAssMESE"
                     oDevis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_SoucheE").Value.ToString
                 Case Else
                     oDevis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
