@@ -51,7 +51,7 @@ Partial Module frmAssistantRenouvellement
             Select Case SBOforms.Item(pFormUID).TypeEx
                 Case "IXVINOR_FAssREN"
                     oDI_Devis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
-                Case "IXVINOR_FAssREN"
+                Case "IXVINOR_FAssRENE"
                     oDI_Devis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_SoucheE").Value.ToString
                 Case Else
                     oDI_Devis.Series = SBOcomp.UserTables.Item("IXVINOR_LocaOne_Params").UserFields.Fields.Item("U_Souche").Value.ToString
