@@ -43,10 +43,10 @@ Partial Module frmAssistantRenouvellement
 
         Dim oAR As clsAnnulRenouvellementLD_FE
 
-        ' Both form types use the long-duration handler. Only the deal renewal sets IsDealRenew.
+        ' All three form types use the long-duration handler. Only the deal renewal sets IsDealRenew.
         Select Case oForm.TypeEx
 
-            Case "IXVINOR_FAssREN"
+            Case "IXVINOR_FAssREN", "IXVINOR_FAssRENE"
 
                 SBOTools.AddLog("Renouvellement_ValidationFE : Debut (Longue durée)", SBOTools.enumAlertLevel.Information)
                 oAR = New clsAnnulRenouvellementLD_FE
