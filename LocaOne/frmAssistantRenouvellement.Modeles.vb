@@ -263,7 +263,7 @@ Partial Module frmAssistantRenouvellement
             pFE.CustomerCode = frmAssistantRenouvellement_CardCode
         End If
 
-        If Not pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation = SBOTools.GetValEditText(pFormUID, "tNom")) Then
+        If Not pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation) Then
             pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value = pFE.InstallLocation + vbCr + pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value
         End If
 
@@ -299,7 +299,7 @@ Partial Module frmAssistantRenouvellement
         pFE.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = ""
         If pFE.UserFields.Fields.Item("U_Marche").Value.ToString <> SBOTools.GetValComboBox(pFormUID, "cMarche") Then
             pFE.UserFields.Fields.Item("U_Marche").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
-        Else
+        ElseIf SBOTools.GetValComboBox(pFormUID, "cMarche") = "" Then
             pFE.UserFields.Fields.Item("U_Marche").SetNullValue()
         End If
 
