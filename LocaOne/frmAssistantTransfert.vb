@@ -32,7 +32,7 @@ Module frmAssistantTransfert
     ''' sits on an 'S' rental contract are excluded.
     ''' </summary>
     Public frmAssistantTransfert_ReqSqlFE_Garantie As String = "select OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.',instLction as 'Lieu d''installation', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID WHERE OINS.Status='A' And OCTR.SrvcType='W' and CTR1.CONTRACTID not in(select OCTR.ContractID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.InsId in(select INSID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='R' and OCTR.CntrcType='S')) AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y'"
-    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT OCTR.ContractID AS 'Contrat', GroupName as 'Groupe du client', OCTR.CstmrCode as 'Code Client', OCTR.CstmrName as 'Nom Client', OCTR.CntctCode as 'Contact', OCTR.Descriptio as 'Description', OCTR.StartDate as 'Du', OCTR.EndDate as 'Au' FROM OCTR inner join CTR1 ON CTR1.ContractID=OCTR.ContractID LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.CONTRACTID not in(select OCTR.ContractID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.InsId in(select INSID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='R' and OCTR.CntrcType='S'  and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_IXVINOR_DmdRestitu,'')='Y')))"
+    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT DISTINCT OCTR.ContractID AS 'Contrat', GroupName as 'Groupe du client', OCTR.CstmrCode as 'Code Client', OCTR.CstmrName as 'Nom Client', OCTR.CntctCode as 'Contact', OCTR.Descriptio as 'Description', OCTR.StartDate as 'Du', OCTR.EndDate as 'Au' FROM OCTR inner join CTR1 ON CTR1.ContractID=OCTR.ContractID LEFT JOIN OCRD ON OCRD.CardCode=OCTR.CstmrCode LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.CONTRACTID not in(select OCTR.ContractID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='W' and OCTR.CntrcType='S' and CTR1.InsId in(select INSID from CTR1 inner join OCTR on CTR1.ContractID=OCTR.ContractID WHERE SrvcType='R' and OCTR.CntrcType='S'  and OCTR.ContractID NOT IN (SELECT ContractID FROM CTR1 INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE ISNULL(OINS.U_IXVINOR_DmdRestitu,'')='Y')))"
 
     Public frmAssistantTransfert_NumDoc As String
     Public frmAssistantTransfert_CardCode As String
@@ -199,7 +199,7 @@ Module frmAssistantTransfert
                     If Not oForm.TypeEx = "IXVINOR_FAssTRFW" Then
                         ' Only the first selected row is read. With single selection, that is the
                         ' clicked row.
-                        If oGrid.DataTable.GetValue(8, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString.ToUpper = "0 - CLIENTS" Then
+                        If oGrid.DataTable.GetValue(8, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))).ToString.ToUpper = "0 - CLIENTS" Then
                             ' Rows in group "0 - CLIENTS" lock the target customer field.
                             SBOApp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = False
                         Else
@@ -207,17 +207,17 @@ Module frmAssistantTransfert
                         End If
                     End If
 
-                    frmAssistantTransfert_LoadDataFromFE(pFormUID, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))
+                    frmAssistantTransfert_LoadDataFromFE(pFormUID, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                 Else
                     If Not oForm.TypeEx = "IXVINOR_FAssTRFW" Then
-                        If oGrid.DataTable.GetValue(1, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString.ToUpper = "0 - CLIENTS" Then
+                        If oGrid.DataTable.GetValue(1, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))).ToString.ToUpper = "0 - CLIENTS" Then
                             SBOApp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = False
                         Else
                             SBOApp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = True
                         End If
                     End If
 
-                    frmAssistantTransfert_LoadDataFromCS(pFormUID, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder))
+                    frmAssistantTransfert_LoadDataFromCS(pFormUID, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_SelectionOrder)))
                 End If
 
                 ' Next is enabled only while a row is selected. Otherwise the wizard cannot move
