@@ -623,6 +623,7 @@ Imports ObsaTix.Objets
             pCS.TerminationDate = pInfosCS.TerminationDate
 
             For i As Integer = 0 To pCS.Lines.Count - 1
+                pCS.Lines.SetCurrentLine(i)
                 pCS.Lines.EndDate = pInfosCS.EndDate
                 pCS.Lines.TerminationDate = pInfosCS.TerminationDate
             Next
