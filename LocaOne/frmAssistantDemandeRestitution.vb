@@ -21,7 +21,7 @@ Partial Module frmAssistantDemandeRestitution
     Public IXVINOR_FAssREST_Count As Integer
 
     '--------------------------------------------------------------------------------------------------
-    Public frmAssistantDemandeRestitution_ReqSqlFE As String = "select distinct OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.',instLction as 'Lieu d''installation', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID WHERE 1=1 AND OINS.Status='A' AND OINS.U_IXVINOR_DmdRestitu<>'Y' And OCTR.SrvcType='R' and OCTR.U_TypeLoc='L'"
+    Public frmAssistantDemandeRestitution_ReqSqlFE As String = "select distinct OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', OINS.internalSN as 'Numero de série', OINS.manufSN as 'Num. série fabric.',instLction as 'Lieu d''installation', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID WHERE 1=1 AND OINS.Status='A' AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y' And OCTR.SrvcType='R' and OCTR.U_TypeLoc='L'"
     ''' <summary>
     ''' A contract is listed while at least one of its cards is not yet flagged. ISNULL counts a
     ''' card whose flag was never set as not flagged.
