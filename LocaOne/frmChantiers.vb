@@ -805,8 +805,8 @@ Module frmChantiers
                             SetStatusBarMessage("LocaOne : frmChantiers UpdateFEs : " & SBOcomp.GetLastErrorDescription(), SAPbouiCOM.BoMessageTime.bmt_Long, True)
                         End If
 
-                        oRScli.MoveNext()
                     End If
+                    oRScli.MoveNext()
                 Loop
             End If
 
