@@ -385,6 +385,17 @@ Public Class EndJobsTests
         Assert.Equal(lCtr.ToString, Val("SELECT U_ContractID FROM [@IXVINOR_LOCAONE_EVTFE] WHERE U_Nature=12 AND U_insID=" & lIns))
     End Sub
 
+    ' A card whose return was never asked (no flag at all) is listed too.
+    <Fact>
+    Public Sub DemandeRestitution_by_card_lists_a_card_without_a_return_flag()
+        OpenCompany()
+        Dim lIns As Integer = Card("C001", "SN-S7")
+        Contract("C001", "L", lIns)
+        Sql("UPDATE OINS SET U_IXVINOR_DmdRestitu=NULL WHERE insID=" & lIns)
+        RestitutionCarte(lIns)
+        Assert.Equal("Y", Val("SELECT U_IXVINOR_DmdRestitu FROM OINS WHERE insID=" & lIns))
+    End Sub
+
     <Fact>
     Public Sub DemandeRestitution_by_card_is_cancelled_and_the_card_is_no_longer_asked_back()
         OpenCompany()

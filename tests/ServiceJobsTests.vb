@@ -375,6 +375,16 @@ Public Class ServiceJobsTests
         Assert.Equal("20", Val("SELECT DocTotal FROM OQUT WHERE U_IXVINOR_ContractID=8"))
     End Sub
 
+    ' The maintenance contract's model quotation goes in the maintenance series of the parameters.
+    <Fact>
+    Public Sub MiseEnService_maintenance_puts_its_model_quotation_in_the_maintenance_series()
+        Open()
+        Sql("INSERT INTO NNM1 (Series, ObjectCode, SeriesName) VALUES (41, '23', 'DL'), (42, '23', 'DE')")
+        Sql("UPDATE [@IXVINOR_LOCAONE_PARAMS] SET U_Souche='41', U_SoucheE='42' WHERE Code='1'")
+        MESWarranty()
+        Assert.Equal("42", Val("SELECT Series FROM OQUT WHERE U_IXVINOR_ContractID=8"))
+    End Sub
+
     <Fact>
     Public Sub MiseEnService_maintenance_from_a_warranty_contract_is_cancelled()
         Open()
@@ -461,12 +471,17 @@ Public Class ServiceJobsTests
 
     ' Contract 1 of the Mise en service renewed on card 20 (second row after the placeholder
     ' card), or else on delivery note 1002 of that card; the new contract takes the old one's
-    ' template, site, frequency and series, and starts after its end.
-    Private Shared Sub Renouveler(Optional ByVal pParBL As Boolean = False)
+    ' template, site, frequency and series, and starts after its end. With pMarche, card 20 is
+    ' at Site A with that market, and the unchanged market is confirmed.
+    Private Shared Sub Renouveler(Optional ByVal pParBL As Boolean = False, Optional ByVal pMarche As String = "")
         Dim f As Form = StartMES()
         FillMES(f, "1")
         Terminer(f)
         Sql("INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN) VALUES (20, 'C001', 'Client Un', 'MACH1', 'Machine un', 'SN9')")
+        If pMarche <> "" Then
+            Sql("UPDATE OINS SET instLction='Site A', U_IXVINOR_HistoChantier='Site A' || char(13), U_Marche='" & pMarche & "' WHERE insID=20")
+            Host.QueueAnswer(1)
+        End If
         If pParBL Then
             Sql("INSERT INTO ODLN (DocEntry, DocNum, CardCode, CardName, CANCELED, BPChCode) VALUES (2, 1002, 'C001', 'Client Un', 'N', 'C001')")
             Sql("INSERT INTO DLN1 (DocEntry, LineNum, ItemCode, Quantity) VALUES (2, 0, 'MACH1', 1)")
@@ -490,6 +505,17 @@ Public Class ServiceJobsTests
         Assert.Equal("2|1|M|5|10", Val("SELECT U_NumDevis || '|' || U_FrequQte || '|' || U_FrequUnite || '|' || U_JourGen || '|' || U_Souche FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='2'"))
         Assert.Equal("120", Val("SELECT DocTotal FROM OQUT WHERE U_IXVINOR_ContractID=2"))
         Assert.Equal("11|1", Val("SELECT U_Nature || '|' || U_Libelle1 FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=2"))
+    End Sub
+
+    ' The renewed card keeps its market, the same as the renewal's, and its site once in its history.
+    <Fact>
+    Public Sub Renouvellement_keeps_the_card_s_market_and_does_not_repeat_its_site_in_the_history()
+        Open()
+        Sql("INSERT INTO [@MARCHE] (Code, Name) VALUES ('M1', 'Public')")
+        Sql("UPDATE ODLN SET U_Marche='M1' WHERE DocEntry=1")
+        Renouveler(pMarche:="M1")
+        Assert.Equal("Renouvellement effectuée.", Host.Messages.Last)
+        Assert.Equal("M1|Site A" & vbCr, Val("SELECT U_Marche || '|' || U_IXVINOR_HistoChantier FROM OINS WHERE insID=20"))
     End Sub
 
     <Fact>

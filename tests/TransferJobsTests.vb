@@ -419,6 +419,23 @@ Public Class TransferJobsTests
         Assert.Equal("C002", Scalar("SELECT customer FROM OINS WHERE insID=" & FE3))
     End Sub
 
+    ' A warranty contract of two cards is listed once.
+    <Fact>
+    Public Sub Transfert_garantie_lists_a_contract_of_two_cards_once()
+        AddFE("SN3") : AddFE("SN4")
+        Dim oCS As SAPbobsCOM.ServiceContracts = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+        oCS.CustomerCode = "C001" : oCS.ServiceType = SAPbobsCOM.BoServiceTypes.st_Warranty
+        oCS.StartDate = Today : oCS.EndDate = Today.AddYears(1)
+        oCS.Lines.ItemCode = "LOC1" : oCS.Lines.InternalSerialNum = "SN3"
+        oCS.Lines.Add()
+        oCS.Lines.ItemCode = "LOC1" : oCS.Lines.InternalSerialNum = "SN4"
+        Assert.Equal(0, oCS.Add())
+        SBOTools.SBOapp.ActivateMenuItem("IXVINOR_LocaOne_cgTrf")
+        Dim oForm As Form = SBOTools.SBOapp.Forms.ActiveForm
+        CType(oForm.Items.Item("cTypeSelec").Specific, ComboBox).Select("C", BoSearchKey.psk_ByValue)
+        Assert.Equal(1, CType(oForm.Items.Item("gSelection").Specific, Grid).Rows.Count)
+    End Sub
+
     <Fact>
     Public Sub Transfert_CE_is_cancelled_and_the_maintenance_contract_goes_back_to_its_customer()
         SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET U_TypeLoc='E'")
