@@ -320,18 +320,18 @@ Imports ObsaTix.Objets
                                         Try
                                             Dim tempPJModele As New StreamWriter(SBOcomp.AttachMentPath & pjLineFE.FileName & "." & pjLineFE.FileExtension, True)
                                             tempPJModele.Close()
-                                            pjLineModele.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            pjLineFE.Override = SAPbobsCOM.BoYesNoEnum.tYES
                                         Catch ex As Exception
-                                            pjLineModele.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            pjLineFE.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
 
                                         pjLineFE.SourcePath = SBOcomp.AttachMentPath
                                         Try
                                             Dim tempPJModele As New StreamWriter(SBOcomp.AttachMentPath & pjLineFE.FileName & "." & pjLineFE.FileExtension, True)
                                             tempPJModele.Close()
-                                            pjLineModele.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            pjLineFE.Override = SAPbobsCOM.BoYesNoEnum.tYES
                                         Catch ex As Exception
-                                            pjLineModele.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            pjLineFE.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
 
                                     End If
@@ -406,9 +406,9 @@ Imports ObsaTix.Objets
                                         Try
                                             Dim tempPJModele As New StreamWriter(SBOcomp.AttachMentPath & pjLineFE.FileName & "." & pjLineFE.FileExtension, True)
                                             tempPJModele.Close()
-                                            pjLineModele.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            pjLineFE.Override = SAPbobsCOM.BoYesNoEnum.tYES
                                         Catch ex As Exception
-                                            pjLineModele.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            pjLineFE.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
 
                                         pjLineFE.SourcePath = SBOcomp.AttachMentPath
@@ -782,6 +782,7 @@ Imports ObsaTix.Objets
         End If
 
         For i = 0 To oSC.Lines.Count - 1
+            oSC.Lines.SetCurrentLine(i)
             oSC.Lines.EndDate = oSC.EndDate
             oSC.Lines.TerminationDate = oSC.TerminationDate
             oSC.Lines.StartDate = oSC.StartDate
@@ -811,6 +812,7 @@ Imports ObsaTix.Objets
         oSC.Status = status
         oSC.TerminationDate = TermDate
         For i = 0 To oSC.Lines.Count - 1
+            oSC.Lines.SetCurrentLine(i)
             oSC.Lines.TerminationDate = TermDate
         Next
 
