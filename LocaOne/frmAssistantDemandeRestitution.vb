@@ -273,6 +273,10 @@ Partial Module frmAssistantDemandeRestitution
             ' operation lists it even if the update fails.
             oAnnul.AddElements(CStr(insID), clsAnnulation.enTypeElement.FicheEquipement)
 
+            ' One transaction wraps the card update, both events and the cancellation record, as
+            ' in DoValidationCS.
+            If Not SBOTools.InTransaction Then SBOTools.StartTransaction()
+
             Dim strSql As String
             Dim insIDClient As String = oCustomerEquipmentCard.CustomerCode
 
@@ -364,6 +368,7 @@ Partial Module frmAssistantDemandeRestitution
             ' The operation number is saved before the template form opens, so it can be used to
             ' cancel the operation afterwards.
             UpdateActivity(pFormUID, frmAssistantDemandeRestitution_NumOp)
+            SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
             ' Parameters left over from an earlier use of the template form are cleared before new
             ' ones are set.
             frmSelectionModeleContrat.ResetParam()
