@@ -375,8 +375,8 @@ Module frmChantiers
     End Sub
 
     ''' <summary>
-    ''' The row to update is found by the customer code and site name currently in the form, so
-    ''' these two fields act as the key. Code is not used here.
+    ''' The row to update is found by its code, so a new customer code or site name is saved
+    ''' with the address.
     ''' </summary>
     Sub frmChantiers_Modifier(ByVal pFormUID As String)
         Try
@@ -397,10 +397,10 @@ Module frmChantiers
             ' With no country selected, Selected is Nothing and this cast throws into the
             ' Catch before any update runs. frmChantiers_Creer checks for this case
             ' beforehand.
-            str &= "U_Pays='" & StrClean(CType(CType(SBOforms.Item(pFormUID).Items.Item("cPays").Specific, SAPbouiCOM.ComboBox).Selected, SAPbouiCOM.ValidValue).Value.ToString().Trim) & "' "
+            str &= "U_Pays='" & StrClean(CType(CType(SBOforms.Item(pFormUID).Items.Item("cPays").Specific, SAPbouiCOM.ComboBox).Selected, SAPbouiCOM.ValidValue).Value.ToString().Trim) & "', "
+            str &= "U_Codecli = '" & StrClean(tClient) & "', U_Nom = '" & StrClean(tNom.ToString()) & "' "
 
-            str &= "Where U_Codecli = '" & StrClean(tClient) & "' "
-            str &= "and U_Nom = '" & StrClean(tNom.ToString()) & "'"
+            str &= "Where Code = '" & StrClean(GetValEditText(pFormUID, "tcode")) & "'"
 
             ' The table is updated first because UpdateFEs reads the new address back from the
             ' table, not from the form.
