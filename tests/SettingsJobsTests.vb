@@ -326,6 +326,17 @@ Public Class SettingsJobsTests
     End Sub
 
     <Fact>
+    Public Sub Chantiers_renames_a_site_found()
+        TestSession.Open()
+        Dim f As Form = Chantiers()
+        Host.QueuePick("2")
+        f.Items.Item("1").Click()
+        Host.Type(f, "tNomChan", "Port Est")
+        f.Items.Item("1").Click()
+        Assert.Equal("Gare,Port Est", Value("SELECT group_concat(U_Nom) FROM [@IXVINOR_CHANTIERS] ORDER BY Code"))
+    End Sub
+
+    <Fact>
     Public Sub Chantiers_deletes_an_unused_site_and_refuses_to_delete_one_a_card_stands_at()
         TestSession.Open()
         Dim f As Form = Chantiers()

@@ -115,19 +115,11 @@ Public Class TransferJobsTests
         Assert.Equal(3L, Scalar("SELECT U_Nature FROM [@IXVINOR_LOCAONE_EVTCS] WHERE U_ContractID=" & ContractID))
     End Sub
 
-    ' The freeze's amendment, asked for at its end: the template chosen is filled for each machine
-    ' and attached to the contract beside the document it had; the freeze's cancellation takes the
-    ' amendments off and keeps that document.
-    <Fact>
-    Public Sub Gel_amendment_is_filled_and_attached_then_removed_by_the_cancellation()
+    ' The contract frozen through the Gel wizard, with the amendment asked for at its end.
+    Private Sub GelAvenant()
         TestSession.MergeFunctions()
         ' The amendment names the machines: the cards of an item group "A…".
         SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "INSERT INTO OITB (ItmsGrpCod, ItmsGrpNam) VALUES (101, 'Appareils'); UPDATE OITM SET ItmsGrpCod=101")
-        Dim dir As String = TestSession.TemplateFolders("Gel.doc", "Gel du contrat $[OCTR.ContractID] de $[OCRD.CardName] : $[OINS.internalSN]")
-        Dim oAtc As SAPbobsCOM.Attachments2 = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
-        oAtc.Lines.FileName = "Gel" : oAtc.Lines.FileExtension = "doc" : oAtc.Lines.SourcePath = IO.Path.Combine(dir, "modeles")
-        Assert.Equal(0, oAtc.Add())
-        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET AtcEntry=" & SBOTools.SBOcomp.GetNewObjectKey())
         Dim oForm As Form = OpenWizard("IXVINOR_LocaOne_AssGel", "Gel")
         oForm.Items.Item("bSuivant").Click()
         Host.QueueAnswer(1) : Host.QueueAnswer(1)
@@ -135,6 +127,19 @@ Public Class TransferJobsTests
         Dim sel As Form = SBOTools.SBOapp.Forms.ActiveForm
         Host.ClickCell(sel, "Matrix", "Fichier", 1)
         sel.Items.Item("bOk").Click()
+    End Sub
+
+    ' The freeze's amendment, asked for at its end: the template chosen is filled for each machine
+    ' and attached to the contract beside the document it had; the freeze's cancellation takes the
+    ' amendments off and keeps that document.
+    <Fact>
+    Public Sub Gel_amendment_is_filled_and_attached_then_removed_by_the_cancellation()
+        Dim dir As String = TestSession.TemplateFolders("Gel.doc", "Gel du contrat $[OCTR.ContractID] de $[OCRD.CardName] : $[OINS.internalSN]")
+        Dim oAtc As SAPbobsCOM.Attachments2 = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2)
+        oAtc.Lines.FileName = "Gel" : oAtc.Lines.FileExtension = "doc" : oAtc.Lines.SourcePath = IO.Path.Combine(dir, "modeles")
+        Assert.Equal(0, oAtc.Add())
+        SAPbobsCOM.CompanyDb.Execute(SAPbobsCOM.CompanyDb.Connection, "UPDATE OCTR SET AtcEntry=" & SBOTools.SBOcomp.GetNewObjectKey())
+        GelAvenant()
         Dim made() As String = IO.Directory.GetFiles(IO.Path.Combine(dir, "docs"), "Av_Gel_C001_Cnt1_FE" & FE1 & "_*.doc")
         Using wd = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(made(0), False)
             Assert.Equal("Gel du contrat 1 de Client A : SN1", wd.MainDocumentPart.Document.Body.InnerText)
@@ -143,6 +148,18 @@ Public Class TransferJobsTests
         TestSession.Annuler()
         Assert.Equal("Gel", Scalar("SELECT group_concat(FileName) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=" & ContractID & ")"))
         Assert.Equal("A", Scalar("SELECT Status FROM OCTR WHERE ContractID=" & ContractID))
+    End Sub
+
+    ' The cancellation of an amendment that was the contract's only attachment leaves a placeholder,
+    ' and overwrites the one that an earlier cancellation left in the attachments folder.
+    <Fact>
+    Public Sub Gel_amendment_cancelled_overwrites_the_contract_s_placeholder_already_there()
+        TestSession.TemplateFolders("Gel.doc", "Gel")
+        IO.Directory.CreateDirectory(SBOTools.SBOcomp.AttachMentPath)
+        IO.File.WriteAllText(IO.Path.Combine(SBOTools.SBOcomp.AttachMentPath, "annulationCS" & ContractID & ".txt"), "")
+        GelAvenant()
+        TestSession.Annuler()
+        Assert.Equal("annulationCS" & ContractID, Scalar("SELECT group_concat(FileName) FROM ATC1 WHERE AbsEntry=(SELECT AtcEntry FROM OCTR WHERE ContractID=" & ContractID & ")"))
     End Sub
 
     <Fact>
