@@ -333,7 +333,7 @@ Public Class SettingsJobsTests
         f.Items.Item("1").Click()
         Host.Type(f, "tNomChan", "Port Est")
         f.Items.Item("1").Click()
-        Assert.Equal("Gare,Port Est", Value("SELECT group_concat(U_Nom) FROM [@IXVINOR_CHANTIERS] ORDER BY Code"))
+        Assert.Equal("Gare,Port Est", Value("SELECT group_concat(U_Nom) FROM (SELECT U_Nom FROM [@IXVINOR_CHANTIERS] ORDER BY Code)"))
     End Sub
 
     <Fact>
